@@ -7,3 +7,5 @@ CREATE TABLE IF NOT EXISTS LON_tSectorType_H (HistID INTEGER PRIMARY KEY AUTOINC
 -- List items: the query of each purpose.
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SectorType', 'SELECT SectorCode AS ItemCode, SectorName AS ItemDesc FROM LON_tSectorType WHERE Approved = ''Y'' ORDER BY SectorCode');
+-- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
+CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
