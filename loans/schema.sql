@@ -9,3 +9,14 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SectorType', 'SELECT SectorCode AS ItemCode, SectorName AS ItemDesc FROM LON_tSectorType WHERE Approved = ''Y'' ORDER BY SectorCode');
 -- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
 CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
+-- Issue 9: loan application, in-principle, risk, letter of credit and receipt number screens.
+-- Screens that keep a history copy of each write of their records (FnIsHistory).
+CREATE TABLE IF NOT EXISTS LON_tScrHist (ScrID TEXT PRIMARY KEY, KeepHist TEXT NOT NULL);
+INSERT OR IGNORE INTO LON_tScrHist VALUES ('RNM01', 'Y'), ('RNM02', 'Y');
+-- Receipt number changes of deposit accounts.
+CREATE TABLE IF NOT EXISTS DEP_tDupCertDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT, NewReceiptNo TEXT, Remarks TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS DEP_tDupCertDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT,
+  NewReceiptNo TEXT, Remarks TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('DepProduct', 'SELECT DISTINCT PrdID AS ItemCode, PrdID AS ItemDesc FROM DEP_tDepAcctMst WHERE BrID = @p_BrID ORDER BY PrdID');

@@ -97,7 +97,6 @@ Partial Public Class OM_ReceiptNoModification
         Try
             objXMLMsg.FuncGetXMLString(strXmlMsg, ColnEntVar, dsRtn, StrErrMsg, _ScrXmlSchema)
             strOPRTN = objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
-            objDATxn.FuncCreateConnection(strUnqID, ConStr)
             objXMLMsg.FuncGetXMLString(strXmlMsg, HeaderCol, ds, StrErrMsg, _ScrXmlSchema)
             Dim strHduPkId As String = ds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
             ConStr = objBConfg.GetCnStr
@@ -166,7 +165,7 @@ Partial Public Class OM_ReceiptNoModification
                     FnGetARCAmtchkk = objAuth.FnGETUnAuth(UniqueId, strHduPkId)
                     ds = objthedll.FnXMLToDS(FnGetARCAmtchkk(1), "")
 
-                    ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item("XmlStr"), "")  ' to get the xml string from the unauth table
+                    ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item(0), "")  ' to get the xml string from the unauth table
 
                     objDe.FnReturnRecStatusEnt(UniqueId, StrLang, strMenuId, strBrdPrdAcct, HeaderCol, strOPRTN, StrBrId, "N", "N")
                     FnGetARCAmtchkk(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
@@ -220,7 +219,7 @@ Partial Public Class OM_ReceiptNoModification
                 Case "G"
                     FnGetARCAmtchkk = objDraft.FnGetDraft(UniqueId, strHduPkId)
                     ds = objthedll.FnXMLToDS(FnGetARCAmtchkk(1), "")
-                    ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item("XmlStr"), "")  ' to get the xml string from the draft table
+                    ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item(0), "")  ' to get the xml string from the draft table
                     ds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strHduPkId
                     FnGetARCAmtchkk(0) = "-1"
                     FnGetARCAmtchkk(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
@@ -228,6 +227,7 @@ Partial Public Class OM_ReceiptNoModification
             End Select
 
 
+            StrRet(0) = "-1"
             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg) 'Screen Fetching
 
 
@@ -267,7 +267,7 @@ Partial Public Class OM_ReceiptNoModification
             ProductID = ds.Tables(0).Rows(0).Item(3)
             strAcctId = ds.Tables(0).Rows(0).Item(5)
             strPkVal = BranchId & "|" & ProductID & "|" & strAcctId
-            objD.FuncCreateConnection(strUnqID, strCnStr)
+            objD.FuncCreateConnection(strUnqID, objBConfg.GetCnStr)
             objD.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
             objDAL.ScrXmlSchema = ScrXmlSchema
             DelRetString = objAuth.FnDelUnAuthRecs(strUnqID, strMenu, strPkVal, StrBrId)
@@ -323,7 +323,6 @@ Partial Public Class OM_ReceiptNoModification
             ReturnString(0) = "-1"
             ObjBL.ScrXmlCaption = _ScrXmlCaption
             ObjBL.ScrXmlSchema = _ScrXmlSchema
-            objDATxn.FuncCreateConnection(strUnqID, strConn)
             Select Case Operation
                 Case "NC"
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, BranchID, ProductID, BranchID, StrErrMsg, StrLang, 11)
@@ -351,6 +350,7 @@ Partial Public Class OM_ReceiptNoModification
 
                     End If
                 Case "GC"
+                    strReceiptNo = Detailds.Tables("DEP_tDupCertDetl").Rows(0).Item("ReceiptNo")
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, BranchID, ProductID, BranchID, StrErrMsg, StrLang, 11)
 
                     If ReturnString(0) = "0" Then
@@ -754,7 +754,7 @@ Partial Public Class OM_ReceiptNoModification
         Dim strDTLS_XML As String
 
         Pkval = Detailds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
-        strDTLS_XML = Detailds.Tables(0).Rows(0).Item(1) + "|" + Detailds.Tables(0).Rows(0).Item(3) + "|" + Detailds.Tables("ARC_tFileDetl").Rows(0).Item(5)
+        strDTLS_XML = Detailds.Tables(0).Rows(0).Item(1) + "|" + Detailds.Tables(0).Rows(0).Item(3) + "|" + Detailds.Tables("DEP_tDupCertDetl").Rows(0).Item(5)
 
 
         objDraft.FnDeleteDraft(UniqueId, Pkval)

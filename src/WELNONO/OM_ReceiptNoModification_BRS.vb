@@ -122,7 +122,6 @@ Partial Public Class OM_ReceiptNoModification_BRS
 
             objXMLMsg.FuncGetXMLString(strXmlMsg, ColnEntVar, dsRtn, StrErrMsg, _ScrXmlSchema)
             strOPRTN = objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
-            objDATxn.FuncCreateConnection(strUnqID, ConStr)
 
             'Getting Header Values
             objXMLMsg.FuncGetXMLString(strXmlMsg, HeaderCol, ds, StrErrMsg, _ScrXmlSchema)
@@ -212,7 +211,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
                 Case "U" 'UnAuthorize
                     retval11 = objAuth.FnGETUnAuth(UniqueId, strHduPkId)
                     ds = objthedll.FnXMLToDS(retval11(1), "")
-                    ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item("XmlStr"), "")
+                    ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item(0), "")
 
                     objDALBSy.FnReturnRecStatusEnt(UniqueId, StrLang, StrMnuId, strDraftNo, HeaderCol, strOPRTN, strHdrBrId, "N", "N")
 
@@ -291,13 +290,14 @@ Partial Public Class OM_ReceiptNoModification_BRS
                 Case "G" 'get draft
                     retval11 = objDraft.FnGetDraft(UniqueId, strHduPkId)
                     ds = objthedll.FnXMLToDS(retval11(1), "")
-                    ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item("XmlStr"), "")
+                    ds = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item(0), "")
                     ds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strHduPkId
                     retval11(0) = "-1"
                     retval11(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
                     Return retval11
             End Select
 
+            StrRet(0) = "-1"
             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
 
             Return StrRet
@@ -343,7 +343,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
 
             strDraftCode = strBrcode & "|" & strTDAcno & "|" & strProductId
 
-            dbConnection.FuncCreateConnection(UnqID, connstring)
+            dbConnection.FuncCreateConnection(UnqID, objBConfg.GetCnStr)
 
             'Begin Transaction
 
@@ -426,7 +426,6 @@ Partial Public Class OM_ReceiptNoModification_BRS
             ObjBL.ScrXmlCaption = _ScrXmlCaption
             ObjBL.ScrXmlSchema = _ScrXmlSchema
 
-            objDATxn.FuncCreateConnection(strUnqID, strConn)
 
             Select Case Operation
 
@@ -457,6 +456,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
                         ReturnString(0) = "-1"
                     End If
                 Case "GC"
+                    strARCAcct = Detailds.Tables("DEP_tDupCertDetl").Rows(0).Item("ReceiptNo")
                     'Get Confirm
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, strBrcode, strTDAcno, strBrcode, StrErrMsg, StrLang, 11)
                     If ReturnString(0) = "0" Then
@@ -782,7 +782,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
 
     Public Function FnCallFrmUIEvent(ByVal strXmlMsg As String, ByVal ctrlName As String, ByVal EventName As String, Optional ByVal CtrlSpecValue As String = "") As String()
         Dim dsout As New DataSet
-        Dim strcode As String
+        Dim strcode As String = CtrlSpecValue
         Dim strcode1 As String
         Dim strDateTime, StrUserId, StrLoginDt, StrMnuId, StrUniqueId As String
         Try
@@ -918,7 +918,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
         Dim arrDraft(3) As String
 
         strDraftPkId = Detailds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
-        strDraftCode = Detailds.Tables(0).Rows(0)(1) + "|" + Detailds.Tables(0).Rows(0)(3) + "|" + Detailds.Tables("ARC_tFileDetl").Rows(0)(5)
+        strDraftCode = Detailds.Tables(0).Rows(0)(1) + "|" + Detailds.Tables(0).Rows(0)(3) + "|" + Detailds.Tables("DEP_tDupCertDetl").Rows(0)(5)
 
         objDraft.FnDeleteDraft(UniqueId, strDraftPkId)
         arrDraft = objDraft.FnInsertDraft(UniqueId, StrMnuId, strDraftCode, StrBrId, "", objthedll.FnDSToXML(Detailds), StrCtdBy, StrCtdDt)
