@@ -20,3 +20,17 @@ CREATE TABLE IF NOT EXISTS DEP_tDupCertDetl_H (HistID INTEGER PRIMARY KEY AUTOIN
   NewReceiptNo TEXT, Remarks TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('DepProduct', 'SELECT DISTINCT PrdID AS ItemCode, PrdID AS ItemDesc FROM DEP_tDepAcctMst WHERE BrID = @p_BrID ORDER BY PrdID');
+-- Risk and in-principle assessments; the loan accounts' records they read; risk rates by product and score.
+CREATE TABLE IF NOT EXISTS BRS_tInstEnt (BrID TEXT, PrdID TEXT, AcctID TEXT, SeqNo TEXT, OBnkID TEXT, OBrID TEXT, AcctName TEXT, SigAuthority TEXT,
+  BnkAcctID TEXT, AcctOpeningDate TEXT, Status TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS BRS_tInstEnt_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, SeqNo TEXT, OBnkID TEXT, OBrID TEXT,
+  AcctName TEXT, SigAuthority TEXT, BnkAcctID TEXT, AcctOpeningDate TEXT, Status TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tAcctMIS (AcctID TEXT PRIMARY KEY, occup TEXT, SANC_IIR TEXT, incomeapp TEXT, Purpose TEXT, SANC_LCR TEXT);
+CREATE TABLE IF NOT EXISTS LON_tRiskRate (PrdID TEXT, MinScore REAL, MaxScore REAL, RiskRate TEXT);
+-- Loan applications and their joint applicants.
+CREATE TABLE IF NOT EXISTS LON_tLnApplnReg (BrID TEXT, PrdID TEXT, LANo TEXT, CusID TEXT, MemNo TEXT, Title TEXT, Initial TEXT, MemLName TEXT, ReceiptDate TEXT,
+  LnAmt TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, LANo));
+CREATE TABLE IF NOT EXISTS LON_tLnApplnReg_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, LANo TEXT, CusID TEXT, MemNo TEXT, Title TEXT,
+  Initial TEXT, MemLName TEXT, ReceiptDate TEXT, LnAmt TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tLnApplnRegdetl (BrID TEXT, PrdID TEXT, LANo TEXT, SlNo INTEGER, JointID TEXT, MemberNo TEXT, AppFName TEXT, AppLName TEXT,
+  PRIMARY KEY (BrID, PrdID, LANo, SlNo));
