@@ -1,3 +1,8 @@
 -- Issue 9: deposit accounts and a general ledger head for the receipt number screens.
 INSERT OR IGNORE INTO DEP_tDepAcctMst (BrID, PrdID, AcctID, ReceiptNo) VALUES ('001', 'FD', 'A1', 'R100'), ('001', 'FD', 'A2', 'R200');
 INSERT OR IGNORE INTO GL_tHeadMst (GLHeadID, GLHeadName) VALUES ('GL01', 'Deposits');
+-- Issue 9: loan accounts' records, products, branches and risk rates for the risk, in-principle and loan application screens.
+INSERT OR IGNORE INTO LON_tAcctMIS (AcctID, occup, SANC_IIR, incomeapp, Purpose, SANC_LCR) VALUES ('A1', 'Farmer', '35', '40000', 'House', '70'), ('HL', 'Farmer', '35', '40000', 'House', '70');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan');
+INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO LON_tRiskRate (PrdID, MinScore, MaxScore, RiskRate) VALUES ('HL', 0, 10, 'Low'), ('HL', 10.5, 25, 'High');

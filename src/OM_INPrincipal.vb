@@ -819,7 +819,7 @@ Public Class OM_InPrincipal
                     dss = DsSel.Copy
                     FnAssignToDS(dss, "BrID", strbrid)
                     FnAssignToDS(dss, "PrdID", strprdid)
-                    FnAssignToDS(dss, "PrdID", stracctid)
+                    FnAssignToDS(dss, "AcctID", stracctid)
                     dss.Tables(0).TableName = "BRS_tInstEnt"
                     dss.DataSetName = "DETAIL"
 
