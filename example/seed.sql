@@ -6,3 +6,4 @@ INSERT OR IGNORE INTO LON_tAcctMIS (AcctID, occup, SANC_IIR, incomeapp, Purpose,
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan');
 INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
 INSERT OR IGNORE INTO LON_tRiskRate (PrdID, MinScore, MaxScore, RiskRate) VALUES ('HL', 0, 10, 'Low'), ('HL', 10.5, 25, 'High');
+INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL) VALUES ('CUS', 'C1', '', 'HOME', '5 Lake Rd'), ('CUS', 'C2', '', 'HOME', '7 Bay Rd');
