@@ -1,0 +1,67 @@
+Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONOFRW.FRW.TTDeveloper
+
+Namespace DAL_Loans
+    ''' <summary>
+    ''' What the post-dated cheque DALs share: the cheques of a loan account (SAM_tPDC, one row a
+    ''' cheque, keyed by BrID, PrdID, AcctID and ChequeNo) and their history copies (SAM_tPDC_H).
+    ''' </summary>
+    Friend Module PdcRows
+        Friend Const PdcCols As String = "BrID, PrdID, AcctID, ChequeNo, ChequeDt, ChequeAmt, BankName, Status, ChqTransDt, CancelDt, Approved, SendToEdit, " &
+            "LSTMODBY, LSTMODDT, LSTAPPRVDBY, LSTAPPRVDDT"
+
+        ''' <summary>"-1" with the DataSet's XML when it has rows, else "1" (nothing found).</summary>
+        Friend Function FnRowsOr1(ByVal ds As DataSet) As String()
+            If ds.Tables(0).Rows.Count = 0 Then Return New String() {"1", ""}
+            Return New String() {"-1", New StrManip().FnDSToXML(ds)}
+        End Function
+
+        ''' <summary>The columns of a table of the database.</summary>
+        Friend Function FnTableCols(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable)
+            Return ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("name"))).ToList()
+        End Function
+
+        ''' <summary>
+        ''' Writes each row of dt into strTable: a new key is inserted, an existing one has the
+        ''' columns that dt carries (and the fixed values) replaced. Only the table's own columns
+        ''' are written. Returns the number of rows written.
+        ''' </summary>
+        Friend Function FnUpsertRows(ByVal strUnqID As String, ByVal strTable As String, ByVal dt As DataTable, ByVal keys() As String, ByVal fixedVals As Dictionary(Of String, String)) As Integer
+            Dim tblCols As List(Of String) = FnTableCols(strUnqID, strTable)
+            Dim cols As List(Of String) = dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).
+                Where(Function(c) tblCols.Contains(c) AndAlso Not fixedVals.ContainsKey(c)).ToList()
+            cols.AddRange(fixedVals.Keys)
+            Dim upd As String = String.Join(", ", cols.Where(Function(c) Not keys.Contains(c)).Select(Function(c) c & " = excluded." & c))
+            Dim sql As String = "INSERT INTO " & strTable & " (" & String.Join(", ", cols) & ") VALUES (" & String.Join(", ", cols.Select(Function(c) "@" & c)) & ") " &
+                "ON CONFLICT (" & String.Join(", ", keys) & ") DO " & If(upd = "", "NOTHING", "UPDATE SET " & upd)
+            Dim n As Integer = 0
+            For Each row As DataRow In dt.Rows
+                Dim prms As New List(Of Object)
+                For Each c As String In cols
+                    prms.Add("@" & c)
+                    prms.Add(If(fixedVals.ContainsKey(c), fixedVals(c), FnVal(row, c)))
+                Next
+                n += DataAccess.FnExecute(strUnqID, sql, prms.ToArray())
+            Next
+            Return n
+        End Function
+
+        ''' <summary>Copies the account's cheques (those of strWhere, if given) into the history.</summary>
+        Friend Sub FnPdcHist(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, Optional ByVal strWhere As String = "1 = 1")
+            DataAccess.FnExecute(strUnqID, "INSERT INTO SAM_tPDC_H (" & PdcCols & ") SELECT " & PdcCols & " FROM SAM_tPDC " &
+                "WHERE BrID = @b AND PrdID = @p AND AcctID = @a AND " & strWhere, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+        End Sub
+
+        ''' <summary>A history copy by its key, under the table name SAM_tPDC; "1" when there is none.</summary>
+        Friend Function FnPdcHistRow(ByVal strUnqID As String, ByVal strHistID As String) As String()
+            Return FnRowsOr1(DataAccess.FnGetDataSet(strUnqID, "SAM_tPDC", "SELECT HistID, " & PdcCols & " FROM SAM_tPDC_H WHERE HistID = @h", "@h", strHistID))
+        End Function
+
+        ''' <summary>The three parts of a record key "BrID|PrdID|AcctID".</summary>
+        Friend Function FnAcctKey(ByVal strScrMVal As String) As String()
+            Dim parts() As String = (If(strScrMVal, "") & "||").Split("|"c)
+            Return New String() {parts(0), parts(1), parts(2)}
+        End Function
+    End Module
+End Namespace
