@@ -34,7 +34,7 @@ Namespace DAL_Loans
             Dim row As DataRow = dt.Rows(0)
             If FnCount(strUnqID, row) > 0 Then Return FnMsgReply("0", "E002", strLang, "")
             FnUpsertRows(strUnqID, "SAM_tPDC", dt, ChqKey, New Dictionary(Of String, String) From {{"Status", "O"}, {"Approved", strApp}, {"SendToEdit", strSendToEdit}})
-            If intHist = 1 Then FnPdcHist(strUnqID, FnVal(row, "BrID"), FnVal(row, "PrdID"), FnVal(row, "AcctID"))
+            If intHist = 1 Then FnPdcHist(strUnqID, FnVal(row, "BrID"), FnVal(row, "PrdID"), FnVal(row, "AcctID"), "1 = 1")
             Return New String() {"-1", ""}
         End Function
 
@@ -66,7 +66,7 @@ Namespace DAL_Loans
                 Dim chqs As String = String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(r) FnVal(r, "ChequeNo")))
                 DataAccess.FnExecute(strUnqID, "DELETE FROM SAM_tPDC" & AcctWhere & " AND instr(',' || @c || ',', ',' || ChequeNo || ',') = 0", "@b", b, "@p", p, "@a", a, "@c", chqs)
                 DataAccess.FnExecute(strUnqID, "UPDATE SAM_tPDC SET Status = 'O'" & AcctWhere & " AND Status IS NULL", "@b", b, "@p", p, "@a", a)
-                If intHist = 1 Then FnPdcHist(strUnqID, b, p, a)
+                If intHist = 1 Then FnPdcHist(strUnqID, b, p, a, "1 = 1")
             End If
             Return New String() {"-1", ""}
         End Function

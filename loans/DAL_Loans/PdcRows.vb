@@ -47,10 +47,10 @@ Namespace DAL_Loans
             Return n
         End Function
 
-        ''' <summary>Copies the account's cheques (those of strWhere, if given) into the history.</summary>
-        Friend Sub FnPdcHist(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, Optional ByVal strWhere As String = "1 = 1")
+        ''' <summary>Copies the account's cheques that strWhere picks (with its parameters prms) into the history.</summary>
+        Friend Sub FnPdcHist(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strWhere As String, ByVal ParamArray prms() As Object)
             DataAccess.FnExecute(strUnqID, "INSERT INTO SAM_tPDC_H (" & PdcCols & ") SELECT " & PdcCols & " FROM SAM_tPDC " &
-                "WHERE BrID = @b AND PrdID = @p AND AcctID = @a AND " & strWhere, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+                "WHERE BrID = @b AND PrdID = @p AND AcctID = @a AND " & strWhere, New Object() {"@b", strBrID, "@p", strPrdID, "@a", strAcctID}.Concat(prms).ToArray())
         End Sub
 
         ''' <summary>A history copy by its key, under the table name SAM_tPDC; "1" when there is none.</summary>

@@ -1,0 +1,23 @@
+Imports TTDataAccess.FRW.TTDataAccess
+
+Namespace BL_Loans
+    ''' <summary>The rules of the post-dated cheque cancel screen: the loan account (BrID, PrdID, AcctID) is required.</summary>
+    Public Class BL_PDCCancel
+        Public Property ScrXmlSchema As String
+        Public Property ScrXmlCaption As String
+
+        ''' <summary>
+        ''' "0" with message V017 when a key field is empty; else "-1" when the account has open
+        ''' approved cheques to cancel, "1" when it has none.
+        ''' </summary>
+        Public Function FnRecValdtn(ByVal strUnqID As String, ByVal strXML As String) As String()
+            Dim strOprtn As String = "", strLang As String = ""
+            Dim rows() As DataRow = FnScreenRows(strXML, "SAM_tPDC", strOprtn, strLang)
+            Dim reply() As String = FnRequired(rows, {"BrID", "PrdID", "AcctID"}, ScrXmlCaption, "SAM_tPDC", strLang)
+            If reply IsNot Nothing Then Return reply
+            Dim n As String = DataAccess.FnScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tPDC WHERE BrID = @b AND PrdID = @p AND AcctID = @a AND Status = 'O' AND Approved = 'Y'",
+                "@b", FnVal(rows(0), "BrID"), "@p", FnVal(rows(0), "PrdID"), "@a", FnVal(rows(0), "AcctID"))
+            Return New String() {If(n = "0", "1", "-1"), ""}
+        End Function
+    End Class
+End Namespace
