@@ -63,5 +63,18 @@ Namespace DAL_Loans
             Dim parts() As String = (If(strScrMVal, "") & "||").Split("|"c)
             Return New String() {parts(0), parts(1), parts(2)}
         End Function
+
+        ''' <summary>SQL that turns a dd/mm/yyyy date (a column or a parameter) into yyyymmdd, which sorts as the date does.</summary>
+        Friend Function FnIsoDt(ByVal strExpr As String) As String
+            Return "(substr(" & strExpr & ", 7, 4) || substr(" & strExpr & ", 4, 2) || substr(" & strExpr & ", 1, 2))"
+        End Function
+
+        ''' <summary>The grid rows (ITEMDET in TBLCONTROL.DataGrid1) of a screen XML that are presented (Chequesubmission "Yes").</summary>
+        Friend Function FnGridRows(ByVal strXML As String) As DataRow()
+            Dim grid As String = FnVal(FnFirstRow(strXML, "TBLCONTROL"), "DataGrid1")
+            Dim dt As DataTable = New StrManip().FnXMLToDS(grid).Tables("ITEMDET")
+            If dt Is Nothing OrElse Not dt.Columns.Contains("Chequesubmission") Then Return New DataRow() {}
+            Return dt.Rows.Cast(Of DataRow).Where(Function(r) FnVal(r, "Chequesubmission") = "Yes").ToArray()
+        End Function
     End Module
 End Namespace
