@@ -28,3 +28,9 @@ CREATE TABLE IF NOT EXISTS SAM_tPDCBatch (BrID TEXT NOT NULL, FromChqDt TEXT NOT
   TotalChequeAmount TEXT, ToChequeNo TEXT, Approved TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT, PRIMARY KEY (BrID, FromChqDt, ToChqDt));
 CREATE TABLE IF NOT EXISTS BRS_tBillsReceivDet (BRDID TEXT, BrID TEXT, ChqBrID TEXT, PrdID TEXT, AcctID TEXT, ChequeNo TEXT, ChequeDt TEXT, ChequeAmt TEXT, BankName TEXT,
   ProcessDt TEXT, FromChqDt TEXT, ToChqDt TEXT, BRSPrdId TEXT, BRSAcctId TEXT, PostedBy TEXT, MnuID TEXT);
+-- An employer's cheque for its staff's loans (the EMP and NEW screens), and the link of a company's staff to their loan accounts (bills module).
+CREATE TABLE IF NOT EXISTS SAM_tPDCInstr (BrID TEXT NOT NULL, Instrno TEXT NOT NULL, ProcessDt TEXT NOT NULL, CMPID TEXT NOT NULL, DraweeBank TEXT, BranchName TEXT, MICRNo TEXT,
+  ChequeType TEXT, TotalChequeNo TEXT, BRSPrdId TEXT, BRSAcctId TEXT, TotalChequeAmount TEXT, ToChequeNo TEXT, Approved TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT,
+  LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT, PRIMARY KEY (BrID, Instrno, ProcessDt, CMPID));
+CREATE TABLE IF NOT EXISTS BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink TEXT NOT NULL, CmpName TEXT, BrID TEXT NOT NULL, PRDID TEXT NOT NULL, AcctID TEXT NOT NULL,
+  AcctName TEXT, StaffNo TEXT, InstAmt TEXT, PRIMARY KEY (BRID_BRS_tInstrAcctLink, BrID, PRDID, AcctID));

@@ -76,14 +76,30 @@ Namespace DAL_Loans
             Return New String() {"-1", ""}
         End Function
 
+        ''' <summary>The table that keeps the screen's batch, and its key columns (of TBLCONTROL, in the order of the record key).</summary>
+        Protected Friend Overridable ReadOnly Property HeaderTable As String = "SAM_tPDCBatch"
+        Protected Friend Overridable ReadOnly Property HeaderKeys As String() = {"BrID", "FromChqDt", "ToChqDt"}
+
         ''' <summary>Records the batch of strXML (TBLCONTROL and BRS_tBillsReceivDet) with the approval flags given; "0" with message E002 when it exists.</summary>
         Public Function FnInsertPDC(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String,
                                     ByVal strApp As String, ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal strMode As String, ByVal strLang As String, ByVal AllowOverride As Object) As String()
             Dim ctl As DataRow = FnFirstRow(strXML, "TBLCONTROL")
-            If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM SAM_tPDCBatch WHERE BrID = @b AND FromChqDt = @f AND ToChqDt = @t", "@b", FnVal(ctl, "BrID"),
-                "@f", FnVal(ctl, "FromChqDt"), "@t", FnVal(ctl, "ToChqDt")) IsNot Nothing Then Return FnMsgReply("0", "E002", strLang, "")
+            If FnHeaderExists(strUnqID, HeaderKeys.Select(Function(c) FnVal(ctl, c)).ToArray()) Then Return FnMsgReply("0", "E002", strLang, "")
             FnWriteBatch(strUnqID, strXML, New Dictionary(Of String, String) From {{"Approved", strApp}, {"SendToEdit", strSendToEdit}, {"CrtdBy", strUsrID}, {"CrtdDt", strDtTime}})
             Return New String() {"-1", ""}
+        End Function
+
+        ''' <summary>True when the batch of these key values is recorded.</summary>
+        Friend Function FnHeaderExists(ByVal strUnqID As String, ByVal keyVals() As String) As Boolean
+            Return DataAccess.FnScalar(strUnqID, "SELECT 1 FROM " & HeaderTable & FnKeyWhere(), FnKeyPrms(keyVals)) IsNot Nothing
+        End Function
+
+        Private Function FnKeyWhere() As String
+            Return " WHERE " & String.Join(" AND ", HeaderKeys.Select(Function(c, i) c & " = @k" & i))
+        End Function
+
+        Private Function FnKeyPrms(ByVal keyVals() As String) As Object()
+            Return HeaderKeys.SelectMany(Function(c, i) New Object() {"@k" & i, If(i < keyVals.Length, keyVals(i), "")}).ToArray()
         End Function
 
         ''' <summary>Writes the batch of strXML as approved; "0" when strXML holds none.</summary>
@@ -97,7 +113,7 @@ Namespace DAL_Loans
         ''' rejected, else presented (Status "P") with the approver stamped and, with intHist 1,
         ''' copied into the history. "0" when no cheque of the grid could be marked.
         ''' </summary>
-        Public Function FnUpdPDC(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal AllowOverride As Object,
+        Public Overridable Function FnUpdPDC(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal AllowOverride As Object,
                                  ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal strMode As String, ByVal strLang As String) As String()
             Dim n As Integer = 0
             For Each r As DataRow In FnGridRows(strXML)
@@ -117,22 +133,26 @@ Namespace DAL_Loans
         End Function
 
         ''' <summary>
-        ''' Removes the batch strScrMVal ("BrID|FromChqDt|ToChqDt") and the bills it posted, whose
-        ''' cheques are open again; "0" when there is no such batch.
+        ''' Removes the batch strScrMVal (its key values joined by "|") and what it wrote (FnDeleteWork);
+        ''' "0" when there is no such batch.
         ''' </summary>
         Public Function FndeleteAst(ByVal strUnqID As String, ByVal strScrID As String, ByVal strScrMVal As String, ByVal strStatus As String, ByVal blnStatus As Boolean) As String()
-            Dim k() As String = FnAcctKey(strScrMVal)
+            Dim k() As String = (If(strScrMVal, "") & New String("|"c, HeaderKeys.Length)).Split("|"c).Take(HeaderKeys.Length).ToArray()
+            If DataAccess.FnExecute(strUnqID, "DELETE FROM " & HeaderTable & FnKeyWhere(), FnKeyPrms(k)) = 0 Then Return New String() {"0", ""}
+            FnDeleteWork(strUnqID, k)
+            Return New String() {"-1", ""}
+        End Function
+
+        ''' <summary>Removes the bills that the batch of these key values posted; their cheques are open again.</summary>
+        Protected Overridable Sub FnDeleteWork(ByVal strUnqID As String, ByVal k() As String)
             Dim prms() As Object = {"@b", k(0), "@f", k(1), "@t", k(2)}
-            Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM SAM_tPDCBatch WHERE BrID = @b AND FromChqDt = @f AND ToChqDt = @t", prms)
-            If n = 0 Then Return New String() {"0", ""}
             Const Bills As String = " FROM BRS_tBillsReceivDet WHERE BrID = @b AND FromChqDt = @f AND ToChqDt = @t"
             DataAccess.FnExecute(strUnqID, "UPDATE SAM_tPDC SET Status = 'O' WHERE Status = 'P' AND EXISTS (SELECT 1" & Bills & " AND BRS_tBillsReceivDet.PrdID = SAM_tPDC.PrdID " &
                 "AND BRS_tBillsReceivDet.AcctID = SAM_tPDC.AcctID AND BRS_tBillsReceivDet.ChequeNo = SAM_tPDC.ChequeNo AND BRS_tBillsReceivDet.ChqBrID = SAM_tPDC.BrID)", prms)
             DataAccess.FnExecute(strUnqID, "DELETE" & Bills, prms)
-            Return New String() {"-1", ""}
-        End Function
+        End Sub
 
-        ''' <summary>Writes the batch of strXML into SAM_tPDCBatch with the fixed values; the number of rows written.</summary>
+        ''' <summary>Writes the batch of strXML into its table with the fixed values; the number of rows written.</summary>
         Private Function FnWriteBatch(ByVal strUnqID As String, ByVal strXML As String, ByVal fixedVals As Dictionary(Of String, String)) As Integer
             Dim ds As DataSet = New StrManip().FnXMLToDS(strXML)
             Dim ctl As DataTable = ds.Tables("TBLCONTROL")
@@ -141,7 +161,7 @@ Namespace DAL_Loans
             For Each c As String In {"BRSPrdId", "BRSAcctId", "TotalChequeAmount", "ToChequeNo"}
                 If Not ctl.Columns.Contains(c) Then fixedVals(c) = FnVal(bills, c)
             Next
-            Return FnUpsertRows(strUnqID, "SAM_tPDCBatch", ctl, {"BrID", "FromChqDt", "ToChqDt"}, fixedVals)
+            Return FnUpsertRows(strUnqID, HeaderTable, ctl, HeaderKeys, fixedVals)
         End Function
     End Class
 End Namespace
