@@ -9,3 +9,8 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SectorType', 'SELECT SectorCode AS ItemCode, SectorName AS ItemDesc FROM LON_tSectorType WHERE Approved = ''Y'' ORDER BY SectorCode');
 -- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
 CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
+-- Issue 3: masters of asset class, charges, document type, inspection, interest, special rate, security and jewel market rate.
+CREATE TABLE IF NOT EXISTS LON_tAssetClass (AssetCode TEXT PRIMARY KEY, AssetDesc TEXT, SecAmtChk TEXT, SecPercentLBound TEXT, SecPercentUBound TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tAssetClass_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, AssetCode TEXT, AssetDesc TEXT, SecAmtChk TEXT, SecPercentLBound TEXT,
+  SecPercentUBound TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);

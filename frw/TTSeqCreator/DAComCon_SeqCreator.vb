@@ -25,13 +25,16 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
 
         ''' <summary>
         ''' Issues strCurVal, or the next value where another caller has issued strCurVal already,
-        ''' and returns the value issued.
+        ''' and returns the value issued, with Changed "0" when it is strCurVal, else "1".
         ''' </summary>
         Public Function SetNextValue(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strFormat As String = "", Optional ByVal strBrID As String = "") As String
             Dim issued As Long = Math.Max(CLng(Val(strCurVal)), FnLast(strUnqID, strPurpose, strBrID) + 1)
             DataAccess.FnExecute(strUnqID, "INSERT INTO FRW_tSequence (Purpose, BrID, LastValue) VALUES (@p, @b, @v) ON CONFLICT (Purpose, BrID) DO UPDATE SET LastValue = @v",
                 "@p", strPurpose, "@b", If(strBrID, ""), "@v", issued)
-            Return FnValue(issued)
+            Dim ds As DataSet = New StrManip().FnXMLToDS(FnValue(issued))
+            ds.Tables(0).Columns.Add("Changed")
+            ds.Tables(0).Rows(0)("Changed") = If(issued = CLng(Val(strCurVal)), "0", "1")
+            Return New StrManip().FnDSToXML(ds)
         End Function
     End Class
 End Namespace
