@@ -14,3 +14,5 @@ CREATE TABLE IF NOT EXISTS LON_tAssetClass (AssetCode TEXT PRIMARY KEY, AssetDes
   Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 CREATE TABLE IF NOT EXISTS LON_tAssetClass_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, AssetCode TEXT, AssetDesc TEXT, SecAmtChk TEXT, SecPercentLBound TEXT,
   SecPercentUBound TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tCharge (ChargeId TEXT PRIMARY KEY, ChargeName TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tCharge_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, ChargeId TEXT, ChargeName TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
