@@ -14,6 +14,9 @@ Namespace DAL_Loans
         Private ReadOnly strKey As String
         Private ReadOnly strCols() As String
 
+        ''' <summary>Further columns that a read adds, e.g. a name looked up for a code (the row is "t").</summary>
+        Friend Property ExtraCols As String = ""
+
         ''' <summary>The table, its key column and its value columns.</summary>
         Friend Sub New(ByVal strTable As String, ByVal strKeyCol As String, ByVal ParamArray strValueCols() As String)
             strTbl = strTable
@@ -29,12 +32,12 @@ Namespace DAL_Loans
 
         ''' <summary>The row of the key, as a DataSet with a table named after the master table.</summary>
         Friend Function FnRow(ByVal strUnqID As String, ByVal strKeyVal As String) As DataSet
-            Return DataAccess.FnGetDataSet(strUnqID, strTbl, $"SELECT {ColList} FROM {strTbl} WHERE {strKey} = @k", "@k", strKeyVal)
+            Return DataAccess.FnGetDataSet(strUnqID, strTbl, $"SELECT {ColList}{ExtraCols} FROM {strTbl} t WHERE {strKey} = @k", "@k", strKeyVal)
         End Function
 
         ''' <summary>A copy from the history by its HistID.</summary>
         Friend Function FnHistRow(ByVal strUnqID As String, ByVal strHistID As String) As DataSet
-            Return DataAccess.FnGetDataSet(strUnqID, strTbl, $"SELECT {ColList} FROM {strTbl}_H WHERE HistID = @h", "@h", strHistID)
+            Return DataAccess.FnGetDataSet(strUnqID, strTbl, $"SELECT {ColList}{ExtraCols} FROM {strTbl}_H t WHERE HistID = @h", "@h", strHistID)
         End Function
 
         ''' <summary>The row's SendToEdit, LstModBy and LstModDt.</summary>

@@ -1,0 +1,12 @@
+Namespace BL_Loans
+    ''' <summary>The rules of a document type: the code is required, and a create or change needs the name.</summary>
+    Public Class BL_DocMst
+        Public Property ScrXmlSchema As String
+        Public Property ScrXmlCaption As String
+
+        ''' <summary>"1" when the document type exists, "-1" when it does not, "0" when a required value is blank; each with its message.</summary>
+        Public Function FnRecValdtn(ByVal strUnqID As String, ByVal strXML As String) As String()
+            Return FnMstValdtn(strUnqID, strXML, "LON_tDocumentType", "DocCode", ScrXmlCaption, "DocName")
+        End Function
+    End Class
+End Namespace
