@@ -13,6 +13,6 @@ Public MustInherit Class MasterTest
         Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
         Dim xml As String = Req(env, tables)
         If tag = "D" Then Return Screen().FnDeleteFrmDB(xml)
-        Return If(tag.Length = 1 AndAlso "NMUVHG".Contains(tag), Screen().FnFetchFrmDB(xml), Screen().FnSetToDB(xml, "N"))
+        Return If(tag.Length = 1 AndAlso "NMUVHG".Contains(tag), Screen().FnFetchFrmDB(xml), Screen().FnSetToDB(xml, False))
     End Function
 End Class
