@@ -131,7 +131,7 @@ Public Class OM_SplRateEnt
                     Else
                         If StrLclRet(0) = "1" Then
                             Dim DsExpData As New DataSet
-                            StrRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
+                            StrRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, Me.stropbrid)
                             If StrRet(0) = "6" Then
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objthedll.FNReadResource("P009", strLang, "MSG"), "")
                                 StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, DsMod, StrErrMsg)
