@@ -25,3 +25,14 @@ CREATE TABLE IF NOT EXISTS LON_tInsHead_H (HistID INTEGER PRIMARY KEY AUTOINCREM
 CREATE TABLE IF NOT EXISTS SAM_tSplRateMst (SplRateID TEXT PRIMARY KEY, SplRateName TEXT, HighLevel TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 CREATE TABLE IF NOT EXISTS SAM_tSplRateMst_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, SplRateID TEXT, SplRateName TEXT, HighLevel TEXT,
   Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tJLRate (PrdID TEXT NOT NULL, BusnsDt TEXT NOT NULL, JLMrktRate TEXT, IgnoreRate TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT,
+  PRIMARY KEY (BusnsDt, PrdID));
+CREATE TABLE IF NOT EXISTS LON_tJLRate_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, PrdID TEXT, BusnsDt TEXT, JLMrktRate TEXT, IgnoreRate TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+-- A new jewel market rate needs a date and product without one (V034); a rate to modify must exist (V035).
+INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam)
+  SELECT 'LON_tJLRate', 'N', 'SELECT NOT EXISTS (SELECT 1 FROM LON_tJLRate WHERE BusnsDt = @BusnsDt AND PrdID = @PrdID)', 'V034', 'Market rate|business date'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'LON_tJLRate' AND OprTag = 'N');
+INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam)
+  SELECT 'LON_tJLRate', 'M', 'SELECT EXISTS (SELECT 1 FROM LON_tJLRate WHERE BusnsDt = @BusnsDt AND PrdID = @PrdID)', 'V035', 'Market rate|business date'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'LON_tJLRate' AND OprTag = 'M');

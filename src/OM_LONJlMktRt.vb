@@ -680,6 +680,8 @@ Public Class OM_LONJlMktRt
 
             Throw
 
+        Finally
+            objtxn.FuncCloseConnection(struniqueid)
         End Try
         ' Reached when strCalledFrom matches no branch, or for a draft lookup with no rows; it
         ' returns whatever StrLclRet holds at that point.
