@@ -1,6 +1,7 @@
 Imports TTDataAccess.FRW.TTDataAccess
 Imports WELNONOFRW.FRW.TTDeveloper
 Imports WELNONOFRW.FRW.TTUnAuthorized
+Imports WELNONOFRW.FRW.TTXMLMessage
 
 Namespace DAL_Loans
     ''' <summary>
@@ -47,6 +48,14 @@ Namespace DAL_Loans
 
         Friend Function FnExists(ByVal strUnqID As String, ByVal strKeyVal As String) As Boolean
             Return DataAccess.FnScalar(strUnqID, $"SELECT 1 FROM {strTbl} WHERE {strKey} = @k", "@k", strKeyVal) IsNot Nothing
+        End Function
+
+        ''' <summary>The first row of a table in an XML that is either a whole screen (SCREEN with DATA) or a DataSet's XML.</summary>
+        Friend Shared Function FnScreenRow(ByVal strXML As String, ByVal strTable As String) As DataRow
+            If Not strXML.TrimStart().StartsWith("<SCREEN") Then Return FnFirstRow(strXML, strTable)
+            Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
+            Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
+            Return If(ds.Tables(strTable) Is Nothing OrElse ds.Tables(strTable).Rows.Count = 0, Nothing, ds.Tables(strTable).Rows(0))
         End Function
 
         ''' <summary>strOk with the DataSet's XML when it has rows, else strNone with message V023.</summary>
