@@ -15,11 +15,13 @@ Namespace DAL_Loans
             Return If(DataAccess.FnScalar(strUnqID, "SELECT SplRateID FROM SAM_tSplRateMst WHERE Approved = 'Y' AND COALESCE(HighLevel, '') = '' ORDER BY SplRateID LIMIT 1"), "")
         End Function
 
+        ''' <summary>Inserts the special rate of strXML with the approval flags given (see MstDal.FnIns).</summary>
         Public Function FnInsRateMst(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal strApp As String,
                                      ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal AllowOverride As String, ByVal strOprtn As String, ByVal strLang As String) As String()
             Return FnIns(strUnqID, strXML, strApp, strSendToEdit, strUsrID, strDtTime, intHist, strLang)
         End Function
 
+        ''' <summary>Writes a change to the special rate by its SendToEdit (see MstDal.FnUpd).</summary>
         Public Function FnUpdRateMSt(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal AllowOverride As String,
                                      ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal strOprtn As String, ByVal strLang As String) As String()
             Return FnUpd(strUnqID, strMnuID, strXML, strSendToEdit, strUsrID, strDtTime, intHist, strLang)
