@@ -7,3 +7,6 @@ INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan')
 INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
 INSERT OR IGNORE INTO LON_tRiskRate (PrdID, MinScore, MaxScore, RiskRate) VALUES ('HL', 0, 10, 'Low'), ('HL', 10.5, 25, 'High');
 INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL) VALUES ('CUS', 'C1', '', 'HOME', '5 Lake Rd'), ('CUS', 'C2', '', 'HOME', '7 Bay Rd');
+-- Issue 7: rows of the bills module for the post-dated cheque screens: company C1's staff and their loan accounts.
+INSERT OR IGNORE INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, CmpName, BrID, PRDID, AcctID, AcctName, StaffNo, InstAmt) VALUES
+  ('C1', 'Acme', '001', 'HL', '77', 'Asha', 'S1', '4000'), ('C1', 'Acme', '001', 'HL', '78', 'Ravi', 'S2', '3000');

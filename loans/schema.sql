@@ -36,3 +36,64 @@ CREATE TABLE IF NOT EXISTS LON_tLnApplnRegdetl (BrID TEXT, PrdID TEXT, LANo TEXT
   PRIMARY KEY (BrID, PrdID, LANo, SlNo));
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('LoanProduct', 'SELECT PrdID AS ItemCode, PrdDesc AS ItemDesc FROM LON_tPrdMst ORDER BY PrdID');
+-- Issue 7: post-dated cheques. SAM_tPDC holds a loan account's cheques, one row a cheque; Status O open, C cancelled, P presented.
+CREATE TABLE IF NOT EXISTS SAM_tPDC (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, ChequeNo TEXT NOT NULL, ChequeDt TEXT, ChequeAmt TEXT,
+  BankName TEXT, ChqType TEXT, Status TEXT, ChqTransDt TEXT, CancelDt TEXT, Approved TEXT, SendToEdit TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT,
+  PRIMARY KEY (BrID, PrdID, AcctID, ChequeNo));
+CREATE TABLE IF NOT EXISTS SAM_tPDC_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, ChequeNo TEXT, ChequeDt TEXT, ChequeAmt TEXT,
+  BankName TEXT, Status TEXT, ChqTransDt TEXT, CancelDt TEXT, Approved TEXT, SendToEdit TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT);
+-- A cheque's date (dd/mm/yyyy) lies within six months of the current date (V007).
+INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam) SELECT 'SAM_tPDC', '*',
+  'SELECT COALESCE(@ChequeDt, '''') = '''' OR date(substr(@ChequeDt, 7, 4) || ''-'' || substr(@ChequeDt, 4, 2) || ''-'' || substr(@ChequeDt, 1, 2)) BETWEEN date(''now'', ''-6 months'') AND date(''now'', ''+6 months'')',
+  'V007', 'Cheque date|six months from current date.'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'SAM_tPDC' AND MsgCode = 'V007');
+-- List items: the loan accounts that hold approved cheques.
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('PDCAcct', 'SELECT DISTINCT BrID || ''|'' || PrdID || ''|'' || AcctID AS ItemCode, AcctID AS ItemDesc FROM SAM_tPDC WHERE Approved = ''Y'' ORDER BY 1');
+-- A batch of cheques presented for collection, and the bills it posted (BRS_DAL.DAL_BillsEnty).
+CREATE TABLE IF NOT EXISTS SAM_tPDCBatch (BrID TEXT NOT NULL, FromChqDt TEXT NOT NULL, ToChqDt TEXT NOT NULL, ProcessDt TEXT, Type TEXT, BRSPrdId TEXT, BRSAcctId TEXT,
+  TotalChequeAmount TEXT, ToChequeNo TEXT, Approved TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT, PRIMARY KEY (BrID, FromChqDt, ToChqDt));
+CREATE TABLE IF NOT EXISTS BRS_tBillsReceivDet (BRDID TEXT, BrID TEXT, ChqBrID TEXT, PrdID TEXT, AcctID TEXT, ChequeNo TEXT, ChequeDt TEXT, ChequeAmt TEXT, BankName TEXT,
+  ProcessDt TEXT, FromChqDt TEXT, ToChqDt TEXT, BRSPrdId TEXT, BRSAcctId TEXT, PostedBy TEXT, MnuID TEXT);
+-- An employer's cheque for its staff's loans (the EMP and NEW screens), and the link of a company's staff to their loan accounts (bills module).
+CREATE TABLE IF NOT EXISTS SAM_tPDCInstr (BrID TEXT NOT NULL, Instrno TEXT NOT NULL, ProcessDt TEXT NOT NULL, CMPID TEXT NOT NULL, DraweeBank TEXT, BranchName TEXT, MICRNo TEXT,
+  ChequeType TEXT, TotalChequeNo TEXT, BRSPrdId TEXT, BRSAcctId TEXT, TotalChequeAmount TEXT, ToChequeNo TEXT, Approved TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT,
+  LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT, PRIMARY KEY (BrID, Instrno, ProcessDt, CMPID));
+CREATE TABLE IF NOT EXISTS BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink TEXT NOT NULL, CmpName TEXT, BrID TEXT NOT NULL, PRDID TEXT NOT NULL, AcctID TEXT NOT NULL,
+  AcctName TEXT, StaffNo TEXT, InstAmt TEXT, PRIMARY KEY (BRID_BRS_tInstrAcctLink, BrID, PRDID, AcctID));
+-- Issue 3: masters of asset class, charges, document type, inspection, interest, special rate, security and jewel market rate.
+CREATE TABLE IF NOT EXISTS LON_tAssetClass (AssetCode TEXT PRIMARY KEY, AssetDesc TEXT, SecAmtChk TEXT, SecPercentLBound TEXT, SecPercentUBound TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tAssetClass_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, AssetCode TEXT, AssetDesc TEXT, SecAmtChk TEXT, SecPercentLBound TEXT,
+  SecPercentUBound TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tCharge (ChargeId TEXT PRIMARY KEY, ChargeName TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tCharge_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, ChargeId TEXT, ChargeName TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDocumentType (DocCode TEXT PRIMARY KEY, DocName TEXT, HighLevel TEXT, LowLevel TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDocumentType_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, DocCode TEXT, DocName TEXT, HighLevel TEXT, LowLevel TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tInsHead (InsCode TEXT PRIMARY KEY, InsCatg TEXT, TopLvl TEXT, LowLevel TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tInsHead_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, InsCode TEXT, InsCatg TEXT, TopLvl TEXT, LowLevel TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tSplRateMst (SplRateID TEXT PRIMARY KEY, SplRateName TEXT, HighLevel TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tSplRateMst_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, SplRateID TEXT, SplRateName TEXT, HighLevel TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tJLRate (PrdID TEXT NOT NULL, BusnsDt TEXT NOT NULL, JLMrktRate TEXT, IgnoreRate TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT,
+  PRIMARY KEY (BusnsDt, PrdID));
+CREATE TABLE IF NOT EXISTS LON_tJLRate_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, PrdID TEXT, BusnsDt TEXT, JLMrktRate TEXT, IgnoreRate TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+-- A new jewel market rate needs a date and product without one (V034); a rate to modify must exist (V035).
+INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam)
+  SELECT 'LON_tJLRate', 'N', 'SELECT NOT EXISTS (SELECT 1 FROM LON_tJLRate WHERE BusnsDt = @BusnsDt AND PrdID = @PrdID)', 'V034', 'Market rate|business date'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'LON_tJLRate' AND OprTag = 'N');
+INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam)
+  SELECT 'LON_tJLRate', 'M', 'SELECT EXISTS (SELECT 1 FROM LON_tJLRate WHERE BusnsDt = @BusnsDt AND PrdID = @PrdID)', 'V035', 'Market rate|business date'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'LON_tJLRate' AND OprTag = 'M');
+CREATE TABLE IF NOT EXISTS LON_tSecMaster (SecCode TEXT PRIMARY KEY, SecName TEXT, TopLevel TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tSecMaster_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, SecCode TEXT, SecName TEXT, TopLevel TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('SecMaster', 'SELECT SecCode AS ItemCode, SecName AS ItemDesc FROM LON_tSecMaster WHERE Approved = ''Y'' ORDER BY SecCode');
+CREATE TABLE IF NOT EXISTS LON_tInterestMst (CODE TEXT PRIMARY KEY, DESCR TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tInterestMst_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, CODE TEXT, DESCR TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('InterestMaster', 'SELECT CODE AS ItemCode, DESCR AS ItemDesc FROM LON_tInterestMst WHERE Approved = ''Y'' ORDER BY CODE');
