@@ -151,11 +151,12 @@ Public Class RiskAssessmentTests
 
     <Fact>
     Public Sub DeleteRemovesPendingRecordAndItsEntry()
-        Run("evOprtnTag=NC", Risk())
+        Run("evOprtnTag=NC;evMnuId=M02", Risk())
+        Run("evOprtnTag=MC", Risk("Ravi", addr:=Addr))
         Dim d = Run("evOprtnTag=D", Risk())
         Assert.Equal("P002", Codes(d(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM BRS_tInstEnt"))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth WHERE Status = 'P'"))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth WHERE MnuID = 'M01' AND Status = 'P'"))
     End Sub
 
     <Fact>

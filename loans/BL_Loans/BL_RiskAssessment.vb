@@ -17,23 +17,14 @@ Namespace BL_Loans
         ''' screen XML holding message V017 on the first that is missing.
         ''' </summary>
         Public Function FnKeyFieldValdtion(ByVal strUnqID As String, ByVal strXML As String) As String()
-            Dim objMsg As New clsXMLMessage
-            Dim env() As Collection = Nothing, ds As DataSet = Nothing, strErr As String = ""
-            objMsg.FuncGetXMLString(strXML, env, ds, strErr, ScrXmlSchema)
-            Dim row As DataRow = ds.Tables("BRS_tInstEnt").Rows(0)
-            For Each col As String In {"BrID", "PrdID"}
-                If FnVal(row, col) = "" Then
-                    Dim text As String = New WELNONOFRW.FRW.TTDeveloper.StrManip().FNReadResource("V017", New WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(env, "evUsrBrwLang"), "MSG")
-                    strErr = objMsg.FuncAppendMessage(strErr, "V017", "VALIDATION", text, clsXMLMessage.FnReadCaption(ScrXmlCaption, "BRS_tInstEnt", col))
-                    Return New String() {"0", objMsg.FuncSetXMLString(env, ds, strErr)}
-                End If
-            Next
-            Return New String() {"-1", objMsg.FuncSetXMLString(env, ds, strErr)}
+            Return FnRequiredKeys(strXML, ScrXmlSchema, ScrXmlCaption, "BRS_tInstEnt", "BrID", "PrdID")
         End Function
 
         ''' <summary>"-1" when the assessment of the screen XML waits for approval, so that its pending entries go with it; else "0".</summary>
         Public Function FnChkDelBRSAcctCreation(ByVal strUnqID As String, ByVal strXML As String) As String()
-            Dim row As DataRow = FnFirstRow(strXML, "BRS_tInstEnt")
+            Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing
+            Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, "")
+            Dim row As DataRow = ds.Tables("BRS_tInstEnt").Rows(0)
             Dim found As Object = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM BRS_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a AND SendToEdit = 'Y'",
                 "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnAcctID(row))
             Return New String() {If(found Is Nothing, "0", "-1"), ""}
