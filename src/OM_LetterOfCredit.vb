@@ -91,7 +91,7 @@ Public Class OM_LetterOfCredit
     Private objDALBS As New DAL_WELNONO.clsWELNONO
     Private objSeqGen As New TTSeqCreator.DAComCon_SeqCreator
     Private objBSGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
-    Private objuna As New TTUnAuthorized.TTUnAuthorized
+    Private objuna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
     Private ObjWELNONO As New DAL_WELNONO.clsWELNONO
     Private objtll As New TTDeveloper.StrManip
     Private objsys As New DAL_WELNONO.clsWELNONO
@@ -202,7 +202,7 @@ Public Class OM_LetterOfCredit
                     ' Any key-validation result other than -1 returns status "0" with the
                     ' screen as it stands. Only -1 goes on to issue an account ID.
                     If (StrRet(0) <> "-1") Then
-                        Me.StrErrMsg = StrLclRet(1)
+                        Me.StrErrMsg = StrRet(1)
                         ds.Tables("TBLCONTROL").Rows(0)("BusinessDt") = dscoln.Tables(0).Rows(0)("evBusnsDt")
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
                         StrRet(0) = "0"
@@ -590,7 +590,7 @@ Public Class OM_LetterOfCredit
 
                     End If
 
-                    If strretval = "-1" Then
+                    If StrLclRet(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strUnqID)
                         TxnFlag = False
                     Else
@@ -1006,9 +1006,9 @@ Public Class OM_LetterOfCredit
 
             Dim vobjBrID, vobjPrdID, vobjCollID As Object
 
-            vobjBrID = dsobjDel.Tables("LON_tCollatAcctLink").Rows(0)("BrID")
-            vobjPrdID = dsobjDel.Tables("LON_tCollatAcctLink").Rows(0)("PrdID")
-            vobjCollID = dsobjDel.Tables("LON_tCollatAcctLink").Rows(0)("AcctID")
+            vobjBrID = dsobjDel.Tables("LON_tLCCreation").Rows(0)("BrID")
+            vobjPrdID = dsobjDel.Tables("LON_tLCCreation").Rows(0)("PrdID")
+            vobjCollID = dsobjDel.Tables("LON_tLCCreation").Rows(0)("AcctID")
             strXML = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobjDel, StrErrMsg)
             Select Case strOPRTN
                 Case "D"
@@ -1166,9 +1166,7 @@ Public Class OM_LetterOfCredit
         Catch
             Throw
         Finally
-            If TxnFlag Then
-                objDATxn.FuncCloseConnection(strUnqID)
-            End If
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
 
     End Function
