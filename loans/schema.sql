@@ -97,9 +97,10 @@ CREATE TABLE IF NOT EXISTS LON_tInterestMst (CODE TEXT PRIMARY KEY, DESCR TEXT, 
 CREATE TABLE IF NOT EXISTS LON_tInterestMst_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, CODE TEXT, DESCR TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('InterestMaster', 'SELECT CODE AS ItemCode, DESCR AS ItemDesc FROM LON_tInterestMst WHERE Approved = ''Y'' ORDER BY CODE');
--- Letters of credit.
+-- Letters of credit, with the status, transaction and remarks of their last entry.
 CREATE TABLE IF NOT EXISTS LON_tLCCreation (BrID TEXT, PrdID TEXT, AcctID TEXT, CustomerID TEXT, BenName TEXT, BenCharges TEXT, BenBankCredit TEXT, TypeOfLC TEXT,
   DateofIssue TEXT, ExpiryDate TEXT, Place TEXT, Country TEXT, Amount TEXT, Variation TEXT, Creditavailwith TEXT, Creditavailby TEXT, Usance TEXT,
   DraftsToBeDrawn TEXT, Deferredpayment TEXT, Partialshipment TEXT, Transshipments TEXT, Shipmentfrom TEXT, Shipmentto TEXT, LatestShipDt TEXT,
-  GoodsDescription TEXT, Documents TEXT, Conditions TEXT, PresentedDoc TEXT, Instruction TEXT, AcctLevelAdd TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT,
+  GoodsDescription TEXT, Documents TEXT, Conditions TEXT, PresentedDoc TEXT, Instruction TEXT, Status TEXT, TxnID TEXT, Remarks TEXT, AcctLevelAdd TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT,
   ApprvdBy TEXT, ApprvdDt TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
