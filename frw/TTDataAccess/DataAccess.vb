@@ -4,25 +4,43 @@ Namespace TTDataAccess.FRW.TTDataAccess
     ''' <summary>
     ''' Keeps the open connection and transaction of each unique key and runs SQL on them. A call
     ''' whose key has no open connection runs on a connection of its own, opened and closed for it.
-    ''' A connection that opens applies the shipped sql\*.sql files, which create what is missing.
+    ''' A connection that opens applies the shipped sql\*.sql files where the database lacks them.
     ''' </summary>
     Public Class DataAccess
         Private Shared ReadOnly Conns As New Dictionary(Of String, SqliteConnection)
         Private Shared ReadOnly Txns As New Dictionary(Of String, SqliteTransaction)
 
+        ''' <summary>The shipped sql\*.sql files in name order, as one script.</summary>
+        Private Shared ReadOnly Script As New Lazy(Of String)(
+            Function()
+                Dim dir As String = Path.Combine(AppContext.BaseDirectory, "sql")
+                If Not Directory.Exists(dir) Then Return ""
+                Dim files() As String = Directory.GetFiles(dir, "*.sql")
+                Array.Sort(files, StringComparer.Ordinal)
+                Return String.Join(vbLf, files.Select(Function(f) File.ReadAllText(f)))
+            End Function)
+
+        Private Shared ReadOnly Checksum As New Lazy(Of Long)(
+            Function()
+                Dim sum As Long = 17
+                For Each c As Char In Script.Value
+                    sum = (sum * 31 + AscW(c)) And &H7FFFFFFL
+                Next
+                Return sum
+            End Function)
+
+        ''' <summary>
+        ''' Opens a connection. A database whose user_version is not the script's checksum has not
+        ''' had this script yet: the script runs, creating what is missing, and the checksum is kept.
+        ''' </summary>
         Public Shared Function FnOpen(ByVal cnStr As String) As SqliteConnection
             Dim cn As New SqliteConnection(cnStr)
             cn.Open()
-            Dim dir As String = Path.Combine(AppContext.BaseDirectory, "sql")
-            If Directory.Exists(dir) Then
-                Dim files() As String = Directory.GetFiles(dir, "*.sql")
-                Array.Sort(files, StringComparer.Ordinal)
-                For Each f As String In files
-                    Using cmd As New SqliteCommand(File.ReadAllText(f), cn)
-                        cmd.ExecuteNonQuery()
-                    End Using
-                Next
-            End If
+            Using cmd As New SqliteCommand("PRAGMA user_version", cn)
+                If CLng(cmd.ExecuteScalar()) = Checksum.Value Then Return cn
+                cmd.CommandText = Script.Value & ";" & vbLf & "PRAGMA user_version = " & Checksum.Value
+                cmd.ExecuteNonQuery()
+            End Using
             Return cn
         End Function
 
