@@ -9,3 +9,6 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SectorType', 'SELECT SectorCode AS ItemCode, SectorName AS ItemDesc FROM LON_tSectorType WHERE Approved = ''Y'' ORDER BY SectorCode');
 -- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
 CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
+-- Issue 4: account status, sanction and limit screens.
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('LoanProduct', 'SELECT PrdID AS ItemCode, PrdDesc AS ItemDesc FROM LON_tPrdMst ORDER BY PrdID');

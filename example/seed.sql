@@ -1,0 +1,7 @@
+-- Sample rows from modules outside this project, for trying the screens by hand:
+--   sqlite3 welnono.db < example/seed.sql   (after a first run has created the tables)
+-- Issue 4: a branch, a product, a customer and a loan account.
+INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Gold loan');
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Rao');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, Freezed, FreezedDt, SendToEdit) VALUES ('001', 'P1', 'A1', 'C1', 'Rao', 'N', '', 'N');

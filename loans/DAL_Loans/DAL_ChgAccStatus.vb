@@ -1,0 +1,78 @@
+Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONOFRW.FRW.TTDeveloper
+Imports WELNONOFRW.FRW.TTUnAuthorized
+
+Namespace DAL_Loans
+    ''' <summary>
+    ''' The status of a loan account (LON_tInstEnt): frozen (Freezed "Y") since FreezedDt, or not.
+    ''' A change waiting for approval sets SendToEdit "Y"; an approved change is copied to LON_tInstEnt_H.
+    ''' </summary>
+    Public Class DAL_ChgAccStatus
+        Private Const Key As String = " WHERE BrID = @b AND PrdID = @p AND AcctID = @a"
+
+        ''' <summary>"1" with the account's status (BrID, PrdID, AcctID, MemLName, Freezed, FreezedDt); "0" with V023 when there is no such account.</summary>
+        Public Function FnGetData(ByVal strUnqID As String, ByVal strBrID As String, ByVal strAcctID As String, ByVal strPrdID As String) As String()
+            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT BrID, PrdID, AcctID, MemLName, Freezed, FreezedDt FROM LON_tInstEnt" & Key,
+                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+        End Function
+
+        ''' <summary>"1" with SendToEdit, LstModBy and LstModDt of the account; "0" when there is no such account.</summary>
+        Public Function FnFetchRecStat(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT SendToEdit, LstModBy, LstModDt FROM LON_tInstEnt" & Key,
+                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+        End Function
+
+        ''' <summary>"-1" with the names of the branch (BrName), the product (Prddesc) and the account's customer (AccountName).</summary>
+        Public Function FnGetDesc(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT b.BrName, p.PrdDesc AS Prddesc, c.AccountName FROM LON_tInstEnt i " &
+                "LEFT JOIN SAM_tBrMst b ON b.BrID = i.BrID LEFT JOIN LON_tPrdMst p ON p.PrdID = i.PrdID LEFT JOIN CUS_tCusMst c ON c.CusID = i.CusID " &
+                "WHERE i.BrID = @b AND i.PrdID = @p AND i.AcctID = @a", "@b", strBrID, "@p", strPrdID, "@a", strAcctID), "")
+        End Function
+
+        ''' <summary>"1" with a copy from the history by its key.</summary>
+        Public Function FnGetHist(ByVal strUnqID As String, ByVal strHistID As String) As String()
+            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT BrID, PrdID, AcctID, MemLName, Freezed, FreezedDt FROM LON_tInstEnt_H WHERE HistID = @h", "@h", strHistID))
+        End Function
+
+        ''' <summary>
+        ''' Writes a change of status. strStatus "N" (approved), or "Y" through a menu that writes at
+        ''' once, writes Freezed and FreezedDt of strXML and clears SendToEdit; otherwise ("Y" waiting
+        ''' for approval, "R" rejected) only SendToEdit and the stamp are written. intCntrl 1 keeps a
+        ''' copy in the history. "0" with V023 when there is no such account.
+        ''' </summary>
+        Public Function FnupdInstEnt(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal strStatus As String,
+                                     ByVal intCntrl As Integer, ByVal strOprtn As String, ByVal strLang As String, ByVal AllowOverride As Object, ByVal strCaption As String,
+                                     ByVal strDtTime2 As String, ByVal strUsrID2 As String, ByVal strScrID As String, ByVal strOpBrID As String) As String()
+            Dim row As DataRow = FnFirstRow(strXML, "LON_tInstEnt")
+            Dim prms() As Object = {"@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID"), "@f", FnVal(row, "Freezed"), "@d", FnVal(row, "FreezedDt"),
+                "@s", strStatus, "@u", strUsrID, "@t", strDtTime}
+            Dim direct As Boolean = strStatus = "Y" AndAlso New TTUnAuthorized().FnChkApprv(strUnqID, strMnuID)(0) = "0"
+            Dim n As Integer
+            If strStatus = "N" OrElse direct Then
+                n = DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET Freezed = @f, FreezedDt = @d, SendToEdit = 'N', LstModBy = @u, LstModDt = @t" & Key, prms)
+            Else
+                n = DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET SendToEdit = @s, LstModBy = @u, LstModDt = @t" & Key, prms)
+            End If
+            If n = 0 Then Return FnMsgReply("0", "V023", strLang, "Account")
+            If intCntrl = 1 Then
+                DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tInstEnt_H (BrID, PrdID, AcctID, CusID, MemLName, Freezed, FreezedDt, SendToEdit, LstModBy, LstModDt) " &
+                    "SELECT BrID, PrdID, AcctID, CusID, MemLName, Freezed, FreezedDt, SendToEdit, LstModBy, LstModDt FROM LON_tInstEnt" & Key, prms)
+            End If
+            Return New String() {"-1", ""}
+        End Function
+
+        ''' <summary>Drops the account's change waiting for approval: SendToEdit back to "N". "0" with V023 when there is no such account.</summary>
+        Public Function FnDelchgAccStat(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strBrID As String,
+                                        ByVal strPrdID As String, ByVal strAcctID As String, ByVal strLang As String) As String()
+            Dim n As Integer = DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET SendToEdit = 'N'" & Key, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+            Return If(n = 0, FnMsgReply("0", "V023", strLang, "Account"), New String() {"-1", ""})
+        End Function
+
+        ''' <summary>"1" with the DataSet's XML when it has rows, else "0" with V023.</summary>
+        Protected Shared Function FnFound(ByVal ds As DataSet) As String()
+            Dim r() As String = FnRowsReply(ds, "")
+            If r(0) = "-1" Then r(0) = "1"
+            Return r
+        End Function
+    End Class
+End Namespace

@@ -1,0 +1,3 @@
+-- Loan accounts (made by the account opening module; rows here come from tests and example/seed.sql). SendToEdit is "Y" while a change waits for approval, "R" after one was rejected.
+CREATE TABLE IF NOT EXISTS LON_tInstEnt (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, MemLName TEXT,
+  Freezed TEXT, FreezedDt TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
