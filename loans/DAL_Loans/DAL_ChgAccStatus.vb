@@ -11,40 +11,43 @@ Namespace DAL_Loans
         Private Const Key As String = " WHERE BrID = @b AND PrdID = @p AND AcctID = @a"
 
         ''' <summary>"1" with the account's status (BrID, PrdID, AcctID, MemLName, Freezed, FreezedDt); "0" with V023 when there is no such account.</summary>
-        Public Function FnGetData(ByVal strUnqID As String, ByVal strBrID As String, ByVal strAcctID As String, ByVal strPrdID As String) As String()
+        Public Overridable Function FnGetData(ByVal strUnqID As String, ByVal strBrID As String, ByVal strAcctID As String, ByVal strPrdID As String) As String()
             Return FnFound(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT BrID, PrdID, AcctID, MemLName, Freezed, FreezedDt FROM LON_tInstEnt" & Key,
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
         End Function
 
         ''' <summary>"1" with SendToEdit, LstModBy and LstModDt of the account; "0" when there is no such account.</summary>
-        Public Function FnFetchRecStat(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+        Public Overridable Function FnFetchRecStat(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
             Return FnFound(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT SendToEdit, LstModBy, LstModDt FROM LON_tInstEnt" & Key,
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
         End Function
 
         ''' <summary>"-1" with the names of the branch (BrName), the product (Prddesc) and the account's customer (AccountName).</summary>
-        Public Function FnGetDesc(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+        Public Overridable Function FnGetDesc(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
             Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT b.BrName, p.PrdDesc AS Prddesc, c.AccountName FROM LON_tInstEnt i " &
                 "LEFT JOIN SAM_tBrMst b ON b.BrID = i.BrID LEFT JOIN LON_tPrdMst p ON p.PrdID = i.PrdID LEFT JOIN CUS_tCusMst c ON c.CusID = i.CusID " &
                 "WHERE i.BrID = @b AND i.PrdID = @p AND i.AcctID = @a", "@b", strBrID, "@p", strPrdID, "@a", strAcctID), "")
         End Function
 
         ''' <summary>"1" with a copy from the history by its key.</summary>
-        Public Function FnGetHist(ByVal strUnqID As String, ByVal strHistID As String) As String()
+        Public Overridable Function FnGetHist(ByVal strUnqID As String, ByVal strHistID As String) As String()
             Return FnFound(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT BrID, PrdID, AcctID, MemLName, Freezed, FreezedDt FROM LON_tInstEnt_H WHERE HistID = @h", "@h", strHistID))
         End Function
 
         ''' <summary>
-        ''' Writes a change of status. strStatus "N" (approved), or "Y" through a menu that writes at
-        ''' once, writes Freezed and FreezedDt of strXML and clears SendToEdit; otherwise ("Y" waiting
+        ''' Writes a change of status of the account of the LON_tInstEnt row of strXML. strStatus "N"
+        ''' (approved), or "Y" through a menu that writes at once, writes its Freezed and FreezedDt (or
+        ''' the FreezedDt of the screen's first table, where the screen keeps it) and clears SendToEdit; otherwise ("Y" waiting
         ''' for approval, "R" rejected) only SendToEdit and the stamp are written. intCntrl 1 keeps a
         ''' copy in the history. "0" with V023 when there is no such account.
         ''' </summary>
         Public Function FnupdInstEnt(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal strStatus As String,
                                      ByVal intCntrl As Integer, ByVal strOprtn As String, ByVal strLang As String, ByVal AllowOverride As Object, ByVal strCaption As String,
                                      ByVal strDtTime2 As String, ByVal strUsrID2 As String, ByVal strScrID As String, ByVal strOpBrID As String) As String()
+            Dim ds As DataSet = New StrManip().FnXMLToDS(strXML)
             Dim row As DataRow = FnFirstRow(strXML, "LON_tInstEnt")
-            Dim prms() As Object = {"@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID"), "@f", FnVal(row, "Freezed"), "@d", FnVal(row, "FreezedDt"),
+            Dim strDt As String = If(FnVal(row, "FreezedDt") <> "", FnVal(row, "FreezedDt"), FnVal(ds.Tables(0).Rows(0), "FreezedDt"))
+            Dim prms() As Object = {"@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID"), "@f", FnVal(row, "Freezed"), "@d", strDt,
                 "@s", strStatus, "@u", strUsrID, "@t", strDtTime}
             Dim direct As Boolean = strStatus = "Y" AndAlso New TTUnAuthorized().FnChkApprv(strUnqID, strMnuID)(0) = "0"
             Dim n As Integer
