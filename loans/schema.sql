@@ -12,3 +12,10 @@ CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT N
 -- Issue 4: account status, sanction and limit screens.
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('LoanProduct', 'SELECT PrdID AS ItemCode, PrdDesc AS ItemDesc FROM LON_tPrdMst ORDER BY PrdID');
+-- Which screens (ScrID) or menus (MnuID) keep history of their changes; "*" stands for any.
+CREATE TABLE IF NOT EXISTS LON_tHistReq (ScrID TEXT NOT NULL, MnuID TEXT NOT NULL, HistReq TEXT NOT NULL, PRIMARY KEY (ScrID, MnuID));
+INSERT OR IGNORE INTO LON_tHistReq VALUES ('*', '*', 'Y');
+-- A change to a loan account (fetched or written in mode M) needs the account to exist.
+INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam) SELECT 'LON_tInstEnt', 'M',
+  'SELECT 1 FROM LON_tInstEnt WHERE BrID = @BrID AND PrdID = @PrdID AND AcctID = @AcctID', 'V023', 'Account'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'LON_tInstEnt' AND OprTag = 'M' AND MsgCode = 'V023');

@@ -7,7 +7,7 @@ Namespace BRValidation
     ''' Business rules kept as data: each row of LON_tBRRule names a table of the screen data, the
     ''' operation it applies to ("*" for any) and a query that gives a true value (not null, not 0)
     ''' when the rule holds. The query reads the row's values as @Column parameters, and @MnuID,
-    ''' @OprTag, @UsrID, @BrID and @DtTime from the call.
+    ''' @OprTag, @UsrID, @BrID and @DtTime from the call (a column of the row of the same name takes its place).
     ''' </summary>
     Public Class ClsBRValidation
         ''' <summary>"-1" when every rule holds for every row, else "0" with the broken rules' messages in an ERRMSG block.</summary>
@@ -25,6 +25,8 @@ Namespace BRValidation
                     For Each row As DataRow In dt.Rows
                         Dim prms As New List(Of Object) From {"@MnuID", strMnuID, "@OprTag", strMode, "@UsrID", strUsrID, "@BrID", strBrID, "@DtTime", strDtTime}
                         For Each col As DataColumn In dt.Columns
+                            Dim at As Integer = prms.IndexOf("@" & col.ColumnName)
+                            If at >= 0 AndAlso at Mod 2 = 0 Then prms.RemoveRange(at, 2)
                             prms.Add("@" & col.ColumnName)
                             prms.Add(row(col))
                         Next

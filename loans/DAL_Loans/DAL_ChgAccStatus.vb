@@ -47,19 +47,32 @@ Namespace DAL_Loans
             Dim ds As DataSet = New StrManip().FnXMLToDS(strXML)
             Dim row As DataRow = FnFirstRow(strXML, "LON_tInstEnt")
             Dim strDt As String = If(FnVal(row, "FreezedDt") <> "", FnVal(row, "FreezedDt"), FnVal(ds.Tables(0).Rows(0), "FreezedDt"))
-            Dim prms() As Object = {"@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID"), "@f", FnVal(row, "Freezed"), "@d", strDt,
-                "@s", strStatus, "@u", strUsrID, "@t", strDtTime}
-            Dim direct As Boolean = strStatus = "Y" AndAlso New TTUnAuthorized().FnChkApprv(strUnqID, strMnuID)(0) = "0"
-            Dim n As Integer
-            If strStatus = "N" OrElse direct Then
-                n = DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET Freezed = @f, FreezedDt = @d, SendToEdit = 'N', LstModBy = @u, LstModDt = @t" & Key, prms)
-            Else
-                n = DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET SendToEdit = @s, LstModBy = @u, LstModDt = @t" & Key, prms)
+            Return FnUpdAcct(strUnqID, strMnuID, row, strStatus, intCntrl = 1, strUsrID, strDtTime, strLang, {"Freezed", FnVal(row, "Freezed"), "FreezedDt", strDt})
+        End Function
+
+        ''' <summary>
+        ''' Writes a change to the account of row (BrID, PrdID, AcctID). strStatus "N" (approved), or
+        ''' "Y" through a menu that writes at once, writes the values (column, value, ...), clears
+        ''' SendToEdit and stamps LstApprvdDt; otherwise only SendToEdit becomes strStatus. blnHist
+        ''' keeps a copy of the values written in LON_tInstEnt_H. "0" with V023 when there is no such account.
+        ''' </summary>
+        Friend Shared Function FnUpdAcct(ByVal strUnqID As String, ByVal strMnuID As String, ByVal row As DataRow, ByVal strStatus As String, ByVal blnHist As Boolean,
+                                         ByVal strUsrID As String, ByVal strDtTime As String, ByVal strLang As String, ByVal values() As String) As String()
+            Dim prms As New List(Of Object) From {"@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID"), "@s", strStatus, "@u", strUsrID, "@t", strDtTime}
+            Dim sets As String = "SendToEdit = @s"
+            Dim apply As Boolean = strStatus = "N" OrElse (strStatus = "Y" AndAlso New TTUnAuthorized().FnChkApprv(strUnqID, strMnuID)(0) = "0")
+            If apply Then
+                sets = "SendToEdit = 'N', LstApprvdDt = @t"
+                For i As Integer = 0 To values.Length - 2 Step 2
+                    sets &= ", " & values(i) & " = @v" & i
+                    prms.AddRange({"@v" & i, values(i + 1)})
+                Next
             End If
-            If n = 0 Then Return FnMsgReply("0", "V023", strLang, "Account")
-            If intCntrl = 1 Then
-                DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tInstEnt_H (BrID, PrdID, AcctID, CusID, MemLName, Freezed, FreezedDt, SendToEdit, LstModBy, LstModDt) " &
-                    "SELECT BrID, PrdID, AcctID, CusID, MemLName, Freezed, FreezedDt, SendToEdit, LstModBy, LstModDt FROM LON_tInstEnt" & Key, prms)
+            If DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET " & sets & ", LstModBy = @u, LstModDt = @t" & Key, prms.ToArray()) = 0 Then Return FnMsgReply("0", "V023", strLang, "Account")
+            If blnHist AndAlso apply Then
+                Dim cols As String = String.Join(", ", DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info('LON_tInstEnt_H') WHERE name <> 'HistID' " &
+                    "AND name IN (SELECT name FROM pragma_table_info('LON_tInstEnt'))").Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))))
+                DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tInstEnt_H (" & cols & ") SELECT " & cols & " FROM LON_tInstEnt" & Key, prms.ToArray())
             End If
             Return New String() {"-1", ""}
         End Function
