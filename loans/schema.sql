@@ -19,3 +19,8 @@ INSERT OR IGNORE INTO LON_tHistReq VALUES ('*', '*', 'Y');
 INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam) SELECT 'LON_tInstEnt', 'M',
   'SELECT 1 FROM LON_tInstEnt WHERE BrID = @BrID AND PrdID = @PrdID AND AcctID = @AcctID', 'V023', 'Account'
   WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'LON_tInstEnt' AND OprTag = 'M' AND MsgCode = 'V023');
+-- The defaulters list (DAL_DefaultersLst): a customer on it and the defaults recorded against him; history copies by HistID.
+CREATE TABLE IF NOT EXISTS LON_tDefaultersList (CusID TEXT PRIMARY KEY, Remarks TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDefaultersDetl (CusID TEXT NOT NULL, SlNo INTEGER NOT NULL, AcctID TEXT, DefaultDt TEXT, DefaultAmt TEXT, PRIMARY KEY (CusID, SlNo));
+CREATE TABLE IF NOT EXISTS LON_tDefaultersList_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, CusID TEXT, Remarks TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDefaultersDetl_H (HistID INTEGER NOT NULL, CusID TEXT, SlNo INTEGER, AcctID TEXT, DefaultDt TEXT, DefaultAmt TEXT);

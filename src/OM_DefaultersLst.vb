@@ -993,11 +993,10 @@ Public Class OM_DefaultersLst
                         End If
                     Else
 
-                        ' When that check fails, FnDefseditChk is tried. strcusid is not set in
-                        ' this method; it holds whatever FnFetchFrmDB last set on this instance.
+                        ' When that check fails, FnDefseditChk is tried on the same customer.
                         ' "-1" takes the same delete steps; anything else adds V099 and rolls
                         ' back.
-                        StrLclRet(0) = objdal.FnDefseditChk(strunqid, strcusid)
+                        StrLclRet(0) = objdal.FnDefseditChk(strunqid, StrDefaultLstCode)
                         If StrLclRet(0) = "-1" Then
                             StrLclRet = objuna.FnDelUnAuthRecs(strunqid, strMnuID, strScrMVal, strLang)
 
