@@ -6,5 +6,7 @@ INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Gold loan');
 INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Rao');
 INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, Freezed, FreezedDt, SanctionAmt, OpeningDt, MatAmt, DocID, SendToEdit)
   VALUES ('001', 'P1', 'A1', 'C1', 'Rao', 'N', '', '50000', '01/04/2026', '120000', 'D7', 'N');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, SanctionAmt, LnAmt, EMI, ROI, Tenure, OsAmt, SchBeginDt, SendToEdit)
+  VALUES ('001', 'P1', 'A2', '100000', '60000', '2000', '10', '36', '55000', '01/01/2026', 'N');
 INSERT OR IGNORE INTO Lon_tNachmandate (Uniqueid, BrID, PrdID, AcctID) VALUES ('U100', '001', 'P1', 'A1');
 INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL, APPROVE) VALUES ('CUS', 'C1', '1', 'P', '1 Main Street', 'Y');

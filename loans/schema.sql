@@ -24,3 +24,10 @@ CREATE TABLE IF NOT EXISTS LON_tDefaultersList (CusID TEXT PRIMARY KEY, Remarks 
 CREATE TABLE IF NOT EXISTS LON_tDefaultersDetl (CusID TEXT NOT NULL, SlNo INTEGER NOT NULL, AcctID TEXT, DefaultDt TEXT, DefaultAmt TEXT, PRIMARY KEY (CusID, SlNo));
 CREATE TABLE IF NOT EXISTS LON_tDefaultersList_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, CusID TEXT, Remarks TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 CREATE TABLE IF NOT EXISTS LON_tDefaultersDetl_H (HistID INTEGER NOT NULL, CusID TEXT, SlNo INTEGER, AcctID TEXT, DefaultDt TEXT, DefaultAmt TEXT);
+-- Limit cancellations and part payments of loan accounts (DAL_LON_CancelLmt), one per account; history copies by HistID.
+CREATE TABLE IF NOT EXISTS LON_tLmtCancel (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Purpose TEXT, SancAmt TEXT, LnAmt TEXT, EMI TEXT, ROI TEXT, Tenure TEXT,
+  LnCancelAmt TEXT, RevTenure TEXT, RevEMI TEXT, OsAmt TEXT, SchOsAmt TEXT, SchBeginDt TEXT, Approved TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tLmtCancel_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, Purpose TEXT, SancAmt TEXT, LnAmt TEXT, EMI TEXT, ROI TEXT,
+  Tenure TEXT, LnCancelAmt TEXT, RevTenure TEXT, RevEMI TEXT, OsAmt TEXT, SchOsAmt TEXT, SchBeginDt TEXT, Approved TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('CancelLmtPurpose', 'SELECT ''Limit Cancellation'' AS ItemCode, ''Limit Cancellation'' AS ItemDesc UNION ALL SELECT ''Part Payment'', ''Part Payment''');

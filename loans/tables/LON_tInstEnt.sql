@@ -1,4 +1,5 @@
 -- Loan accounts (made by the account opening module; rows here come from tests and example/seed.sql). SendToEdit is "Y" while a change waits for approval, "R" after one was rejected.
 CREATE TABLE IF NOT EXISTS LON_tInstEnt (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, MemLName TEXT,
   SanctionAmt TEXT, OpeningDt TEXT, ExpiryDt TEXT, Remarks TEXT, MatAmt TEXT, ClsAmt TEXT, IntAmt TEXT, TDSAmt TEXT, DocID TEXT, ReqID TEXT, LstApprvdDt TEXT,
+  LnAmt TEXT, EMI TEXT, ROI TEXT, Tenure TEXT, OsAmt TEXT, SchBeginDt TEXT,
   Freezed TEXT, FreezedDt TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
