@@ -10,3 +10,4 @@ INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, SanctionAmt, LnAmt, EMI
   VALUES ('001', 'P1', 'A2', '100000', '60000', '2000', '10', '36', '55000', '01/01/2026', 'N');
 INSERT OR IGNORE INTO Lon_tNachmandate (Uniqueid, BrID, PrdID, AcctID) VALUES ('U100', '001', 'P1', 'A1');
 INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL, APPROVE) VALUES ('CUS', 'C1', '1', 'P', '1 Main Street', 'Y');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P2', 'Salary loan');

@@ -31,3 +31,8 @@ CREATE TABLE IF NOT EXISTS LON_tLmtCancel_H (HistID INTEGER PRIMARY KEY AUTOINCR
   Tenure TEXT, LnCancelAmt TEXT, RevTenure TEXT, RevEMI TEXT, OsAmt TEXT, SchOsAmt TEXT, SchBeginDt TEXT, Approved TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('CancelLmtPurpose', 'SELECT ''Limit Cancellation'' AS ItemCode, ''Limit Cancellation'' AS ItemDesc UNION ALL SELECT ''Part Payment'', ''Part Payment''');
+-- Product change requests of loan accounts (DAL_LON_Prdchange); history copies by HistID.
+CREATE TABLE IF NOT EXISTS LON_tPrdChange (TxnID TEXT, BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, NewPrdID TEXT, Reason TEXT, Attachment TEXT,
+  Status TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tPrdChange_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, TxnID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, NewPrdID TEXT, Reason TEXT, Attachment TEXT,
+  Status TEXT, LstModBy TEXT, LstModDt TEXT);

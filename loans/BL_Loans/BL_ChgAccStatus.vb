@@ -14,10 +14,8 @@ Namespace BL_Loans
 
         ''' <summary>The checks of FnRecValdtn on the BrID, PrdID and AcctID of a table of the screen XML, the account looked up in LON_tInstEnt.</summary>
         Friend Shared Function FnAcctValdtn(ByVal strUnqID As String, ByVal strXML As String, ByVal strTable As String, ByVal strCaptionFile As String) As String()
-            Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
-            Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
-            Dim strLang As String = FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang")
-            Dim row As DataRow = If(ds.Tables(strTable) Is Nothing OrElse ds.Tables(strTable).Rows.Count = 0, Nothing, ds.Tables(strTable).Rows(0))
+            Dim strLang As String = ""
+            Dim row As DataRow = FnScreenRow(strXML, strTable, strLang)
             For Each col As String In {"BrID", "PrdID", "AcctID"}
                 If FnVal(row, col) = "" Then Return FnMsgReply("-1", "V017", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, strTable, col))
             Next
@@ -26,6 +24,14 @@ Namespace BL_Loans
                 Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, strTable, "AcctID"))
             End If
             Return New String() {"1", ""}
+        End Function
+
+        ''' <summary>The first row of a table of a screen XML (Nothing where it has none), and the user's language.</summary>
+        Friend Shared Function FnScreenRow(ByVal strXML As String, ByVal strTable As String, ByRef strLang As String) As DataRow
+            Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
+            Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
+            strLang = FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang")
+            Return If(ds.Tables(strTable) Is Nothing OrElse ds.Tables(strTable).Rows.Count = 0, Nothing, ds.Tables(strTable).Rows(0))
         End Function
     End Class
 End Namespace

@@ -15,13 +15,12 @@ Namespace BL_Loans
         Public Function FnRecValdtn(ByVal strUnqID As String, ByVal strXML As String) As String()
             Dim r() As String = BL_ChgAccStatus.FnAcctValdtn(strUnqID, strXML, "SAM_tERT", ScrXmlCaption)
             If r(0) <> "1" Then Return New String() {"0", r(1)}
-            Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
-            Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
-            Dim row As DataRow = ds.Tables("SAM_tERT").Rows(0)
+            Dim strLang As String = ""
+            Dim row As DataRow = BL_ChgAccStatus.FnScreenRow(strXML, "SAM_tERT", strLang)
             Dim prms() As Object = {"@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")}
             If FnVal(row, "LnCancelAmt") <> "" AndAlso FnVal(row, "Purpose") <> "Part Payment" AndAlso Val(FnVal(row, "LnCancelAmt")) >
                     Val(DataAccess.FnScalar(strUnqID, "SELECT CAST(COALESCE(SanctionAmt, 0) AS REAL) - CAST(COALESCE(LnAmt, 0) AS REAL) FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a", prms)) Then
-                Return FnMsgReply("0", "V404", FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang"), clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tERT", "LnCancelAmt") & "|" &
+                Return FnMsgReply("0", "V404", strLang, clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tERT", "LnCancelAmt") & "|" &
                     clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tERT", "SancAmt"))
             End If
             Return New String() {If(DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tLmtCancel WHERE BrID = @b AND PrdID = @p AND AcctID = @a", prms) Is Nothing, "-1", "1"), ""}
