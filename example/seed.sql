@@ -11,3 +11,5 @@ INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, SanctionAmt, LnAmt, EMI
 INSERT OR IGNORE INTO Lon_tNachmandate (Uniqueid, BrID, PrdID, AcctID) VALUES ('U100', '001', 'P1', 'A1');
 INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL, APPROVE) VALUES ('CUS', 'C1', '1', 'P', '1 Main Street', 'Y');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P2', 'Salary loan');
+INSERT OR IGNORE INTO LON_tSecDetl (BrID, PrdID, AcctID, SecID, PropId, RezVal, DepEffDt, DepAmt, PerdMnth, MatDt, ROI, IntFreq, MatAmt)
+  VALUES ('001', 'P1', 'A1', 'S1', 'PR1', '90000', '01/01/2026', '100000', '12', '01/01/2027', '7', 'Q', '107000');

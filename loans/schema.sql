@@ -36,3 +36,8 @@ CREATE TABLE IF NOT EXISTS LON_tPrdChange (TxnID TEXT, BrID TEXT NOT NULL, PrdID
   Status TEXT, LstModBy TEXT, LstModDt TEXT);
 CREATE TABLE IF NOT EXISTS LON_tPrdChange_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, TxnID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, NewPrdID TEXT, Reason TEXT, Attachment TEXT,
   Status TEXT, LstModBy TEXT, LstModDt TEXT);
+-- Updates of the effective date and terms of the deposit held as security for a loan account (DAL_Effectivedate_UPD); history copies by HistID.
+CREATE TABLE IF NOT EXISTS LON_tEffDtUpd (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Effectivedt TEXT, DepAmt TEXT, PerdMnth TEXT, MatDt TEXT, ROI TEXT, Freq TEXT,
+  MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tEffDtUpd_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, Effectivedt TEXT, DepAmt TEXT, PerdMnth TEXT, MatDt TEXT,
+  ROI TEXT, Freq TEXT, MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT);
