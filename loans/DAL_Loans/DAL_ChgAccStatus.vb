@@ -35,11 +35,9 @@ Namespace DAL_Loans
         End Function
 
         ''' <summary>
-        ''' Writes a change of status of the account of the LON_tInstEnt row of strXML. strStatus "N"
-        ''' (approved), or "Y" through a menu that writes at once, writes its Freezed and FreezedDt (or
-        ''' the FreezedDt of the screen's first table, where the screen keeps it) and clears SendToEdit; otherwise ("Y" waiting
-        ''' for approval, "R" rejected) only SendToEdit and the stamp are written. intCntrl 1 keeps a
-        ''' copy in the history. "0" with V023 when there is no such account.
+        ''' Writes a change of status of the account of the LON_tInstEnt row of strXML (see FnUpdAcct):
+        ''' its Freezed and FreezedDt, or the FreezedDt of the screen's first table where the screen
+        ''' keeps it there. intCntrl 1 keeps a copy in the history.
         ''' </summary>
         Public Function FnupdInstEnt(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal strStatus As String,
                                      ByVal intCntrl As Integer, ByVal strOprtn As String, ByVal strLang As String, ByVal AllowOverride As Object, ByVal strCaption As String,
