@@ -45,6 +45,7 @@ Public Class DefaultersLstTests
         Assert.Equal("-1", r(0))
         Assert.Equal("Rao", Field(r(1), "MemFName"))
         Assert.Contains("1 Main St", Field(r(1), "ADDRESS"))
+        Assert.Equal("Rao", Field(Screen().FnFillCusDetl(Req("", Lst()))(1), "MemFName"))
     End Sub
 
     <Fact>
