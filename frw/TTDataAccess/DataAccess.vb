@@ -38,7 +38,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
             cn.Open()
             Using cmd As New SqliteCommand("PRAGMA user_version", cn)
                 If CLng(cmd.ExecuteScalar()) = Checksum.Value Then Return cn
-                cmd.CommandText = Script.Value & ";" & vbLf & "PRAGMA user_version = " & Checksum.Value
+                cmd.CommandText = "BEGIN;" & vbLf & Script.Value & ";" & vbLf & "PRAGMA user_version = " & Checksum.Value & "; COMMIT;"
                 cmd.ExecuteNonQuery()
             End Using
             Return cn
