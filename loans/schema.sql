@@ -9,3 +9,9 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SectorType', 'SELECT SectorCode AS ItemCode, SectorName AS ItemDesc FROM LON_tSectorType WHERE Approved = ''Y'' ORDER BY SectorCode');
 -- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
 CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
+-- Issue 8: claims, their exports, and the demand screens.
+-- The claims of the claim screens (dates as yyyy-MM-dd); an export records each claim it wrote to a file.
+CREATE TABLE IF NOT EXISTS LON_tClaim (ClaimID TEXT PRIMARY KEY, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnType TEXT, TxnDt TEXT, Payee TEXT, Amount TEXT);
+CREATE TABLE IF NOT EXISTS LON_tClaimExport (ExportID INTEGER PRIMARY KEY AUTOINCREMENT, ClaimID TEXT, BrID TEXT, FileName TEXT, ExportedBy TEXT, ExportedDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('ClaimTxnType', 'SELECT DISTINCT TxnType AS ItemCode, TxnType AS ItemDesc FROM LON_tClaim ORDER BY TxnType');

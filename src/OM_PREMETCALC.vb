@@ -263,6 +263,7 @@ Public Class OM_PREMETCALC
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             Str(1) = StrLclRet(1)
+            Str(0) = StrLclRet(0)
             Return Str
         Catch ex As Exception
         Finally

@@ -1,0 +1,119 @@
+Imports System.Text
+Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONOFRW.FRW.TTXMLMessage
+
+''' <summary>
+''' What the claim screens share: the claims (LON_tClaim) of a branch, a period, a transaction
+''' type, a product and an account; the export of claims to a file, recorded in LON_tClaimExport
+''' so that a claim is paid out once.
+''' </summary>
+Friend Module ClaimCommon
+    Private Const ClaimCols As String = "c.ClaimID, c.BrID, c.PrdID, c.AcctID, c.TxnType, c.TxnDt, c.Payee, c.Amount"
+
+    ''' <summary>A date given as dd/MM/yyyy or yyyy-MM-dd written as yyyy-MM-dd; "" when it is neither.</summary>
+    Friend Function FnIsoDate(ByVal strDate As String) As String
+        Dim d As Date
+        If Date.TryParseExact(strDate, {"dd/MM/yyyy", "yyyy-MM-dd"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then Return d.ToString("yyyy-MM-dd")
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' The rules of a claim filter (table SAM_tClaim of the screen XML): branch and both dates
+    ''' are required, and the period may not end before it starts. "-1", else "0" with the message.
+    ''' </summary>
+    Friend Function FnClaimFilterValdtn(ByVal strXML As String, ByVal strCaption As String) As String()
+        Dim objMsg As New clsXMLMessage
+        Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
+        objMsg.FuncGetXMLString(strXML, dsEnv, ds, strErr)
+        Dim strLang As String = FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang")
+        Dim row As DataRow = If(ds.Tables("SAM_tClaim") Is Nothing OrElse ds.Tables("SAM_tClaim").Rows.Count = 0, Nothing, ds.Tables("SAM_tClaim").Rows(0))
+        For Each col As String In {"Brid", "Fromdate", "Todate"}
+            If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaption, "SAM_tClaim", col))
+        Next
+        Dim strFrom As String = FnIsoDate(FnVal(row, "Fromdate")), strTo As String = FnIsoDate(FnVal(row, "Todate"))
+        If strFrom = "" OrElse strTo = "" OrElse String.CompareOrdinal(strFrom, strTo) > 0 Then
+            Return FnMsgReply("0", "V801", strLang, clsXMLMessage.FnReadCaption(strCaption, "SAM_tClaim", "Fromdate") & "|" & clsXMLMessage.FnReadCaption(strCaption, "SAM_tClaim", "Todate"))
+        End If
+        Return New String() {"-1", ""}
+    End Function
+
+    ''' <summary>
+    ''' The claims of a branch and period (dates as the screen gives them), of the transaction type,
+    ''' product and account where these are given; with blnPending only those not exported yet, at
+    ''' most strTot of them when that is a number above 0. Each row tells whether it was exported.
+    ''' </summary>
+    Friend Function FnClaims(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFrom As String, ByVal strTo As String, ByVal strTxnType As String,
+                             ByVal strPrdID As String, ByVal strAcctID As String, ByVal strTot As String, ByVal blnPending As Boolean) As DataSet
+        Dim intTot As Integer
+        If Not Integer.TryParse(strTot, intTot) OrElse intTot <= 0 Then intTot = -1
+        Return DataAccess.FnGetDataSet(strUnqID, "SAM_tClaim", "SELECT " & ClaimCols & ", CASE WHEN e.ClaimID IS NULL THEN 'N' ELSE 'Y' END AS Exported " &
+            "FROM LON_tClaim c LEFT JOIN (SELECT DISTINCT ClaimID FROM LON_tClaimExport) e ON e.ClaimID = c.ClaimID " &
+            "WHERE c.BrID = @b AND c.TxnDt BETWEEN @f AND @t AND (@x = '' OR c.TxnType = @x) AND (@p = '' OR c.PrdID = @p) AND (@a = '' OR c.AcctID = @a) " &
+            "AND (@pend = 0 OR e.ClaimID IS NULL) ORDER BY c.TxnDt, c.ClaimID LIMIT @n",
+            "@b", strBrID, "@f", FnIsoDate(strFrom), "@t", FnIsoDate(strTo), "@x", If(strTxnType, ""), "@p", If(strPrdID, ""), "@a", If(strAcctID, ""),
+            "@pend", If(blnPending, 1, 0), "@n", intTot)
+    End Function
+
+    ''' <summary>"1" with message V802 when claims of the filter were exported already, else "-1".</summary>
+    Friend Function FnValidNotExported(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFrom As String, ByVal strTo As String, ByVal strTxnType As String,
+                                       ByVal strPrdID As String, ByVal strAcctID As String) As String()
+        Dim n As Integer = FnClaims(strUnqID, strBrID, strFrom, strTo, strTxnType, strPrdID, strAcctID, "", False).Tables(0).Select("Exported = 'Y'").Length
+        If n > 0 Then Return New String() {"1", clsXMLMessage.FnAssgnMsgParam(CStr(n), New WELNONOFRW.FRW.TTDeveloper.StrManip().FNReadResource("V802", "", "MSG")), ""}
+        Return New String() {"-1", "", ""}
+    End Function
+
+    ''' <summary>The claims still to export for the filter, as {"-1", "", rows}; rows is "&lt;NewDataSet /&gt;" when there are none.</summary>
+    Friend Function FnPendingClaims(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFrom As String, ByVal strTo As String, ByVal strTxnType As String,
+                                    ByVal strPrdID As String, ByVal strAcctID As String, ByVal strTot As String) As String()
+        Return New String() {"-1", "", New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(FnClaims(strUnqID, strBrID, strFrom, strTo, strTxnType, strPrdID, strAcctID, strTot, True))}
+    End Function
+
+    ''' <summary>Every claim of the filter in the screen XML (table SAM_tClaim), exported or not: "-1" with the rows, "0" when there are none.</summary>
+    Friend Function FnClaimDetl(ByVal strUnqID As String, ByVal strXML As String) As String()
+        Dim row As DataRow = FnFirstRow(strXML, "SAM_tClaim")
+        Dim ds As DataSet = FnClaims(strUnqID, FnVal(row, "Brid"), FnVal(row, "Fromdate"), FnVal(row, "Todate"), FnVal(row, "Txntype"), FnVal(row, "PRDID"), FnVal(row, "AcctID"), "", False)
+        Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), "", New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(ds)}
+    End Function
+
+    ''' <summary>
+    ''' Writes the claims still to export for the filter of the request (its SAM_tClaim) to a CSV
+    ''' file in the temporary folder, named after strKind, the user and the time, and records each
+    ''' claim as exported. "-1" with the file's path and the number of claims; "0" with message
+    ''' V023 when no claim is left to export.
+    ''' </summary>
+    Friend Function FnExportClaims(ByVal strUnqID As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDtTime As String, ByVal strKind As String) As String()
+        Dim doc As New XmlDocument
+        doc.LoadXml(strXML)
+        Dim f As XmlNode = doc.SelectSingleNode("//DATA/SAM_tClaim")
+        Dim v = Function(name As String) If(f?.SelectSingleNode(name)?.InnerText, "")
+        Dim strLang As String = If(doc.SelectSingleNode("//ENVVAR/evUsrBrwLang")?.InnerText, "")
+        Dim dt As DataTable = FnClaims(strUnqID, v("Brid"), v("Fromdate"), v("Todate"), v("Txntype"), v("PRDID"), v("AcctID"), v("TotNoPrint"), True).Tables(0)
+        If dt.Rows.Count = 0 Then Return FnMsgReply("0", "V023", strLang, "Claim")
+        Dim sb As New StringBuilder("ClaimID,BrID,PrdID,AcctID,TxnType,TxnDt,Payee,Amount" & vbCrLf)
+        For Each r As DataRow In dt.Rows
+            sb.AppendLine(String.Join(",", {"ClaimID", "BrID", "PrdID", "AcctID", "TxnType", "TxnDt", "Payee", "Amount"}.Select(Function(c) FnCsv(FnVal(r, c)))))
+        Next
+        Dim strFile As String = Path.Combine(Path.GetTempPath(), String.Format("{0}_{1}_{2:yyyyMMddHHmmssfff}.csv", If(String.IsNullOrEmpty(strKind), "Claims", strKind), strUsrID, DateTime.Now))
+        File.WriteAllText(strFile, sb.ToString())
+        For Each r As DataRow In dt.Rows
+            DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tClaimExport (ClaimID, BrID, FileName, ExportedBy, ExportedDt) VALUES (@c, @b, @f, @u, @t)",
+                "@c", FnVal(r, "ClaimID"), "@b", FnVal(r, "BrID"), "@f", strFile, "@u", strUsrID, "@t", strDtTime)
+        Next
+        Return New String() {"-1", strFile, CStr(dt.Rows.Count)}
+    End Function
+
+    Private Function FnCsv(ByVal s As String) As String
+        Return If(s.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0, """" & s.Replace("""", """""") & """", s)
+    End Function
+
+    ''' <summary>
+    ''' Undoes the exports of the record branch in strScrMVal ("operating branch|record branch"), so
+    ''' its claims can be exported again: "-1", or "0" with message V023 when it has none.
+    ''' </summary>
+    Friend Function FnDeleteExports(ByVal strUnqID As String, ByVal strScrMVal As String) As String()
+        Dim parts() As String = If(strScrMVal, "").Split("|"c)
+        Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tClaimExport WHERE BrID = @b", "@b", parts(parts.Length - 1))
+        If n = 0 Then Return FnMsgReply("0", "V023", "", "Export")
+        Return New String() {"-1", ""}
+    End Function
+End Module

@@ -1,0 +1,14 @@
+Imports WELNONO.OM_LOANS
+
+''' <summary>The jobs of OM_PREMETCALC, as ClaimScreenTest runs them.</summary>
+Public Class PREMETCALCTests
+    Inherits ClaimScreenTest
+
+    Protected Overrides Function Screen() As Object
+        Return New OM_PREMETCALC With {.ScrXmlSchema = "SAM_tClaim.xml", .ScrXmlCaption = "SAM_tClaim_Caption.xml"}
+    End Function
+
+    Protected Overrides Function Export() As String()
+        Return Screen().FnExport(Filter())
+    End Function
+End Class
