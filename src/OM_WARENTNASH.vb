@@ -312,6 +312,7 @@ Public Class OM_WARENTNASH
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRes(1) = StrLclRet(1)
+            StrRes(0) = StrLclRet(0)
 
             Return StrRes
 

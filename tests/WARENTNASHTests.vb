@@ -1,0 +1,14 @@
+Imports WELNONO.OM_LOANS
+
+''' <summary>The jobs of OM_WARENTNASH, as ClaimScreenTest runs them.</summary>
+Public Class WARENTNASHTests
+    Inherits ClaimScreenTest
+
+    Protected Overrides Function Screen() As Object
+        Return New OM_WARENTNASH With {.ScrXmlSchema = "SAM_tClaim.xml", .ScrXmlCaption = "SAM_tClaim_Caption.xml"}
+    End Function
+
+    Protected Overrides Function Export() As String()
+        Return Screen().FnExport(Filter(), "Warrant")
+    End Function
+End Class
