@@ -1,0 +1,2 @@
+-- Branches (made by the administration module).
+CREATE TABLE IF NOT EXISTS SAM_tBrMst (BrID TEXT PRIMARY KEY, BrName TEXT);
