@@ -7,3 +7,6 @@ INSERT OR IGNORE INTO LON_tPrdMst VALUES ('P1', 'Personal loan');
 INSERT OR IGNORE INTO CUS_tCusMst VALUES ('CU1', 'Asha Rao');
 INSERT OR IGNORE INTO LON_tPrdChrg VALUES ('P1', 'C1', 'Processing fee', 'F', '1', '100', '1', 'Y');
 INSERT OR IGNORE INTO LON_tDmdOptn VALUES ('P1', 'F', 'Fixed');
+-- Issue 7: rows of the bills module for the post-dated cheque screens: company C1's staff and their loan accounts.
+INSERT OR IGNORE INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, CmpName, BrID, PRDID, AcctID, AcctName, StaffNo, InstAmt) VALUES
+  ('C1', 'Acme', '001', 'HL', '77', 'Asha', 'S1', '4000'), ('C1', 'Acme', '001', 'HL', '78', 'Ravi', 'S2', '3000');
