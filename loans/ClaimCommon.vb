@@ -39,67 +39,86 @@ Friend Module ClaimCommon
 
     ''' <summary>
     ''' The claims of a branch and period (dates as the screen gives them), of the transaction type,
-    ''' product and account where these are given; with blnPending only those not exported yet, at
-    ''' most strTot of them when that is a number above 0. Each row tells whether it was exported.
+    ''' product and account where these are given, at most strTot of them when that is a number
+    ''' above 0. strWhich "P" keeps the claims not exported yet, "E" those exported already, "" all
+    ''' of them. Each row tells whether it was exported.
     ''' </summary>
     Friend Function FnClaims(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFrom As String, ByVal strTo As String, ByVal strTxnType As String,
-                             ByVal strPrdID As String, ByVal strAcctID As String, ByVal strTot As String, ByVal blnPending As Boolean) As DataSet
+                             ByVal strPrdID As String, ByVal strAcctID As String, ByVal strTot As String, ByVal strWhich As String) As DataSet
         Dim intTot As Integer
         If Not Integer.TryParse(strTot, intTot) OrElse intTot <= 0 Then intTot = -1
         Return DataAccess.FnGetDataSet(strUnqID, "SAM_tClaim", "SELECT " & ClaimCols & ", CASE WHEN e.ClaimID IS NULL THEN 'N' ELSE 'Y' END AS Exported " &
             "FROM LON_tClaim c LEFT JOIN (SELECT DISTINCT ClaimID FROM LON_tClaimExport) e ON e.ClaimID = c.ClaimID " &
             "WHERE c.BrID = @b AND c.TxnDt BETWEEN @f AND @t AND (@x = '' OR c.TxnType = @x) AND (@p = '' OR c.PrdID = @p) AND (@a = '' OR c.AcctID = @a) " &
-            "AND (@pend = 0 OR e.ClaimID IS NULL) ORDER BY c.TxnDt, c.ClaimID LIMIT @n",
+            "AND (@w = '' OR (@w = 'P') = (e.ClaimID IS NULL)) ORDER BY c.TxnDt, c.ClaimID LIMIT @n",
             "@b", strBrID, "@f", FnIsoDate(strFrom), "@t", FnIsoDate(strTo), "@x", If(strTxnType, ""), "@p", If(strPrdID, ""), "@a", If(strAcctID, ""),
-            "@pend", If(blnPending, 1, 0), "@n", intTot)
+            "@w", strWhich, "@n", intTot)
     End Function
 
     ''' <summary>"1" with message V802 when claims of the filter were exported already, else "-1".</summary>
     Friend Function FnValidNotExported(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFrom As String, ByVal strTo As String, ByVal strTxnType As String,
                                        ByVal strPrdID As String, ByVal strAcctID As String) As String()
-        Dim n As Integer = FnClaims(strUnqID, strBrID, strFrom, strTo, strTxnType, strPrdID, strAcctID, "", False).Tables(0).Select("Exported = 'Y'").Length
+        Dim n As Integer = FnClaims(strUnqID, strBrID, strFrom, strTo, strTxnType, strPrdID, strAcctID, "", "").Tables(0).Select("Exported = 'Y'").Length
         If n > 0 Then Return New String() {"1", clsXMLMessage.FnAssgnMsgParam(CStr(n), New WELNONOFRW.FRW.TTDeveloper.StrManip().FNReadResource("V802", "", "MSG")), ""}
         Return New String() {"-1", "", ""}
     End Function
 
-    ''' <summary>The claims still to export for the filter, as {"-1", "", rows}; rows is "&lt;NewDataSet /&gt;" when there are none.</summary>
+    ''' <summary>The claims of the filter (those still to export unless strWhich says otherwise, see FnClaims) as {"-1", "", rows}; rows is "&lt;NewDataSet /&gt;" when there are none.</summary>
     Friend Function FnPendingClaims(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFrom As String, ByVal strTo As String, ByVal strTxnType As String,
-                                    ByVal strPrdID As String, ByVal strAcctID As String, ByVal strTot As String) As String()
-        Return New String() {"-1", "", New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(FnClaims(strUnqID, strBrID, strFrom, strTo, strTxnType, strPrdID, strAcctID, strTot, True))}
+                                    ByVal strPrdID As String, ByVal strAcctID As String, ByVal strTot As String, Optional ByVal strWhich As String = "P") As String()
+        Return New String() {"-1", "", New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(FnClaims(strUnqID, strBrID, strFrom, strTo, strTxnType, strPrdID, strAcctID, strTot, strWhich))}
     End Function
 
     ''' <summary>Every claim of the filter in the screen XML (table SAM_tClaim), exported or not: "-1" with the rows, "0" when there are none.</summary>
     Friend Function FnClaimDetl(ByVal strUnqID As String, ByVal strXML As String) As String()
         Dim row As DataRow = FnFirstRow(strXML, "SAM_tClaim")
-        Dim ds As DataSet = FnClaims(strUnqID, FnVal(row, "Brid"), FnVal(row, "Fromdate"), FnVal(row, "Todate"), FnVal(row, "Txntype"), FnVal(row, "PRDID"), FnVal(row, "AcctID"), "", False)
+        Dim ds As DataSet = FnClaims(strUnqID, FnVal(row, "Brid"), FnVal(row, "Fromdate"), FnVal(row, "Todate"), FnVal(row, "Txntype"), FnVal(row, "PRDID"), FnVal(row, "AcctID"), "", "")
         Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), "", New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(ds)}
     End Function
 
+    ''' <summary>The claims still to export for the filter of a request (its SAM_tClaim, at most TotNoPrint of them).</summary>
+    Private Function FnRequestClaims(ByVal strUnqID As String, ByVal doc As XmlDocument) As DataTable
+        Dim f As XmlNode = doc.SelectSingleNode("//DATA/SAM_tClaim")
+        Dim v = Function(name As String) If(f?.SelectSingleNode(name)?.InnerText, "")
+        Return FnClaims(strUnqID, v("Brid"), v("Fromdate"), v("Todate"), v("Txntype"), v("PRDID"), v("AcctID"), v("TotNoPrint"), "P").Tables(0)
+    End Function
+
+    ''' <summary>Records each claim of dt as exported (or printed, with no file) by the user.</summary>
+    Private Sub FnMarkExported(ByVal strUnqID As String, ByVal dt As DataTable, ByVal strFile As String, ByVal strUsrID As String, ByVal strDtTime As String)
+        For Each r As DataRow In dt.Rows
+            DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tClaimExport (ClaimID, BrID, FileName, ExportedBy, ExportedDt) VALUES (@c, @b, @f, @u, @t)",
+                "@c", FnVal(r, "ClaimID"), "@b", FnVal(r, "BrID"), "@f", strFile, "@u", strUsrID, "@t", strDtTime)
+        Next
+    End Sub
+
     ''' <summary>
-    ''' Writes the claims still to export for the filter of the request (its SAM_tClaim) to a CSV
-    ''' file in the temporary folder, named after strKind, the user and the time, and records each
-    ''' claim as exported. "-1" with the file's path and the number of claims; "0" with message
-    ''' V023 when no claim is left to export.
+    ''' Writes the claims still to export for the filter of the request to a CSV file in the
+    ''' temporary folder, named after strKind, the user and the time, and records each claim as
+    ''' exported. "-1" with the file's path and the number of claims; "0" with message V023 when no
+    ''' claim is left to export.
     ''' </summary>
     Friend Function FnExportClaims(ByVal strUnqID As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDtTime As String, ByVal strKind As String) As String()
         Dim doc As New XmlDocument
         doc.LoadXml(strXML)
-        Dim f As XmlNode = doc.SelectSingleNode("//DATA/SAM_tClaim")
-        Dim v = Function(name As String) If(f?.SelectSingleNode(name)?.InnerText, "")
-        Dim strLang As String = If(doc.SelectSingleNode("//ENVVAR/evUsrBrwLang")?.InnerText, "")
-        Dim dt As DataTable = FnClaims(strUnqID, v("Brid"), v("Fromdate"), v("Todate"), v("Txntype"), v("PRDID"), v("AcctID"), v("TotNoPrint"), True).Tables(0)
-        If dt.Rows.Count = 0 Then Return FnMsgReply("0", "V023", strLang, "Claim")
+        Dim dt As DataTable = FnRequestClaims(strUnqID, doc)
+        If dt.Rows.Count = 0 Then Return FnMsgReply("0", "V023", If(doc.SelectSingleNode("//ENVVAR/evUsrBrwLang")?.InnerText, ""), "Claim")
         Dim sb As New StringBuilder("ClaimID,BrID,PrdID,AcctID,TxnType,TxnDt,Payee,Amount" & vbCrLf)
         For Each r As DataRow In dt.Rows
             sb.AppendLine(String.Join(",", {"ClaimID", "BrID", "PrdID", "AcctID", "TxnType", "TxnDt", "Payee", "Amount"}.Select(Function(c) FnCsv(FnVal(r, c)))))
         Next
         Dim strFile As String = Path.Combine(Path.GetTempPath(), String.Format("{0}_{1}_{2:yyyyMMddHHmmssfff}.csv", If(String.IsNullOrEmpty(strKind), "Claims", strKind), strUsrID, DateTime.Now))
         File.WriteAllText(strFile, sb.ToString())
-        For Each r As DataRow In dt.Rows
-            DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tClaimExport (ClaimID, BrID, FileName, ExportedBy, ExportedDt) VALUES (@c, @b, @f, @u, @t)",
-                "@c", FnVal(r, "ClaimID"), "@b", FnVal(r, "BrID"), "@f", strFile, "@u", strUsrID, "@t", strDtTime)
-        Next
+        FnMarkExported(strUnqID, dt, strFile, strUsrID, strDtTime)
         Return New String() {"-1", strFile, CStr(dt.Rows.Count)}
+    End Function
+
+    ''' <summary>Records the claims still to export for the filter of the request as printed (exported with no file): "-1" with their number.</summary>
+    Friend Function FnPrintClaims(ByVal strUnqID As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDtTime As String) As String()
+        Dim doc As New XmlDocument
+        doc.LoadXml(strXML)
+        Dim dt As DataTable = FnRequestClaims(strUnqID, doc)
+        FnMarkExported(strUnqID, dt, "", strUsrID, strDtTime)
+        Return New String() {"-1", "", CStr(dt.Rows.Count)}
     End Function
 
     Private Function FnCsv(ByVal s As String) As String

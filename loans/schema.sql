@@ -13,6 +13,8 @@ CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT N
 -- The claims of the claim screens (dates as yyyy-MM-dd); an export records each claim it wrote to a file.
 CREATE TABLE IF NOT EXISTS LON_tClaim (ClaimID TEXT PRIMARY KEY, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnType TEXT, TxnDt TEXT, Payee TEXT, Amount TEXT);
 CREATE TABLE IF NOT EXISTS LON_tClaimExport (ExportID INTEGER PRIMARY KEY AUTOINCREMENT, ClaimID TEXT, BrID TEXT, FileName TEXT, ExportedBy TEXT, ExportedDt TEXT);
+-- The approval of claims in bulk (OM_Mult_DEP_APPROVAL): Status C sent by the maker, A approved, R_1 or R_2 rejected.
+CREATE TABLE IF NOT EXISTS LON_tClaimApprv (ClaimID TEXT PRIMARY KEY, BrID TEXT, Status TEXT, MkrBy TEXT, MkrDt TEXT, ChkBy TEXT, ChkDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('ClaimTxnType', 'SELECT DISTINCT TxnType AS ItemCode, TxnType AS ItemDesc FROM LON_tClaim ORDER BY TxnType');
 -- Demands raised on a loan account (OM_DemandCharges, OM_ManualLoanDemand): a header and its charge lines; an

@@ -518,6 +518,7 @@ Public Class OM_LoanChqH2H
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
+            StrRet(0) = StrLclRet(0)
             Return StrRet
         Catch ex As Exception
 

@@ -1,17 +1,13 @@
-Imports TTDataAccess.FRW.TTDataAccess
 Imports Xunit
 
 ''' <summary>
-''' The jobs of the claim screens, which share them: each screen's test class gives its screen
-''' object and its export. Claims in the database and the claim filter of a request.
+''' The jobs that the claim screens share: each screen's test class gives its screen object.
+''' Claims in the database and the claim filter of a request.
 ''' </summary>
 Public MustInherit Class ClaimScreenTest
     Inherits ScreenTest
 
     Protected MustOverride Function Screen() As Object
-
-    ''' <summary>The screen's export of the request of Filter().</summary>
-    Protected MustOverride Function Export() As String()
 
     ''' <summary>Two claims of branch 001 in December 2026, one of branch 002.</summary>
     Protected Shared Sub SeedClaims()
@@ -19,17 +15,16 @@ Public MustInherit Class ClaimScreenTest
             " ('C3', '002', 'P1', 'A3', 'CLM', '2026-12-05', 'Meena', '900')")
     End Sub
 
-    ''' <summary>A request filtering branch 001 from fromDate to 31/12/2026, the claim check on (Validate Y).</summary>
-    Protected Shared Function Filter(Optional ByVal env As String = "evOprtnTag=N", Optional ByVal fromDate As String = "01/12/2026") As String
-        Return Req(env & ";evLogTime=10:00", {"SAM_tClaim", "Brid=001", "Fromdate=" & fromDate, "Todate=31/12/2026", "Txntype=CLM", "TotNoPrint=", "PRDID=", "AcctID=", "Validate=Y"},
-                   {"TBLCONTROL", "OprBrID=001", "Validate=Y", "AssetCode="}, {"TBLCONTROLDEF", "HDU_PK_ID="})
-    End Function
+    ''' <summary>Claim C1 exported earlier.</summary>
+    Protected Shared Sub SeedExported()
+        Sql("INSERT INTO LON_tClaimExport (ClaimID, BrID, FileName, ExportedBy, ExportedDt) VALUES ('C1', '001', 'old.csv', 'U9', '2026-12-14')")
+    End Sub
 
-    ''' <summary>The export, then closing the connection that it leaves open under its key (screen, user, time).</summary>
-    Private Function ExportClosed() As String()
-        Dim r = Export()
-        Call New DAComCon().FuncCloseConnection("LS01U12026-12-15 10:00:00")
-        Return r
+    ''' <summary>A request filtering branch 001 from fromDate to 31/12/2026, the claim check on (Validate Y), for a new pay file.</summary>
+    Protected Shared Function Filter(Optional ByVal env As String = "evOprtnTag=N", Optional ByVal fromDate As String = "01/12/2026", Optional ByVal payFileType As String = "New") As String
+        Return Req(env & ";evLogTime=10:00", {"SAM_tClaim", "Brid=001", "Fromdate=" & fromDate, "Todate=31/12/2026", "Txntype=CLM", "TotNoPrint=", "PRDID=", "AcctID=", "Validate=Y",
+                   "CBObank=HDFC", "PayDate=", "RPReason=", "payfile=", "PayFileType=" & payFileType, "refsquid=", "TTreferenceid="},
+                   {"TBLCONTROL", "OprBrID=001", "Validate=Y", "AssetCode=", "tdBusDt="}, {"TBLCONTROLDEF", "HDU_PK_ID="})
     End Function
 
     <Fact>
@@ -55,22 +50,18 @@ Public MustInherit Class ClaimScreenTest
     End Sub
 
     <Fact>
-    Public Sub ExportWritesFileAndCheckedFetchThenRefusesExportedClaims()
+    Public Sub CheckedFetchRefusesClaimsExportedAlready()
         SeedClaims()
-        Dim r = ExportClosed()
-        Assert.Equal("-1", r(0))
-        Assert.Equal(3, File.ReadAllLines(r(1)).Length)
-        Assert.Equal("2", Sql("SELECT COUNT(*) FROM LON_tClaimExport WHERE ExportedBy = 'U1'"))
-        Dim f As String() = Screen().FnFetchFrmDB(Filter())
-        Assert.Equal("1", f(0))
-        Assert.Contains("exported already", Field(f(1), "TEXT"))
-        File.Delete(r(1))
+        SeedExported()
+        Dim r As String() = Screen().FnFetchFrmDB(Filter())
+        Assert.Equal("1", r(0))
+        Assert.Contains("1 claim(s) of this period were exported already", Field(r(1), "TEXT"))
     End Sub
 
     <Fact>
     Public Sub DeleteUndoesTheBranchExports()
         SeedClaims()
-        File.Delete(ExportClosed()(1))
+        SeedExported()
         Dim r As String() = Screen().FnDeleteFrmDB(Filter("evOprtnTag=D"))
         Assert.Equal("-1", r(0))
         Assert.Equal("P004", Codes(r(1)))
@@ -80,7 +71,7 @@ Public MustInherit Class ClaimScreenTest
     <Fact>
     Public Sub ClaimButtonsListEveryClaimWithExportState()
         SeedClaims()
-        File.Delete(ExportClosed()(1))
+        SeedExported()
         For Each button In {"BTNClaimProcess", "BTNClaimProcess_new"}
             Dim r As String() = Screen().FnCallFrmUIEvent(Filter(), button, "ServerClick")
             Assert.Equal("-1", r(0))

@@ -1,8 +1,8 @@
 Imports WELNONO.OM_LOANS
 
-''' <summary>The jobs of OM_WARENTNASH, as ClaimScreenTest runs them.</summary>
+''' <summary>The jobs of OM_WARENTNASH, as ClaimScreenTest and ClaimExportTest run them.</summary>
 Public Class WARENTNASHTests
-    Inherits ClaimScreenTest
+    Inherits ClaimExportTest
 
     Protected Overrides Function Screen() As Object
         Return New OM_WARENTNASH With {.ScrXmlSchema = "SAM_tClaim.xml", .ScrXmlCaption = "SAM_tClaim_Caption.xml"}
