@@ -460,6 +460,7 @@ Public Class OM_Mult_DEP_Approval
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             strTempRetArr(1) = StrLclRet(1)
+            strTempRetArr(0) = StrLclRet(0)
             Return strTempRetArr
         Catch ex As Exception
         Finally
