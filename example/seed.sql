@@ -1,10 +1,9 @@
--- Issue 8: claims of branch 001 (claim screens OM_PREMETCALC, OM_WARENTNASH).
+-- Issue 8: claims of branch 001 (claim screens); loan account A1 of branch 001 (product P1) with a loan amount, its masters, and the product's charge C1 (demand screens).
 INSERT OR IGNORE INTO LON_tClaim VALUES ('C1', '001', 'P1', 'A1', 'CLM', '2026-12-01', 'Asha', '1500'), ('C2', '001', 'P1', 'A2', 'CLM', '2026-12-10', 'Ravi', '700');
--- Issue 8: loan account A1 of branch 001 (product P1) with a loan amount, its masters, and the product's charge C1 (demand screens).
 INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, LnAmt) VALUES ('001', 'P1', 'A1', 'CU1', '50000');
-INSERT OR IGNORE INTO SAM_tBrMst VALUES ('001', 'Main branch');
-INSERT OR IGNORE INTO LON_tPrdMst VALUES ('P1', 'Personal loan');
-INSERT OR IGNORE INTO CUS_tCusMst VALUES ('CU1', 'Asha Rao');
+INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Personal loan');
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('CU1', 'Asha Rao');
 INSERT OR IGNORE INTO LON_tPrdChrg VALUES ('P1', 'C1', 'Processing fee', 'F', '1', '100', '1', 'Y');
 INSERT OR IGNORE INTO LON_tDmdOptn VALUES ('P1', 'F', 'Fixed');
 -- Issue 7: rows of the bills module for the post-dated cheque screens: company C1's staff and their loan accounts.

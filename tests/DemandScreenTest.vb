@@ -25,9 +25,9 @@ Public MustInherit Class DemandScreenTest
         Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, LnAmt) VALUES ('001', 'P1', 'A1', 'CU1', '50000'), ('001', 'P1', 'A2', 'CU2', '0')")
         Sql("INSERT INTO LON_tPrdChrg VALUES ('P1', 'C1', 'Processing fee', 'F', '1', '100', '1', 'Y'), ('P1', 'C2', 'Old fee', 'F', '1', '50', '0', 'N')")
         Sql("INSERT INTO LON_tDmdOptn VALUES ('P1', 'F', 'Fixed')")
-        Sql("INSERT INTO SAM_tBrMst VALUES ('001', 'Main branch')")
-        Sql("INSERT INTO LON_tPrdMst VALUES ('P1', 'Personal loan')")
-        Sql("INSERT INTO CUS_tCusMst VALUES ('CU1', 'Asha Rao')")
+        Sql("INSERT INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch')")
+        Sql("INSERT INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Personal loan')")
+        Sql("INSERT INTO CUS_tCusMst (CusID, AccountName) VALUES ('CU1', 'Asha Rao')")
     End Sub
 
     ''' <summary>A grid of one charge line of that amount.</summary>
