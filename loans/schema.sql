@@ -36,6 +36,29 @@ CREATE TABLE IF NOT EXISTS LON_tLnApplnRegdetl (BrID TEXT, PrdID TEXT, LANo TEXT
   PRIMARY KEY (BrID, PrdID, LANo, SlNo));
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('LoanProduct', 'SELECT PrdID AS ItemCode, PrdDesc AS ItemDesc FROM LON_tPrdMst ORDER BY PrdID');
+-- Issue 8: claims, their exports, and the demand screens.
+-- The claims of the claim screens (dates as yyyy-MM-dd); an export records each claim it wrote to a file.
+CREATE TABLE IF NOT EXISTS LON_tClaim (ClaimID TEXT PRIMARY KEY, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnType TEXT, TxnDt TEXT, Payee TEXT, Amount TEXT);
+CREATE TABLE IF NOT EXISTS LON_tClaimExport (ExportID INTEGER PRIMARY KEY AUTOINCREMENT, ClaimID TEXT, BrID TEXT, FileName TEXT, ExportedBy TEXT, ExportedDt TEXT);
+-- The approval of claims in bulk (OM_Mult_DEP_APPROVAL): Status C sent by the maker, A approved, R_1 or R_2 rejected.
+CREATE TABLE IF NOT EXISTS LON_tClaimApprv (ClaimID TEXT PRIMARY KEY, BrID TEXT, Status TEXT, MkrBy TEXT, MkrDt TEXT, ChkBy TEXT, ChkDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('ClaimTxnType', 'SELECT DISTINCT TxnType AS ItemCode, TxnType AS ItemDesc FROM LON_tClaim ORDER BY TxnType');
+-- Demands raised on a loan account (OM_DemandCharges, OM_ManualLoanDemand): a header and its charge lines; an
+-- approved write keeps a copy of both in the history (HistID). SendToEdit is "Y" while a write waits for approval, "R" after a rejection.
+CREATE TABLE IF NOT EXISTS LON_tDemandHdr (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, DemandHdrID TEXT NOT NULL, BusnDt TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, DemandHdrID));
+CREATE TABLE IF NOT EXISTS LON_tDemandHdr_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, DemandHdrID TEXT, BusnDt TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDemandDet (BrID TEXT, PrdID TEXT, AcctID TEXT, DemandHdrID TEXT, ChargeID TEXT, OptnType TEXT, OptnTypeID TEXT, DemAmt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDemandDet_H (HistID INTEGER, ChargeID TEXT, OptnType TEXT, OptnTypeID TEXT, DemAmt TEXT);
+-- The charges of a product: a fixed amount and a percentage of a base amount; only an active charge may be demanded.
+CREATE TABLE IF NOT EXISTS LON_tPrdChrg (PrdID TEXT, ChargeID TEXT, ChrgDesc TEXT, OptnType TEXT, OptnTypeID TEXT, FixedAmt TEXT, ChrgPct TEXT, IsActive TEXT,
+  PRIMARY KEY (PrdID, ChargeID));
+-- The demand option types of a product.
+CREATE TABLE IF NOT EXISTS LON_tDmdOptn (PrdID TEXT, OptnType TEXT, OptnDesc TEXT, PRIMARY KEY (PrdID, OptnType));
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('DemandCharge', 'SELECT DISTINCT ChargeID AS ItemCode, ChrgDesc AS ItemDesc FROM LON_tPrdChrg WHERE IsActive = ''Y'' ORDER BY ChargeID');
 -- Issue 7: post-dated cheques. SAM_tPDC holds a loan account's cheques, one row a cheque; Status O open, C cancelled, P presented.
 CREATE TABLE IF NOT EXISTS SAM_tPDC (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, ChequeNo TEXT NOT NULL, ChequeDt TEXT, ChequeAmt TEXT,
   BankName TEXT, ChqType TEXT, Status TEXT, ChqTransDt TEXT, CancelDt TEXT, Approved TEXT, SendToEdit TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT,
@@ -104,3 +127,35 @@ CREATE TABLE IF NOT EXISTS LON_tLCCreation (BrID TEXT, PrdID TEXT, AcctID TEXT, 
   GoodsDescription TEXT, Documents TEXT, Conditions TEXT, PresentedDoc TEXT, Instruction TEXT, Status TEXT, TxnID TEXT, Remarks TEXT, AcctLevelAdd TEXT,
   Approve TEXT, Reject TEXT, SendToEdit TEXT,
   ApprvdBy TEXT, ApprvdDt TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+-- Issue 4: account status, sanction and limit screens.
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('LoanProduct', 'SELECT PrdID AS ItemCode, PrdDesc AS ItemDesc FROM LON_tPrdMst ORDER BY PrdID');
+-- Which screens (ScrID) or menus (MnuID) keep history of their changes; "*" stands for any.
+CREATE TABLE IF NOT EXISTS LON_tHistReq (ScrID TEXT NOT NULL, MnuID TEXT NOT NULL, HistReq TEXT NOT NULL, PRIMARY KEY (ScrID, MnuID));
+INSERT OR IGNORE INTO LON_tHistReq VALUES ('*', '*', 'Y');
+-- A change to a loan account (fetched or written in mode M) needs the account to exist.
+INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam) SELECT 'LON_tInstEnt', 'M',
+  'SELECT 1 FROM LON_tInstEnt WHERE BrID = @BrID AND PrdID = @PrdID AND AcctID = @AcctID', 'V023', 'Account'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'LON_tInstEnt' AND OprTag = 'M' AND MsgCode = 'V023');
+-- The defaulters list (DAL_DefaultersLst): a customer on it and the defaults recorded against him; history copies by HistID.
+CREATE TABLE IF NOT EXISTS LON_tDefaultersList (CusID TEXT PRIMARY KEY, Remarks TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDefaultersDetl (CusID TEXT NOT NULL, SlNo INTEGER NOT NULL, AcctID TEXT, DefaultDt TEXT, DefaultAmt TEXT, PRIMARY KEY (CusID, SlNo));
+CREATE TABLE IF NOT EXISTS LON_tDefaultersList_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, CusID TEXT, Remarks TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDefaultersDetl_H (HistID INTEGER NOT NULL, CusID TEXT, SlNo INTEGER, AcctID TEXT, DefaultDt TEXT, DefaultAmt TEXT);
+-- Limit cancellations and part payments of loan accounts (DAL_LON_CancelLmt), one per account; history copies by HistID.
+CREATE TABLE IF NOT EXISTS LON_tLmtCancel (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Purpose TEXT, SancAmt TEXT, LnAmt TEXT, EMI TEXT, ROI TEXT, Tenure TEXT,
+  LnCancelAmt TEXT, RevTenure TEXT, RevEMI TEXT, OsAmt TEXT, SchOsAmt TEXT, SchBeginDt TEXT, Approved TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tLmtCancel_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, Purpose TEXT, SancAmt TEXT, LnAmt TEXT, EMI TEXT, ROI TEXT,
+  Tenure TEXT, LnCancelAmt TEXT, RevTenure TEXT, RevEMI TEXT, OsAmt TEXT, SchOsAmt TEXT, SchBeginDt TEXT, Approved TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('CancelLmtPurpose', 'SELECT ''Limit Cancellation'' AS ItemCode, ''Limit Cancellation'' AS ItemDesc UNION ALL SELECT ''Part Payment'', ''Part Payment''');
+-- Product change requests of loan accounts (DAL_LON_Prdchange); history copies by HistID.
+CREATE TABLE IF NOT EXISTS LON_tPrdChange (TxnID TEXT, BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, NewPrdID TEXT, Reason TEXT, Attachment TEXT,
+  Status TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tPrdChange_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, TxnID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, NewPrdID TEXT, Reason TEXT, Attachment TEXT,
+  Status TEXT, LstModBy TEXT, LstModDt TEXT);
+-- Updates of the effective date and terms of the deposit held as security for a loan account (DAL_Effectivedate_UPD); history copies by HistID.
+CREATE TABLE IF NOT EXISTS LON_tEffDtUpd (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Effectivedt TEXT, DepAmt TEXT, PerdMnth TEXT, MatDt TEXT, ROI TEXT, Freq TEXT,
+  MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tEffDtUpd_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, Effectivedt TEXT, DepAmt TEXT, PerdMnth TEXT, MatDt TEXT,
+  ROI TEXT, Freq TEXT, MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT);

@@ -1,1 +1,2 @@
-CREATE TABLE IF NOT EXISTS CUS_tCusMst (CusID TEXT PRIMARY KEY, BrID TEXT, MemLName TEXT);
+-- Customers (made by the customer module).
+CREATE TABLE IF NOT EXISTS CUS_tCusMst (CusID TEXT PRIMARY KEY, AccountName TEXT, BrID TEXT, MemLName TEXT);
