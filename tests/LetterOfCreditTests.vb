@@ -8,7 +8,7 @@ Public Class LetterOfCreditTests
 
     Public Sub New()
         Sql("INSERT INTO LON_tMnuPrd VALUES ('M01', 'LC'), ('M02', 'LC')")
-        Sql("INSERT INTO CUS_tCusMst VALUES ('C1', '001', 'Asha Traders')")
+        Sql("INSERT INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Traders')")
     End Sub
 
     Private Shared Function Screen() As OM_LetterOfCredit

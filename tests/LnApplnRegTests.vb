@@ -7,7 +7,7 @@ Public Class LnApplnRegTests
     Private Const Grid As String = "<NewDataSet><ITEMDET JointID=""C2"" MemberNo=""M2"" AppFName=""Ravi"" AppLName=""K"" /></NewDataSet>"
 
     Public Sub New()
-        Sql("INSERT INTO GEN_tBranch VALUES ('001', 'Main branch')")
+        Sql("INSERT INTO SAM_tBrMst VALUES ('001', 'Main branch')")
         Sql("INSERT INTO LON_tPrdMst VALUES ('HL', 'Housing loan')")
     End Sub
 

@@ -18,15 +18,18 @@ Namespace DAL_Loans
 
         ''' <summary>The letter to modify, with its customer's name (CustName) and AcctLevelAdd; "0" when there is none.</summary>
         Public Function FnLCFetchRec(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "LON_tLCCreation", "SELECT l.BrID, l.PrdID, l.AcctID, c.MemLName AS CustName, l." & ValCols.Replace(", ", ", l.") &
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "LON_tLCCreation", "SELECT l.BrID, l.PrdID, l.AcctID, c.AccountName AS CustName, l." & ValCols.Replace(", ", ", l.") &
                 ", l.AcctLevelAdd FROM LON_tLCCreation l LEFT JOIN CUS_tCusMst c ON c.CusID = l.CustomerID WHERE l.BrID = @b AND l.PrdID = @p AND l.AcctID = @a",
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             Return New String() {If(ds.Tables(0).Rows.Count > 0, "-1", "0"), New StrManip().FnDSToXML(ds)}
         End Function
 
-        ''' <summary>The customer of the branch, as CusID and CustName: "-1" with it, "0" and no XML when there is none.</summary>
+        ''' <summary>
+        ''' The customer, as CusID and CustName: "-1" with it, "0" and no XML when there is none. The
+        ''' customer master keeps no branch, so the customer is found by its number alone.
+        ''' </summary>
         Public Function FnFetchCusDetl(ByVal strXML As String, ByVal strUnqID As String, ByVal strScrID As String, ByVal strCusID As String, ByVal strBrID As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CusID, MemLName AS CustName FROM CUS_tCusMst WHERE CusID = @c AND BrID = @b", "@c", strCusID, "@b", strBrID)
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CusID, AccountName AS CustName FROM CUS_tCusMst WHERE CusID = @c", "@c", strCusID)
             If ds.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
             Return New String() {"-1", New StrManip().FnDSToXML(ds)}
         End Function

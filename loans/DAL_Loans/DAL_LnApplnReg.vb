@@ -18,7 +18,7 @@ Namespace DAL_Loans
 
         ''' <summary>The names of the branch and product and the applicant of the application (DLANo), as a table of BrName, PrdDesc and DLANo.</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strLANo As String, ByVal strOprtn As String) As String()
-            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tLnApplnReg", "SELECT (SELECT BrName FROM GEN_tBranch WHERE BrID = @b) AS BrName, " &
+            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tLnApplnReg", "SELECT (SELECT BrName FROM SAM_tBrMst WHERE BrID = @b) AS BrName, " &
                 "(SELECT PrdDesc FROM LON_tPrdMst WHERE PrdID = @p) AS PrdDesc, " &
                 "(SELECT TRIM(Title || ' ' || Initial || ' ' || MemLName) FROM LON_tLnApplnReg" & Key & ") AS DLANo", "@b", strBrID, "@p", strPrdID, "@l", strLANo), "")
         End Function

@@ -1,2 +1,2 @@
 -- Customers (made by the customer module).
-CREATE TABLE IF NOT EXISTS CUS_tCusMst (CusID TEXT PRIMARY KEY, AccountName TEXT, BrID TEXT, MemLName TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tCusMst (CusID TEXT PRIMARY KEY, AccountName TEXT);
