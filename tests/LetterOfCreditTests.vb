@@ -7,7 +7,7 @@ Public Class LetterOfCreditTests
     Private Const BenAddr As String = "<NewDataSet><ITEMDET ADDTYPE=""OFFICE"" ADDDETL=""9 Port Rd"" STATUS=""I"" /></NewDataSet>"
 
     Public Sub New()
-        Sql("INSERT INTO LON_tMnuPrd VALUES ('M01', 'LC'), ('M02', 'LC')")
+        Sql("INSERT INTO LON_tMnuPrd (MnuID, PrdID) VALUES ('M01', 'LC'), ('M02', 'LC')")
         Sql("INSERT INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Traders')")
     End Sub
 
@@ -152,7 +152,7 @@ Public Class LetterOfCreditTests
 
     <Fact>
     Public Sub ListItemsAreLoanProducts()
-        Sql("INSERT INTO LON_tPrdMst VALUES ('LC', 'Letter of credit')")
+        Sql("INSERT INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('LC', 'Letter of credit')")
         Assert.Equal("Letter of credit", Field(Screen().FnRtnListItem("LoanProduct", Req("", LC())), "ItemDesc"))
     End Sub
 

@@ -7,8 +7,8 @@ Public Class LnApplnRegTests
     Private Const Grid As String = "<NewDataSet><ITEMDET JointID=""C2"" MemberNo=""M2"" AppFName=""Ravi"" AppLName=""K"" /></NewDataSet>"
 
     Public Sub New()
-        Sql("INSERT INTO SAM_tBrMst VALUES ('001', 'Main branch')")
-        Sql("INSERT INTO LON_tPrdMst VALUES ('HL', 'Housing loan')")
+        Sql("INSERT INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch')")
+        Sql("INSERT INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan')")
     End Sub
 
     Private Shared Function Screen() As OM_LnApplnReg

@@ -167,7 +167,7 @@ Public Class RiskAssessmentTests
 
     <Fact>
     Public Sub ListItemsAreLoanProducts()
-        Sql("INSERT INTO LON_tPrdMst VALUES ('HL', 'Housing loan')")
+        Sql("INSERT INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan')")
         Dim xml As String = Screen().FnRtnListItem("LoanProduct", Req("", Risk()))
         Assert.Equal("Housing loan", Field(xml, "ItemDesc"))
     End Sub
