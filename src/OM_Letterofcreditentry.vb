@@ -295,6 +295,7 @@ Public Class OM_Letterofcreditentry
                         StrEventName = "P008"
                     End If
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrEventName, "PROCESS", objTheDll.FNReadResource(StrEventName, strLang, "MSG"), "")
+                    strResult(0) = StrRet
                     strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
                     Return strResult
                 Case "R"
@@ -326,6 +327,7 @@ Public Class OM_Letterofcreditentry
                         End If
                     End If
             End Select
+            strResult(0) = StrRet
             strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
             Return strResult
         Catch
