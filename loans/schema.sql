@@ -9,3 +9,13 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SectorType', 'SELECT SectorCode AS ItemCode, SectorName AS ItemDesc FROM LON_tSectorType WHERE Approved = ''Y'' ORDER BY SectorCode');
 -- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
 CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
+-- Issue 5: security, collateral, guarantor, insurance and advance screens.
+-- The mortgage details of a loan account (OM_LoanMort).
+CREATE TABLE IF NOT EXISTS LON_tLoanMort (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, MortBy TEXT, DODeedDt TEXT, DOCDt TEXT, DOMDt TEXT,
+  EcumFrmDt TEXT, EcumToDt TEXT, FurEcumFrmDt TEXT, FurEcumToDt TEXT, Pincode TEXT, DocType TEXT, SubReg TEXT, DocNum TEXT, District TEXT, Taluka TEXT,
+  LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tLoanMort_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, MortBy TEXT, DODeedDt TEXT, DOCDt TEXT,
+  DOMDt TEXT, EcumFrmDt TEXT, EcumToDt TEXT, FurEcumFrmDt TEXT, FurEcumToDt TEXT, Pincode TEXT, DocType TEXT, SubReg TEXT, DocNum TEXT, District TEXT, Taluka TEXT,
+  LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('LoanMort', 'SELECT AcctID AS ItemCode, MortBy AS ItemDesc FROM LON_tLoanMort ORDER BY AcctID');

@@ -364,7 +364,7 @@ Public Class OM_LoanMort
                     Dim strdata As New DataSet
                     Dim strTransWFTag As String = "N"
                     Dim strVer As Integer = 1
-                    Dim strerrmsg, strUnauthDS, strxml, strdemo As String
+                    Dim strUnauthDS, strxml, strdemo As String
                     Dim strErmsg As String
                     Dim StrDelRet() As String
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
@@ -466,7 +466,7 @@ Public Class OM_LoanMort
                     '------------------------------------ End of Code for Draft --------------------------------
                 Case "R"
                     '----------------------------Code for Rejection------------------------------------
-                    Dim strUnauthDS, strUnAuthXML, strerrmsg, strxml As String
+                    Dim strUnauthDS, strUnAuthXML, strxml As String
                     Dim strValidate As String = "R"
                     Dim intver As Integer = 1
 
@@ -537,6 +537,7 @@ Public Class OM_LoanMort
                 End If
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            StrRet(0) = StrLclRet(0)
             StrRet(1) = StrLclRet(1)
             FnDeleteFrmDB = StrRet
 

@@ -1,0 +1,104 @@
+Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONOFRW.FRW.TTXMLMessage
+
+''' <summary>
+''' What the screens that keep details of a loan account share (mortgage, security value, TDS,
+''' insurance): the screen's first table names the account by BrID, PrdID and AcctID; the details
+''' are stored a row per account in a table of the screen, with a copy in its history (_H).
+''' </summary>
+Friend Module AcctScreen
+    ''' <summary>
+    ''' Checks the account of the screen XML: "0" with message V017 when a key field is empty or
+    ''' V023 when the account does not exist; else "1" when a change of the record waits for
+    ''' approval in the menu's queue, "-1" when none does.
+    ''' </summary>
+    Friend Function FnAcctValdtn(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaption As String) As String()
+        Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
+        Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
+        Dim env As DataRow = dsEnv.Tables(0).Rows(0)
+        Dim strLang As String = FnVal(env, "evUsrBrwLang")
+        Dim row As DataRow = If(ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, Nothing, ds.Tables(0).Rows(0))
+        Dim strTable As String = If(row Is Nothing, "", row.Table.TableName)
+        For Each col As String In {"BrID", "PrdID", "AcctID"}
+            If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaption, strTable, col))
+        Next
+        If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
+                               "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")) Is Nothing Then
+            Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(strCaption, strTable, "AcctID"))
+        End If
+        Dim pending As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM FRW_tUnAuth WHERE MnuID = @m AND ScrMVal = @k AND Status = 'P'", "@m", FnVal(env, "evMnuId"),
+                                                     "@k", FnVal(row, "BrID") & "|" & FnVal(row, "PrdID") & "|" & FnVal(row, "AcctID")) IsNot Nothing
+        Return New String() {If(pending, "1", "-1"), ""}
+    End Function
+
+    ''' <summary>
+    ''' The account of the screen XML for a new entry: "-1" with the row that strSql (reading @b,
+    ''' @p, @a) gives, else "0" with message V023.
+    ''' </summary>
+    Friend Function FnAcctDetails(ByVal strUnqID As String, ByVal strXML As String, ByVal strSql As String) As String()
+        Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
+        Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
+        Dim row As DataRow = If(ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, Nothing, ds.Tables(0).Rows(0))
+        Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", strSql, "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")),
+                           FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang"))
+    End Function
+
+    ''' <summary>"-1" with the DataSet's XML when its first table has rows, else "1" (the screens read "1" as not found).</summary>
+    Friend Function FnFoundReply(ByVal ds As DataSet) As String()
+        If ds.Tables(0).Rows.Count = 0 Then Return New String() {"1", ""}
+        Return New String() {"-1", New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(ds)}
+    End Function
+
+    ''' <summary>The stored row of the account in strTable, as table strName.</summary>
+    Friend Function FnAcctRow(ByVal strUnqID As String, ByVal strTable As String, ByVal strName As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As DataSet
+        Return DataAccess.FnGetDataSet(strUnqID, strName, "SELECT * FROM " & strTable & " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+    End Function
+
+    ''' <summary>A history row of strTable by its key, without the key.</summary>
+    Friend Function FnHistRow(ByVal strUnqID As String, ByVal strTable As String, ByVal strHistID As String) As String()
+        Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, strTable, "SELECT * FROM " & strTable & "_H WHERE HistID = @h", "@h", strHistID)
+        ds.Tables(0).Columns.Remove("HistID")
+        Return FnFoundReply(ds)
+    End Function
+
+    ''' <summary>
+    ''' Writes the approved screen XML into strTable: the account from the first table, every other
+    ''' column of strTable from the first of the screen's tables that holds it, and the checker and
+    ''' time as LstModBy and LstModDt. With intHist 1 a copy goes to the history. "-1" when written.
+    ''' </summary>
+    Friend Function FnSaveAcct(ByVal strUnqID As String, ByVal strTable As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDtTime As String, ByVal intHist As Integer) As String()
+        Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strXML)
+        Dim key As DataRow = ds.Tables(0).Rows(0)
+        Dim cols As New List(Of String), prms As New List(Of Object)
+        For Each c As DataRow In DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable).Tables(0).Rows
+            Dim name As String = CStr(c(0))
+            Dim v As String = Nothing
+            If name = "LstModBy" Then
+                v = strUsrID
+            ElseIf name = "LstModDt" Then
+                v = strDtTime
+            Else
+                Dim src As DataTable = ds.Tables.Cast(Of DataTable).FirstOrDefault(Function(t) t.Columns.Contains(name) AndAlso t.Rows.Count > 0)
+                If src IsNot Nothing Then v = FnVal(src.Rows(0), name)
+            End If
+            If v Is Nothing Then Continue For
+            cols.Add(name)
+            prms.Add("@" & cols.Count)
+            prms.Add(v)
+        Next
+        DataAccess.FnExecute(strUnqID, "INSERT OR REPLACE INTO " & strTable & " (" & String.Join(", ", cols) & ") VALUES (" &
+                             String.Join(", ", Enumerable.Range(1, cols.Count).Select(Function(i) "@" & i)) & ")", prms.ToArray())
+        If intHist = 1 Then
+            DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H (" & String.Join(", ", cols) & ") SELECT " & String.Join(", ", cols) & " FROM " & strTable &
+                                 " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", FnVal(key, "BrID"), "@p", FnVal(key, "PrdID"), "@a", FnVal(key, "AcctID"))
+        End If
+        Return New String() {"-1", ""}
+    End Function
+
+    ''' <summary>Deletes the account's row (strScrMVal is BrID|PrdID|AcctID) from strTable: "-1", or "0" when there was none.</summary>
+    Friend Function FnDeleteAcct(ByVal strUnqID As String, ByVal strTable As String, ByVal strScrMVal As String) As String()
+        Dim k() As String = (strScrMVal & "||").Split("|"c)
+        Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM " & strTable & " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", k(0), "@p", k(1), "@a", k(2))
+        Return New String() {If(n > 0, "-1", "0"), ""}
+    End Function
+End Module
