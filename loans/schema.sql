@@ -19,3 +19,14 @@ CREATE TABLE IF NOT EXISTS LON_tLoanMort_H (HistID INTEGER PRIMARY KEY AUTOINCRE
   LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('LoanMort', 'SELECT AcctID AS ItemCode, MortBy AS ItemDesc FROM LON_tLoanMort ORDER BY AcctID');
+-- The security valuation of a loan account (OM_LON_SecValue).
+CREATE TABLE IF NOT EXISTS LON_tSecValue (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, SecID TEXT, PropID TEXT, RezVal TEXT, DMSEC TEXT,
+  DSSEC TEXT, Bulk TEXT, Latitude TEXT, Longitude TEXT, Satis TEXT, CBOTypofProperty TEXT, CBOTypeOfTrans TEXT, TXTBuilderName TEXT, TXTProjectName TEXT,
+  TXTSpecify TEXT, CBOCommercial TEXT, CBOIndHouse TEXT, CBOVacant TEXT, Attach TEXT, Property TEXT, Marketval TEXT, MarBui TEXT, Asondate TEXT, Updateon TEXT,
+  LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tSecValue_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, SecID TEXT, PropID TEXT, RezVal TEXT,
+  DMSEC TEXT, DSSEC TEXT, Bulk TEXT, Latitude TEXT, Longitude TEXT, Satis TEXT, CBOTypofProperty TEXT, CBOTypeOfTrans TEXT, TXTBuilderName TEXT,
+  TXTProjectName TEXT, TXTSpecify TEXT, CBOCommercial TEXT, CBOIndHouse TEXT, CBOVacant TEXT, Attach TEXT, Property TEXT, Marketval TEXT, MarBui TEXT,
+  Asondate TEXT, Updateon TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('SecValue', 'SELECT AcctID AS ItemCode, RezVal AS ItemDesc FROM LON_tSecValue ORDER BY AcctID');

@@ -875,6 +875,7 @@ Public Class OM_LON_SecValue
                 End If
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            StrRet(0) = StrLclRet(0)
             StrRet(1) = StrLclRet(1)
 
             Return StrRet
