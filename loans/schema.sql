@@ -30,3 +30,16 @@ CREATE TABLE IF NOT EXISTS LON_tSecValue_H (HistID INTEGER PRIMARY KEY AUTOINCRE
   Asondate TEXT, Updateon TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SecValue', 'SELECT AcctID AS ItemCode, RezVal AS ItemDesc FROM LON_tSecValue ORDER BY AcctID');
+-- The insurance policy of a loan account (OM_LON_Insurance).
+CREATE TABLE IF NOT EXISTS LON_tInsurance (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, cusid TEXT, Acctname TEXT, Accstatus TEXT,
+  Sancdate TEXT, Disbstat TEXT, Lontenure TEXT, Expdate TEXT, Insuexecby TEXT, Comminu TEXT, Loanroi TEXT, Loanemi TEXT, Policynatur TEXT, Policover
+  TEXT, Insurtype TEXT, Polino TEXT, policer TEXT, Polibene TEXT, Policostdt TEXT, Policoendt TEXT, Poliprstdt TEXT, Poliprendt TEXT, Lstprpaidt TEXT,
+  Lstnxtdudt TEXT, Preamt TEXT, Gsttax TEXT, Toprem TEXT, Prpayfr TEXT, Polinomi TEXT, Popapar TEXT, Addicovdet TEXT, Addrdetail TEXT, Processedby TEXT,
+  ID TEXT, contdet TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tInsurance_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, cusid TEXT, Acctname TEXT,
+  Accstatus TEXT, Sancdate TEXT, Disbstat TEXT, Lontenure TEXT, Expdate TEXT, Insuexecby TEXT, Comminu TEXT, Loanroi TEXT, Loanemi TEXT, Policynatur
+  TEXT, Policover TEXT, Insurtype TEXT, Polino TEXT, policer TEXT, Polibene TEXT, Policostdt TEXT, Policoendt TEXT, Poliprstdt TEXT, Poliprendt TEXT,
+  Lstprpaidt TEXT, Lstnxtdudt TEXT, Preamt TEXT, Gsttax TEXT, Toprem TEXT, Prpayfr TEXT, Polinomi TEXT, Popapar TEXT, Addicovdet TEXT, Addrdetail TEXT,
+  Processedby TEXT, ID TEXT, contdet TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('Insurance', 'SELECT AcctID AS ItemCode, Polino AS ItemDesc FROM LON_tInsurance ORDER BY AcctID');

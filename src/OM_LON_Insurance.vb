@@ -770,6 +770,7 @@ Public Class OM_LON_Insurance
                 End If
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            strArr(0) = StrLclRet(0)
             strArr(1) = StrLclRet(1)
             FnDeleteFrmDB = strArr
         Catch ex As Exception
