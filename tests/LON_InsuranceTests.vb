@@ -2,31 +2,20 @@ Imports WELNONO.OM_LOANS
 Imports Xunit
 
 Public Class LON_InsuranceTests
-    Inherits ScreenTest
+    Inherits AcctScreenTest
 
-    Private Shared Function Screen() As OM_LON_Insurance
+    Protected Overrides Function Screen() As Object
         Return New OM_LON_Insurance With {.ScrXmlSchema = "LON_Insurance.xml", .ScrXmlCaption = "LON_Insurance_Caption.xml"}
     End Function
 
     ''' <summary>A policy that passes the screen's checks, with the values given ("Col=Value") in place of the defaults; "pk=n" sets HDU_PK_ID.</summary>
     Private Shared Function Pol(ByVal ParamArray vals() As String) As String()()
-        Dim row As New Dictionary(Of String, String)
-        For Each kv As String In ("BrID=001;PrdID=HL;AcctID=A1;AssetCode=;SecAmtChk=N;cusid=C1;Acctname=;Accstatus=;Sancdate=;Disbstat=;Lontenure=;Expdate=;" &
+        Dim row = Values(("BrID=001;PrdID=HL;AcctID=A1;AssetCode=;SecAmtChk=N;cusid=C1;Acctname=;Accstatus=;Sancdate=;Disbstat=;Lontenure=;Expdate=;" &
                 "Insuexecby=Bank;Comminu=;Loanroi=;Loanemi=;Policynatur=Life;Policover=;Insurtype=Term;Polino=PL1;policer=CR1;Polibene=;Policostdt=2099-01-01;" &
                 "Policoendt=2099-12-31;Poliprstdt=2099-01-01;Poliprendt=2099-12-31;Lstprpaidt=2099-01-01;Lstnxtdudt=2099-02-01;Preamt=1000;Gsttax=;Toprem=;" &
-                "Prpayfr=Yearly;Polinomi=;Popapar=;Addicovdet=;Addrdetail=Main road;Processedby=;ID=;contdet=;pk=").Split(";"c).Concat(vals)
-            Dim p() As String = kv.Split("="c, 2)
-            row(p(0)) = p(1)
-        Next
+                "Prpayfr=Yearly;Polinomi=;Popapar=;Addicovdet=;Addrdetail=Main road;Processedby=;ID=;contdet=;pk="), vals)
         Return {New String() {"SAM_tERT"}.Concat(row.Where(Function(x) x.Key <> "pk").Select(Function(x) x.Key & "=" & x.Value)).ToArray(),
                 New String() {"TBLCONTROL", "OprBrID="}, New String() {"TBLCONTROLDEF", "HDU_PK_ID=" & row("pk")}, New String() {"TBLOMTASK", "TaskName="}}
-    End Function
-
-    Private Shared Function Run(ByVal env As String, ByVal tables()() As String) As String()
-        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
-        Dim xml As String = Req(env & ";evLogTime=", tables)
-        If tag = "D" Then Return Screen().FnDeleteFrmDB(xml)
-        Return If("NMUVHG".Contains(tag) AndAlso tag.Length = 1, Screen().FnFetchFrmDB(xml), Screen().FnSetToDB(xml))
     End Function
 
     Private Shared Sub Account()
@@ -35,7 +24,7 @@ Public Class LON_InsuranceTests
     End Sub
 
     ''' <summary>Account A1 with a policy a checker approved.</summary>
-    Private Shared Sub Approved()
+    Private Sub Approved()
         Account()
         Run("evOprtnTag=NC", Pol())
         Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Pol())(1)))

@@ -2,31 +2,20 @@ Imports WELNONO.OM_LOANS
 Imports Xunit
 
 Public Class LON_SecValueTests
-    Inherits ScreenTest
+    Inherits AcctScreenTest
 
-    Private Shared Function Screen() As OM_LON_SecValue
+    Protected Overrides Function Screen() As Object
         Return New OM_LON_SecValue With {.ScrXmlSchema = "LON_SecValue.xml", .ScrXmlCaption = "LON_SecValue_Caption.xml"}
     End Function
 
     ''' <summary>A valuation that passes the screen's checks, with the values given ("Col=Value") in place of the defaults.</summary>
     Private Shared Function Sec(ByVal ParamArray vals() As String) As String()()
-        Dim row As New Dictionary(Of String, String)
-        For Each kv As String In ("BrID=001;PrdID=HL;AcctID=A1;AssetCode=;SecAmtChk=N;Fileno=;SancAmt=;Acctstat=L;Accstatnpa=;DisbAmt=;FDisb=2026-01-05;Lasdisb=;" &
+        Dim row = Values(("BrID=001;PrdID=HL;AcctID=A1;AssetCode=;SecAmtChk=N;Fileno=;SancAmt=;Acctstat=L;Accstatnpa=;DisbAmt=;FDisb=2026-01-05;Lasdisb=;" &
                 "SecID=S1;PropID=P1;RezVal=500000;DMSEC=;DSSEC=;Bulk=;Lasupdate=1900-01-01;Linkaccts=;Latitude=12.9;Longitude=77.6;Satis=NO;CBOTypofProperty=Flat;" &
                 "CBOTypeOfTrans=Purchase;TXTBuilderName=Acme;TXTProjectName=Park;TXTSpecify=;CBOCommercial=;CBOIndHouse=;CBOVacant=;Attach=deed.pdf;Property=Owned;" &
-                "Marketval=600000;MarBui=400000;Asondate=2026-12-01;Updateon=2026-12-15").Split(";"c).Concat(vals)
-            Dim p() As String = kv.Split("="c, 2)
-            row(p(0)) = p(1)
-        Next
+                "Marketval=600000;MarBui=400000;Asondate=2026-12-01;Updateon=2026-12-15"), vals)
         Return {New String() {"SAM_tERT"}.Concat(row.Select(Function(x) x.Key & "=" & x.Value)).ToArray(),
                 New String() {"TBLCONTROL", "OprBrID="}, New String() {"TBLCONTROLDEF", "HDU_PK_ID="}, New String() {"TBLOMTASK", "TaskName="}}
-    End Function
-
-    Private Shared Function Run(ByVal env As String, ByVal tables()() As String) As String()
-        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
-        Dim xml As String = Req(env & ";evLogTime=", tables)
-        If tag = "D" Then Return Screen().FnDeleteFrmDB(xml)
-        Return If("NMUVHG".Contains(tag) AndAlso tag.Length = 1, Screen().FnFetchFrmDB(xml), Screen().FnSetToDB(xml))
     End Function
 
     Private Shared Sub Account(ByVal acct As String, Optional ByVal cus As String = "C1")
@@ -35,7 +24,7 @@ Public Class LON_SecValueTests
     End Sub
 
     ''' <summary>Account A1 with a valuation a checker approved.</summary>
-    Private Shared Sub Approved()
+    Private Sub Approved()
         Account("A1")
         Run("evOprtnTag=NC", Sec())
         Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Sec())(1)))

@@ -2,9 +2,9 @@ Imports WELNONO.OM_LOANS
 Imports Xunit
 
 Public Class LoanMortTests
-    Inherits ScreenTest
+    Inherits AcctScreenTest
 
-    Private Shared Function Screen() As OM_LoanMort
+    Protected Overrides Function Screen() As Object
         Return New OM_LoanMort With {.ScrXmlSchema = "LON_LoanMort.xml", .ScrXmlCaption = "LON_LoanMort_Caption.xml"}
     End Function
 
@@ -14,19 +14,12 @@ Public Class LoanMortTests
                                 "Pincode=", "DocType=", "SubReg=", "DocNum=D7", "District=North", "Taluka="}, New String() {"TBLCONTROLDEF", "HDU_PK_ID=" & pk}}
     End Function
 
-    Private Shared Function Run(ByVal env As String, ByVal tables()() As String) As String()
-        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
-        Dim xml As String = Req(env & ";evLogTime=", tables)
-        If tag = "D" Then Return Screen().FnDeleteFrmDB(xml)
-        Return If("NMUVHG".Contains(tag) AndAlso tag.Length = 1, Screen().FnFetchFrmDB(xml), Screen().FnSetToDB(xml))
-    End Function
-
     Private Shared Sub Account(ByVal acct As String)
         Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID) VALUES ('001', 'HL', @a)", "@a", acct)
     End Sub
 
     ''' <summary>An account whose mortgage details a checker approved.</summary>
-    Private Shared Sub Approved(Optional ByVal by As String = "Owner")
+    Private Sub Approved(Optional ByVal by As String = "Owner")
         Account("A1")
         Run("evOprtnTag=NC", Mort(by:=by))
         Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Mort())(1)))

@@ -1,17 +1,10 @@
 Namespace BL_Loans
-    ''' <summary>The rules of the mortgage details: the account must be given and exist.</summary>
+    ''' <summary>The rules of the mortgage details (see BL_AcctDetail); a new entry shows the account's key.</summary>
     Public Class BL_LoanMort
-        Public Property ScrXmlSchema As String
-        Public Property ScrXmlCaption As String
+        Inherits BL_AcctDetail
 
-        ''' <summary>"0" with a message when the account is missing or unknown; else "1" when a change waits for approval, "-1" when none does.</summary>
-        Public Function FnRecValdtn(ByVal strUnqID As String, ByVal strXML As String) As String()
-            Return FnAcctValdtn(strUnqID, strXML, ScrXmlCaption)
-        End Function
-
-        ''' <summary>For a new entry: "-1" with the account, "0" with message V023 when it does not exist.</summary>
-        Public Function FnRecValdtn1(ByVal strUnqID As String, ByVal strXML As String) As String()
-            Return FnAcctDetails(strUnqID, strXML, "SELECT BrID, PrdID, AcctID FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a")
-        End Function
+        Public Sub New()
+            MyBase.New("SELECT BrID, PrdID, AcctID FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a")
+        End Sub
     End Class
 End Namespace
