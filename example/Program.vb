@@ -53,10 +53,10 @@ Module Program
             If p.Name.IndexOf("xml", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso Not values.Contains(doc.OuterXml) Then
                 values.Add(doc.OuterXml)
             ElseIf k < rest.Count Then
-                values.Add(rest(k))
+                values.Add(Convert.ChangeType(rest(k), p.ParameterType))
                 k += 1
             Else
-                values.Add(If(p.HasDefaultValue, p.DefaultValue, ""))
+                values.Add(If(p.HasDefaultValue, p.DefaultValue, If(p.ParameterType.IsValueType, Activator.CreateInstance(p.ParameterType), "")))
             End If
         Next
         Dim result As Object = m.Invoke(om, values.ToArray())

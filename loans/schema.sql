@@ -43,3 +43,10 @@ CREATE TABLE IF NOT EXISTS LON_tInsurance_H (HistID INTEGER PRIMARY KEY AUTOINCR
   Processedby TEXT, ID TEXT, contdet TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('Insurance', 'SELECT AcctID AS ItemCode, Polino AS ItemDesc FROM LON_tInsurance ORDER BY AcctID');
+-- The valuations of a security (OM_SecurityValuation); valuation ids come from sequence SECD.
+CREATE TABLE IF NOT EXISTS LON_tSecDetl (ValuationID TEXT PRIMARY KEY, BrID TEXT, PrdId TEXT, AcctID TEXT, SecID TEXT, Market_Value TEXT, Realize_Value TEXT,
+  Appraisal_Value TEXT, GuideLine_Value TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tSecDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, ValuationID TEXT, BrID TEXT, PrdId TEXT, AcctID TEXT, SecID TEXT,
+  Market_Value TEXT, Realize_Value TEXT, Appraisal_Value TEXT, GuideLine_Value TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('SecValuation', 'SELECT ValuationID AS ItemCode, SecID AS ItemDesc FROM LON_tSecDetl WHERE Approved = ''Y'' ORDER BY ValuationID');

@@ -434,7 +434,7 @@ Public Class OM_SecurityValuation
 
                     StrRet = objDraft.FnInsertDraft(strUnqID, strScrID, _
                                 strScrMVal, StrOprBrID, StrDispFld, _
-                                XMLStr, CreatedBy, CreatedDate)
+                                StringXml, CreatedBy, CreatedDate)
                     If StrRet(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", _
                              objthedll.FNReadResource("P006", "en-US", "MSG"), "")

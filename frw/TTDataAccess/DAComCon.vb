@@ -38,7 +38,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
             Dim cn = DataAccess.FnConnection(strUnqID)
             If cn Is Nothing Then Return False
             If DataAccess.FnTransaction(strUnqID) Is Nothing Then
-                DataAccess.FnSetTransaction(strUnqID, cn.BeginTransaction(CType(TxnLevel, Data.IsolationLevel)))
+                DataAccess.FnSetTransaction(strUnqID, cn.BeginTransaction(CType(TxnLevel, Data.IsolationLevel), deferred:=True))
             End If
             Return True
         End Function
