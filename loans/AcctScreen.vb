@@ -70,8 +70,7 @@ Friend Module AcctScreen
         Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strXML)
         Dim key As DataRow = ds.Tables(0).Rows(0)
         Dim cols As New List(Of String), prms As New List(Of Object)
-        For Each c As DataRow In DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable).Tables(0).Rows
-            Dim name As String = CStr(c(0))
+        For Each name As String In FnColumns(strUnqID, strTable)
             Dim v As String = Nothing
             If name = "LstModBy" Then
                 v = strUsrID
@@ -93,6 +92,11 @@ Friend Module AcctScreen
                                  " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", FnVal(key, "BrID"), "@p", FnVal(key, "PrdID"), "@a", FnVal(key, "AcctID"))
         End If
         Return New String() {"-1", ""}
+    End Function
+
+    ''' <summary>The columns of a table.</summary>
+    Friend Function FnColumns(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
+        Return DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable).Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
     End Function
 
     ''' <summary>Deletes the account's row (strScrMVal is BrID|PrdID|AcctID) from strTable: "-1", or "0" when there was none.</summary>

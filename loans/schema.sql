@@ -50,3 +50,10 @@ CREATE TABLE IF NOT EXISTS LON_tSecDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREM
   Market_Value TEXT, Realize_Value TEXT, Appraisal_Value TEXT, GuideLine_Value TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SecValuation', 'SELECT ValuationID AS ItemCode, SecID AS ItemDesc FROM LON_tSecDetl WHERE Approved = ''Y'' ORDER BY ValuationID');
+-- The advocates (OM_AdvDetl); advocate ids come from sequence AdvId, their addresses are SAM_tAddDetl rows of purpose AdvId.
+CREATE TABLE IF NOT EXISTS SAM_tAdvDetl (AdvId TEXT PRIMARY KEY, BrID TEXT, AdvLName TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, LstApprvdBy TEXT,
+  LstApprvdDt TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tAdvDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, AdvId TEXT, BrID TEXT, AdvLName TEXT, Approve TEXT, Reject TEXT,
+  SendToEdit TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('Advocate', 'SELECT AdvId AS ItemCode, AdvLName AS ItemDesc FROM SAM_tAdvDetl WHERE Approve = ''Y'' ORDER BY AdvId');

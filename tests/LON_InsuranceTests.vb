@@ -19,7 +19,7 @@ Public Class LON_InsuranceTests
     End Function
 
     Private Shared Sub Account()
-        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, AcctName, AccStatus, SanctionDt, Tenure, ROI, EMI) " &
+        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, AccStatus, SanctionDt, Tenure, ROI, EMI) " &
             "VALUES ('001', 'HL', 'A1', 'C1', 'Asha Rao', 'L', '2026-01-02', '120', '9.5', '12900')")
     End Sub
 
