@@ -57,3 +57,11 @@ CREATE TABLE IF NOT EXISTS SAM_tAdvDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREM
   SendToEdit TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('Advocate', 'SELECT AdvId AS ItemCode, AdvLName AS ItemDesc FROM SAM_tAdvDetl WHERE Approve = ''Y'' ORDER BY AdvId');
+-- The guarantors of loan accounts (OM_GuarDetl): a link per account and guarantor, the guarantor's worth, and copies of an account's links per approval (HistNo).
+CREATE TABLE IF NOT EXISTS LON_tGuarAcctLink (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, GuarID TEXT NOT NULL, Approved TEXT, SendToEdit TEXT,
+  LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, GuarID));
+CREATE TABLE IF NOT EXISTS LON_tGuarAcctLink_H (HistNo INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, GuarID TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tGuarDetl (GuarID TEXT PRIMARY KEY, CusID TEXT, Dateofvalue TEXT, CurrentWorth TEXT, SurityType TEXT, Approved TEXT, SendToEdit TEXT,
+  LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('Guarantor', 'SELECT g.GuarID AS ItemCode, c.MemLName AS ItemDesc FROM LON_tGuarDetl g LEFT JOIN CUS_tCusMst c ON c.CusID = g.CusID WHERE g.Approved = ''Y'' ORDER BY g.GuarID');
