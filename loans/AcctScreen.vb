@@ -2,9 +2,10 @@ Imports TTDataAccess.FRW.TTDataAccess
 Imports WELNONOFRW.FRW.TTXMLMessage
 
 ''' <summary>
-''' What the screens that keep details of a loan account share (mortgage, security value, TDS,
-''' insurance): the screen's first table names the account by BrID, PrdID and AcctID; the details
-''' are stored a row per account in a table of the screen, with a copy in its history (_H).
+''' What the screens that keep details of a loan account share (mortgage, security value,
+''' insurance, guarantors, collaterals): the screen's first table names the account by BrID, PrdID
+''' and AcctID; details kept a row per account sit in a table of the screen, with a copy in its
+''' history (_H).
 ''' </summary>
 Friend Module AcctScreen
     ''' <summary>
@@ -69,26 +70,16 @@ Friend Module AcctScreen
     Friend Function FnSaveAcct(ByVal strUnqID As String, ByVal strTable As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDtTime As String, ByVal intHist As Integer) As String()
         Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(strXML)
         Dim key As DataRow = ds.Tables(0).Rows(0)
-        Dim cols As New List(Of String), prms As New List(Of Object)
-        For Each name As String In FnColumns(strUnqID, strTable)
-            Dim v As String = Nothing
-            If name = "LstModBy" Then
-                v = strUsrID
-            ElseIf name = "LstModDt" Then
-                v = strDtTime
-            Else
-                Dim src As DataTable = ds.Tables.Cast(Of DataTable).FirstOrDefault(Function(t) t.Columns.Contains(name) AndAlso t.Rows.Count > 0)
-                If src IsNot Nothing Then v = FnVal(src.Rows(0), name)
-            End If
-            If v Is Nothing Then Continue For
-            cols.Add(name)
-            prms.Add("@" & cols.Count)
-            prms.Add(v)
+        Dim vals As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {{"LstModBy", strUsrID}, {"LstModDt", strDtTime}}
+        For Each t As DataTable In ds.Tables
+            For Each c As DataColumn In t.Columns
+                If t.Rows.Count > 0 AndAlso Not vals.ContainsKey(c.ColumnName) Then vals(c.ColumnName) = FnVal(t.Rows(0), c.ColumnName)
+            Next
         Next
-        DataAccess.FnExecute(strUnqID, "INSERT OR REPLACE INTO " & strTable & " (" & String.Join(", ", cols) & ") VALUES (" &
-                             String.Join(", ", Enumerable.Range(1, cols.Count).Select(Function(i) "@" & i)) & ")", prms.ToArray())
+        FnPutRow(strUnqID, strTable, key, vals)
         If intHist = 1 Then
-            DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H (" & String.Join(", ", cols) & ") SELECT " & String.Join(", ", cols) & " FROM " & strTable &
+            Dim cols As String = String.Join(", ", FnColumns(strUnqID, strTable))
+            DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H (" & cols & ") SELECT " & cols & " FROM " & strTable &
                                  " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", FnVal(key, "BrID"), "@p", FnVal(key, "PrdID"), "@a", FnVal(key, "AcctID"))
         End If
         Return New String() {"-1", ""}
@@ -98,6 +89,32 @@ Friend Module AcctScreen
     Friend Function FnColumns(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
         Return DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable).Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
     End Function
+
+    ''' <summary>The names of an account's branch (BrName), product (PrdDesc) and holder (AccountName), as table strName.</summary>
+    Friend Function FnAcctDesc(ByVal strUnqID As String, ByVal strName As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As DataSet
+        Return DataAccess.FnGetDataSet(strUnqID, strName, "SELECT (SELECT BrName FROM GEN_tBranch WHERE BrID = @b) AS BrName, (SELECT PrdDesc FROM LON_tPrdMst WHERE PrdID = @p) AS PrdDesc, " &
+            "(SELECT MemLName FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a) AS AccountName", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+    End Function
+
+    ''' <summary>Inserts or replaces a row of strTable from the row's columns that the table has, and the values of extra.</summary>
+    Friend Sub FnPutRow(ByVal strUnqID As String, ByVal strTable As String, ByVal row As DataRow, ByVal extra As Dictionary(Of String, String))
+        Dim cols As New List(Of String), prms As New List(Of Object)
+        Dim ex As New Dictionary(Of String, String)(extra, StringComparer.OrdinalIgnoreCase)
+        For Each name As String In FnColumns(strUnqID, strTable)
+            Dim v As String = Nothing
+            If ex.ContainsKey(name) Then
+                v = ex(name)
+            ElseIf row.Table.Columns.Contains(name) Then
+                v = FnVal(row, name)
+            End If
+            If v Is Nothing Then Continue For
+            cols.Add(name)
+            prms.Add("@" & cols.Count)
+            prms.Add(v)
+        Next
+        DataAccess.FnExecute(strUnqID, "INSERT OR REPLACE INTO " & strTable & " (" & String.Join(", ", cols) & ") VALUES (" &
+                             String.Join(", ", Enumerable.Range(1, cols.Count).Select(Function(i) "@" & i)) & ")", prms.ToArray())
+    End Sub
 
     ''' <summary>Deletes the account's row (strScrMVal is BrID|PrdID|AcctID) from strTable: "-1", or "0" when there was none.</summary>
     Friend Function FnDeleteAcct(ByVal strUnqID As String, ByVal strTable As String, ByVal strScrMVal As String) As String()

@@ -19,9 +19,7 @@ Namespace DAL_Loans
 
         ''' <summary>The names of the branch (BrName), the product (PrdDesc) and the account's holder (AccountName).</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "Lon_tguaracctlink", "SELECT (SELECT BrName FROM GEN_tBranch WHERE BrID = @b) AS BrName, " &
-                "(SELECT PrdDesc FROM LON_tPrdMst WHERE PrdID = @p) AS PrdDesc, (SELECT MemLName FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a) AS AccountName",
-                "@b", strBrID, "@p", strPrdID, "@a", strAcctID), "")
+            Return FnRowsReply(FnAcctDesc(strUnqID, "Lon_tguaracctlink", strBrID, strPrdID, strAcctID), "")
         End Function
 
         ''' <summary>"1" with the change flag and stamp of the account's guarantors, "0" when it has none.</summary>
