@@ -7,3 +7,4 @@ INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan');
 INSERT OR IGNORE INTO CUS_tCusMst (CusID, BrID, MemLName, Occupation, YrsinService) VALUES ('C1', '001', 'Asha Rao', 'Teacher', '9'), ('C2', '001', 'Ravi Iyer', 'Clerk', '4');
 INSERT OR IGNORE INTO LON_tSecMst (SecCode, SecName, SecType, Margin) VALUES ('S1', 'Gold', 'AM', '25');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID) VALUES ('001', 'HL', '1');

@@ -74,7 +74,7 @@ Public Class OM_LON_SecTDS
                     ' strRetErrCode(0) or (1) also changes StrLclRet, and the reverse.
                     strRetErrCode = StrLclRet
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
-                    dsOM.Tables("Sam_sservicetaxtdsmaster").Rows(0).Item("AcctID") = FnGenID(strunqid, strprid, strBrID)
+                    ds.Tables("Sam_sservicetaxtdsmaster").Rows(0).Item("AcctID") = FnGenID(strunqid, strprid, strBrID)
                     strRetErrCode(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrLclRet(1))
                     ' Only a "-1" validation result returns the screen without a message. Any
                     ' other result returns V023 with code "1".
@@ -606,6 +606,7 @@ Public Class OM_LON_SecTDS
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
 
+            strRecSts(0) = StrLclRet(0)
             strRecSts(1) = StrLclRet(1)
             Return strRecSts
         Catch ex As Exception
