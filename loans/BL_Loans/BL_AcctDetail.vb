@@ -7,6 +7,11 @@ Namespace BL_Loans
         ''' <summary>The query of the account's details for a new entry, reading @b, @p and @a.</summary>
         Private ReadOnly NewSql As String
 
+        ''' <summary>A new entry shows the account's key.</summary>
+        Protected Sub New()
+            Me.New("SELECT BrID, PrdID, AcctID FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a")
+        End Sub
+
         Protected Sub New(ByVal strNewSql As String)
             NewSql = strNewSql
         End Sub

@@ -20,6 +20,11 @@ Namespace DAL_Loans
             Return If(r(0) = "-1", r, New String() {"0", ""})
         End Function
 
+        ''' <summary>The account's stored details (SecId, PropId, RezVal, ...): "-1" with the row, "0" when it has none.</summary>
+        Public Overridable Function FnLngetSecValdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+            Return FnStored(strUnqID, strBrID, strPrdID, strAcctID)
+        End Function
+
         ''' <summary>The account's details to view; "1" when it has none.</summary>
         Public Overridable Function Fngetdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
             Return FnFoundReply(FnAcctRow(strUnqID, Tbl, ScrTbl, strBrID, strPrdID, strAcctID))

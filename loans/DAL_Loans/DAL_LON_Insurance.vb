@@ -10,7 +10,7 @@ Namespace DAL_Loans
         End Sub
 
         ''' <summary>The account's stored policy under the names the modify screen reads: "-1" with the row, "0" when it has none.</summary>
-        Public Function FnLngetSecValdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+        Public Overrides Function FnLngetSecValdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
             Dim r() As String = FnFoundReply(DataAccess.FnGetDataSet(strUnqID, Tbl, "SELECT cusid, Acctname AS Accountholdername, Accstatus AS Acctstat, Sancdate AS Loansanctiondate, " &
                 "Disbstat AS Loandisstat, Lontenure AS Loantenure, Expdate AS LoExpdate, Insuexecby AS Insurexecby, Comminu AS Communidetails, Loanroi AS ROI, Loanemi AS EMI, " &
                 "Policynatur AS Policynature, Policover AS Policycovetype, Insurtype AS Insutype, Polino AS Policyno, policer AS Policycertino, Polibene AS Policybene, " &

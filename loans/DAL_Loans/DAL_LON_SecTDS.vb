@@ -6,10 +6,5 @@ Namespace DAL_Loans
         Public Sub New()
             MyBase.New("LON_tSecTDS", "SAM_tERT")
         End Sub
-
-        ''' <summary>The account's stored security (SecId, PropId, RezVal): "-1" with the row, "0" when it has none.</summary>
-        Public Function FnLngetSecValdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnStored(strUnqID, strBrID, strPrdID, strAcctID)
-        End Function
     End Class
 End Namespace
