@@ -70,12 +70,12 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
 CREATE TABLE IF NOT EXISTS LON_tCollatAcctLink (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Coll_ID TEXT NOT NULL, Approved TEXT, SendToEdit TEXT,
   LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, Coll_ID));
 CREATE TABLE IF NOT EXISTS LON_tCollatAcctLink_H (HistNo INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, Coll_ID TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
-CREATE TABLE IF NOT EXISTS LON_tCollatDetl (Coll_ID TEXT PRIMARY KEY, CollType TEXT, SecCode TEXT, InsurReq TEXT, SecWorth TEXT, Margin TEXT, Value_per_Unit TEXT, PledgeToBank TEXT, PledgeToOthIns TEXT, InsurAmt TEXT, InsurPremAmt TEXT, Income TEXT, 
-  FaceValue TEXT, SurrenderValue TEXT, ArticleValue TEXT, TotValue TEXT, ValueOfStock TEXT, SalesTrnOver TEXT
-  , Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
-CREATE TABLE IF NOT EXISTS LON_tCollatDetl_H (HistNo INTEGER, Coll_ID TEXT, CollType TEXT, SecCode TEXT, InsurReq TEXT, SecWorth TEXT, Margin TEXT, Value_per_Unit TEXT, PledgeToBank TEXT, PledgeToOthIns TEXT, InsurAmt TEXT, InsurPremAmt TEXT, Income TEXT, 
-  FaceValue TEXT, SurrenderValue TEXT, ArticleValue TEXT, TotValue TEXT, ValueOfStock TEXT, SalesTrnOver TEXT
-  , Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tCollatDetl (Coll_ID TEXT PRIMARY KEY, CollType TEXT, SecCode TEXT, InsurReq TEXT, SecWorth TEXT, Margin TEXT,
+  Value_per_Unit TEXT, PledgeToBank TEXT, PledgeToOthIns TEXT, InsurAmt TEXT, InsurPremAmt TEXT, Income TEXT, FaceValue TEXT, SurrenderValue TEXT,
+  ArticleValue TEXT, TotValue TEXT, ValueOfStock TEXT, SalesTrnOver TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tCollatDetl_H (HistNo INTEGER, Coll_ID TEXT, CollType TEXT, SecCode TEXT, InsurReq TEXT, SecWorth TEXT, Margin TEXT,
+  Value_per_Unit TEXT, PledgeToBank TEXT, PledgeToOthIns TEXT, InsurAmt TEXT, InsurPremAmt TEXT, Income TEXT, FaceValue TEXT, SurrenderValue TEXT,
+  ArticleValue TEXT, TotValue TEXT, ValueOfStock TEXT, SalesTrnOver TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 CREATE TABLE IF NOT EXISTS LON_tCollatDocuments (Coll_ID TEXT NOT NULL, SeqNo TEXT NOT NULL, DocName TEXT, PRIMARY KEY (Coll_ID, SeqNo));
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('Collateral', 'SELECT d.Coll_ID AS ItemCode, d.CollType AS ItemDesc FROM LON_tCollatDetl d WHERE d.Approved = ''Y'' ORDER BY d.Coll_ID');
