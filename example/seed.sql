@@ -1,10 +1,29 @@
 -- Rows from modules outside this project, for a try by hand: sqlite3 welnono.db < example/seed.sql
 -- (open the database once through the example first, so that the tables exist).
--- Issue 5: a loan account.
+-- Issue 7: rows of the bills module for the post-dated cheque screens: company C1's staff and their loan accounts.
+INSERT OR IGNORE INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, CmpName, BrID, PRDID, AcctID, AcctName, StaffNo, InstAmt) VALUES
+  ('C1', 'Acme', '001', 'HL', '77', 'Asha', 'S1', '4000'), ('C1', 'Acme', '001', 'HL', '78', 'Ravi', 'S2', '3000');
+-- Sample rows from modules outside this project, for trying the screens by hand:
+--   sqlite3 welnono.db < example/seed.sql   (after a first run has created the tables)
+-- Issue 4: a branch, a product, a customer and a loan account.
+INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Gold loan');
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Rao');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, Freezed, FreezedDt, SanctionAmt, OpeningDt, MatAmt, DocID, SendToEdit)
+  VALUES ('001', 'P1', 'A1', 'C1', 'Rao', 'N', '', '50000', '01/04/2026', '120000', 'D7', 'N');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, SanctionAmt, LnAmt, EMI, ROI, Tenure, OsAmt, SchBeginDt, SendToEdit)
+  VALUES ('001', 'P1', 'A2', '100000', '60000', '2000', '10', '36', '55000', '01/01/2026', 'N');
+INSERT OR IGNORE INTO Lon_tNachmandate (Uniqueid, BrID, PrdID, AcctID) VALUES ('U100', '001', 'P1', 'A1');
+INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL, APPROVE) VALUES ('CUS', 'C1', '1', 'P', '1 Main Street', 'Y');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P2', 'Salary loan');
+INSERT OR IGNORE INTO LON_tSecDetl (BrID, PrdID, AcctID, SecID, PropId, RezVal, DepEffDt, DepAmt, PerdMnth, MatDt, ROI, IntFreq, MatAmt)
+  VALUES ('001', 'P1', 'A1', 'S1', 'PR1', '90000', '01/01/2026', '100000', '12', '01/01/2027', '7', 'Q', '107000');
+-- Issue 5: loan accounts (HL A1 and HL 1), a branch, a product, customers and a security.
 INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, AlterAcctId, SanctionAmt, SanctionDt, AccStatus, FirstDisbDt, Tenure, ROI, EMI)
   VALUES ('001', 'HL', 'A1', 'C1', 'Asha Rao', 'F-A1', '900000', '2026-01-02', 'L', '2026-01-05', '120', '9.5', '12900');
 INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan');
-INSERT OR IGNORE INTO CUS_tCusMst (CusID, BrID, MemLName, Occupation, YrsinService) VALUES ('C1', '001', 'Asha Rao', 'Teacher', '9'), ('C2', '001', 'Ravi Iyer', 'Clerk', '4');
-INSERT OR IGNORE INTO LON_tSecMst (SecCode, SecName, SecType, Margin) VALUES ('S1', 'Gold', 'AM', '25');
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Rao'), ('C2', 'Ravi Iyer');
+INSERT OR IGNORE INTO CUS_tCusEmpDetl (CusID, BrID, Occupation, YrsinService) VALUES ('C1', '001', 'Teacher', '9'), ('C2', '001', 'Clerk', '4');
+INSERT OR IGNORE INTO LON_tSecMaster (SecCode, SecName, SecType, Margin) VALUES ('S1', 'Gold', 'AM', '25');
 INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID) VALUES ('001', 'HL', '1');

@@ -173,7 +173,7 @@ Public Class CollDetlTests
 
     <Fact>
     Public Sub SecurityEventGivesTypeAndMargin()
-        Sql("INSERT INTO LON_tSecMst VALUES ('S1', 'Gold', 'AM', '25')")
+        Sql("INSERT INTO LON_tSecMaster (SecCode, SecName, SecType, Margin) VALUES ('S1', 'Gold', 'AM', '25')")
         Dim r() As String = Screen().FnCallFrmUIEvent(Req("evOprtnTag=N", Coll(secCode:="S1")), "TXTSecCode", "onchange")
         Assert.Equal("AM", Field(r(1), "CollType"))
         Assert.Equal("25", Field(r(1), "MarginHdn"))

@@ -33,7 +33,8 @@ Public Class GuarDetlTests
 
     Public Sub New()
         Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName) VALUES ('001', 'HL', 'A1', 'C1', 'Asha Rao')")
-        Sql("INSERT INTO CUS_tCusMst (CusID, BrID, MemLName, Occupation, YrsinService) VALUES ('C1', '001', 'Asha Rao', 'Teacher', '9'), ('C2', '001', 'Ravi Iyer', 'Clerk', '4'), ('C3', '002', 'Meena', '', '')")
+        Sql("INSERT INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Rao'), ('C2', 'Ravi Iyer'), ('C3', 'Meena')")
+        Sql("INSERT INTO CUS_tCusEmpDetl (CusID, BrID, Occupation, YrsinService) VALUES ('C1', '001', 'Teacher', '9'), ('C2', '001', 'Clerk', '4'), ('C3', '002', '', '')")
     End Sub
 
     ''' <summary>Guarantor C2 of account A1, created and approved by a checker.</summary>

@@ -54,17 +54,17 @@ Public Class SecurityValuationTests
     <Fact>
     Public Sub CreateIsQueuedAndApprovalMarksApprovedWithHistory()
         Assert.Equal("P006", Codes(Run("evOprtnTag=NC", Val())(1)))
-        Assert.Equal("N", Sql("SELECT Approved FROM LON_tSecDetl WHERE ValuationID = '1'"))
+        Assert.Equal("N", Sql("SELECT Approved FROM LON_tSecValuation WHERE ValuationID = '1'"))
         Run("evOprtnTag=A;evUsrId=U2", Val())
-        Assert.Equal("Y", Sql("SELECT Approved FROM LON_tSecDetl WHERE ValuationID = '1'"))
-        Assert.Equal("500000", Sql("SELECT Market_Value FROM LON_tSecDetl_H"))
+        Assert.Equal("Y", Sql("SELECT Approved FROM LON_tSecValuation WHERE ValuationID = '1'"))
+        Assert.Equal("500000", Sql("SELECT Market_Value FROM LON_tSecValuation_H"))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
     End Sub
 
     <Fact>
     Public Sub CreateWithoutSecurityIsRefusedWithV002()
         Assert.Equal("V002", Codes(Run("evOprtnTag=NC", Val("SecID="))(1)))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSecDetl"))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSecValuation"))
     End Sub
 
     <Fact>
@@ -72,7 +72,7 @@ Public Class SecurityValuationTests
         Approved()
         Dim r = Run("evOprtnTag=MC;evMnuId=M02", Val("Market_Value=650000"))
         Assert.Equal("Prc001", Codes(r(1)))
-        Assert.Equal("650000", Sql("SELECT Market_Value FROM LON_tSecDetl"))
+        Assert.Equal("650000", Sql("SELECT Market_Value FROM LON_tSecValuation"))
     End Sub
 
     <Fact>
@@ -81,7 +81,7 @@ Public Class SecurityValuationTests
         Run("evOprtnTag=MC", Val("Market_Value=650000"))
         Assert.Contains("650000", Sql("SELECT ScrXml FROM FRW_tUnAuth"))
         Run("evOprtnTag=A;evUsrId=U2", Val())
-        Assert.Equal("650000", Sql("SELECT Market_Value FROM LON_tSecDetl"))
+        Assert.Equal("650000", Sql("SELECT Market_Value FROM LON_tSecValuation"))
     End Sub
 
     <Fact>
@@ -128,7 +128,7 @@ Public Class SecurityValuationTests
     Public Sub RejectMarksValuationAndEntryRejected()
         Run("evOprtnTag=NC", Val())
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Val())(1)))
-        Assert.Equal("R", Sql("SELECT SendToEdit FROM LON_tSecDetl"))
+        Assert.Equal("R", Sql("SELECT SendToEdit FROM LON_tSecValuation"))
         Assert.Equal("R", Sql("SELECT Status FROM FRW_tUnAuth"))
     End Sub
 
@@ -144,7 +144,7 @@ Public Class SecurityValuationTests
     Public Sub DeleteOnDirectMenuRemovesValuation()
         Approved()
         Assert.Equal("P002", Codes(Run("evOprtnTag=D;evMnuId=M02", Val())(1)))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSecDetl"))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSecValuation"))
     End Sub
 
     <Fact>

@@ -11,11 +11,11 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
             Return If(v Is Nothing, 0L, CLng(v))
         End Function
 
-        Private Function FnValue(ByVal value As Long, Optional ByVal strChanged As String = Nothing) As String
+        Private Function FnValue(ByVal value As Long, Optional ByVal changed As String = Nothing) As String
             Dim ds As New DataSet("NewDataSet")
             ds.Tables.Add("Table").Columns.Add("Value", GetType(String))
-            If strChanged IsNot Nothing Then ds.Tables(0).Columns.Add("Changed", GetType(String)).DefaultValue = strChanged
             ds.Tables(0).Rows.Add(value.ToString())
+            If changed IsNot Nothing Then ds.Tables(0).Columns.Add("Changed", GetType(String), "'" & changed & "'")
             Return New StrManip().FnDSToXML(ds)
         End Function
 
@@ -26,7 +26,7 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
 
         ''' <summary>
         ''' Issues strCurVal, or the next value where another caller has issued strCurVal already,
-        ''' and returns the value issued, with Changed "1" when it is not strCurVal, else "0".
+        ''' and returns the value issued (Changed "1" when it is not strCurVal).
         ''' </summary>
         Public Function SetNextValue(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strFormat As String = "", Optional ByVal strBrID As String = "") As String
             Dim issued As Long = Math.Max(CLng(Val(strCurVal)), FnLast(strUnqID, strPurpose, strBrID) + 1)

@@ -25,9 +25,9 @@ Namespace BL_Loans
                                    "@a", FnVal(acct, "AcctID")) Is Nothing Then Return FnMsgReply("0", "V023", strLang, FnCaption("LON_tCollatAcctLink", "AcctID"))
             Dim strSec As String = FnVal(FnFirst(ds, "LON_tCollatDetl"), "SecCode")
             If strSec = "" Then Return New String() {"-1", ""}
-            Dim sec As DataSet = DataAccess.FnGetDataSet(strUnqID, "Security", "SELECT SecCode, SecName FROM LON_tSecMst WHERE SecCode = @s", "@s", strSec)
+            Dim sec As DataSet = DataAccess.FnGetDataSet(strUnqID, "Security", "SELECT SecCode, SecName FROM LON_tSecMaster WHERE SecCode = @s", "@s", strSec)
             If sec.Tables(0).Rows.Count = 0 Then Return FnMsgReply("0", "V023", strLang, FnCaption("LON_tCollatDetl", "SecCode"))
-            sec.Tables.Add(DataAccess.FnGetDataSet(strUnqID, "TypeMargin", "SELECT SecType AS secType, Margin FROM LON_tSecMst WHERE SecCode = @s", "@s", strSec).Tables(0).Copy())
+            sec.Tables.Add(DataAccess.FnGetDataSet(strUnqID, "TypeMargin", "SELECT SecType AS secType, Margin FROM LON_tSecMaster WHERE SecCode = @s", "@s", strSec).Tables(0).Copy())
             Return New String() {"-1", New StrManip().FnDSToXML(sec)}
         End Function
 

@@ -14,7 +14,7 @@ Namespace BL_Loans
             For Each col As String In {"SecID", "ValuationID"}
                 If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang"), col)
             Next
-            Dim exists As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tSecDetl WHERE ValuationID = @v", "@v", FnVal(row, "ValuationID")) IsNot Nothing
+            Dim exists As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tSecValuation WHERE ValuationID = @v", "@v", FnVal(row, "ValuationID")) IsNot Nothing
             Return New String() {If(exists, "-1", "1"), ""}
         End Function
     End Class

@@ -14,8 +14,8 @@ Namespace DAL_Loans
     Public Class DAL_GuarDetl
         Public Property ScrXmlSchema As String
 
-        Private Const Grid As String = "SELECT g.GuarID, g.CusID, c.MemLName, c.Occupation, c.YrsinService, g.Dateofvalue, g.CurrentWorth, g.SurityType, " &
-            "'Y' AS GuaridExists, 'U' AS GrdRecStatus FROM {0} l JOIN LON_tGuarDetl g ON g.GuarID = l.GuarID LEFT JOIN CUS_tCusMst c ON c.CusID = g.CusID WHERE {1} ORDER BY l.GuarID"
+        Private Const Grid As String = "SELECT g.GuarID, g.CusID, c.AccountName AS MemLName, e.Occupation, e.YrsinService, g.Dateofvalue, g.CurrentWorth, g.SurityType, " &
+            "'Y' AS GuaridExists, 'U' AS GrdRecStatus FROM {0} l JOIN LON_tGuarDetl g ON g.GuarID = l.GuarID LEFT JOIN CUS_tCusMst c ON c.CusID = g.CusID LEFT JOIN CUS_tCusEmpDetl e ON e.CusID = g.CusID WHERE {1} ORDER BY l.GuarID"
 
         ''' <summary>The names of the branch (BrName), the product (PrdDesc) and the account's holder (AccountName).</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
@@ -50,14 +50,15 @@ Namespace DAL_Loans
         ''' strCusBr, "1" when of another branch, "0" when there is no such customer.
         ''' </summary>
         Public Function FnFetchCusdet(ByVal strUnqID As String, ByVal strCusID As String, ByVal strCusBr As String) As String()
-            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT COALESCE((SELECT CASE WHEN BrID = @b THEN '-1' ELSE '1' END FROM CUS_tCusMst WHERE CusID = @c), '0') AS msg, " &
-                "c.MemLName, c.Occupation, c.YrsinService FROM (SELECT 1) LEFT JOIN CUS_tCusMst c ON c.CusID = @c", "@c", strCusID, "@b", strCusBr), "")
+            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CASE WHEN c.CusID IS NULL THEN '0' WHEN e.BrID = @b THEN '-1' ELSE '1' END AS msg, " &
+                "c.AccountName AS MemLName, e.Occupation, e.YrsinService FROM (SELECT 1) LEFT JOIN CUS_tCusMst c ON c.CusID = @c LEFT JOIN CUS_tCusEmpDetl e ON e.CusID = @c", "@c", strCusID, "@b", strCusBr), "")
         End Function
 
         ''' <summary>The guarantor and his customer's details, with msg "1" when he exists, else a row with msg "0".</summary>
         Public Function FnfetchGurDetl(ByVal strUnqID As String, ByVal strGuarID As String, ByVal strCusBr As String) As String()
             Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tGuarDetl", "SELECT CASE WHEN g.GuarID IS NULL THEN '0' ELSE '1' END AS msg, g.Dateofvalue, g.CurrentWorth, g.SurityType, " &
-                "g.CusID, c.MemLName, c.Occupation, c.YrsinService FROM (SELECT 1) LEFT JOIN LON_tGuarDetl g ON g.GuarID = @g LEFT JOIN CUS_tCusMst c ON c.CusID = g.CusID", "@g", strGuarID), "")
+                "g.CusID, c.AccountName AS MemLName, e.Occupation, e.YrsinService FROM (SELECT 1) LEFT JOIN LON_tGuarDetl g ON g.GuarID = @g " &
+                "LEFT JOIN CUS_tCusMst c ON c.CusID = g.CusID LEFT JOIN CUS_tCusEmpDetl e ON e.CusID = g.CusID", "@g", strGuarID), "")
         End Function
 
         ''' <summary>"-1" when the guarantor is linked to the account and approved (so he may be removed), else "0".</summary>

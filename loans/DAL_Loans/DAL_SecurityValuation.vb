@@ -3,7 +3,7 @@ Imports WELNONOFRW.FRW.TTXMLMessage
 
 Namespace DAL_Loans
     ''' <summary>
-    ''' The valuations of a security (LON_tSecDetl, by ValuationID; history LON_tSecDetl_H). A row
+    ''' The valuations of a security (LON_tSecValuation, by ValuationID; history LON_tSecValuation_H). A row
     ''' is Approved "Y" once a checker passed it; SendToEdit is "Y" after a change was made and "R"
     ''' after one was rejected.
     ''' </summary>
@@ -14,17 +14,17 @@ Namespace DAL_Loans
 
         ''' <summary>"-1" when the valuation exists and is approved, else "0".</summary>
         Public Function FnAcctEntApprvdChk(ByVal strUnqID As String, ByVal strBrID As String, ByVal strValuationID As String) As String
-            Return If(DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tSecDetl WHERE ValuationID = @v AND Approved = 'Y'", "@v", strValuationID) Is Nothing, "0", "-1")
+            Return If(DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tSecValuation WHERE ValuationID = @v AND Approved = 'Y'", "@v", strValuationID) Is Nothing, "0", "-1")
         End Function
 
         ''' <summary>The valuation: "-1" with its row, "0" when there is none.</summary>
         Public Function Fngetdata(ByVal strScrID As String, ByVal strUnqID As String, ByVal strValuationID As String) As String()
-            Return FnRow(DataAccess.FnGetDataSet(strUnqID, "LON_tSecDetl", "SELECT " & Cols & " FROM LON_tSecDetl WHERE ValuationID = @v", "@v", strValuationID))
+            Return FnRow(DataAccess.FnGetDataSet(strUnqID, "LON_tSecDetl", "SELECT " & Cols & " FROM LON_tSecValuation WHERE ValuationID = @v", "@v", strValuationID))
         End Function
 
         ''' <summary>A copy from the history by its key: "-1" with the row, "0" when there is none.</summary>
         Public Function FnGetHist(ByVal strHistID As String) As String()
-            Return FnRow(DataAccess.FnGetDataSet(Nothing, "LON_tSecDetl", "SELECT " & Cols & " FROM LON_tSecDetl_H WHERE HistID = @h", "@h", strHistID))
+            Return FnRow(DataAccess.FnGetDataSet(Nothing, "LON_tSecDetl", "SELECT " & Cols & " FROM LON_tSecValuation_H WHERE HistID = @h", "@h", strHistID))
         End Function
 
         ''' <summary>
@@ -37,8 +37,8 @@ Namespace DAL_Loans
             Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
             Dim row As DataRow = ds.Tables("LON_tSecDetl").Rows(0)
             Dim strLang As String = FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang")
-            If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tSecDetl WHERE ValuationID = @v", "@v", FnVal(row, "ValuationID")) IsNot Nothing Then Return FnMsgReply("0", "E002", strLang, "")
-            DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tSecDetl (" & Cols & ", Approved, SendToEdit, LstModBy, LstModDt) VALUES (@v, @b, @p, @a, @s, @m, @r, @ap, @g, @app, @e, @u, @t)",
+            If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tSecValuation WHERE ValuationID = @v", "@v", FnVal(row, "ValuationID")) IsNot Nothing Then Return FnMsgReply("0", "E002", strLang, "")
+            DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tSecValuation (" & Cols & ", Approved, SendToEdit, LstModBy, LstModDt) VALUES (@v, @b, @p, @a, @s, @m, @r, @ap, @g, @app, @e, @u, @t)",
                 FnValues(row, "@app", strApp, "@e", strSendToEdit, "@u", strUsrID, "@t", strLogDt))
             FnHist(strUnqID, FnVal(row, "ValuationID"), intHist)
             Return FnMsgReply("-1", "P006", strLang, "")
@@ -54,10 +54,10 @@ Namespace DAL_Loans
             Dim row As DataRow = FnFirstRow(strXML, "LON_tSecDetl")
             Dim n As Integer
             If strAuth = "R" Then
-                n = DataAccess.FnExecute(strUnqID, "UPDATE LON_tSecDetl SET SendToEdit = 'R', LstModBy = @u, LstModDt = @t WHERE ValuationID = @v",
+                n = DataAccess.FnExecute(strUnqID, "UPDATE LON_tSecValuation SET SendToEdit = 'R', LstModBy = @u, LstModDt = @t WHERE ValuationID = @v",
                     "@v", FnVal(row, "ValuationID"), "@u", strUsrID, "@t", strLogDt)
             Else
-                n = DataAccess.FnExecute(strUnqID, "UPDATE LON_tSecDetl SET BrID = @b, PrdId = @p, AcctID = @a, SecID = @s, Market_Value = @m, Realize_Value = @r, " &
+                n = DataAccess.FnExecute(strUnqID, "UPDATE LON_tSecValuation SET BrID = @b, PrdId = @p, AcctID = @a, SecID = @s, Market_Value = @m, Realize_Value = @r, " &
                     "Appraisal_Value = @ap, GuideLine_Value = @g, Approved = CASE WHEN @e = 'N' THEN 'Y' ELSE Approved END, SendToEdit = @e, LstModBy = @u, LstModDt = @t " &
                     "WHERE ValuationID = @v", FnValues(row, "@e", strAuth, "@u", strUsrID, "@t", strLogDt))
             End If
@@ -68,7 +68,7 @@ Namespace DAL_Loans
 
         ''' <summary>Deletes the valuation of strXML (its ValuationID); "0" when there was none.</summary>
         Public Function FnDelete(ByVal strUnqID As String, ByVal strXML As String, ByVal strPkID As String, ByVal strBrID As String, ByVal strID As String) As String()
-            Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tSecDetl WHERE ValuationID = @v", "@v", FnVal(FnFirstRow(strXML, "LON_tSecDetl"), "ValuationID"))
+            Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tSecValuation WHERE ValuationID = @v", "@v", FnVal(FnFirstRow(strXML, "LON_tSecDetl"), "ValuationID"))
             Return New String() {If(n > 0, "-1", "0"), ""}
         End Function
 
@@ -87,8 +87,8 @@ Namespace DAL_Loans
 
         Private Sub FnHist(ByVal strUnqID As String, ByVal strValuationID As String, ByVal intHist As Integer)
             If intHist <> 1 Then Return
-            DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tSecDetl_H (" & Cols & ", Approved, SendToEdit, LstModBy, LstModDt) SELECT " & Cols &
-                ", Approved, SendToEdit, LstModBy, LstModDt FROM LON_tSecDetl WHERE ValuationID = @v", "@v", strValuationID)
+            DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tSecValuation_H (" & Cols & ", Approved, SendToEdit, LstModBy, LstModDt) SELECT " & Cols &
+                ", Approved, SendToEdit, LstModBy, LstModDt FROM LON_tSecValuation WHERE ValuationID = @v", "@v", strValuationID)
         End Sub
     End Class
 End Namespace

@@ -1,3 +1,6 @@
-CREATE TABLE IF NOT EXISTS LON_tInstEnt (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, MemLName TEXT, AlterAcctId TEXT,
-  SanctionAmt TEXT, SanctionDt TEXT, AccStatus TEXT, NpaStatus TEXT, DisbStatus TEXT, LnAmt TEXT, FirstDisbDt TEXT, LastDisbDt TEXT, Tenure TEXT,
-  ExpiryDt TEXT, ROI TEXT, EMI TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+-- Loan accounts (made by the account opening module; rows here come from tests and example/seed.sql). SendToEdit is "Y" while a change waits for approval, "R" after one was rejected.
+CREATE TABLE IF NOT EXISTS LON_tInstEnt (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, MemLName TEXT,
+  SanctionAmt TEXT, OpeningDt TEXT, ExpiryDt TEXT, Remarks TEXT, MatAmt TEXT, ClsAmt TEXT, IntAmt TEXT, TDSAmt TEXT, DocID TEXT, ReqID TEXT, LstApprvdDt TEXT,
+  LnAmt TEXT, EMI TEXT, ROI TEXT, Tenure TEXT, OsAmt TEXT, SchBeginDt TEXT,
+  Freezed TEXT, FreezedDt TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT,
+  AlterAcctId TEXT, SanctionDt TEXT, AccStatus TEXT, NpaStatus TEXT, DisbStatus TEXT, FirstDisbDt TEXT, LastDisbDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
