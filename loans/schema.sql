@@ -161,7 +161,6 @@ INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam)
 INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam)
   SELECT 'LON_tJLRate', 'M', 'SELECT EXISTS (SELECT 1 FROM LON_tJLRate WHERE BusnsDt = @BusnsDt AND PrdID = @PrdID)', 'V035', 'Market rate|business date'
   WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'LON_tJLRate' AND OprTag = 'M');
-CREATE TABLE IF NOT EXISTS LON_tSecMaster (SecCode TEXT PRIMARY KEY, SecName TEXT, TopLevel TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 CREATE TABLE IF NOT EXISTS LON_tSecMaster_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, SecCode TEXT, SecName TEXT, TopLevel TEXT,
   Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
