@@ -13,6 +13,8 @@ INSERT OR IGNORE INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, CmpName, BrID
 INSERT OR IGNORE INTO LON_tMnuPrd (MnuID, PrdID) VALUES ('M01', 'LC'), ('M02', 'LC');
 INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Traders');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('LC', 'Letter of credit');
+-- Rows from modules outside this project, for a try by hand: sqlite3 welnono.db < example/seed.sql
+-- (open the database once through the example first, so that the tables exist).
 -- Issue 8: claims of branch 001 (claim screens); loan account A1 of branch 001 (product P1) with a loan amount, its masters, and the product's charge C1 (demand screens).
 INSERT OR IGNORE INTO LON_tClaim VALUES ('C1', '001', 'P1', 'A1', 'CLM', '2026-12-01', 'Asha', '1500'), ('C2', '001', 'P1', 'A2', 'CLM', '2026-12-10', 'Ravi', '700');
 INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, LnAmt) VALUES ('001', 'P1', 'A1', 'CU1', '50000');
@@ -39,3 +41,12 @@ INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL, APPROV
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P2', 'Salary loan');
 INSERT OR IGNORE INTO LON_tSecDetl (BrID, PrdID, AcctID, SecID, PropId, RezVal, DepEffDt, DepAmt, PerdMnth, MatDt, ROI, IntFreq, MatAmt)
   VALUES ('001', 'P1', 'A1', 'S1', 'PR1', '90000', '01/01/2026', '100000', '12', '01/01/2027', '7', 'Q', '107000');
+-- Issue 5: loan accounts (HL A1 and HL 1), a branch, a product, customers and a security.
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, AlterAcctId, SanctionAmt, SanctionDt, AccStatus, FirstDisbDt, Tenure, ROI, EMI)
+  VALUES ('001', 'HL', 'A1', 'C1', 'Asha Rao', 'F-A1', '900000', '2026-01-02', 'L', '2026-01-05', '120', '9.5', '12900');
+INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan');
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Rao'), ('C2', 'Ravi Iyer');
+INSERT OR IGNORE INTO CUS_tCusEmpDetl (CusID, BrID, Occupation, YrsinService) VALUES ('C1', '001', 'Teacher', '9'), ('C2', '001', 'Clerk', '4');
+INSERT OR IGNORE INTO LON_tSecMaster (SecCode, SecName, SecType, Margin) VALUES ('S1', 'Gold', 'AM', '25');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID) VALUES ('001', 'HL', '1');

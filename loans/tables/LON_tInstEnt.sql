@@ -2,4 +2,5 @@
 CREATE TABLE IF NOT EXISTS LON_tInstEnt (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, MemLName TEXT,
   SanctionAmt TEXT, OpeningDt TEXT, ExpiryDt TEXT, Remarks TEXT, MatAmt TEXT, ClsAmt TEXT, IntAmt TEXT, TDSAmt TEXT, DocID TEXT, ReqID TEXT, LstApprvdDt TEXT,
   LnAmt TEXT, EMI TEXT, ROI TEXT, Tenure TEXT, OsAmt TEXT, SchBeginDt TEXT,
-  Freezed TEXT, FreezedDt TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+  Freezed TEXT, FreezedDt TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT,
+  AlterAcctId TEXT, SanctionDt TEXT, AccStatus TEXT, NpaStatus TEXT, DisbStatus TEXT, FirstDisbDt TEXT, LastDisbDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
