@@ -4,7 +4,6 @@ Imports Microsoft.VisualBasic
 Imports TBWComponents
 
 Partial Public Class OM_AcctCreation
-    Inherits WELNONO.LPBase.LPBase_PartialClass
 #Region "Private Functions"
 
 
