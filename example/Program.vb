@@ -59,7 +59,9 @@ Module Program
                 values.Add(If(p.HasDefaultValue, p.DefaultValue, ""))
             End If
         Next
-        Dim result As Object = m.Invoke(om, values.ToArray())
+        Dim ps() As ParameterInfo = m.GetParameters()
+        Dim result As Object = m.Invoke(om, values.Select(Function(v, j) If(TypeOf v Is String AndAlso ps(j).ParameterType.IsValueType,
+            If(CStr(v) = "", Activator.CreateInstance(ps(j).ParameterType), Convert.ChangeType(v, ps(j).ParameterType)), v)).ToArray())
         If TypeOf result Is String() Then
             For Each s As String In CType(result, String())
                 If s IsNot Nothing Then Console.WriteLine(s)

@@ -3,7 +3,7 @@ Imports WELNONOFRW.FRW.TTXMLMessage
 
 ''' <summary>
 ''' The postings of a gold loan (LON_tTxn): its disbursement when it is approved, and the cash
-''' paid out on a renewal. The loan's drawn amount (LnAmt) follows them.
+''' paid out on a renewal.
 ''' </summary>
 Public Class clsAutoRenewal
     ''' <summary>Posts the loan of the screen XML as disbursed on the date: dblAmt, or its sanctioned amount where none is given. Slot 1 holds the posting's number.</summary>
@@ -27,8 +27,6 @@ Public Class clsAutoRenewal
         DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tTxn (BrID, PrdID, AcctID, TxnDt, Kind, Amount, CrtdBy) VALUES (@b, @p, @a, @d, @k, @m, @u)",
             "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", acct, "@d", WELNONO.DAL_Loans.FnIsoDt(strDate), "@k", strKind, "@m", amt, "@u", strUsrID)
         Dim id As String = DataAccess.FnScalar(strUnqID, "SELECT last_insert_rowid()")
-        DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET LnAmt = CAST(COALESCE(NULLIF(LnAmt, ''), 0) AS REAL) + @m WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
-            "@m", amt, "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", acct)
         Return New String() {"-1", id}
     End Function
 End Class

@@ -89,14 +89,14 @@ Public Class clsintparam
 
     ''' <summary>
     ''' A rate as the screen shows it: the gross rate, and the net one after the variance (IntVariance
-    ''' "-" or "D" lowers it by IntVarRate, any other non-blank value raises it) and the special rate.
+    ''' "LT" lowers it by IntVarRate, "GT" raises it) and the special rate.
     ''' </summary>
     Friend Shared Function FnRateDS(ByVal strUnqID As String, ByVal strDate As String, ByVal dblGross As Double, ByVal strIntVariance As String, ByVal dblVarRate As Double, ByVal strSplRateID As String) As DataSet
         Dim net As Double = dblGross
         Dim sign As String = Convert.ToString(strIntVariance).Trim().ToUpperInvariant()
-        If sign = "-" OrElse sign = "D" Then
+        If sign = "LT" Then
             net -= dblVarRate
-        ElseIf sign <> "" AndAlso sign <> "N" Then
+        ElseIf sign = "GT" Then
             net += dblVarRate
         End If
         net += FnNum(DataAccess.FnScalar(strUnqID, "SELECT Rate FROM LON_tSplRate WHERE SplRateID = @s", "@s", Convert.ToString(strSplRateID)))

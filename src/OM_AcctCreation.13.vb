@@ -281,8 +281,8 @@ Partial Public Class OM_AcctCreation
                             ' then read by name. Math.Round with 2 digits rounds half to even, so
                             ' 0.125 becomes 0.12.
                             If dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "NaN" And dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "INF" Then
-                                ds.Tables("TBLCONTROL").Rows(0).Item("FirstMonInst") = System.Math.Round(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt"), 2)
-                                ds.Tables("TBLCONTROL").Rows(0).Item("RestMonthInst") = System.Math.Round(dsTemp.Tables("TBLRPYDET").Rows(0).Item("RestRpyMntAmt"), 2)
+                                ds.Tables("TBLCONTROL").Rows(0).Item("FirstMonInst") = System.Math.Round(CDbl(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt")), 2)
+                                ds.Tables("TBLCONTROL").Rows(0).Item("RestMonthInst") = System.Math.Round(CDbl(dsTemp.Tables("TBLRPYDET").Rows(0).Item("RestRpyMntAmt")), 2)
                             Else
                                 ds.Tables("TBLCONTROL").Rows(0).Item("FirstMonInst") = "0.00"
                                 ds.Tables("TBLCONTROL").Rows(0).Item("RestMonthInst") = "0.00"
@@ -300,7 +300,7 @@ Partial Public Class OM_AcctCreation
                             If dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "INF" And dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "NaN" Then
 
 
-                                ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = System.Math.Round(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt"), 2)
+                                ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = System.Math.Round(CDbl(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt")), 2)
                             Else
                                 ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = "0.00"
                             End If
@@ -315,7 +315,7 @@ Partial Public Class OM_AcctCreation
                             FnTaskGroup(ds, "LBLRestMonthInst", "n"c, "n"c, "y"c, "n"c, "n"c, Nothing, True)
                             FnTaskGroup(ds, "LLBLRestMonthInst", "y"c, "n"c, "y"c, "n"c, "n"c, Nothing, True)
                             If dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "INF" And dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "NaN" Then
-                                ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = System.Math.Round(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt"), 2)
+                                ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = System.Math.Round(CDbl(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt")), 2)
                             Else
                                 ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = "0.00"
                             End If
@@ -448,8 +448,8 @@ Partial Public Class OM_AcctCreation
                         '''''create  newtab into EFIFR 
                         FnAssignTask(ds, "EFIFRView")
                         If dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "NaN" And dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "INF" Then
-                            ds.Tables("TBLCONTROL").Rows(0).Item("FirstMonInst") = System.Math.Round(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt"), 2)
-                            ds.Tables("TBLCONTROL").Rows(0).Item("RestMonthInst") = System.Math.Round(dsTemp.Tables("TBLRPYDET").Rows(0).Item("RestRpyMntAmt"), 2)
+                            ds.Tables("TBLCONTROL").Rows(0).Item("FirstMonInst") = System.Math.Round(CDbl(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt")), 2)
+                            ds.Tables("TBLCONTROL").Rows(0).Item("RestMonthInst") = System.Math.Round(CDbl(dsTemp.Tables("TBLRPYDET").Rows(0).Item("RestRpyMntAmt")), 2)
                         Else
                             ds.Tables("TBLCONTROL").Rows(0).Item("FirstMonInst") = "0.00"
                             ds.Tables("TBLCONTROL").Rows(0).Item("RestMonthInst") = "0.00"
@@ -459,7 +459,7 @@ Partial Public Class OM_AcctCreation
                         dsTemp = objTDll.FnXMLToDS(arrInstallAmt(1), "")
                         FnAssignTask(ds, "EFIView")
                         If dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "INF" And dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "NaN" Then
-                            ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = System.Math.Round(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt"), 2)
+                            ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = System.Math.Round(CDbl(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt")), 2)
                         Else
                             ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = "0.00"
                         End If
@@ -469,7 +469,7 @@ Partial Public Class OM_AcctCreation
                         dsTemp = objTDll.FnXMLToDS(arrInstallAmt(1), "")
                         FnAssignTask(ds, "DBMView")
                         If dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "INF" And dsTemp.Tables("TBLRPYDET").Rows(0)(0) <> "NaN" Then
-                            ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = System.Math.Round(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt"), 2)
+                            ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = System.Math.Round(CDbl(dsTemp.Tables("TBLRPYDET").Rows(0).Item("IstRpyMntAmt")), 2)
                         Else
                             ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = "0.00"
                         End If

@@ -360,6 +360,7 @@ Partial Public Class OM_AcctCreation
                     Dim AryControlDef() As String = New String(3) {}
 
                     'Call to Create Txn Connection
+                    strConn = objBbkConfig.GetCnStr
                     objTxn.FuncCreateConnection(strUnqID, strConn)
 
                     'Check if the Cust ID is Active

@@ -11,10 +11,11 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
             Return If(v Is Nothing, 0L, CLng(v))
         End Function
 
-        Private Function FnValue(ByVal value As Long) As String
+        Private Function FnValue(ByVal value As Long, Optional ByVal changed As String = Nothing) As String
             Dim ds As New DataSet("NewDataSet")
             ds.Tables.Add("Table").Columns.Add("Value", GetType(String))
             ds.Tables(0).Rows.Add(value.ToString())
+            If changed IsNot Nothing Then ds.Tables(0).Columns.Add("Changed", GetType(String), "'" & changed & "'")
             Return New StrManip().FnDSToXML(ds)
         End Function
 
@@ -25,13 +26,13 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
 
         ''' <summary>
         ''' Issues strCurVal, or the next value where another caller has issued strCurVal already,
-        ''' and returns the value issued.
+        ''' and returns the value issued, with Changed "1" when it is not strCurVal, else "0".
         ''' </summary>
         Public Function SetNextValue(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strFormat As String = "", Optional ByVal strBrID As String = "") As String
             Dim issued As Long = Math.Max(CLng(Val(strCurVal)), FnLast(strUnqID, strPurpose, strBrID) + 1)
             DataAccess.FnExecute(strUnqID, "INSERT INTO FRW_tSequence (Purpose, BrID, LastValue) VALUES (@p, @b, @v) ON CONFLICT (Purpose, BrID) DO UPDATE SET LastValue = @v",
                 "@p", strPurpose, "@b", If(strBrID, ""), "@v", issued)
-            Return FnValue(issued)
+            Return FnValue(issued, If(issued.ToString() = strCurVal, "0", "1"))
         End Function
     End Class
 End Namespace

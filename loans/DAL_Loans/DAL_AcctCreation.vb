@@ -272,9 +272,10 @@ Namespace DAL_Loans
         End Sub
 
         ''' <summary>
-        ''' Writes a change to an account from the screen XML. With SENDTOEDIT "N" (or none given)
-        ''' the values are written and the account is approved; with "Y" (queued for approval) or
-        ''' "R" (rejected) only the flag and the stamp. "0" with V023 when the account is not on file.
+        ''' Writes a change to an account from the screen XML. An approval (evOprtnTag A), or a
+        ''' change with SENDTOEDIT "N" (or none given), writes the values and approves the account;
+        ''' a change queued for approval (SENDTOEDIT "Y") or a rejection (R) writes only the flag
+        ''' ("Y" or "R") and the stamp. "0" with V023 when the account is not on file.
         ''' </summary>
         Public Function FnLONUpdAcctMst(ByVal strUnqID As String, ByVal strXML As String, ByVal AllowOverride As Object, Optional ByVal strLienKey As String = "") As String()
             Dim objMsg As New clsXMLMessage
@@ -285,7 +286,8 @@ Namespace DAL_Loans
             If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE " & AcctKey, "@b", b, "@p", p, "@a", a) Is Nothing Then
                 Return New String() {"0", FnMsgReply("0", "V023", "", "Record")(1), a}
             End If
-            Dim flag As String = FnVal(row, "SENDTOEDIT")
+            Dim oprtn As String = New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(env, "evOprtnTag")
+            Dim flag As String = If(oprtn = "A", "N", If(oprtn = "R", "R", FnVal(row, "SENDTOEDIT")))
             Dim by As String = If(FnVal(row, "LSTAPPRVDBY") <> "", FnVal(row, "LSTAPPRVDBY"), FnVal(row, "CRTDBY"))
             Dim dt As String = If(FnVal(row, "LSTAPPRVDDT") <> "", FnVal(row, "LSTAPPRVDDT"), FnVal(row, "CRTDDT"))
             If flag = "Y" OrElse flag = "R" Then
@@ -349,7 +351,7 @@ Namespace DAL_Loans
 
         ''' <summary>"-1" when no transaction was posted to the account; else "0" with a row (ERRORNO V083, VALUE the account) that forbids the delete.</summary>
         Public Function FnLnDLChkChildexist(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT 'V083' AS ERRORNO, AcctID AS VALUE FROM LON_tInstEnt WHERE " & AcctKey & " AND CAST(COALESCE(NULLIF(LnAmt, ''), 0) AS REAL) <> 0",
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT DISTINCT 'V083' AS ERRORNO, AcctID AS VALUE FROM LON_tTxn WHERE " & AcctKey,
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             Return New String() {If(ds.Tables(0).Rows.Count = 0, "-1", "0"), New StrManip().FnDSToXML(ds)}
         End Function
