@@ -185,11 +185,12 @@ Namespace DAL_Loans
         ''' <summary>
         ''' An account with what belongs to it: LON_tInstEnt (with OldAcctID, AcctLevelAdd, ...),
         ''' Table1 (its charges, where it has any), CUS_tCusMst (its holder) and, for a gold loan,
-        ''' LON_tJLDetl (its items). With strHistID the copy of that history row is read instead.
+        ''' LON_tJLDetl (its items), for a loan against deposit Table3 (the deposit its lien is on).
+        ''' With strHistID the copy of that history row is read instead. dsAcct receives the tables.
         ''' "0" with message V002 when there is none.
         ''' </summary>
         Public Function FnLONSelAcctMst(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strScrID As String, ByVal strBrID As String, ByVal strPrdID As String,
-                                        ByVal strAcctID As String, ByVal strHistID As String, ByVal dsIn As DataSet) As String()
+                                        ByVal strAcctID As String, ByVal strHistID As String, ByRef dsAcct As DataSet) As String()
             Dim ds As DataSet
             If strHistID <> "" Then
                 ds = DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT * FROM LON_tInstEnt_H WHERE HistID = @h", "@h", strHistID)
@@ -206,6 +207,11 @@ Namespace DAL_Loans
                 "@c", FnVal(row, "CusID")))
             Dim jl As DataSet = DataAccess.FnGetDataSet(strUnqID, "LON_tJLDetl", "SELECT * FROM LON_tJLDetl WHERE " & AcctKey & " ORDER BY CAST(SeqNo AS INTEGER)", "@b", b, "@p", p, "@a", a)
             If jl.Tables(0).Rows.Count > 0 Then FnAddTable(ds, jl)
+            Dim lien As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table3", "SELECT l.DepBrID AS BrID_SAM_tLienRefDet, l.DepPrdID AS PrdID_SAM_tLienRefDet, l.DepAcctID AS AcctID_SAM_tLienRefDet, " &
+                "d.DepAmt, d.DepDt, l.EligibleAmt FROM SAM_tLienRefDet l LEFT JOIN DEP_tDepAcctMst d ON d.BrID = l.DepBrID AND d.PrdID = l.DepPrdID AND d.AcctID = l.DepAcctID " &
+                "WHERE l.BrID = @b AND l.PrdID = @p AND l.AcctID = @a", "@b", b, "@p", p, "@a", a)
+            If lien.Tables(0).Rows.Count > 0 Then FnAddTable(ds, lien)
+            dsAcct = ds
             Return FnDSReply(ds)
         End Function
 
@@ -234,13 +240,13 @@ Namespace DAL_Loans
             Dim extra As New Dictionary(Of String, String) From {{"AcctID", acct}, {"Approved", FnVal(row, "APPROVE")}, {"LstModBy", FnVal(row, "CRTDBY")}, {"LstModDt", FnVal(row, "CRTDDT")}}
             If FnVal(row, "AcctID") <> acct Then extra("OldAcctID") = FnVal(row, "AcctID")
             FnInsRow(strUnqID, "LON_tInstEnt", row, extra)
-            FnChildren(strUnqID, ds, b, p, acct, row)
+            FnChildren(strUnqID, env, ds, b, p, acct)
             FnHistCopy(strUnqID, "LON_tInstEnt", AcctKey, "@b", b, "@p", p, "@a", acct)
             Return New String() {"-1", strErr, acct}
         End Function
 
-        ''' <summary>Writes the account's charges, gold-loan items and deposit lien from the screen data, replacing what was on file.</summary>
-        Private Sub FnChildren(ByVal strUnqID As String, ByVal ds As DataSet, ByVal b As String, ByVal p As String, ByVal a As String, ByVal row As DataRow)
+        ''' <summary>Writes the account's charges, gold-loan items (on a gold-loan screen) and deposit lien from the screen data, replacing what was on file.</summary>
+        Private Sub FnChildren(ByVal strUnqID As String, ByVal env() As Collection, ByVal ds As DataSet, ByVal b As String, ByVal p As String, ByVal a As String)
             Dim keys As New Dictionary(Of String, String) From {{"BrID", b}, {"PrdID", p}, {"AcctID", a}}
             If ds.Tables.Contains("LON_tAcctCharges") Then
                 DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tAcctCharges WHERE " & AcctKey, "@b", b, "@p", p, "@a", a)
@@ -251,7 +257,8 @@ Namespace DAL_Loans
                 Next
             End If
             Dim ctl As DataRow = If(ds.Tables.Contains("TBLCONTROL") AndAlso ds.Tables("TBLCONTROL").Rows.Count > 0, ds.Tables("TBLCONTROL").Rows(0), Nothing)
-            If FnVal(ctl, "JLDetlGrid_GrdXml") <> "" Then
+            Dim group As String = DataAccess.FnScalar(strUnqID, "SELECT GroupID FROM LON_tScrGroup WHERE ScrID = @s", "@s", New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(env, "evScrId"))
+            If group = "JL" AndAlso FnVal(ctl, "JLDetlGrid_GrdXml") <> "" Then
                 Dim items As DataSet = New StrManip().FnXMLToDS(FnVal(ctl, "JLDetlGrid_GrdXml"))
                 If items.Tables.Contains("ITEMDET") Then
                     DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tJLDetl WHERE " & AcctKey, "@b", b, "@p", p, "@a", a)
@@ -294,7 +301,7 @@ Namespace DAL_Loans
                 DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE " & AcctKey, "@s", flag, "@u", by, "@t", dt, "@b", b, "@p", p, "@a", a)
             Else
                 FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", "Y"}, {"SendToEdit", "N"}, {"LstModBy", by}, {"LstModDt", dt}}, "BrID", "PrdID", "AcctID")
-                FnChildren(strUnqID, ds, b, p, a, row)
+                FnChildren(strUnqID, env, ds, b, p, a)
             End If
             FnHistCopy(strUnqID, "LON_tInstEnt", AcctKey, "@b", b, "@p", p, "@a", a)
             Return New String() {"-1", strErr, a}
