@@ -18,7 +18,7 @@ CREATE TABLE IF NOT EXISTS LON_tPrdCharge (PrdID TEXT NOT NULL, ChargeID TEXT NO
 CREATE TABLE IF NOT EXISTS LON_tAcctCharges (BrID TEXT, PrdID TEXT, AcctID TEXT, ChargeID TEXT, APPROVE TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT);
 -- Gold-loan items of an account, and the gold market rate in force from a date (ISO).
 CREATE TABLE IF NOT EXISTS LON_tJLDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, SeqNo TEXT, Coll_ID TEXT, ItemDesc TEXT, NoOfItems TEXT, GrossWt TEXT, NetWt TEXT,
-  ItemValue TEXT, APPROVE TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT);
+  ItemValue TEXT, GrdRecStatus TEXT, APPROVE TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT);
 CREATE TABLE IF NOT EXISTS LON_tJLRate (PrdID TEXT NOT NULL, EffDt TEXT NOT NULL, JLMrktRate TEXT, IgnorePer TEXT, PRIMARY KEY (PrdID, EffDt));
 -- Rates: a product's slabs from a date (ISO), the special rates added to them, and the rate each account got.
 CREATE TABLE IF NOT EXISTS LON_tIntSlab (PrdID TEXT NOT NULL, EffDate TEXT NOT NULL, FromAmt REAL, ToAmt REAL, FromMonths REAL, ToMonths REAL, ROI REAL);
@@ -35,7 +35,7 @@ CREATE TABLE IF NOT EXISTS LON_tTxn (TxnID INTEGER PRIMARY KEY AUTOINCREMENT, Br
 -- The parameters of a report in their order, read from the screen data (section D) or its environment (H).
 CREATE TABLE IF NOT EXISTS LON_tRptParam (RptCode TEXT NOT NULL, ParamOrder INTEGER NOT NULL, ParameterName TEXT, ParamTblName TEXT, ParameterField TEXT, ParamSection TEXT,
   PRIMARY KEY (RptCode, ParamOrder));
-INSERT OR IGNORE INTO LON_tScrGroup VALUES ('LSDL', 'DL'), ('LSJL', 'JL'), ('LSJLS', 'JL'), ('LSJLB', 'JL'), ('LSLOD', 'LOD'), ('LSCCR', 'CCR'), ('LS11', 'JL'), ('LS14', 'DL'), ('LS15', 'LOD');
+INSERT OR IGNORE INTO LON_tScrGroup VALUES ('LSDL', 'DL'), ('LSJL', 'JL'), ('LSJLS', 'JL'), ('LSJLB', 'JL'), ('LSLOD', 'LOD'), ('LSCCR', 'CCR'), ('LS11', 'JL'), ('LS14', 'JL'), ('LS15', 'JL');
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SplRt', 'SELECT SplRateID AS ItemCode, SplRateDesc AS ItemDesc FROM LON_tSplRate ORDER BY SplRateID'),
   ('AChrg', 'SELECT ChargeID AS ItemCode, ChargeID AS ItemDesc FROM LON_tPrdCharge WHERE PrdID = @p_PrdID ORDER BY ChargeID');

@@ -300,7 +300,11 @@ Namespace DAL_Loans
             If flag = "Y" OrElse flag = "R" Then
                 DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE " & AcctKey, "@s", flag, "@u", by, "@t", dt, "@b", b, "@p", p, "@a", a)
             Else
-                FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", "Y"}, {"SendToEdit", "N"}, {"LstModBy", by}, {"LstModDt", dt}}, "BrID", "PrdID", "AcctID")
+                ' A renewal keeps the account it renewed, which the screen does not carry back.
+                Dim old As String = If(FnVal(row, "OldAcctID") <> "", FnVal(row, "OldAcctID"),
+                    If(DataAccess.FnScalar(strUnqID, "SELECT OldAcctID FROM LON_tInstEnt WHERE " & AcctKey, "@b", b, "@p", p, "@a", a), ""))
+                FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", "Y"}, {"SendToEdit", "N"}, {"LstModBy", by}, {"LstModDt", dt}, {"OldAcctID", old}},
+                    "BrID", "PrdID", "AcctID")
                 FnChildren(strUnqID, env, ds, b, p, a)
             End If
             FnHistCopy(strUnqID, "LON_tInstEnt", AcctKey, "@b", b, "@p", p, "@a", a)
