@@ -441,8 +441,9 @@ Partial Public Class OM_AcctCreation
                                 dsret1.DataSetName = "NewDataSet"
                                 dt_Control.Rows(0)("JLDetlGrid_GrdXml") = objTDll.FnXMLInAttrFrmt(dsret1)
                                 ' In the positional path, NewAccountID is added after the row
-                                ' exists and stays null.
+                                ' exists, and takes the account ID as in the named path.
                                 dt_Control.Columns.Add("NewAccountID", Type.GetType("System.String"))
+                                dt_Control.Rows(0)("NewAccountID") = stracctId
 
                                 dt_Control.TableName = "TBLCONTROL"
                                 dt_ControlDEF.Rows(0)("HDU_PK_ID") = ""
