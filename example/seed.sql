@@ -1,16 +1,35 @@
 -- Rows from modules outside this project, for a try by hand: sqlite3 welnono.db < example/seed.sql
 -- (open the database once through the example first, so that the tables exist).
--- Issue 10: a branch, a customer, a deposit, and the products of the account creation screen
--- (DL1 demand loan on menu M02, JL1 gold loan on M03, LOD1 loan against deposit on M04, CC1 cash credit on M05).
-INSERT OR IGNORE INTO GEN_tBranch VALUES ('001', 'Main branch');
-INSERT OR IGNORE INTO CUS_tCusMst (CusID, BrID, MemLName, SurType, MemFatHusLName, MemId, DOB, WhetherRepatriate, Status) VALUES ('C1', '001', 'Asha Rao', 'Mrs', 'Ravi Rao', 'M1', '01/01/1980', 'N', 'A');
-INSERT OR IGNORE INTO DEP_tDepAcctMst VALUES ('001', 'FD1', 'D1', 'C1', 'Asha Rao', '100000', '15/12/2025', '15/12/2027', 'FD', '7', 'A');
-INSERT OR IGNORE INTO LON_tPrdMst VALUES ('DL1', 'Demand loan', 'LNDL', 'Y', '1', '12', '0', 'N', '0', '0', 'Y', 2),
-  ('JL1', 'Gold loan', 'LNJL', 'N', '0', '6', '0', 'N', '0', '0', 'N', 2), ('LOD1', 'Loan against deposit', 'LNLOD', 'N', '0', '0', '0', 'Y', '2', '90', 'N', 0),
-  ('CC1', 'Cash credit', 'LNCC', 'Y', '1', '0', '0', 'N', '0', '0', 'N', 0);
-INSERT OR IGNORE INTO LON_tMnuPrd VALUES ('M02', 'DL1'), ('M01', 'DL1'), ('M03', 'JL1'), ('M04', 'LOD1'), ('M05', 'CC1');
-INSERT OR IGNORE INTO LON_tPrdCharge VALUES ('DL1', '1', 1, 100), ('JL1', '1', 0.5, 50);
-INSERT OR IGNORE INTO LON_tIntSlab VALUES ('DL1', '2026-01-01', 0, 10000000, 0, 120, 11), ('JL1', '2026-01-01', 0, 10000000, 0, 120, 9), ('CC1', '2026-01-01', 0, 10000000, 0, 120, 12);
-INSERT OR IGNORE INTO LON_tJLRate VALUES ('JL1', '2026-01-01', '5000', '5');
-INSERT OR IGNORE INTO LON_tLODDepPrd VALUES ('LOD1', 'FD1', 'Fixed deposit');
-INSERT OR IGNORE INTO LON_tPrdIntParam VALUES ('DL1', '<NewDataSet><ITEMDET IntRepayType="EFI" IntRepayFreq="M" IntRateType="F" IRTAllowOverride="1" ICTAllowOverride="0" ICmpFAllowOverride="0" ICmpFTAllowOverride="0" ICFAllowOverride="0" ICFTAllowOverride="0" PDCTAllowOverride="0" IRFAllowOverride="0" IRFTAllowOverride="0" IRepTAllowOverride="0" ICapFAllowOverride="0" ICapFTAllowOverride="0" IAFAllowOverride="0" IAFTAllowOverride="0" IDFAllowOverride="0" IDFTAllowOverride="0"/></NewDataSet>');
+-- Issue 7: rows of the bills module for the post-dated cheque screens: company C1's staff and their loan accounts.
+INSERT OR IGNORE INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, CmpName, BrID, PRDID, AcctID, AcctName, StaffNo, InstAmt) VALUES
+  ('C1', 'Acme', '001', 'HL', '77', 'Asha', 'S1', '4000'), ('C1', 'Acme', '001', 'HL', '78', 'Ravi', 'S2', '3000');
+-- Sample rows from modules outside this project, for trying the screens by hand:
+--   sqlite3 welnono.db < example/seed.sql   (after a first run has created the tables)
+-- Issue 4: a branch, a product, a customer and a loan account.
+INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Gold loan');
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Rao');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, Freezed, FreezedDt, SanctionAmt, OpeningDt, MatAmt, DocID, SendToEdit)
+  VALUES ('001', 'P1', 'A1', 'C1', 'Rao', 'N', '', '50000', '01/04/2026', '120000', 'D7', 'N');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, SanctionAmt, LnAmt, EMI, ROI, Tenure, OsAmt, SchBeginDt, SendToEdit)
+  VALUES ('001', 'P1', 'A2', '100000', '60000', '2000', '10', '36', '55000', '01/01/2026', 'N');
+INSERT OR IGNORE INTO Lon_tNachmandate (Uniqueid, BrID, PrdID, AcctID) VALUES ('U100', '001', 'P1', 'A1');
+INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL, APPROVE) VALUES ('CUS', 'C1', '1', 'P', '1 Main Street', 'Y');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P2', 'Salary loan');
+INSERT OR IGNORE INTO LON_tSecDetl (BrID, PrdID, AcctID, SecID, PropId, RezVal, DepEffDt, DepAmt, PerdMnth, MatDt, ROI, IntFreq, MatAmt)
+  VALUES ('001', 'P1', 'A1', 'S1', 'PR1', '90000', '01/01/2026', '100000', '12', '01/01/2027', '7', 'Q', '107000');
+-- Issue 10: a customer with an address, a deposit, and the products of the account creation screen
+-- (11 demand loan on menu M02, 12 gold loan, 13 loan against deposit, 14 cash credit).
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, BrID, MemLName, SurType, MemFatHusLName, MemId, DOB, WhetherRepatriate, Status) VALUES ('C10', '001', 'Asha Rao', 'Mrs', 'Ravi Rao', 'M1', '01/01/1980', 'N', 'A');
+INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL, APPROVE) VALUES ('CUS', 'C10', '', 'P', '12 Main Road', 'Y');
+INSERT OR IGNORE INTO DEP_tDepAcctMst (BrID, PrdID, AcctID, CusID, AccountName, DepAmt, DepDt, MatDt, AccType, ROI, Status) VALUES ('001', 'FD1', 'D10', 'C10', 'Asha Rao', '100000', '15/12/2025', '15/12/2027', 'FD', '7', 'A');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc, AutoGenPurp, PerdAllowOverride, LnPeriodYrs, LnPeriodMns, LnPeriodDays, IsIntDev, LODIntDev, LODEligPerc, MoratoriumFlag, Renewal)
+  VALUES ('11', 'Demand loan', 'LNDL', 'Y', '0', '12', '0', 'N', '0', '0', 'Y', 2), ('12', 'Gold loan', 'LNJL', 'N', '0', '6', '0', 'N', '0', '0', 'N', 2),
+  ('13', 'Loan against deposit', 'LNLOD', 'N', '0', '0', '0', 'Y', '2', '90', 'N', 0), ('14', 'Cash credit', 'LNCC', 'Y', '0', '12', '0', 'N', '0', '0', 'N', 0);
+INSERT OR IGNORE INTO LON_tMnuPrd VALUES ('M02', '11'), ('M01', '11');
+INSERT OR IGNORE INTO LON_tPrdCharge VALUES ('11', '1', 1, 100), ('12', '1', 0.5, 50), ('14', '1', 1, 100);
+INSERT OR IGNORE INTO LON_tIntSlab VALUES ('11', '2026-01-01', 0, 10000000, 0, 120, 11), ('12', '2026-01-01', 0, 10000000, 0, 120, 9), ('14', '2026-01-01', 0, 10000000, 0, 120, 12);
+INSERT OR IGNORE INTO LON_tJLRate VALUES ('12', '2026-01-01', '5000', '5');
+INSERT OR IGNORE INTO LON_tLODDepPrd VALUES ('13', 'FD1', 'Fixed deposit');
+INSERT OR IGNORE INTO LON_tPrdIntParam SELECT p, '<NewDataSet><ITEMDET IntRepayType="EFI" IntRepayFreq="M" IntRateType="F" IRTAllowOverride="0" ICTAllowOverride="0" ICmpFAllowOverride="0" ICmpFTAllowOverride="0" ICFAllowOverride="0" ICFTAllowOverride="0" PDCTAllowOverride="0" IRFAllowOverride="0" IRFTAllowOverride="0" IRepTAllowOverride="0" ICapFAllowOverride="0" ICapFTAllowOverride="0" IAFAllowOverride="0" IAFTAllowOverride="0" IDFAllowOverride="0" IDFTAllowOverride="0" /></NewDataSet>'
+  FROM (SELECT '11' AS p UNION SELECT '12' UNION SELECT '13' UNION SELECT '14');

@@ -26,13 +26,13 @@ Namespace WELNONOFRW.FRW.TTSeqCreator
 
         ''' <summary>
         ''' Issues strCurVal, or the next value where another caller has issued strCurVal already,
-        ''' and returns the value issued, with Changed "1" when it is not strCurVal, else "0".
+        ''' and returns the value issued (Changed "1" when it is not strCurVal).
         ''' </summary>
         Public Function SetNextValue(ByVal strUnqID As String, ByVal strCurVal As String, ByVal strPurpose As String, Optional ByVal strFormat As String = "", Optional ByVal strBrID As String = "") As String
             Dim issued As Long = Math.Max(CLng(Val(strCurVal)), FnLast(strUnqID, strPurpose, strBrID) + 1)
             DataAccess.FnExecute(strUnqID, "INSERT INTO FRW_tSequence (Purpose, BrID, LastValue) VALUES (@p, @b, @v) ON CONFLICT (Purpose, BrID) DO UPDATE SET LastValue = @v",
                 "@p", strPurpose, "@b", If(strBrID, ""), "@v", issued)
-            Return FnValue(issued, If(issued.ToString() = strCurVal, "0", "1"))
+            Return FnValue(issued, If(issued = CLng(Val(strCurVal)), "0", "1"))
         End Function
     End Class
 End Namespace

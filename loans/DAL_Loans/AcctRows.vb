@@ -50,9 +50,10 @@ Namespace DAL_Loans
             Return vals
         End Function
 
-        ''' <summary>Copies the rows of strTable that match the where clause into its history table strTable_H.</summary>
+        ''' <summary>Copies the rows of strTable that match the where clause into its history table strTable_H (the columns both have).</summary>
         Friend Sub FnHistCopy(ByVal strUnqID As String, ByVal strTable As String, ByVal strWhere As String, ByVal ParamArray prms() As Object)
-            Dim cols As String = String.Join(", ", FnColumns(strUnqID, strTable))
+            Dim hist As List(Of String) = FnColumns(strUnqID, strTable & "_H")
+            Dim cols As String = String.Join(", ", FnColumns(strUnqID, strTable).Where(Function(c) hist.Contains(c, StringComparer.OrdinalIgnoreCase)))
             DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H (" & cols & ") SELECT " & cols & " FROM " & strTable & " WHERE " & strWhere, prms)
         End Sub
 

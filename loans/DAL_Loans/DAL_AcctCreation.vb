@@ -102,7 +102,7 @@ Namespace DAL_Loans
         ''' <summary>Names of the account's branch, product and holder (BrName, PrdDesc, AccountName).</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
             Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT b.BrName, p.PrdDesc, i.MemLName AS AccountName FROM LON_tInstEnt i " &
-                "LEFT JOIN GEN_tBranch b ON b.BrID = i.BrID LEFT JOIN LON_tPrdMst p ON p.PrdID = i.PrdID WHERE i.BrID = @b AND i.PrdID = @p AND i.AcctID = @a",
+                "LEFT JOIN SAM_tBrMst b ON b.BrID = i.BrID LEFT JOIN LON_tPrdMst p ON p.PrdID = i.PrdID WHERE i.BrID = @b AND i.PrdID = @p AND i.AcctID = @a",
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID), "")
         End Function
 
@@ -128,7 +128,7 @@ Namespace DAL_Loans
         Public Function FnCheckCusStat(ByVal strUnqID As String, ByVal strCusID As String) As String()
             Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CusID, Status FROM CUS_tCusMst WHERE CusID = @c", "@c", strCusID)
             If ds.Tables(0).Rows.Count > 0 AndAlso FnVal(ds.Tables(0).Rows(0), "Status") <> "" AndAlso FnVal(ds.Tables(0).Rows(0), "Status") <> "A" Then
-                Return New String() {"1", New StrManip().FnDSToXML(ds), clsXMLMessage.FnAssgnMsgParam(strCusID, New StrManip().FNReadResource("P023", "", "MSG"))}
+                Return New String() {"1", New StrManip().FnDSToXML(ds), clsXMLMessage.FnAssgnMsgParam(strCusID, New StrManip().FNReadResource("LN003", "", "MSG"))}
             End If
             Return New String() {"-1", "", ""}
         End Function
@@ -360,19 +360,19 @@ Namespace DAL_Loans
             Return If(DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE " & AcctKey & " AND Approved = 'Y'", "@b", strBrID, "@p", strPrdID, "@a", strAcctID) Is Nothing, "0", "-1")
         End Function
 
-        ''' <summary>"-1" when no transaction was posted to the account; else "0" with a row (ERRORNO V083, VALUE the account) that forbids the delete.</summary>
+        ''' <summary>"-1" when no transaction was posted to the account; else "0" with a row (ERRORNO LN001, VALUE the account) that forbids the delete.</summary>
         Public Function FnLnDLChkChildexist(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT DISTINCT 'V083' AS ERRORNO, AcctID AS VALUE FROM LON_tTxn WHERE " & AcctKey,
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT DISTINCT 'LN001' AS ERRORNO, AcctID AS VALUE FROM LON_tTxn WHERE " & AcctKey,
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             Return New String() {If(ds.Tables(0).Rows.Count = 0, "-1", "0"), New StrManip().FnDSToXML(ds)}
         End Function
 
         ''' <summary>
-        ''' Before a gold loan is approved: "0" with a row (ERRORNO V173, VALUE the item) for each of
+        ''' Before a gold loan is approved: "0" with a row (ERRORNO LN002, VALUE the item) for each of
         ''' its items that waits for its own approval, else "-1".
         ''' </summary>
         Public Function FnLnChkBOChildApproval(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strBusnDt As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT 'V173' AS ERRORNO, SeqNo AS VALUE FROM LON_tJLDetl WHERE " & AcctKey & " AND SENDTOEDIT = 'R'",
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT 'LN002' AS ERRORNO, SeqNo AS VALUE FROM LON_tJLDetl WHERE " & AcctKey & " AND SENDTOEDIT = 'R'",
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             Return New String() {If(ds.Tables(0).Rows.Count = 0, "-1", "0"), New StrManip().FnDSToXML(ds)}
         End Function
