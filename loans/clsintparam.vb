@@ -76,7 +76,7 @@ Public Class clsintparam
     Public Function FnGetROI(ByVal strUnqID As String, ByVal strPrdID As String, ByVal strDate As String, ByVal strFlag As String, ByVal strTenureMonths As String,
                              ByVal strTenureDays As String, ByVal strSanctionAmt As String, ByVal strIntVariance As String, ByVal strIntVarRate As String, ByVal strSplRateID As String) As String()
         Dim v As String = DataAccess.FnScalar(strUnqID, "SELECT ROI FROM LON_tIntSlab WHERE PrdID = @p AND EffDate <= @d AND @s BETWEEN FromAmt AND ToAmt AND @m BETWEEN FromMonths AND ToMonths " &
-            "ORDER BY EffDate DESC LIMIT 1", "@p", strPrdID, "@d", FnIsoDt(strDate), "@s", FnNum(strSanctionAmt), "@m", FnNum(strTenureMonths))
+            "ORDER BY EffDate DESC LIMIT 1", "@p", strPrdID, "@d", FnDateIso(strDate), "@s", FnNum(strSanctionAmt), "@m", FnNum(strTenureMonths))
         If v Is Nothing Then Return FnMsgReply("0", "V023", "", "Record")
         Return New String() {"-1", New StrManip().FnDSToXML(FnRateDS(strUnqID, strDate, FnNum(v), strIntVariance, FnNum(strIntVarRate), strSplRateID))}
     End Function
@@ -111,7 +111,7 @@ Public Class clsintparam
 
     ''' <summary>The product's rate slabs in force on the date for a candidate and interest type: IRHDR (the header) and IRDET (the slabs).</summary>
     Public Function FnFetchIntDetl(ByVal strUnqID As String, ByVal strPrdID As String, ByVal strCandidate As String, ByVal strIntType As String, ByVal strDate As String) As String()
-        Dim eff As String = DataAccess.FnScalar(strUnqID, "SELECT MAX(EffDate) FROM LON_tIntSlab WHERE PrdID = @p AND EffDate <= @d", "@p", strPrdID, "@d", FnIsoDt(strDate))
+        Dim eff As String = DataAccess.FnScalar(strUnqID, "SELECT MAX(EffDate) FROM LON_tIntSlab WHERE PrdID = @p AND EffDate <= @d", "@p", strPrdID, "@d", FnDateIso(strDate))
         Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "IRHDR", "SELECT @p AS PrdID, @c AS Candidate, @t AS IntType, @e AS EffDate", "@p", strPrdID, "@c", strCandidate, "@t", strIntType, "@e", eff)
         FnAddTable(ds, DataAccess.FnGetDataSet(strUnqID, "IRDET", "SELECT FromAmt, ToAmt, FromMonths, ToMonths, ROI FROM LON_tIntSlab WHERE PrdID = @p AND EffDate = @e ORDER BY FromAmt, FromMonths",
             "@p", strPrdID, "@e", eff))

@@ -16,10 +16,9 @@ CREATE TABLE IF NOT EXISTS LON_tMnuPrd (MnuID TEXT PRIMARY KEY, PrdID TEXT NOT N
 -- A product's charges (a percentage of the sanctioned amount, at least MinAmt) and an account's.
 CREATE TABLE IF NOT EXISTS LON_tPrdCharge (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, ChrgPerc REAL, MinAmt REAL, PRIMARY KEY (PrdID, ChargeID));
 CREATE TABLE IF NOT EXISTS LON_tAcctCharges (BrID TEXT, PrdID TEXT, AcctID TEXT, ChargeID TEXT, APPROVE TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT);
--- Gold-loan items of an account, and the gold market rate in force from a date (ISO).
+-- Gold-loan items of an account (the gold market rate is LON_tJLRate of the market rate screen).
 CREATE TABLE IF NOT EXISTS LON_tJLDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, SeqNo TEXT, Coll_ID TEXT, ItemDesc TEXT, NoOfItems TEXT, GrossWt TEXT, NetWt TEXT,
   ItemValue TEXT, GrdRecStatus TEXT, APPROVE TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT);
-CREATE TABLE IF NOT EXISTS LON_tJLRate (PrdID TEXT NOT NULL, EffDt TEXT NOT NULL, JLMrktRate TEXT, IgnorePer TEXT, PRIMARY KEY (PrdID, EffDt));
 -- Rates: a product's slabs from a date (ISO), the special rates added to them, and the rate each account got.
 CREATE TABLE IF NOT EXISTS LON_tIntSlab (PrdID TEXT NOT NULL, EffDate TEXT NOT NULL, FromAmt REAL, ToAmt REAL, FromMonths REAL, ToMonths REAL, ROI REAL);
 CREATE TABLE IF NOT EXISTS LON_tSplRate (SplRateID TEXT PRIMARY KEY, SplRateDesc TEXT, Rate REAL);
@@ -132,3 +131,8 @@ CREATE TABLE IF NOT EXISTS LON_tEffDtUpd (BrID TEXT NOT NULL, PrdID TEXT NOT NUL
   MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE IF NOT EXISTS LON_tEffDtUpd_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, Effectivedt TEXT, DepAmt TEXT, PerdMnth TEXT, MatDt TEXT,
   ROI TEXT, Freq TEXT, MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT);
+-- A product's account settings (the product module's): how accounts are numbered (AutoGenPurp), the default period, rate deviation, renewals.
+CREATE TABLE IF NOT EXISTS LON_tPrdParam (PrdID TEXT PRIMARY KEY, AutoGenPurp TEXT, PerdAllowOverride TEXT, LnPeriodYrs TEXT, LnPeriodMns TEXT, LnPeriodDays TEXT,
+  IsIntDev TEXT, LODIntDev TEXT, LODEligPerc TEXT, MoratoriumFlag TEXT, Renewal INTEGER);
+-- A customer's particulars (the customer module's): Status "A" is active.
+CREATE TABLE IF NOT EXISTS CUS_tCusDetl (CusID TEXT PRIMARY KEY, BrID TEXT, MemLName TEXT, SurType TEXT, MemFatHusLName TEXT, MemId TEXT, DOB TEXT, WhetherRepatriate TEXT, Status TEXT);

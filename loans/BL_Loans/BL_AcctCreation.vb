@@ -38,7 +38,7 @@ Namespace BL_Loans
                         Return If(FnAcctExists(strUnqID, row), Nothing, FnMsgReply("0", "V002", lang, FnCaption("AcctID")))
                     End If
                     If FnVal(row, "CusID") = "" Then Return FnMsgReply("0", "V017", lang, FnCaption("CusID"))
-                    If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM CUS_tCusMst WHERE CusID = @c", "@c", FnVal(row, "CusID")) Is Nothing Then Return FnMsgReply("0", "V002", lang, FnCaption("CusID"))
+                    If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM CUS_tCusDetl WHERE CusID = @c", "@c", FnVal(row, "CusID")) Is Nothing Then Return FnMsgReply("0", "V002", lang, FnCaption("CusID"))
                     If FnNum(FnVal(row, "SanctionAmt")) <= 0 Then Return FnMsgReply("0", "V017", lang, FnCaption("SanctionAmt"))
                     If FnVal(row, "SanctionDt") = "" Then Return FnMsgReply("0", "V017", lang, FnCaption("SanctionDt"))
                     If strOprtn = "MC" AndAlso Not FnAcctExists(strUnqID, row) Then Return FnMsgReply("0", "V002", lang, FnCaption("AcctID"))

@@ -58,7 +58,7 @@ Namespace DAL_Loans
         End Sub
 
         ''' <summary>A date of the screen (dd/MM/yyyy, or ISO) as yyyy-MM-dd, so that dates compare as text; "" when it is no date.</summary>
-        Friend Function FnIsoDt(ByVal strDate As Object) As String
+        Friend Function FnDateIso(ByVal strDate As Object) As String
             Dim s As String = Convert.ToString(strDate).Trim()
             Dim d As Date
             If Date.TryParseExact(s, {"dd/MM/yyyy", "d/M/yyyy", "yyyy-MM-dd", "dd/MM/yyyy HH:mm:ss", "yyyy-MM-dd HH:mm:ss", "dd-MMM-yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d.ToString("yyyy-MM-dd")

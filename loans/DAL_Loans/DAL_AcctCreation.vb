@@ -6,7 +6,7 @@ Namespace DAL_Loans
     ''' <summary>
     ''' Loan accounts (LON_tInstEnt, history LON_tInstEnt_H) with their charges (LON_tAcctCharges),
     ''' gold-loan items (LON_tJLDetl), deposit liens (SAM_tLienRefDet) and rate history
-    ''' (LON_tIntRateDetl), and the product data the account screen reads (LON_tPrdMst). The screen
+    ''' (LON_tIntRateDetl), and the product data the account screen reads (LON_tPrdParam, LON_tPrdCharge). The screen
     ''' routes on the loan group of its screen ID (LON_tScrGroup); a menu opens one product (LON_tMnuPrd).
     ''' An account is Approved "Y" once a checker passed it; SendToEdit is "Y" while a change waits
     ''' for approval and "R" after one was rejected.
@@ -29,7 +29,7 @@ Namespace DAL_Loans
 
         ''' <summary>One or more columns of the product master row.</summary>
         Private Function FnPrd(ByVal strUnqID As String, ByVal strPrdID As String, ByVal strCols As String, Optional ByVal strTable As String = "Table") As String()
-            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, strTable, "SELECT " & strCols & " FROM LON_tPrdMst WHERE PrdID = @p", "@p", strPrdID), "")
+            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, strTable, "SELECT " & strCols & " FROM LON_tPrdParam WHERE PrdID = @p", "@p", strPrdID), "")
         End Function
 
         ''' <summary>The sequence purpose that numbers the product's accounts (AutoGenPurp).</summary>
@@ -84,10 +84,11 @@ Namespace DAL_Loans
                 "FROM LON_tPrdCharge WHERE PrdID = @p AND ChargeID = @c", "@p", strPrdID, "@c", strChrgID, "@s", dblSanctionAmt), "")
         End Function
 
-        ''' <summary>The gold market rate and the weight share ignored (JLMrktRate, IgnorePer) in force for the product on the business date.</summary>
+        ''' <summary>The approved gold market rate and the weight share ignored (JLMrktRate, IgnorePer) in force for the product on the business date (LON_tJLRate).</summary>
         Public Function FnGetJLRate(ByVal strBusnDt As String, ByVal strUnqID As String, ByVal strPrdID As String) As String()
-            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT JLMrktRate, IgnorePer FROM LON_tJLMktRate WHERE PrdID = @p AND EffDt <= @d ORDER BY EffDt DESC LIMIT 1",
-                "@p", strPrdID, "@d", FnIsoDt(strBusnDt)), "")
+            Const Ymd As String = "substr(BusnsDt, 7, 4) || substr(BusnsDt, 4, 2) || substr(BusnsDt, 1, 2)"
+            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT JLMrktRate, IgnoreRate AS IgnorePer FROM LON_tJLRate WHERE PrdID = @p AND Approved = 'Y' AND " & Ymd & " <= @d " &
+                "ORDER BY " & Ymd & " DESC LIMIT 1", "@p", strPrdID, "@d", FnDateIso(strBusnDt).Replace("-", "")), "")
         End Function
 
         ''' <summary>
@@ -126,7 +127,7 @@ Namespace DAL_Loans
 
         ''' <summary>"1" with the customer's row and, in slot 2, the message text when the customer is not active; else "-1".</summary>
         Public Function FnCheckCusStat(ByVal strUnqID As String, ByVal strCusID As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CusID, Status FROM CUS_tCusMst WHERE CusID = @c", "@c", strCusID)
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CusID, Status FROM CUS_tCusDetl WHERE CusID = @c", "@c", strCusID)
             If ds.Tables(0).Rows.Count > 0 AndAlso FnVal(ds.Tables(0).Rows(0), "Status") <> "" AndAlso FnVal(ds.Tables(0).Rows(0), "Status") <> "A" Then
                 Return New String() {"1", New StrManip().FnDSToXML(ds), clsXMLMessage.FnAssgnMsgParam(strCusID, New StrManip().FNReadResource("LN003", "", "MSG"))}
             End If
@@ -139,7 +140,7 @@ Namespace DAL_Loans
         ''' is not on file in that branch, else "".
         ''' </summary>
         Public Function FnFetchCusDetl(ByVal strXML As String, ByVal strUnqID As String, ByVal strScrID As String, ByVal strCusID As String, ByVal strCusBrID As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CusID, MemLName, SurType, MemFatHusLName, MemId, DOB, WhetherRepatriate FROM CUS_tCusMst " &
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CusID, MemLName, SurType, MemFatHusLName, MemId, DOB, WhetherRepatriate FROM CUS_tCusDetl " &
                 "WHERE CusID = @c AND (COALESCE(@b, '') = '' OR COALESCE(BrID, '') IN ('', @b))", "@c", strCusID, "@b", strCusBrID)
             If ds.Tables(0).Rows.Count = 0 Then
                 Dim reply() As String = FnMsgReply("0", "V002", "", clsXMLMessage.FnReadCaption(ScrXmlCaption, "LON_tInstEnt", "CusID"))
@@ -203,7 +204,7 @@ Namespace DAL_Loans
             Dim b As String = FnVal(row, "BrID"), p As String = FnVal(row, "PrdID"), a As String = FnVal(row, "AcctID")
             Dim chg As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table1", "SELECT ChargeID FROM LON_tAcctCharges WHERE " & AcctKey & " ORDER BY ChargeID", "@b", b, "@p", p, "@a", a)
             If chg.Tables(0).Rows.Count > 0 Then FnAddTable(ds, chg)
-            FnAddTable(ds, DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CusID, SurType, MemFatHusLName, MemId, DOB, WhetherRepatriate FROM CUS_tCusMst WHERE CusID = @c",
+            FnAddTable(ds, DataAccess.FnGetDataSet(strUnqID, "CUS_tCusMst", "SELECT CusID, SurType, MemFatHusLName, MemId, DOB, WhetherRepatriate FROM CUS_tCusDetl WHERE CusID = @c",
                 "@c", FnVal(row, "CusID")))
             Dim jl As DataSet = DataAccess.FnGetDataSet(strUnqID, "LON_tJLDetl", "SELECT * FROM LON_tJLDetl WHERE " & AcctKey & " ORDER BY CAST(SeqNo AS INTEGER)", "@b", b, "@p", p, "@a", a)
             If jl.Tables(0).Rows.Count > 0 Then FnAddTable(ds, jl)
@@ -390,7 +391,7 @@ Namespace DAL_Loans
         ''' <summary>Raises the demand that closes the renewed gold loan: its sanctioned amount, due on the business date (LON_tDemand).</summary>
         Public Function FnLON_sDemandJLRenewal(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strOldAcctID As String, ByVal strBusnDt As String, ByVal dblSancAmt As Double) As String()
             DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tDemand (BrID, PrdID, AcctID, DemandDt, DemandAmt, Purpose) VALUES (@b, @p, @a, @d, @s, 'RENEWAL')",
-                "@b", strBrID, "@p", strPrdID, "@a", strOldAcctID, "@d", FnIsoDt(strBusnDt), "@s", dblSancAmt)
+                "@b", strBrID, "@p", strPrdID, "@a", strOldAcctID, "@d", FnDateIso(strBusnDt), "@s", dblSancAmt)
             Return New String() {"-1", ""}
         End Function
     End Class
