@@ -136,3 +136,11 @@ CREATE TABLE IF NOT EXISTS LON_tPrdParam (PrdID TEXT PRIMARY KEY, AutoGenPurp TE
   IsIntDev TEXT, LODIntDev TEXT, LODEligPerc TEXT, MoratoriumFlag TEXT, Renewal INTEGER);
 -- A customer's particulars (the customer module's): Status "A" is active.
 CREATE TABLE IF NOT EXISTS CUS_tCusDetl (CusID TEXT PRIMARY KEY, BrID TEXT, MemLName TEXT, SurType TEXT, MemFatHusLName TEXT, MemId TEXT, DOB TEXT, WhetherRepatriate TEXT, Status TEXT);
+-- The loan application print of the account screen (jewel finance product 73, others): the parameters in their order and the report's query.
+INSERT OR IGNORE INTO LON_tRptParam VALUES ('JwlLnApp', 1, 'BrID', 'LON_tInstEnt', 'BrID', 'D'), ('JwlLnApp', 2, 'PrdID', 'LON_tInstEnt', 'PrdID', 'D'),
+  ('JwlLnApp', 3, 'AcctID', 'LON_tInstEnt', 'AcctID', 'D'), ('JwlLnApp', 4, 'UsrID', '', 'evUsrId', 'H'),
+  ('JFinLnAppln', 1, 'BrID', 'LON_tInstEnt', 'BrID', 'D'), ('JFinLnAppln', 2, 'PrdID', 'LON_tInstEnt', 'PrdID', 'D'),
+  ('JFinLnAppln', 3, 'AcctID', 'LON_tInstEnt', 'AcctID', 'D'), ('JFinLnAppln', 4, 'UsrID', '', 'evUsrId', 'H');
+INSERT OR IGNORE INTO LON_tReport SELECT c, 'SELECT i.BrID, i.PrdID, i.AcctID, i.CusID, i.MemLName, i.SanctionDt, i.SanctionAmt, i.TenureMonths, i.TotNoOfJLItems, i.TotNetWt, ' ||
+  'i.TotJLValue, @UsrID AS PrintedBy FROM LON_tInstEnt i WHERE i.BrID = @BrID AND i.PrdID = @PrdID AND i.AcctID = @AcctID'
+  FROM (SELECT 'JwlLnApp' AS c UNION SELECT 'JFinLnAppln');

@@ -76,10 +76,6 @@ Public Class AcctCreationTests
         Return doc.OuterXml
     End Function
 
-    ''' <summary>Opens a new account (N) of the screen and product and creates it (NC) through the menu: M02 writes at once, M01 queues it.</summary>
-    Public Function DiagCreate(ByVal scr As String, ByVal prd As String, ByVal mnu As String) As String()
-        Return Create(scr, prd, mnu)
-    End Function
     ''' <summary>A new account (N) of the screen and product with its customer looked up (by the deposit for a loan against deposit).</summary>
     Private Function Opened(ByVal scr As String, ByVal prd As String, ByVal mnu As String) As String
         If scr.StartsWith("LS1") Then Return Renewal(scr, mnu)
@@ -258,6 +254,51 @@ Public Class AcctCreationTests
         Assert.True(a(0) = "-1", Codes(a(1)))
         Assert.Equal("Y", Sql("SELECT Approved FROM LON_tInstEnt WHERE AcctID = '2'"))
         Assert.Equal("C", Sql("SELECT AcctStatus FROM LON_tInstEnt WHERE AcctID = '1'"))
+    End Sub
+
+    <Theory, MemberData(NameOf(Groups))>
+    Public Sub InitPageFillsGroupDefaults(ByVal scr As String, ByVal prd As String)
+        Sql("INSERT INTO LON_tMnuPrd VALUES ('M02', @p)", "@p", prd)
+        Dim r = Screen().FnInitPage(Acct("evOprtnTag=N;evScrId=" & scr & ";evMnuId=M02;evBrId=042"))
+        Assert.Equal("-1", r(0))
+        Assert.Equal(prd, Field(r(1), "PrdID"))
+        Assert.Equal("042", Field(r(1), "OprBrID"))
+        Assert.Equal(If(prd = "12", "5000", ""), Field(r(1), "JLMrktRate"))
+        Assert.Equal(If(prd = "13", "042", "001"), Field(r(1), "BrID_SAM_tLienRefDet"))
+    End Sub
+
+    <Fact>
+    Public Sub PrintWritesTheApplicationOfTheAccount()
+        Assert.Equal("-1", Create("LSJL", "12", "M02")(0))
+        Dim r = Screen().FnSetToDB(Acct("evOprtnTag=P;evScrId=LSJL", "LON_tInstEnt.PrdID=12", "LON_tInstEnt.AcctID=1"), False)
+        Assert.Equal("-1", r(0))
+        Dim lines() As String = File.ReadAllLines(Field(r(1), "URL"))
+        Assert.Equal(2, lines.Length)
+        Assert.StartsWith("001,12,1,C1,Asha Rao,15/12/2026,120000", lines(1))
+        Assert.EndsWith(",U1", lines(1))
+    End Sub
+
+    <Fact>
+    Public Sub ROIForLODAddsDeviationToDepositRate()
+        Dim doc As New XmlDocument
+        doc.LoadXml(Acct("evOprtnTag=N;evScrId=LSLOD", "LON_tInstEnt.PrdID=13"))
+        Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(doc.SelectSingleNode("//DATA").OuterXml)
+        Dim r As DataSet = Screen().FnROIForLOD(Nothing, "N", ds)
+        Assert.Contains("NETROI=""9.00""", CStr(r.Tables("TBLCONTROL").Rows(0)("ROI")))
+    End Sub
+
+    <Fact>
+    Public Sub LienIDsAreIssuedInTurn()
+        Assert.Equal("1", Screen().FuncGenLienID(Nothing, "LienID"))
+        Assert.Equal("2", Screen().FuncGenLienID(Nothing, "LienID"))
+    End Sub
+
+    <Fact>
+    Public Sub CashCreditRepaymentIsEqualInstallmentAtItsRate()
+        Dim n = Screen().FnFetchFrmDB(Acct("evOprtnTag=N;evScrId=LSCCR;evMnuId=M02", "LON_tInstEnt.PrdID=14"))
+        Dim r = Screen().FnCallFrmUIEvent(n(1), "BTNRepaymentCalc", "ServerClick")
+        Assert.Equal("-1", r(0))
+        Assert.Equal("10661.85", Field(r(1), "InstallmentAmount"))
     End Sub
 
     <Fact>
