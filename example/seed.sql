@@ -1,5 +1,13 @@
 -- Rows from modules outside this project, for a try by hand: sqlite3 welnono.db < example/seed.sql
 -- (open the database once through the example first, so that the tables exist).
+-- Issue 8: claims of branch 001 (claim screens); loan account A1 of branch 001 (product P1) with a loan amount, its masters, and the product's charge C1 (demand screens).
+INSERT OR IGNORE INTO LON_tClaim VALUES ('C1', '001', 'P1', 'A1', 'CLM', '2026-12-01', 'Asha', '1500'), ('C2', '001', 'P1', 'A2', 'CLM', '2026-12-10', 'Ravi', '700');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, LnAmt) VALUES ('001', 'P1', 'A1', 'CU1', '50000');
+INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Personal loan');
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('CU1', 'Asha Rao');
+INSERT OR IGNORE INTO LON_tPrdChrg VALUES ('P1', 'C1', 'Processing fee', 'F', '1', '100', '1', 'Y');
+INSERT OR IGNORE INTO LON_tDmdOptn VALUES ('P1', 'F', 'Fixed');
 -- Issue 7: rows of the bills module for the post-dated cheque screens: company C1's staff and their loan accounts.
 INSERT OR IGNORE INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, CmpName, BrID, PRDID, AcctID, AcctName, StaffNo, InstAmt) VALUES
   ('C1', 'Acme', '001', 'HL', '77', 'Asha', 'S1', '4000'), ('C1', 'Acme', '001', 'HL', '78', 'Ravi', 'S2', '3000');
@@ -34,3 +42,12 @@ INSERT OR IGNORE INTO LON_tJLRate (PrdID, BusnsDt, JLMrktRate, IgnoreRate, Appro
 INSERT OR IGNORE INTO LON_tLODDepPrd VALUES ('13', 'FD1', 'Fixed deposit');
 INSERT OR IGNORE INTO LON_tPrdIntParam SELECT p, '<NewDataSet><ITEMDET IntRepayType="EFI" IntRepayFreq="M" IntRateType="F" IRTAllowOverride="0" ICTAllowOverride="0" ICmpFAllowOverride="0" ICmpFTAllowOverride="0" ICFAllowOverride="0" ICFTAllowOverride="0" PDCTAllowOverride="0" IRFAllowOverride="0" IRFTAllowOverride="0" IRepTAllowOverride="0" ICapFAllowOverride="0" ICapFTAllowOverride="0" IAFAllowOverride="0" IAFTAllowOverride="0" IDFAllowOverride="0" IDFTAllowOverride="0" /></NewDataSet>'
   FROM (SELECT '11' AS p UNION SELECT '12' UNION SELECT '13' UNION SELECT '14');
+-- Issue 5: loan accounts (HL A1 and HL 1), a branch, a product, customers and a security.
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, AlterAcctId, SanctionAmt, SanctionDt, AccStatus, FirstDisbDt, Tenure, ROI, EMI)
+  VALUES ('001', 'HL', 'A1', 'C1', 'Asha Rao', 'F-A1', '900000', '2026-01-02', 'L', '2026-01-05', '120', '9.5', '12900');
+INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan');
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Rao'), ('C2', 'Ravi Iyer');
+INSERT OR IGNORE INTO CUS_tCusEmpDetl (CusID, BrID, Occupation, YrsinService) VALUES ('C1', '001', 'Teacher', '9'), ('C2', '001', 'Clerk', '4');
+INSERT OR IGNORE INTO LON_tSecMaster (SecCode, SecName, SecType, Margin) VALUES ('S1', 'Gold', 'AM', '25');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID) VALUES ('001', 'HL', '1');

@@ -38,6 +38,106 @@ INSERT OR IGNORE INTO LON_tScrGroup VALUES ('LSDL', 'DL'), ('LSJL', 'JL'), ('LSJ
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SplRt', 'SELECT SplRateID AS ItemCode, SplRateDesc AS ItemDesc FROM LON_tSplRate ORDER BY SplRateID'),
   ('AChrg', 'SELECT ChargeID AS ItemCode, ChargeID AS ItemDesc FROM LON_tPrdCharge WHERE PrdID = @p_PrdID ORDER BY ChargeID');
+-- Issue 5: security, collateral, guarantor, insurance and advance screens.
+-- The mortgage details of a loan account (OM_LoanMort).
+CREATE TABLE IF NOT EXISTS LON_tLoanMort (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, MortBy TEXT, DODeedDt TEXT, DOCDt TEXT, DOMDt TEXT,
+  EcumFrmDt TEXT, EcumToDt TEXT, FurEcumFrmDt TEXT, FurEcumToDt TEXT, Pincode TEXT, DocType TEXT, SubReg TEXT, DocNum TEXT, District TEXT, Taluka TEXT,
+  LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tLoanMort_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, MortBy TEXT, DODeedDt TEXT, DOCDt TEXT,
+  DOMDt TEXT, EcumFrmDt TEXT, EcumToDt TEXT, FurEcumFrmDt TEXT, FurEcumToDt TEXT, Pincode TEXT, DocType TEXT, SubReg TEXT, DocNum TEXT, District TEXT, Taluka TEXT,
+  LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('LoanMort', 'SELECT AcctID AS ItemCode, MortBy AS ItemDesc FROM LON_tLoanMort ORDER BY AcctID');
+-- The security valuation of a loan account (OM_LON_SecValue).
+CREATE TABLE IF NOT EXISTS LON_tSecValue (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, SecID TEXT, PropID TEXT, RezVal TEXT, DMSEC TEXT,
+  DSSEC TEXT, Bulk TEXT, Latitude TEXT, Longitude TEXT, Satis TEXT, CBOTypofProperty TEXT, CBOTypeOfTrans TEXT, TXTBuilderName TEXT, TXTProjectName TEXT,
+  TXTSpecify TEXT, CBOCommercial TEXT, CBOIndHouse TEXT, CBOVacant TEXT, Attach TEXT, Property TEXT, Marketval TEXT, MarBui TEXT, Asondate TEXT, Updateon TEXT,
+  LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tSecValue_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, SecID TEXT, PropID TEXT, RezVal TEXT,
+  DMSEC TEXT, DSSEC TEXT, Bulk TEXT, Latitude TEXT, Longitude TEXT, Satis TEXT, CBOTypofProperty TEXT, CBOTypeOfTrans TEXT, TXTBuilderName TEXT,
+  TXTProjectName TEXT, TXTSpecify TEXT, CBOCommercial TEXT, CBOIndHouse TEXT, CBOVacant TEXT, Attach TEXT, Property TEXT, Marketval TEXT, MarBui TEXT,
+  Asondate TEXT, Updateon TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('SecValue', 'SELECT AcctID AS ItemCode, RezVal AS ItemDesc FROM LON_tSecValue ORDER BY AcctID');
+-- The insurance policy of a loan account (OM_LON_Insurance).
+CREATE TABLE IF NOT EXISTS LON_tInsurance (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, cusid TEXT, Acctname TEXT, Accstatus TEXT,
+  Sancdate TEXT, Disbstat TEXT, Lontenure TEXT, Expdate TEXT, Insuexecby TEXT, Comminu TEXT, Loanroi TEXT, Loanemi TEXT, Policynatur TEXT, Policover
+  TEXT, Insurtype TEXT, Polino TEXT, policer TEXT, Polibene TEXT, Policostdt TEXT, Policoendt TEXT, Poliprstdt TEXT, Poliprendt TEXT, Lstprpaidt TEXT,
+  Lstnxtdudt TEXT, Preamt TEXT, Gsttax TEXT, Toprem TEXT, Prpayfr TEXT, Polinomi TEXT, Popapar TEXT, Addicovdet TEXT, Addrdetail TEXT, Processedby TEXT,
+  ID TEXT, contdet TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tInsurance_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, cusid TEXT, Acctname TEXT,
+  Accstatus TEXT, Sancdate TEXT, Disbstat TEXT, Lontenure TEXT, Expdate TEXT, Insuexecby TEXT, Comminu TEXT, Loanroi TEXT, Loanemi TEXT, Policynatur
+  TEXT, Policover TEXT, Insurtype TEXT, Polino TEXT, policer TEXT, Polibene TEXT, Policostdt TEXT, Policoendt TEXT, Poliprstdt TEXT, Poliprendt TEXT,
+  Lstprpaidt TEXT, Lstnxtdudt TEXT, Preamt TEXT, Gsttax TEXT, Toprem TEXT, Prpayfr TEXT, Polinomi TEXT, Popapar TEXT, Addicovdet TEXT, Addrdetail TEXT,
+  Processedby TEXT, ID TEXT, contdet TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('Insurance', 'SELECT AcctID AS ItemCode, Polino AS ItemDesc FROM LON_tInsurance ORDER BY AcctID');
+-- The valuations of a security (OM_SecurityValuation); valuation ids come from sequence SECD.
+CREATE TABLE IF NOT EXISTS LON_tSecValuation (ValuationID TEXT PRIMARY KEY, BrID TEXT, PrdId TEXT, AcctID TEXT, SecID TEXT, Market_Value TEXT, Realize_Value TEXT,
+  Appraisal_Value TEXT, GuideLine_Value TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tSecValuation_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, ValuationID TEXT, BrID TEXT, PrdId TEXT, AcctID TEXT, SecID TEXT,
+  Market_Value TEXT, Realize_Value TEXT, Appraisal_Value TEXT, GuideLine_Value TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('SecValuation', 'SELECT ValuationID AS ItemCode, SecID AS ItemDesc FROM LON_tSecValuation WHERE Approved = ''Y'' ORDER BY ValuationID');
+-- The advocates (OM_AdvDetl); advocate ids come from sequence AdvId, their addresses are SAM_tAddDetl rows of purpose AdvId.
+CREATE TABLE IF NOT EXISTS SAM_tAdvDetl (AdvId TEXT PRIMARY KEY, BrID TEXT, AdvLName TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, LstApprvdBy TEXT,
+  LstApprvdDt TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tAdvDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, AdvId TEXT, BrID TEXT, AdvLName TEXT, Approve TEXT, Reject TEXT,
+  SendToEdit TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('Advocate', 'SELECT AdvId AS ItemCode, AdvLName AS ItemDesc FROM SAM_tAdvDetl WHERE Approve = ''Y'' ORDER BY AdvId');
+-- The guarantors of loan accounts (OM_GuarDetl): a link per account and guarantor, the guarantor's worth, and copies of an account's links per approval (HistNo).
+CREATE TABLE IF NOT EXISTS LON_tGuarAcctLink (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, GuarID TEXT NOT NULL, Approved TEXT, SendToEdit TEXT,
+  LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, GuarID));
+CREATE TABLE IF NOT EXISTS LON_tGuarAcctLink_H (HistNo INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, GuarID TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tGuarDetl (GuarID TEXT PRIMARY KEY, CusID TEXT, Dateofvalue TEXT, CurrentWorth TEXT, SurityType TEXT, Approved TEXT, SendToEdit TEXT,
+  LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('Guarantor', 'SELECT g.GuarID AS ItemCode, c.AccountName AS ItemDesc FROM LON_tGuarDetl g LEFT JOIN CUS_tCusMst c ON c.CusID = g.CusID WHERE g.Approved = ''Y'' ORDER BY g.GuarID');
+-- The collaterals of loan accounts (OM_CollDetl): a link per account and collateral, the collateral (ids from sequence COLT) and its documents;
+-- each approval copies the account's links and collaterals under a new HistNo.
+CREATE TABLE IF NOT EXISTS LON_tCollatAcctLink (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, Coll_ID TEXT NOT NULL, Approved TEXT, SendToEdit TEXT,
+  LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, Coll_ID));
+CREATE TABLE IF NOT EXISTS LON_tCollatAcctLink_H (HistNo INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, Coll_ID TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tCollatDetl (Coll_ID TEXT PRIMARY KEY, CollType TEXT, SecCode TEXT, InsurReq TEXT, SecWorth TEXT, Margin TEXT,
+  Value_per_Unit TEXT, PledgeToBank TEXT, PledgeToOthIns TEXT, InsurAmt TEXT, InsurPremAmt TEXT, Income TEXT, FaceValue TEXT, SurrenderValue TEXT,
+  ArticleValue TEXT, TotValue TEXT, ValueOfStock TEXT, SalesTrnOver TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tCollatDetl_H (HistNo INTEGER, Coll_ID TEXT, CollType TEXT, SecCode TEXT, InsurReq TEXT, SecWorth TEXT, Margin TEXT,
+  Value_per_Unit TEXT, PledgeToBank TEXT, PledgeToOthIns TEXT, InsurAmt TEXT, InsurPremAmt TEXT, Income TEXT, FaceValue TEXT, SurrenderValue TEXT,
+  ArticleValue TEXT, TotValue TEXT, ValueOfStock TEXT, SalesTrnOver TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tCollatDocuments (Coll_ID TEXT NOT NULL, SeqNo TEXT NOT NULL, DocName TEXT, PRIMARY KEY (Coll_ID, SeqNo));
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('Collateral', 'SELECT d.Coll_ID AS ItemCode, d.CollType AS ItemDesc FROM LON_tCollatDetl d WHERE d.Approved = ''Y'' ORDER BY d.Coll_ID');
+-- The security details kept for TDS of a loan account (OM_LON_SecTDS).
+CREATE TABLE IF NOT EXISTS LON_tSecTDS (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, SecId TEXT, PropId TEXT, RezVal TEXT, LstModBy TEXT, LstModDt TEXT,
+  PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tSecTDS_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, SecId TEXT, PropId TEXT, RezVal TEXT,
+  LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('SecTDS', 'SELECT AcctID AS ItemCode, SecId AS ItemDesc FROM LON_tSecTDS ORDER BY AcctID');
+-- Issue 8: claims, their exports, and the demand screens.
+-- The claims of the claim screens (dates as yyyy-MM-dd); an export records each claim it wrote to a file.
+CREATE TABLE IF NOT EXISTS LON_tClaim (ClaimID TEXT PRIMARY KEY, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnType TEXT, TxnDt TEXT, Payee TEXT, Amount TEXT);
+CREATE TABLE IF NOT EXISTS LON_tClaimExport (ExportID INTEGER PRIMARY KEY AUTOINCREMENT, ClaimID TEXT, BrID TEXT, FileName TEXT, ExportedBy TEXT, ExportedDt TEXT);
+-- The approval of claims in bulk (OM_Mult_DEP_APPROVAL): Status C sent by the maker, A approved, R_1 or R_2 rejected.
+CREATE TABLE IF NOT EXISTS LON_tClaimApprv (ClaimID TEXT PRIMARY KEY, BrID TEXT, Status TEXT, MkrBy TEXT, MkrDt TEXT, ChkBy TEXT, ChkDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('ClaimTxnType', 'SELECT DISTINCT TxnType AS ItemCode, TxnType AS ItemDesc FROM LON_tClaim ORDER BY TxnType');
+-- Demands raised on a loan account (OM_DemandCharges, OM_ManualLoanDemand): a header and its charge lines; an
+-- approved write keeps a copy of both in the history (HistID). SendToEdit is "Y" while a write waits for approval, "R" after a rejection.
+CREATE TABLE IF NOT EXISTS LON_tDemandHdr (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, DemandHdrID TEXT NOT NULL, BusnDt TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, DemandHdrID));
+CREATE TABLE IF NOT EXISTS LON_tDemandHdr_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, DemandHdrID TEXT, BusnDt TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDemandDet (BrID TEXT, PrdID TEXT, AcctID TEXT, DemandHdrID TEXT, ChargeID TEXT, OptnType TEXT, OptnTypeID TEXT, DemAmt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tDemandDet_H (HistID INTEGER, ChargeID TEXT, OptnType TEXT, OptnTypeID TEXT, DemAmt TEXT);
+-- The charges of a product: a fixed amount and a percentage of a base amount; only an active charge may be demanded.
+CREATE TABLE IF NOT EXISTS LON_tPrdChrg (PrdID TEXT, ChargeID TEXT, ChrgDesc TEXT, OptnType TEXT, OptnTypeID TEXT, FixedAmt TEXT, ChrgPct TEXT, IsActive TEXT,
+  PRIMARY KEY (PrdID, ChargeID));
+-- The demand option types of a product.
+CREATE TABLE IF NOT EXISTS LON_tDmdOptn (PrdID TEXT, OptnType TEXT, OptnDesc TEXT, PRIMARY KEY (PrdID, OptnType));
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('DemandCharge', 'SELECT DISTINCT ChargeID AS ItemCode, ChrgDesc AS ItemDesc FROM LON_tPrdChrg WHERE IsActive = ''Y'' ORDER BY ChargeID');
 -- Issue 7: post-dated cheques. SAM_tPDC holds a loan account's cheques, one row a cheque; Status O open, C cancelled, P presented.
 CREATE TABLE IF NOT EXISTS SAM_tPDC (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, ChequeNo TEXT NOT NULL, ChequeDt TEXT, ChequeAmt TEXT,
   BankName TEXT, ChqType TEXT, Status TEXT, ChqTransDt TEXT, CancelDt TEXT, Approved TEXT, SendToEdit TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT,
@@ -90,7 +190,6 @@ INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam)
 INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam)
   SELECT 'LON_tJLRate', 'M', 'SELECT EXISTS (SELECT 1 FROM LON_tJLRate WHERE BusnsDt = @BusnsDt AND PrdID = @PrdID)', 'V035', 'Market rate|business date'
   WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'LON_tJLRate' AND OprTag = 'M');
-CREATE TABLE IF NOT EXISTS LON_tSecMaster (SecCode TEXT PRIMARY KEY, SecName TEXT, TopLevel TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 CREATE TABLE IF NOT EXISTS LON_tSecMaster_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, SecCode TEXT, SecName TEXT, TopLevel TEXT,
   Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES

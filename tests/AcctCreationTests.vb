@@ -253,7 +253,7 @@ Public Class AcctCreationTests
         Dim a = Screen().FnSetToDB(SetTag(u(1), "A"), False)
         Assert.True(a(0) = "-1", Codes(a(1)))
         Assert.Equal("Y", Sql("SELECT Approved FROM LON_tInstEnt WHERE AcctID = '2'"))
-        Assert.Equal("C", Sql("SELECT AcctStatus FROM LON_tInstEnt WHERE AcctID = '1'"))
+        Assert.Equal("C", Sql("SELECT AccStatus FROM LON_tInstEnt WHERE AcctID = '1'"))
     End Sub
 
     <Theory, MemberData(NameOf(Groups))>

@@ -382,7 +382,7 @@ Namespace DAL_Loans
         Public Function FnLON_sUpdOldAcctOnRenul(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strBusnDt As String) As String()
             Dim old As String = FnGetOldAcctID(strUnqID, strBrID, strPrdID, strAcctID)
             If old = strAcctID Then Return New String() {"-1", ""}
-            DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET AcctStatus = 'C', ClosedDt = @d WHERE " & AcctKey, "@d", strBusnDt, "@b", strBrID, "@p", strPrdID, "@a", old)
+            DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET AccStatus = 'C', ClosedDt = @d WHERE " & AcctKey, "@d", strBusnDt, "@b", strBrID, "@p", strPrdID, "@a", old)
             DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET Renewal = COALESCE((SELECT Renewal FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @o), 0) + 1 WHERE " & AcctKey,
                 "@o", old, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             Return New String() {"-1", ""}

@@ -4,4 +4,4 @@ CREATE TABLE IF NOT EXISTS LON_tInstEnt_H (HistID INTEGER PRIMARY KEY AUTOINCREM
   Freezed TEXT, FreezedDt TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT,
   OprBrID TEXT, CusBrID TEXT, SanctionDt TEXT, ValueDt TEXT, ProcessingDt TEXT, TenureYears TEXT, TenureMonths TEXT, TenureDays TEXT, RepayStDt TEXT,
   IntVariance TEXT, IntVarRate TEXT, SplRateID TEXT, AcctLevelAdd TEXT, OldAcctID TEXT, AlterAcctID TEXT, JLOptionChg TEXT, CyID TEXT, LnAmt TEXT,
-  TotEligibleAmt TEXT, TotGrWt TEXT, TotIgnoreWt TEXT, TotJLValue TEXT, TotNetWt TEXT, TotNoOfJLItems TEXT, Renewal INTEGER, AcctStatus TEXT, ClosedDt TEXT, Approved TEXT);
+  TotEligibleAmt TEXT, TotGrWt TEXT, TotIgnoreWt TEXT, TotJLValue TEXT, TotNetWt TEXT, TotNoOfJLItems TEXT, Renewal INTEGER, AccStatus TEXT, ClosedDt TEXT, Approved TEXT);
