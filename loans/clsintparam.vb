@@ -81,7 +81,7 @@ Public Class clsintparam
         Return New String() {"-1", New StrManip().FnDSToXML(FnRateDS(strUnqID, strDate, FnNum(v), strIntVariance, FnNum(strIntVarRate), strSplRateID))}
     End Function
 
-    ''' <summary>The rate the account got on the date (the latest of LON_tIntRateDetl from then back): EffDate, GrossROI, NETROI.</summary>
+    ''' <summary>The latest rate recorded for the account (LON_tIntRateDetl): EffDate, GrossROI, NETROI; "0" with V023 when none is.</summary>
     Public Function FnGetAcctROI(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strDate As String) As String()
         Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT EffDate, GrossROI, NetROI AS NETROI FROM LON_tIntRateDetl WHERE " & AcctKey & " ORDER BY RowID DESC LIMIT 1",
             "@b", strBrID, "@p", strPrdID, "@a", strAcctID), "")
@@ -120,7 +120,7 @@ Public Class clsintparam
 
     ''' <summary>
     ''' Records the rate an account gets from its sanction date on: the slab of IRDET in strXML that
-    ''' fits its amount (slot i of the amounts is not used here), plus the adjustment.
+    ''' fits its sanctioned amount (else the first), with the special rate and the adjustment added.
     ''' </summary>
     Public Function FnINSRateDetl(ByVal strUnqID As String, ByVal strXML As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String,
                                   ByVal strCandidate As String, ByVal strSplRateID As String, ByVal strEffDate As String, ByVal strReasonCode As String, ByVal strRateType As String,

@@ -161,6 +161,9 @@ Public Class AcctCreationTests
     <Theory, MemberData(NameOf(Groups))>
     Public Sub CreateViewModifyHistory(ByVal scr As String, ByVal prd As String)
         Assert.Equal("-1", Create(scr, prd, "M02")(0))
+        ' Only a loan against deposit marks a lien, only a gold loan keeps items.
+        Assert.Equal(If(prd = "13", "1", "0"), Sql("SELECT COUNT(*) FROM SAM_tLienRefDet"))
+        Assert.Equal(If(prd = "12", "2", "0"), Sql("SELECT COUNT(*) FROM LON_tJLDetl WHERE AcctID = @a", "@a", NewAcct(scr)))
         Dim v = Fetch(scr, prd, "V", NewAcct(scr))
         Assert.True(v(0) = "-1", "V: " & Codes(v(1)))
         Assert.Equal("Asha Rao", Field(v(1), "DAcctID"))

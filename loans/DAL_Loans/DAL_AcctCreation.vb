@@ -246,7 +246,7 @@ Namespace DAL_Loans
             Return New String() {"-1", strErr, acct}
         End Function
 
-        ''' <summary>Writes the account's charges, gold-loan items (on a gold-loan screen) and deposit lien from the screen data, replacing what was on file.</summary>
+        ''' <summary>Writes the account's charges, gold-loan items (on a gold-loan screen) and deposit lien (on a loan against deposit screen) from the screen data, replacing what was on file.</summary>
         Private Sub FnChildren(ByVal strUnqID As String, ByVal env() As Collection, ByVal ds As DataSet, ByVal b As String, ByVal p As String, ByVal a As String)
             Dim keys As New Dictionary(Of String, String) From {{"BrID", b}, {"PrdID", p}, {"AcctID", a}}
             If ds.Tables.Contains("LON_tAcctCharges") Then
@@ -268,7 +268,7 @@ Namespace DAL_Loans
                     Next
                 End If
             End If
-            If ds.Tables.Contains("SAM_tLienRefDet") AndAlso ds.Tables("SAM_tLienRefDet").Rows.Count > 0 Then
+            If group = "LOD" AndAlso ds.Tables.Contains("SAM_tLienRefDet") AndAlso ds.Tables("SAM_tLienRefDet").Rows.Count > 0 Then
                 Dim lien As DataRow = ds.Tables("SAM_tLienRefDet").Rows(0)
                 If FnVal(lien, "AcctID_SAM_tLienRefDet") <> "" Then
                     DataAccess.FnExecute(strUnqID, "DELETE FROM SAM_tLienRefDet WHERE " & AcctKey, "@b", b, "@p", p, "@a", a)
