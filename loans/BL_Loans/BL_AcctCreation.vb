@@ -23,8 +23,7 @@ Namespace BL_Loans
 
         ''' <summary>"-1" when the account of the key is on file (so a new request opens it), else "0" without a message.</summary>
         Public Function FnKeyFieldValdtion1(ByVal strUnqID As String, ByVal strXML As String) As String()
-            Dim reply() As String = FnCheck(strXML, Function(env, ds, row) If(FnVal(row, "AcctID") <> "" AndAlso FnAcctExists(strUnqID, row), Nothing, New String() {"0", ""}))
-            Return reply
+            Return FnCheck(strXML, Function(env, ds, row) If(FnVal(row, "AcctID") <> "" AndAlso FnAcctExists(strUnqID, row), Nothing, New String() {"0", ""}))
         End Function
 
         ''' <summary>"-1" when the record passes the rules of its operation, else "0"; slot 1 is the screen XML with the messages.</summary>
