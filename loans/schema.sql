@@ -9,3 +9,22 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SectorType', 'SELECT SectorCode AS ItemCode, SectorName AS ItemDesc FROM LON_tSectorType WHERE Approved = ''Y'' ORDER BY SectorCode');
 -- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
 CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
+-- Issue 6: suit, SARFAESI, provision, ERT, AMC, documents, special settlement and payout screens.
+-- The suit and SARFAESI entry of a loan account, written on approval.
+CREATE TABLE IF NOT EXISTS LON_tSuitDetl (BrID TEXT, PrdID TEXT, AcctID TEXT,
+  PreliminDt TEXT, Decreeamt TEXT, FinalDecDt TEXT, FDPAmt TEXT, ExecutionDt TEXT, SuitRemarks TEXT, PropAddr TEXT, 
+  Measurements TEXT, Border TEXT, Eastby TEXT, westby TEXT, Southby TEXT, Northby TEXT, DemandNoticedt TEXT, DNdt1 TEXT, 
+  DNdt2 TEXT, DNdt3 TEXT, DNdt4 TEXT, DMDAMT1 TEXT, DMDAMT2 TEXT, DMDAMT3 TEXT, DMDAMT4 TEXT, PublicationDt TEXT, 
+  PossesionDt TEXT, Possesion TEXT, SymPublicationDt TEXT, Fillingdt TEXT, PhyPossesionDT TEXT, Valuationdt TEXT, 
+  NatureofProp TEXT, Marketval TEXT, DistressOrForced TEXT, ReserveDt1 TEXT, SaleDt1 TEXT, PublicationsaleDT1 TEXT, 
+  AuctionDt1 TEXT, NOofBidders1 TEXT, BidderName1 TEXT, BidAmt1 TEXT, CertsaleDt1 TEXT, SarfesiRemarks1 TEXT, ReserveDt2 
+  TEXT, SaleDt2 TEXT, PublicationsaleDT2 TEXT, AuctionDt2 TEXT, NOofBidders2 TEXT, BidderName2 TEXT, BidAmt2 TEXT, 
+  CertsaleDt2 TEXT, SarfesiRemarks2 TEXT, ReserveDt3 TEXT, SaleDt3 TEXT, PublicationsaleDT3 TEXT, AuctionDt3 TEXT, 
+  NOofBidders3 TEXT, BidderName3 TEXT, BidAmt3 TEXT, CertsaleDt3 TEXT, SarfesiRemarks3 TEXT, RerservePrice1 TEXT, 
+  RerservePrice2 TEXT, RerservePrice3 TEXT, Dateofsiuit TEXT, Plaintamt TEXT, Appeal TEXT, FDPNO TEXT, EPFailed TEXT, 
+  Ntrofsuit TEXT, SuitNo TEXT, NamePanlAdvct TEXT, AppealNo TEXT, DtOfJudgment TEXT, DtOfJudgmentEp TEXT, SymDtPosTkn 
+  TEXT, PhyDtPosTkn TEXT, NmeEnforagncy TEXT, Litigation TEXT, NameofCourt TEXT, CaseNO TEXT, Outcomeofcase TEXT, 
+  NmeofpnlVlr TEXT,
+  MkrID TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+-- Its history: a copy of the row at each write, keyed by rowid.
+CREATE TABLE IF NOT EXISTS LON_tSuitDetl_H AS SELECT * FROM LON_tSuitDetl WHERE 0;

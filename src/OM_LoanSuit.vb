@@ -183,9 +183,9 @@ Public Class OM_LoanSuit
                             ds.Tables("TBLCONTROL").Rows(0)("Mulremark1") = strget.Tables(0).Rows(0)("SarfesiRemarks1")
                             ds.Tables("TBLCONTROL").Rows(0)("TTDRP2") = strget.Tables(0).Rows(0)("ReserveDt2")
                             ds.Tables("TBLCONTROL").Rows(0)("TTDSN2") = strget.Tables(0).Rows(0)("SaleDt2")
-                            ds.Tables("TBLCONTROL").Rows(0)("TTDPublic2") = strget.Tables(0).Rows(0)("SaleDt2")
-                            ds.Tables("TBLCONTROL").Rows(0)("TTDDA2") = strget.Tables(0).Rows(0)("PublicationsaleDT2")
-                            ds.Tables("TBLCONTROL").Rows(0)("TTNO2") = strget.Tables(0).Rows(0)("AuctionDt2")
+                            ds.Tables("TBLCONTROL").Rows(0)("TTDPublic2") = strget.Tables(0).Rows(0)("PublicationsaleDT2")
+                            ds.Tables("TBLCONTROL").Rows(0)("TTDDA2") = strget.Tables(0).Rows(0)("AuctionDt2")
+                            ds.Tables("TBLCONTROL").Rows(0)("TTNO2") = strget.Tables(0).Rows(0)("NOofBidders2")
                             ds.Tables("TBLCONTROL").Rows(0)("TTName2") = strget.Tables(0).Rows(0)("BidderName2")
                             ds.Tables("TBLCONTROL").Rows(0)("TTBID2") = strget.Tables(0).Rows(0)("BidAmt2")
                             ds.Tables("TBLCONTROL").Rows(0)("TTDCERT2") = strget.Tables(0).Rows(0)("CertsaleDt2")
@@ -759,6 +759,7 @@ Public Class OM_LoanSuit
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
+            StrRet(0) = StrLclRet(0)
             Return StrRet
 
         Catch ex As Exception

@@ -1,0 +1,161 @@
+Imports WELNONO.OM_LOANS
+Imports Xunit
+
+Public Class LoanSuitTests
+    Inherits ScreenTest
+
+    Private Shared Function Screen() As OM_LoanSuit
+        Return New OM_LoanSuit With {.ScrXmlSchema = "LON_tSuit.xml", .ScrXmlCaption = "LON_tInstEnt_Caption.xml"}
+    End Function
+
+    Private Shared Function Suit(Optional ByVal acct As String = "A1", Optional ByVal suitNo As String = "OS-1", Optional ByVal pk As String = "") As String()()
+        Return {New String() {"LON_tInstEnt", "BrID=001", "PrdID=P1", "AcctID=" & acct, "AssetCode=", "SecAmtChk=N"},
+                New String() {"TBLCONTROL", "TXTSuitno=" & suitNo, "TTNO2=3"}.Concat(Blank).ToArray(), New String() {"TBLCONTROLDEF", "HDU_PK_ID=" & pk}}
+    End Function
+
+    ''' <summary>The other fields of the screen's TBLCONTROL, blank, as the front end sends them.</summary>
+    Private Shared ReadOnly Blank As String() = XDocument.Load(Path.Combine(AppContext.BaseDirectory, "Screens", "LON_tSuit.xml")).Root.Element("TBLCONTROL").Elements().
+        Select(Function(e) e.Name.LocalName).Where(Function(n) n <> "TXTSuitno" AndAlso n <> "TTNO2").Select(Function(n) n & "=").ToArray()
+
+    Private Shared Function Run(ByVal env As String, ByVal tables()() As String) As String()
+        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
+        Dim xml As String = Req("evLogTime=10:00;" & env, tables)
+        Select Case tag
+            Case "D" : Return Screen().FnDeleteFrmDB(xml)
+            Case "N", "M", "U", "V", "H", "G" : Return Screen().FnFetchFrmDB(xml)
+            Case Else : Return Screen().FnSetToDB(xml)
+        End Select
+    End Function
+
+    Public Sub New()
+        Sql("INSERT INTO LON_tInstEnt VALUES ('001', 'P1', 'A1')")
+    End Sub
+
+    ''' <summary>Enters a suit and has another user approve it.</summary>
+    Private Shared Sub Approved(Optional ByVal suitNo As String = "OS-1")
+        Run("evOprtnTag=NC", Suit(suitNo:=suitNo))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Suit())(1)))
+    End Sub
+
+    <Fact>
+    Public Sub InitPageTakesBranchAndMenu()
+        Dim r = Screen().FnInitPage(Req("evBrId=042", Suit()))
+        Assert.Equal("042", Field(r(1), "OprBrID"))
+        Assert.Equal("M01", Field(r(1), "MnuId"))
+    End Sub
+
+    <Fact>
+    Public Sub NewChecksTheAccount()
+        Assert.Equal("-1", Run("evOprtnTag=N", Suit())(0))
+    End Sub
+
+    <Fact>
+    Public Sub NewForUnknownAccountGivesV023()
+        Dim r = Run("evOprtnTag=N", Suit("ZZ"))
+        Assert.Equal("1", r(0))
+        Assert.Equal("V023", Codes(r(1)))
+    End Sub
+
+    <Fact>
+    Public Sub CreateIsQueuedAndPendingEntryFetched()
+        Dim r = Run("evOprtnTag=NC", Suit())
+        Assert.Equal("-1", r(0))
+        Assert.Equal("P006", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSuitDetl"))
+        Dim u = Run("evOprtnTag=U", Suit(suitNo:="", pk:="1"))
+        Assert.Equal("OS-1", Field(u(1), "TXTSuitno"))
+        Assert.Equal("Y", Field(u(1), "evRecModifiedStatus"))
+    End Sub
+
+    <Fact>
+    Public Sub ApproveWritesSuitAndHistory()
+        Approved()
+        Assert.Equal("OS-1", Sql("SELECT SuitNo FROM LON_tSuitDetl WHERE AcctID = 'A1'"))
+        Assert.Equal("3", Sql("SELECT NOofBidders2 FROM LON_tSuitDetl"))
+        Assert.Equal("U1", Sql("SELECT MkrID FROM LON_tSuitDetl"))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM LON_tSuitDetl_H"))
+    End Sub
+
+    <Fact>
+    Public Sub MakerCannotApproveOwnSuit()
+        Run("evOprtnTag=NC", Suit())
+        Assert.Equal("P010", Codes(Run("evOprtnTag=A", Suit())(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSuitDetl"))
+    End Sub
+
+    <Fact>
+    Public Sub RejectMarksEntryRejected()
+        Run("evOprtnTag=NC", Suit())
+        Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Suit())(1)))
+        Assert.Equal("R", Sql("SELECT Status FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyLoadsSuitAndChangeWaitsForApproval()
+        Approved()
+        Dim m = Run("evOprtnTag=M", Suit(suitNo:=""))
+        Assert.Equal("OS-1", Field(m(1), "TXTSuitno"))
+        Assert.Equal("3", Field(m(1), "TTNO2"))
+        Assert.Equal("-1", Run("evOprtnTag=MC", Suit(suitNo:="OS-2"))(0))
+        Run("evOprtnTag=A;evUsrId=U2", Suit())
+        Assert.Equal("OS-2", Sql("SELECT SuitNo FROM LON_tSuitDetl"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyWithoutSuitGivesV017()
+        Assert.Equal("V017", Codes(Run("evOprtnTag=M", Suit())(1)))
+    End Sub
+
+    <Fact>
+    Public Sub ViewShowsSuit()
+        Approved()
+        Dim v = Run("evOprtnTag=V", Suit(suitNo:=""))
+        Assert.Equal("-1", v(0))
+        Assert.Equal("OS-1", Field(v(1), "TXTSuitno"))
+    End Sub
+
+    <Fact>
+    Public Sub ViewWithoutSuitGivesV002()
+        Assert.Equal("V002", Codes(Run("evOprtnTag=V", Suit())(1)))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryShowsEarlierVersion()
+        Approved("OS-1")
+        Approved("OS-2")
+        Dim h = Run("evOprtnTag=H", Suit(pk:="1"))
+        Assert.Equal("OS-1", Field(h(1), "SuitNo"))
+    End Sub
+
+    <Fact>
+    Public Sub DraftIsSavedFetchedUpdatedAndSubmitted()
+        Assert.Equal("P005", Codes(Run("evOprtnTag=NF", Suit(suitNo:="D1"))(1)))
+        Assert.Equal("D1", Field(Run("evOprtnTag=G", Suit(pk:="1"))(1), "TXTSuitno"))
+        Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Suit(suitNo:="D2", pk:="1"))(1)))
+        Assert.Contains("D2", Sql("SELECT ScrXml FROM FRW_tDraft"))
+        Assert.Equal("-1", Run("evOprtnTag=GC", Suit(suitNo:="D2", pk:="1"))(0))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteRemovesSuit()
+        Approved()
+        Dim d = Run("evOprtnTag=D", Suit())
+        Assert.Equal("-1", d(0))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSuitDetl"))
+    End Sub
+
+    <Fact>
+    Public Sub SecurityCheckEventTogglesTask()
+        Dim r = Screen().FnCallFrmUIEvent(Req("", Suit()), "SecAmtChk", "onchange")
+        Assert.Equal("TSK_DSB", Field(r(1), "evTASKNAME"))
+        Assert.Equal("0", Field(r(1), "SecPercentLBound"))
+    End Sub
+
+    <Fact>
+    Public Sub ListItemsComeFromTheListQuery()
+        Dim xml = Screen().FnRtnListItem("SectorType", Req("", Suit()))
+        Assert.Contains("NewDataSet", xml)
+    End Sub
+End Class
