@@ -199,9 +199,9 @@ Public  Class OM_LoanSarfaesi
                             ds.Tables("TBLCONTROL").Rows(0)("Mulremark1") = dssuit.Tables(0).Rows(0)("SarfesiRemarks1")
                             ds.Tables("TBLCONTROL").Rows(0)("TTDRP2") = dssuit.Tables(0).Rows(0)("ReserveDt2")
                             ds.Tables("TBLCONTROL").Rows(0)("TTDSN2") = dssuit.Tables(0).Rows(0)("SaleDt2")
-                            ds.Tables("TBLCONTROL").Rows(0)("TTDPublic2") = dssuit.Tables(0).Rows(0)("SaleDt2")
-                            ds.Tables("TBLCONTROL").Rows(0)("TTDDA2") = dssuit.Tables(0).Rows(0)("PublicationsaleDT2")
-                            ds.Tables("TBLCONTROL").Rows(0)("TTNO2") = dssuit.Tables(0).Rows(0)("AuctionDt2")
+                            ds.Tables("TBLCONTROL").Rows(0)("TTDPublic2") = dssuit.Tables(0).Rows(0)("PublicationsaleDT2")
+                            ds.Tables("TBLCONTROL").Rows(0)("TTDDA2") = dssuit.Tables(0).Rows(0)("AuctionDt2")
+                            ds.Tables("TBLCONTROL").Rows(0)("TTNO2") = dssuit.Tables(0).Rows(0)("NOofBidders2")
                             ds.Tables("TBLCONTROL").Rows(0)("TTName2") = dssuit.Tables(0).Rows(0)("BidderName2")
                             ds.Tables("TBLCONTROL").Rows(0)("TTBID2") = dssuit.Tables(0).Rows(0)("BidAmt2")
                             ds.Tables("TBLCONTROL").Rows(0)("TTDCERT2") = dssuit.Tables(0).Rows(0)("CertsaleDt2")
@@ -695,8 +695,7 @@ Public  Class OM_LoanSarfaesi
 #Region "Delete"
 
     ''' <summary>
-    ''' Only mode D deletes. strdelret(0) is never assigned, so the status slot is Nothing in every
-    ''' result and only (1) carries the reply. Exceptions are caught and dropped: the Finally rolls
+    ''' Only mode D deletes; (0) carries the delete's status and (1) the reply. Exceptions are caught and dropped: the Finally rolls
     ''' back and closes, and the caller gets Nothing.
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal strXML As String, Optional ByVal blnAllowOverride As Boolean = False)
@@ -749,6 +748,7 @@ Public  Class OM_LoanSarfaesi
 
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             strdelret(1) = StrLclRet(1)
+            strdelret(0) = StrLclRet(0)
             Return strdelret
         Catch ex As Exception
 

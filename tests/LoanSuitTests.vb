@@ -4,7 +4,8 @@ Imports Xunit
 Public Class LoanSuitTests
     Inherits ScreenTest
 
-    Private Shared Function Screen() As OM_LoanSuit
+    ''' <summary>The screen under test; the SARFAESI screen's tests run these same jobs through OM_LoanSarfaesi.</summary>
+    Protected Overridable Function Screen() As Object
         Return New OM_LoanSuit With {.ScrXmlSchema = "LON_tSuit.xml", .ScrXmlCaption = "LON_tInstEnt_Caption.xml"}
     End Function
 
@@ -17,7 +18,7 @@ Public Class LoanSuitTests
     Private Shared ReadOnly Blank As String() = XDocument.Load(Path.Combine(AppContext.BaseDirectory, "Screens", "LON_tSuit.xml")).Root.Element("TBLCONTROL").Elements().
         Select(Function(e) e.Name.LocalName).Where(Function(n) n <> "TXTSuitno" AndAlso n <> "TTNO2").Select(Function(n) n & "=").ToArray()
 
-    Private Shared Function Run(ByVal env As String, ByVal tables()() As String) As String()
+    Private Function Run(ByVal env As String, ByVal tables()() As String) As String()
         Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
         Dim xml As String = Req("evLogTime=10:00;" & env, tables)
         Select Case tag
@@ -32,7 +33,7 @@ Public Class LoanSuitTests
     End Sub
 
     ''' <summary>Enters a suit and has another user approve it.</summary>
-    Private Shared Sub Approved(Optional ByVal suitNo As String = "OS-1")
+    Private Sub Approved(Optional ByVal suitNo As String = "OS-1")
         Run("evOprtnTag=NC", Suit(suitNo:=suitNo))
         Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Suit())(1)))
     End Sub
