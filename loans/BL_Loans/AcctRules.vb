@@ -1,0 +1,41 @@
+Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONOFRW.FRW.TTXMLMessage
+
+Namespace BL_Loans
+    ''' <summary>The rules that the screens of an entry per loan account share: the account of the screen's first table must be given and exist.</summary>
+    Friend Module AcctRules
+        ''' <summary>The environment row and the first row of the first table of a screen XML (Nothing when it has none).</summary>
+        Friend Sub FnParse(ByVal strXML As String, ByRef env As DataRow, ByRef row As DataRow)
+            Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing
+            Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, "")
+            env = dsEnv.Tables(0).Rows(0)
+            row = If(ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, Nothing, ds.Tables(0).Rows(0))
+        End Sub
+
+        ''' <summary>"-1" when the screen's account (BrID, PrdID, AcctID of its first table) is given and exists in LON_tInstEnt, else "0" with message V017 or V023.</summary>
+        Friend Function FnChkAcct(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaptionFile As String) As String()
+            Dim env As DataRow = Nothing, row As DataRow = Nothing
+            FnParse(strXML, env, row)
+            Dim strLang As String = FnVal(env, "evUsrBrwLang")
+            For Each col As String In {"BrID", "PrdID", "AcctID"}
+                If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, row.Table.TableName, col))
+            Next
+            If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
+                "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")) Is Nothing Then
+                Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, row.Table.TableName, "AcctID"))
+            End If
+            Return New String() {"-1", ""}
+        End Function
+
+        ''' <summary>As FnChkAcct; then "1" when the account has an entry in strTable and "-1" when it has none.</summary>
+        Friend Function FnEntryState(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaptionFile As String, ByVal strTable As String) As String()
+            Dim reply() As String = FnChkAcct(strUnqID, strXML, strCaptionFile)
+            If reply(0) <> "-1" Then Return reply
+            Dim env As DataRow = Nothing, row As DataRow = Nothing
+            FnParse(strXML, env, row)
+            Dim found As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM " & strTable & " WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
+                "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")) IsNot Nothing
+            Return New String() {If(found, "1", "-1"), ""}
+        End Function
+    End Module
+End Namespace
