@@ -28,3 +28,12 @@ CREATE TABLE IF NOT EXISTS LON_tSuitDetl (BrID TEXT, PrdID TEXT, AcctID TEXT,
   MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 -- Its history: a copy of the row at each write, keyed by rowid.
 CREATE TABLE IF NOT EXISTS LON_tSuitDetl_H AS SELECT * FROM LON_tSuitDetl WHERE 0;
+-- The revision of a loan account's EMI, rate and tenure (OM_LON_ERT).
+CREATE TABLE IF NOT EXISTS SAM_tERT (BrID TEXT, PrdID TEXT, AcctID TEXT, SancAmt TEXT, LnAmt TEXT, EMI TEXT, ROI TEXT, Tenr TEXT, ExEMI TEXT, ExROI TEXT,
+  ExTenr TEXT, RevLnAmt TEXT, ChequeDt TEXT, MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS SAM_tERT_H AS SELECT * FROM SAM_tERT WHERE 0;
+-- A revision's cheque date (dd/mm/yyyy) lies within six months of today.
+INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam) SELECT 'SAM_tERT', 'MC',
+  'SELECT COALESCE(@ChequeDt, '''') = '''' OR substr(@ChequeDt, 7, 4) || ''-'' || substr(@ChequeDt, 4, 2) || ''-'' || substr(@ChequeDt, 1, 2) BETWEEN date(''now'', ''-6 months'') AND date(''now'', ''+6 months'')',
+  'V007', 'Cheque date|six months from current date.'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'SAM_tERT' AND MsgCode = 'V007');

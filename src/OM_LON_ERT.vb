@@ -676,8 +676,8 @@ Public Class OM_LON_ERT
 #End Region
 #Region "Deleting from Database"
     ''' <summary>
-    ''' Only mode D does any work. The returned array holds the reply XML in element 1 and leaves
-    ''' element 0 as Nothing.
+    ''' Only mode D does any work. The returned array holds the delete's status in element 0 and the
+    ''' reply XML in element 1.
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal strXML As String, Optional ByVal blnAllowOverride As Boolean = False)
         Dim StrRetDelete(2), strDeleteXML, strDeleteRemarks, Mntxt As String
@@ -722,6 +722,7 @@ Public Class OM_LON_ERT
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRetDelete(1) = StrLclRet(1)
+            StrRetDelete(0) = StrLclRet(0)
             Return StrRetDelete
 
         Catch ex As Exception

@@ -29,7 +29,7 @@ Public Class LoanSuitTests
     End Function
 
     Public Sub New()
-        Sql("INSERT INTO LON_tInstEnt VALUES ('001', 'P1', 'A1')")
+        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID) VALUES ('001', 'P1', 'A1')")
     End Sub
 
     ''' <summary>Enters a suit and has another user approve it.</summary>

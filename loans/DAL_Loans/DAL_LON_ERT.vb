@@ -1,0 +1,35 @@
+Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONOFRW.FRW.TTDeveloper
+
+Namespace DAL_Loans
+    ''' <summary>
+    ''' The revision of a loan account's EMI, rate of interest and tenure (SAM_tERT, one row per
+    ''' account): the revised figures beside the existing ones (ExEMI, ExROI, ExTenr).
+    ''' </summary>
+    Public Class DAL_LON_ERT
+        Inherits DAL_AcctEntry
+
+        Public Sub New()
+            MyBase.New("SAM_tERT")
+        End Sub
+
+        ''' <summary>The account's present figures (LON_tInstEnt): sanctioned and loan amount, EMI, rate and tenure; "1" when it does not exist.</summary>
+        Public Function FnLngetdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT SancAmt, LnAmt, EMI, ROI, Tenure FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
+                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+        End Function
+
+        ''' <summary>
+        ''' A change to the account's revision. Stamped by the OM with LSTMODBY (a menu that writes at
+        ''' once), the figures are written; else the revision is marked SendToEdit strNxtStg while the
+        ''' change waits for approval. "0" with message V023 when the account has no revision.
+        ''' </summary>
+        Public Function FnUpdPDC(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal AllowOverride As Object,
+                                 ByVal strNxtStg As String, ByVal intChngCrd As Integer, ByVal strMode As String, ByVal strLang As String) As String()
+            Dim row As DataRow = New StrManip().FnXMLToDS(strXML).Tables(0).Rows(0)
+            If Not FnMark(strUnqID, row, strNxtStg) Then Return FnMsgReply("0", "V023", strLang, "Record")
+            If row.Table.Columns.Contains("LSTMODBY") Then FnWrite(strUnqID, row, strUsrID, strDtTime)
+            Return New String() {"-1", ""}
+        End Function
+    End Class
+End Namespace

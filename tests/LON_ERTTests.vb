@@ -1,0 +1,176 @@
+Imports WELNONO.OM_LOANS
+Imports Xunit
+
+Public Class LON_ERTTests
+    Inherits ScreenTest
+
+    Private Shared Function Screen() As OM_LON_ERT
+        Return New OM_LON_ERT With {.ScrXmlSchema = "SAM_tERT.xml", .ScrXmlCaption = "SAM_tERT_Caption.xml"}
+    End Function
+
+    Private Shared Function Ert(Optional ByVal acct As String = "A1", Optional ByVal emi As String = "900", Optional ByVal chqDt As String = "", Optional ByVal pk As String = "") As String()()
+        Return {New String() {"SAM_tERT", "BrID=001", "PrdID=P1", "AcctID=" & acct, "SancAmt=", "LnAmt=", "EMI=" & emi, "ROI=9", "Tenr=60", "ExEMI=", "ExROI=", "ExTenr=",
+                    "RevLnAmt=", "ChequeDt=" & chqDt, "AssetCode=", "SecAmtChk=N", "SecPercentLBound=5", "SecPercentUBound=9"},
+                New String() {"TBLCONTROL", "OprBrID=001"}, New String() {"TBLCONTROLDEF", "HDU_PK_ID=" & pk}, New String() {"TBLOMTASK", "TaskName="}}
+    End Function
+
+    Private Shared Function Run(ByVal env As String, ByVal tables()() As String) As String()
+        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
+        Dim xml As String = Req("evLogTime=10:00;" & env, tables)
+        Select Case tag
+            Case "D" : Return Screen().FnDeleteFrmDB(xml)
+            Case "N", "M", "U", "V", "H", "G" : Return Screen().FnFetchFrmDB(xml)
+            Case Else : Return Screen().FnSetToDB(xml)
+        End Select
+    End Function
+
+    Public Sub New()
+        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, SancAmt, LnAmt, EMI, ROI, Tenure) VALUES ('001', 'P1', 'A1', '100000', '80000', '1000', '10', '72')")
+    End Sub
+
+    ''' <summary>Enters a revision and has another user approve it.</summary>
+    Private Shared Sub Approved(Optional ByVal emi As String = "900")
+        Run("evOprtnTag=NC", Ert(emi:=emi))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Ert())(1)))
+    End Sub
+
+    <Fact>
+    Public Sub InitPageTakesBranch()
+        Dim r = Screen().FnInitPage(Req("evBrId=042", Ert()))
+        Assert.Equal("042", Field(r(1), "OprBrID"))
+        Assert.Equal("042", Field(r(1), "BrID"))
+    End Sub
+
+    <Fact>
+    Public Sub NewFillsPresentFigures()
+        Dim r = Run("evOprtnTag=N", Ert(emi:=""))
+        Assert.Equal("-1", r(0))
+        Assert.Equal("1000", Field(r(1), "ExEMI"))
+        Assert.Equal("72", Field(r(1), "Tenr"))
+        Assert.Equal("80000", Field(r(1), "RevLnAmt"))
+    End Sub
+
+    <Fact>
+    Public Sub NewForUnknownAccountGivesV023()
+        Dim r = Run("evOprtnTag=N", Ert("ZZ"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("V023", Codes(r(1)))
+    End Sub
+
+    <Fact>
+    Public Sub CreateIsQueuedApprovedAndViewed()
+        Assert.Equal("P006", Codes(Run("evOprtnTag=NC", Ert())(1)))
+        Assert.Equal("900", Field(Run("evOprtnTag=U", Ert(emi:="", pk:="1"))(1), "EMI"))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Ert())(1)))
+        Assert.Equal("U1", Sql("SELECT MkrID FROM SAM_tERT WHERE AcctID = 'A1'"))
+        Dim v = Run("evOprtnTag=V", Ert(emi:=""))
+        Assert.Equal("-1", v(0))
+        Assert.Equal("900", Field(v(1), "EMI"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateOfExistingRevisionGivesV023()
+        Approved()
+        Assert.Equal("V023", Codes(Run("evOprtnTag=NC", Ert())(1)))
+    End Sub
+
+    <Fact>
+    Public Sub MakerCannotApproveOwnRevision()
+        Run("evOprtnTag=NC", Ert())
+        Assert.Equal("P010", Codes(Run("evOprtnTag=A", Ert())(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM SAM_tERT"))
+    End Sub
+
+    <Fact>
+    Public Sub RejectMarksEntryRejected()
+        Run("evOprtnTag=NC", Ert())
+        Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Ert())(1)))
+        Assert.Equal("R", Sql("SELECT Status FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyLoadsRevisionOrPendingChange()
+        Approved()
+        Assert.Equal("900", Field(Run("evOprtnTag=M", Ert(emi:=""))(1), "EMI"))
+        Run("evOprtnTag=MC", Ert(emi:="850"))
+        Assert.Equal("850", Field(Run("evOprtnTag=M", Ert(emi:=""))(1), "EMI"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyWithoutRevisionGivesV017()
+        Assert.Equal("V017", Codes(Run("evOprtnTag=M", Ert())(1)))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeOnApprovalMenuWaitsThenIsWritten()
+        Approved()
+        Assert.Equal("P001", Codes(Run("evOprtnTag=MC", Ert(emi:="850"))(1)))
+        Assert.Equal("Y", Sql("SELECT SendToEdit FROM SAM_tERT"))
+        Assert.Equal("900", Sql("SELECT EMI FROM SAM_tERT"))
+        Run("evOprtnTag=A;evUsrId=U2", Ert())
+        Assert.Equal("850", Sql("SELECT EMI FROM SAM_tERT"))
+        Assert.Equal("N", Sql("SELECT SendToEdit FROM SAM_tERT"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeOnDirectMenuIsWrittenAtOnce()
+        Approved()
+        Run("evOprtnTag=MC;evMnuId=M02", Ert(emi:="800"))
+        Assert.Equal("800", Sql("SELECT EMI FROM SAM_tERT"))
+        Assert.Equal("U1", Sql("SELECT LstModBy FROM SAM_tERT"))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeWithStaleChequeDateGivesV007()
+        Approved()
+        Dim r = Run("evOprtnTag=MC", Ert(emi:="850", chqDt:="01/01/2000"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("V007", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub ViewWithoutRevisionGivesV002()
+        Assert.Equal("V002", Codes(Run("evOprtnTag=V", Ert())(1)))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryShowsEarlierVersion()
+        Approved("900")
+        Approved("850")
+        Assert.Equal("900", Field(Run("evOprtnTag=H", Ert(pk:="1"))(1), "EMI"))
+    End Sub
+
+    <Fact>
+    Public Sub DraftIsSavedFetchedUpdatedAndSubmitted()
+        Assert.Equal("P005", Codes(Run("evOprtnTag=NF", Ert(emi:="700"))(1)))
+        Assert.Equal("700", Field(Run("evOprtnTag=G", Ert(pk:="1"))(1), "EMI"))
+        Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Ert(emi:="750", pk:="1"))(1)))
+        Assert.Equal("-1", Run("evOprtnTag=GC", Ert(emi:="750", pk:="1"))(0))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
+        Assert.Contains("750", Sql("SELECT ScrXml FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteRemovesRevision()
+        Approved()
+        Dim d = Run("evOprtnTag=D", Ert())
+        Assert.Equal("-1", d(0))
+        Assert.Equal("P004", Codes(d(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM SAM_tERT"))
+    End Sub
+
+    <Fact>
+    Public Sub SecurityCheckEventTogglesTask()
+        Dim r = Screen().FnCallFrmUIEvent(Req("", Ert()), "SecAmtChk", "onchange")
+        Assert.Equal("TSK_DSB", Field(r(1), "evTASKNAME"))
+        Assert.Equal("0", Field(r(1), "SecPercentUBound"))
+    End Sub
+
+    <Fact>
+    Public Sub ListItemsComeFromTheListQuery()
+        Sql("INSERT INTO LON_tSectorType (SectorCode, SectorName, Approved) VALUES ('1', 'Agriculture', 'Y')")
+        Assert.Equal("Agriculture", Field(Screen().FnRtnListItem("SectorType", Req("", Ert())), "ItemDesc"))
+    End Sub
+End Class
