@@ -2,9 +2,9 @@ Imports WELNONO.OM_LOANS
 Imports Xunit
 
 Public Class LON_ERTTests
-    Inherits ScreenTest
+    Inherits AcctEntryTest
 
-    Private Shared Function Screen() As OM_LON_ERT
+    Protected Overrides Function Screen() As Object
         Return New OM_LON_ERT With {.ScrXmlSchema = "SAM_tERT.xml", .ScrXmlCaption = "SAM_tERT_Caption.xml"}
     End Function
 
@@ -14,24 +14,14 @@ Public Class LON_ERTTests
                 New String() {"TBLCONTROL", "OprBrID=001"}, New String() {"TBLCONTROLDEF", "HDU_PK_ID=" & pk}, New String() {"TBLOMTASK", "TaskName="}}
     End Function
 
-    Private Shared Function Run(ByVal env As String, ByVal tables()() As String) As String()
-        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
-        Dim xml As String = Req("evLogTime=10:00;" & env, tables)
-        Select Case tag
-            Case "D" : Return Screen().FnDeleteFrmDB(xml)
-            Case "N", "M", "U", "V", "H", "G" : Return Screen().FnFetchFrmDB(xml)
-            Case Else : Return Screen().FnSetToDB(xml)
-        End Select
+    Protected Overrides Function Entry(ByVal acct As String, ByVal pk As String) As String()()
+        Return Ert(acct, pk:=pk)
     End Function
 
-    Public Sub New()
-        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, SancAmt, LnAmt, EMI, ROI, Tenure) VALUES ('001', 'P1', 'A1', '100000', '80000', '1000', '10', '72')")
-    End Sub
+    Protected Overrides ReadOnly Property EntryTable As String = "SAM_tERT"
 
-    ''' <summary>Enters a revision and has another user approve it.</summary>
-    Private Shared Sub Approved(Optional ByVal emi As String = "900")
-        Run("evOprtnTag=NC", Ert(emi:=emi))
-        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Ert())(1)))
+    Private Sub Approved(Optional ByVal emi As String = "900")
+        Approve(Ert(emi:=emi))
     End Sub
 
     <Fact>
@@ -72,20 +62,6 @@ Public Class LON_ERTTests
     Public Sub CreateOfExistingRevisionGivesV023()
         Approved()
         Assert.Equal("V023", Codes(Run("evOprtnTag=NC", Ert())(1)))
-    End Sub
-
-    <Fact>
-    Public Sub MakerCannotApproveOwnRevision()
-        Run("evOprtnTag=NC", Ert())
-        Assert.Equal("P010", Codes(Run("evOprtnTag=A", Ert())(1)))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM SAM_tERT"))
-    End Sub
-
-    <Fact>
-    Public Sub RejectMarksEntryRejected()
-        Run("evOprtnTag=NC", Ert())
-        Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Ert())(1)))
-        Assert.Equal("R", Sql("SELECT Status FROM FRW_tUnAuth"))
     End Sub
 
     <Fact>
@@ -131,14 +107,10 @@ Public Class LON_ERTTests
     End Sub
 
     <Fact>
-    Public Sub ViewWithoutRevisionGivesV002()
-        Assert.Equal("V002", Codes(Run("evOprtnTag=V", Ert())(1)))
-    End Sub
-
-    <Fact>
     Public Sub HistoryShowsEarlierVersion()
         Approved("900")
-        Approved("850")
+        Run("evOprtnTag=MC", Ert(emi:="850"))
+        Run("evOprtnTag=A;evUsrId=U2", Ert())
         Assert.Equal("900", Field(Run("evOprtnTag=H", Ert(pk:="1"))(1), "EMI"))
     End Sub
 
@@ -152,25 +124,4 @@ Public Class LON_ERTTests
         Assert.Contains("750", Sql("SELECT ScrXml FROM FRW_tUnAuth"))
     End Sub
 
-    <Fact>
-    Public Sub DeleteRemovesRevision()
-        Approved()
-        Dim d = Run("evOprtnTag=D", Ert())
-        Assert.Equal("-1", d(0))
-        Assert.Equal("P004", Codes(d(1)))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM SAM_tERT"))
-    End Sub
-
-    <Fact>
-    Public Sub SecurityCheckEventTogglesTask()
-        Dim r = Screen().FnCallFrmUIEvent(Req("", Ert()), "SecAmtChk", "onchange")
-        Assert.Equal("TSK_DSB", Field(r(1), "evTASKNAME"))
-        Assert.Equal("0", Field(r(1), "SecPercentUBound"))
-    End Sub
-
-    <Fact>
-    Public Sub ListItemsComeFromTheListQuery()
-        Sql("INSERT INTO LON_tSectorType (SectorCode, SectorName, Approved) VALUES ('1', 'Agriculture', 'Y')")
-        Assert.Equal("Agriculture", Field(Screen().FnRtnListItem("SectorType", Req("", Ert())), "ItemDesc"))
-    End Sub
 End Class

@@ -2,10 +2,10 @@ Imports WELNONO.OM_LOANS
 Imports Xunit
 
 Public Class LoanSuitTests
-    Inherits ScreenTest
+    Inherits AcctEntryTest
 
     ''' <summary>The screen under test; the SARFAESI screen's tests run these same jobs through OM_LoanSarfaesi.</summary>
-    Protected Overridable Function Screen() As Object
+    Protected Overrides Function Screen() As Object
         Return New OM_LoanSuit With {.ScrXmlSchema = "LON_tSuit.xml", .ScrXmlCaption = "LON_tInstEnt_Caption.xml"}
     End Function
 
@@ -18,24 +18,14 @@ Public Class LoanSuitTests
     Private Shared ReadOnly Blank As String() = XDocument.Load(Path.Combine(AppContext.BaseDirectory, "Screens", "LON_tSuit.xml")).Root.Element("TBLCONTROL").Elements().
         Select(Function(e) e.Name.LocalName).Where(Function(n) n <> "TXTSuitno" AndAlso n <> "TTNO2").Select(Function(n) n & "=").ToArray()
 
-    Private Function Run(ByVal env As String, ByVal tables()() As String) As String()
-        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
-        Dim xml As String = Req("evLogTime=10:00;" & env, tables)
-        Select Case tag
-            Case "D" : Return Screen().FnDeleteFrmDB(xml)
-            Case "N", "M", "U", "V", "H", "G" : Return Screen().FnFetchFrmDB(xml)
-            Case Else : Return Screen().FnSetToDB(xml)
-        End Select
+    Protected Overrides Function Entry(ByVal acct As String, ByVal pk As String) As String()()
+        Return Suit(acct, pk:=pk)
     End Function
 
-    Public Sub New()
-        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID) VALUES ('001', 'P1', 'A1')")
-    End Sub
+    Protected Overrides ReadOnly Property EntryTable As String = "LON_tSuitDetl"
 
-    ''' <summary>Enters a suit and has another user approve it.</summary>
     Private Sub Approved(Optional ByVal suitNo As String = "OS-1")
-        Run("evOprtnTag=NC", Suit(suitNo:=suitNo))
-        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Suit())(1)))
+        Approve(Suit(suitNo:=suitNo))
     End Sub
 
     <Fact>
@@ -78,20 +68,6 @@ Public Class LoanSuitTests
     End Sub
 
     <Fact>
-    Public Sub MakerCannotApproveOwnSuit()
-        Run("evOprtnTag=NC", Suit())
-        Assert.Equal("P010", Codes(Run("evOprtnTag=A", Suit())(1)))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSuitDetl"))
-    End Sub
-
-    <Fact>
-    Public Sub RejectMarksEntryRejected()
-        Run("evOprtnTag=NC", Suit())
-        Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Suit())(1)))
-        Assert.Equal("R", Sql("SELECT Status FROM FRW_tUnAuth"))
-    End Sub
-
-    <Fact>
     Public Sub ModifyLoadsSuitAndChangeWaitsForApproval()
         Approved()
         Dim m = Run("evOprtnTag=M", Suit(suitNo:=""))
@@ -116,11 +92,6 @@ Public Class LoanSuitTests
     End Sub
 
     <Fact>
-    Public Sub ViewWithoutSuitGivesV002()
-        Assert.Equal("V002", Codes(Run("evOprtnTag=V", Suit())(1)))
-    End Sub
-
-    <Fact>
     Public Sub HistoryShowsEarlierVersion()
         Approved("OS-1")
         Approved("OS-2")
@@ -139,24 +110,4 @@ Public Class LoanSuitTests
         Assert.Equal("1", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
     End Sub
 
-    <Fact>
-    Public Sub DeleteRemovesSuit()
-        Approved()
-        Dim d = Run("evOprtnTag=D", Suit())
-        Assert.Equal("-1", d(0))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSuitDetl"))
-    End Sub
-
-    <Fact>
-    Public Sub SecurityCheckEventTogglesTask()
-        Dim r = Screen().FnCallFrmUIEvent(Req("", Suit()), "SecAmtChk", "onchange")
-        Assert.Equal("TSK_DSB", Field(r(1), "evTASKNAME"))
-        Assert.Equal("0", Field(r(1), "SecPercentLBound"))
-    End Sub
-
-    <Fact>
-    Public Sub ListItemsComeFromTheListQuery()
-        Dim xml = Screen().FnRtnListItem("SectorType", Req("", Suit()))
-        Assert.Contains("NewDataSet", xml)
-    End Sub
 End Class

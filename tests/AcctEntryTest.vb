@@ -1,0 +1,78 @@
+Imports Xunit
+
+''' <summary>
+''' The screens that keep an entry per loan account (suit, SARFAESI, revision, AMC, provision): a
+''' sample account, a request run by its operation tag, and the jobs they handle alike.
+''' </summary>
+Public MustInherit Class AcctEntryTest
+    Inherits ScreenTest
+
+    Protected MustOverride Function Screen() As Object
+
+    ''' <summary>The screen's tables for an account and a queue, draft or history key.</summary>
+    Protected MustOverride Function Entry(ByVal acct As String, ByVal pk As String) As String()()
+
+    ''' <summary>The table that holds the screen's entries.</summary>
+    Protected MustOverride ReadOnly Property EntryTable As String
+
+    Public Sub New()
+        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, SancAmt, LnAmt, EMI, ROI, Tenure) VALUES ('001', 'P1', 'A1', '100000', '80000', '1000', '10', '72')")
+    End Sub
+
+    Protected Function Run(ByVal env As String, ByVal tables()() As String) As String()
+        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
+        Dim xml As String = Req("evLogTime=10:00;" & env, tables)
+        Select Case tag
+            Case "D" : Return Screen().FnDeleteFrmDB(xml)
+            Case "N", "M", "U", "V", "H", "G" : Return Screen().FnFetchFrmDB(xml)
+            Case Else : Return Screen().FnSetToDB(xml)
+        End Select
+    End Function
+
+    ''' <summary>Enters the tables and has another user approve them.</summary>
+    Protected Sub Approve(ByVal tables()() As String)
+        Assert.Equal("P006", Codes(Run("evOprtnTag=NC", tables)(1)))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", tables)(1)))
+    End Sub
+
+    <Fact>
+    Public Sub MakerCannotApproveOwnEntry()
+        Run("evOprtnTag=NC", Entry("A1", ""))
+        Assert.Equal("P010", Codes(Run("evOprtnTag=A", Entry("A1", ""))(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM " & EntryTable))
+    End Sub
+
+    <Fact>
+    Public Sub RejectMarksEntryRejected()
+        Run("evOprtnTag=NC", Entry("A1", ""))
+        Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Entry("A1", ""))(1)))
+        Assert.Equal("R", Sql("SELECT Status FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub ViewWithoutEntryGivesV002()
+        Assert.Equal("V002", Codes(Run("evOprtnTag=V", Entry("A1", ""))(1)))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteRemovesEntry()
+        Approve(Entry("A1", ""))
+        Dim d = Run("evOprtnTag=D", Entry("A1", ""))
+        Assert.Equal("-1", d(0))
+        Assert.Equal("P004", Codes(d(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM " & EntryTable))
+    End Sub
+
+    <Fact>
+    Public Sub SecurityCheckEventTogglesTask()
+        Dim r = Screen().FnCallFrmUIEvent(Req("", Entry("A1", "")), "SecAmtChk", "onchange")
+        Assert.Equal("TSK_DSB", Field(r(1), "evTASKNAME"))
+        Assert.Equal("0", Field(r(1), "SecPercentUBound"))
+    End Sub
+
+    <Fact>
+    Public Sub ListItemsComeFromTheListQuery()
+        Sql("INSERT INTO LON_tSectorType (SectorCode, SectorName, Approved) VALUES ('1', 'Agriculture', 'Y')")
+        Assert.Equal("Agriculture", Field(Screen().FnRtnListItem("SectorType", Req("", Entry("A1", ""))), "ItemDesc"))
+    End Sub
+End Class
