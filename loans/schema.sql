@@ -37,3 +37,9 @@ INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam) SELECT 'SA
   'SELECT COALESCE(@ChequeDt, '''') = '''' OR substr(@ChequeDt, 7, 4) || ''-'' || substr(@ChequeDt, 4, 2) || ''-'' || substr(@ChequeDt, 1, 2) BETWEEN date(''now'', ''-6 months'') AND date(''now'', ''+6 months'')',
   'V007', 'Cheque date|six months from current date.'
   WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'SAM_tERT' AND MsgCode = 'V007');
+-- The fixed asset register (made by the fixed asset module; the tests and example/seed.sql add rows) and the assets' maintenance contracts (OM_FAM_AMC),
+-- both keyed by branch and account.
+CREATE TABLE IF NOT EXISTS LON_tFAMAsset (BrID TEXT, AcctID TEXT, Assetname TEXT, Dateofpurchase TEXT, OCP TEXT, PRIMARY KEY (BrID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tFAMAMC (BrID TEXT, AcctID TEXT, warranenddate TEXT, Amcstdate TEXT, Amcendate TEXT, Amcamount TEXT, Roapproval TEXT,
+  Percent TEXT, Remarks TEXT, MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tFAMAMC_H AS SELECT * FROM LON_tFAMAMC WHERE 0;

@@ -699,6 +699,7 @@ Public Class OM_FAM_AMC
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             arr(1) = StrLclRet(1)
+            arr(0) = StrLclRet(0)
             Return arr
         Catch ex As Exception
 

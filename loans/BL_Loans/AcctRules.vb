@@ -12,30 +12,39 @@ Namespace BL_Loans
             row = If(ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, Nothing, ds.Tables(0).Rows(0))
         End Sub
 
-        ''' <summary>"-1" when the screen's account (BrID, PrdID, AcctID of its first table) is given and exists in LON_tInstEnt, else "0" with message V017 or V023.</summary>
-        Friend Function FnChkAcct(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaptionFile As String) As String()
+        ''' <summary>"-1" when the screen's account (BrID, PrdID, AcctID of its first table) is given and exists in strMaster, else "0" with message V017 or V023.</summary>
+        Friend Function FnChkAcct(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaptionFile As String, Optional ByVal strMaster As String = "LON_tInstEnt",
+                                  Optional ByVal keys() As String = Nothing) As String()
             Dim env As DataRow = Nothing, row As DataRow = Nothing
             FnParse(strXML, env, row)
             Dim strLang As String = FnVal(env, "evUsrBrwLang")
-            For Each col As String In {"BrID", "PrdID", "AcctID"}
+            For Each col As String In If(keys, AcctKeys)
                 If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, row.Table.TableName, col))
             Next
-            If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
-                "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")) Is Nothing Then
+            If Not FnHas(strUnqID, strMaster, row, keys) Then
                 Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, row.Table.TableName, "AcctID"))
             End If
             Return New String() {"-1", ""}
         End Function
 
         ''' <summary>As FnChkAcct; then "1" when the account has an entry in strTable and "-1" when it has none.</summary>
-        Friend Function FnEntryState(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaptionFile As String, ByVal strTable As String) As String()
-            Dim reply() As String = FnChkAcct(strUnqID, strXML, strCaptionFile)
+        Friend Function FnEntryState(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaptionFile As String, ByVal strTable As String, Optional ByVal strMaster As String = "LON_tInstEnt",
+                                     Optional ByVal keys() As String = Nothing) As String()
+            Dim reply() As String = FnChkAcct(strUnqID, strXML, strCaptionFile, strMaster, keys)
             If reply(0) <> "-1" Then Return reply
             Dim env As DataRow = Nothing, row As DataRow = Nothing
             FnParse(strXML, env, row)
-            Dim found As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM " & strTable & " WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
-                "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")) IsNot Nothing
-            Return New String() {If(found, "1", "-1"), ""}
+            Return New String() {If(FnHas(strUnqID, strTable, row, keys), "1", "-1"), ""}
+        End Function
+
+        ''' <summary>The key columns of an account: branch, product and account.</summary>
+        Friend ReadOnly AcctKeys() As String = {"BrID", "PrdID", "AcctID"}
+
+        ''' <summary>True when strTable has a row with the row's values of the key columns (by default AcctKeys).</summary>
+        Friend Function FnHas(ByVal strUnqID As String, ByVal strTable As String, ByVal row As DataRow, Optional ByVal keys() As String = Nothing) As Boolean
+            keys = If(keys, AcctKeys)
+            Return DataAccess.FnScalar(strUnqID, "SELECT 1 FROM " & strTable & " WHERE " & String.Join(" AND ", keys.Select(Function(k) k & " = @" & k)),
+                keys.SelectMany(Function(k) New Object() {"@" & k, FnVal(row, k)}).ToArray()) IsNot Nothing
         End Function
     End Module
 End Namespace

@@ -3,22 +3,37 @@ Imports WELNONOFRW.FRW.TTDeveloper
 
 Namespace DAL_Loans
     ''' <summary>
-    ''' An entry kept per loan account (branch, product, account) in one table, with a copy of the
+    ''' An entry kept per loan account (by default branch, product and account) in one table, with a copy of the
     ''' row in the table's history (_H, keyed by rowid) at each write. A row is SendToEdit "Y"
     ''' while a change waits for approval. The screens show it as their table SAM_tERT.
     ''' </summary>
     Public MustInherit Class DAL_AcctEntry
         Public Property ScrXmlSchema As String
         Protected ReadOnly strTable As String
-        Private Const KeyWhr As String = " WHERE BrID = @BrID AND PrdID = @PrdID AND AcctID = @AcctID"
+        ''' <summary>The key columns, in the order of the screen's key value ("branch|product|account").</summary>
+        Private ReadOnly strKeys() As String
+        Private ReadOnly KeyWhr As String
 
-        Protected Sub New(ByVal strTableName As String)
+        Protected Sub New(ByVal strTableName As String, ByVal ParamArray keys() As String)
             strTable = strTableName
+            strKeys = If(keys.Length = 0, {"BrID", "PrdID", "AcctID"}, keys)
+            KeyWhr = " WHERE " & String.Join(" AND ", strKeys.Select(Function(k) k & " = @" & k))
         End Sub
+
+        ''' <summary>The key columns as parameters, valued from values in their order.</summary>
+        Private Function FnKeyPrms(ByVal values As IList(Of String)) As Object()
+            Return strKeys.SelectMany(Function(k, i) New Object() {"@" & k, If(i < values.Count, values(i), "")}).ToArray()
+        End Function
+
+        ''' <summary>The key columns as parameters, valued from the row.</summary>
+        Private Function FnKeyPrms(ByVal row As DataRow) As Object()
+            Return FnKeyPrms(strKeys.Select(Function(k) FnVal(row, k)).ToList())
+        End Function
 
         ''' <summary>The account's entry as the screen's table SAM_tERT; "1" when it has none.</summary>
         Public Overridable Function Fngetdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "SAM_tERT", "SELECT * FROM " & strTable & KeyWhr, "@BrID", strBrID, "@PrdID", strPrdID, "@AcctID", strAcctID))
+            Dim byName As New Dictionary(Of String, String) From {{"BrID", strBrID}, {"PrdID", strPrdID}, {"AcctID", strAcctID}}
+            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "SAM_tERT", "SELECT * FROM " & strTable & KeyWhr, FnKeyPrms(strKeys.Select(Function(k) byName(k)).ToList())))
         End Function
 
         ''' <summary>A copy from the history by its key; "1" when there is none.</summary>
@@ -26,10 +41,9 @@ Namespace DAL_Loans
             Return FnFound(DataAccess.FnGetDataSet(strUnqID, strTable & "_H", "SELECT rowid AS HistID, * FROM " & strTable & "_H WHERE rowid = @h", "@h", strHistID))
         End Function
 
-        ''' <summary>Deletes the entry of the account strScrMVal ("branch|product|account"); "0" with message V023 when it has none.</summary>
+        ''' <summary>Deletes the entry of the key value strScrMVal (e.g. "branch|product|account"); "0" with message V023 when there is none.</summary>
         Public Function FndeleteAst(ByVal strUnqID As String, ByVal strScrID As String, ByVal strScrMVal As String, ByVal strCurStat As String, ByVal blnAllowAdd As Boolean) As String()
-            Dim k() As String = (strScrMVal & "||").Split("|"c)
-            Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM " & strTable & KeyWhr, "@BrID", k(0), "@PrdID", k(1), "@AcctID", k(2))
+            Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM " & strTable & KeyWhr, FnKeyPrms(strScrMVal.Split("|"c)))
             Return If(n = 0, FnMsgReply("0", "V023", "", "Record"), New String() {"-1", ""})
         End Function
 
@@ -48,20 +62,20 @@ Namespace DAL_Loans
             Dim own As New HashSet(Of String)({"SendToEdit", "LstModBy", "LstModDt"}, StringComparer.OrdinalIgnoreCase)
             Dim cols As List(Of String) = FnColumns(strUnqID).Where(Function(c) Not own.Contains(c) AndAlso row.Table.Columns.Contains(c)).ToList()
             Dim prms As New List(Of Object) From {"@u", strUsrID, "@t", strDtTime}
-            For Each c As String In cols
+            prms.AddRange(FnKeyPrms(row))
+            For Each c As String In cols.Except(strKeys, StringComparer.OrdinalIgnoreCase)
                 prms.Add("@" & c)
                 prms.Add(FnVal(row, c))
             Next
             DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & " (" & String.Join(", ", cols) & ", SendToEdit, LstModBy, LstModDt) VALUES (" &
-                String.Join(", ", cols.Select(Function(c) "@" & c)) & ", 'N', @u, @t) ON CONFLICT (BrID, PrdID, AcctID) DO UPDATE SET " &
+                String.Join(", ", cols.Select(Function(c) "@" & c)) & ", 'N', @u, @t) ON CONFLICT (" & String.Join(", ", strKeys) & ") DO UPDATE SET " &
                 String.Join(", ", cols.Select(Function(c) c & " = excluded." & c)) & ", SendToEdit = 'N', LstModBy = @u, LstModDt = @t", prms.ToArray())
             DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H SELECT * FROM " & strTable & KeyWhr, prms.ToArray())
         End Sub
 
         ''' <summary>Sets SendToEdit of the account's entry; False when it has none.</summary>
         Protected Function FnMark(ByVal strUnqID As String, ByVal row As DataRow, ByVal strSendToEdit As String) As Boolean
-            Return DataAccess.FnExecute(strUnqID, "UPDATE " & strTable & " SET SendToEdit = @s" & KeyWhr, "@s", strSendToEdit,
-                "@BrID", FnVal(row, "BrID"), "@PrdID", FnVal(row, "PrdID"), "@AcctID", FnVal(row, "AcctID")) > 0
+            Return DataAccess.FnExecute(strUnqID, "UPDATE " & strTable & " SET SendToEdit = @s" & KeyWhr, New Object() {"@s", strSendToEdit}.Concat(FnKeyPrms(row)).ToArray()) > 0
         End Function
 
         Private Function FnColumns(ByVal strUnqID As String) As IEnumerable(Of String)
