@@ -9,8 +9,18 @@ Public MustInherit Class AcctEntryTest
 
     Protected MustOverride Function Screen() As Object
 
-    ''' <summary>The screen's tables for an account and a queue, draft or history key.</summary>
-    Protected MustOverride Function Entry(ByVal acct As String, ByVal pk As String) As String()()
+    ''' <summary>The screen's tables for an account and a queue, draft or history key; value (when given) goes into ValueField.</summary>
+    Protected MustOverride Function Entry(ByVal acct As String, ByVal pk As String, Optional ByVal value As String = Nothing) As String()()
+
+    ''' <summary>A field of the screen that a change may set to any number.</summary>
+    Protected MustOverride ReadOnly Property ValueField As String
+
+    ''' <summary>The name of ValueField in the history.</summary>
+    Protected Overridable ReadOnly Property HistField As String
+        Get
+            Return ValueField
+        End Get
+    End Property
 
     ''' <summary>The table that holds the screen's entries.</summary>
     Protected MustOverride ReadOnly Property EntryTable As String
@@ -74,5 +84,23 @@ Public MustInherit Class AcctEntryTest
     Public Sub ListItemsComeFromTheListQuery()
         Sql("INSERT INTO LON_tSectorType (SectorCode, SectorName, Approved) VALUES ('1', 'Agriculture', 'Y')")
         Assert.Equal("Agriculture", Field(Screen().FnRtnListItem("SectorType", Req("", Entry("A1", ""))), "ItemDesc"))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryShowsEarlierVersion()
+        Approve(Entry("A1", "", "71"))
+        Run("evOprtnTag=MC", Entry("A1", "", "72"))
+        Run("evOprtnTag=A;evUsrId=U2", Entry("A1", ""))
+        Assert.Equal("71", Field(Run("evOprtnTag=H", Entry("A1", "1"))(1), HistField))
+    End Sub
+
+    <Fact>
+    Public Sub DraftIsSavedFetchedUpdatedAndSubmitted()
+        Assert.Equal("P005", Codes(Run("evOprtnTag=NF", Entry("A1", "", "71"))(1)))
+        Assert.Equal("71", Field(Run("evOprtnTag=G", Entry("A1", "1"))(1), ValueField))
+        Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Entry("A1", "1", "72"))(1)))
+        Assert.Equal("-1", Run("evOprtnTag=GC", Entry("A1", "1", "72"))(0))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
+        Assert.Contains(">72<", Sql("SELECT ScrXml FROM FRW_tUnAuth"))
     End Sub
 End Class

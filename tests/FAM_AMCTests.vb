@@ -15,11 +15,13 @@ Public Class FAM_AMCTests
                 New String() {"TBLCONTROL", "OprBrID=001"}, New String() {"TBLCONTROLDEF", "HDU_PK_ID=" & pk}, New String() {"TBLOMTASK", "TaskName="}}
     End Function
 
-    Protected Overrides Function Entry(ByVal acct As String, ByVal pk As String) As String()()
-        Return Amc(acct, pk:=pk)
+    Protected Overrides Function Entry(ByVal acct As String, ByVal pk As String, Optional ByVal value As String = Nothing) As String()()
+        Return Amc(acct, If(value, "5000"), pk:=pk)
     End Function
 
     Protected Overrides ReadOnly Property EntryTable As String = "LON_tFAMAMC"
+
+    Protected Overrides ReadOnly Property ValueField As String = "Amcamount"
 
     Public Sub New()
         Sql("INSERT INTO LON_tFAMAsset VALUES ('001', 'A1', 'Generator', '2024-03-01', '250000')")
@@ -87,21 +89,4 @@ Public Class FAM_AMCTests
         Assert.Equal("V017", Codes(Run("evOprtnTag=M", Amc())(1)))
     End Sub
 
-    <Fact>
-    Public Sub HistoryShowsEarlierVersion()
-        Approve(Amc())
-        Run("evOprtnTag=MC", Amc(amount:="6000"))
-        Run("evOprtnTag=A;evUsrId=U2", Amc())
-        Assert.Equal("5000", Field(Run("evOprtnTag=H", Amc(pk:="1"))(1), "Amcamount"))
-    End Sub
-
-    <Fact>
-    Public Sub DraftIsSavedFetchedUpdatedAndSubmitted()
-        Assert.Equal("P005", Codes(Run("evOprtnTag=NF", Amc(amount:="100"))(1)))
-        Assert.Equal("100", Field(Run("evOprtnTag=G", Amc(pk:="1"))(1), "Amcamount"))
-        Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Amc(amount:="200", pk:="1"))(1)))
-        Assert.Equal("-1", Run("evOprtnTag=GC", Amc(amount:="200", pk:="1"))(0))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
-        Assert.Contains("200", Sql("SELECT ScrXml FROM FRW_tUnAuth"))
-    End Sub
 End Class

@@ -14,11 +14,13 @@ Public Class LON_ERTTests
                 New String() {"TBLCONTROL", "OprBrID=001"}, New String() {"TBLCONTROLDEF", "HDU_PK_ID=" & pk}, New String() {"TBLOMTASK", "TaskName="}}
     End Function
 
-    Protected Overrides Function Entry(ByVal acct As String, ByVal pk As String) As String()()
-        Return Ert(acct, pk:=pk)
+    Protected Overrides Function Entry(ByVal acct As String, ByVal pk As String, Optional ByVal value As String = Nothing) As String()()
+        Return Ert(acct, If(value, "900"), pk:=pk)
     End Function
 
     Protected Overrides ReadOnly Property EntryTable As String = "SAM_tERT"
+
+    Protected Overrides ReadOnly Property ValueField As String = "EMI"
 
     Private Sub Approved(Optional ByVal emi As String = "900")
         Approve(Ert(emi:=emi))
@@ -104,24 +106,6 @@ Public Class LON_ERTTests
         Assert.Equal("0", r(0))
         Assert.Equal("V007", Codes(r(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
-    End Sub
-
-    <Fact>
-    Public Sub HistoryShowsEarlierVersion()
-        Approved("900")
-        Run("evOprtnTag=MC", Ert(emi:="850"))
-        Run("evOprtnTag=A;evUsrId=U2", Ert())
-        Assert.Equal("900", Field(Run("evOprtnTag=H", Ert(pk:="1"))(1), "EMI"))
-    End Sub
-
-    <Fact>
-    Public Sub DraftIsSavedFetchedUpdatedAndSubmitted()
-        Assert.Equal("P005", Codes(Run("evOprtnTag=NF", Ert(emi:="700"))(1)))
-        Assert.Equal("700", Field(Run("evOprtnTag=G", Ert(pk:="1"))(1), "EMI"))
-        Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Ert(emi:="750", pk:="1"))(1)))
-        Assert.Equal("-1", Run("evOprtnTag=GC", Ert(emi:="750", pk:="1"))(0))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
-        Assert.Contains("750", Sql("SELECT ScrXml FROM FRW_tUnAuth"))
     End Sub
 
 End Class

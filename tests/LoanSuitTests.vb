@@ -18,11 +18,19 @@ Public Class LoanSuitTests
     Private Shared ReadOnly Blank As String() = XDocument.Load(Path.Combine(AppContext.BaseDirectory, "Screens", "LON_tSuit.xml")).Root.Element("TBLCONTROL").Elements().
         Select(Function(e) e.Name.LocalName).Where(Function(n) n <> "TXTSuitno" AndAlso n <> "TTNO2").Select(Function(n) n & "=").ToArray()
 
-    Protected Overrides Function Entry(ByVal acct As String, ByVal pk As String) As String()()
-        Return Suit(acct, pk:=pk)
+    Protected Overrides Function Entry(ByVal acct As String, ByVal pk As String, Optional ByVal value As String = Nothing) As String()()
+        Return Suit(acct, If(value, "OS-1"), pk)
     End Function
 
     Protected Overrides ReadOnly Property EntryTable As String = "LON_tSuitDetl"
+
+    Protected Overrides ReadOnly Property ValueField As String = "TXTSuitno"
+
+    Protected Overrides ReadOnly Property HistField As String
+        Get
+            Return "SuitNo"
+        End Get
+    End Property
 
     Private Sub Approved(Optional ByVal suitNo As String = "OS-1")
         Approve(Suit(suitNo:=suitNo))
@@ -89,25 +97,6 @@ Public Class LoanSuitTests
         Dim v = Run("evOprtnTag=V", Suit(suitNo:=""))
         Assert.Equal("-1", v(0))
         Assert.Equal("OS-1", Field(v(1), "TXTSuitno"))
-    End Sub
-
-    <Fact>
-    Public Sub HistoryShowsEarlierVersion()
-        Approved("OS-1")
-        Approved("OS-2")
-        Dim h = Run("evOprtnTag=H", Suit(pk:="1"))
-        Assert.Equal("OS-1", Field(h(1), "SuitNo"))
-    End Sub
-
-    <Fact>
-    Public Sub DraftIsSavedFetchedUpdatedAndSubmitted()
-        Assert.Equal("P005", Codes(Run("evOprtnTag=NF", Suit(suitNo:="D1"))(1)))
-        Assert.Equal("D1", Field(Run("evOprtnTag=G", Suit(pk:="1"))(1), "TXTSuitno"))
-        Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Suit(suitNo:="D2", pk:="1"))(1)))
-        Assert.Contains("D2", Sql("SELECT ScrXml FROM FRW_tDraft"))
-        Assert.Equal("-1", Run("evOprtnTag=GC", Suit(suitNo:="D2", pk:="1"))(0))
-        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
-        Assert.Equal("1", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
     End Sub
 
 End Class
