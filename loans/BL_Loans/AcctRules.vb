@@ -46,5 +46,29 @@ Namespace BL_Loans
             Return DataAccess.FnScalar(strUnqID, "SELECT 1 FROM " & strTable & " WHERE " & String.Join(" AND ", keys.Select(Function(k) k & " = @" & k)),
                 keys.SelectMany(Function(k) New Object() {"@" & k, FnVal(row, k)}).ToArray()) IsNot Nothing
         End Function
+
+        ''' <summary>
+        ''' The state of the screen's entry by operation, for the screens that load a pending change
+        ''' when modifying: "0" with the messages when the key is not given or not in strMaster. Else
+        ''' a view (V) or create (NC, GC) gives "1" when there is an entry in strTable and "-1" when
+        ''' there is none; a modify fetch (M) "1" when a change waits for approval, else "-1"; a
+        ''' change (MC) "-1" when there is an entry, else "0" with message V023.
+        ''' </summary>
+        Friend Function FnOpState(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaptionFile As String, ByVal strTable As String, ByVal strMaster As String,
+                                  Optional ByVal keys() As String = Nothing) As String()
+            Dim reply() As String = FnEntryState(strUnqID, strXML, strCaptionFile, strTable, strMaster, keys)
+            If reply(0) = "0" Then Return reply
+            Dim env As DataRow = Nothing, row As DataRow = Nothing
+            FnParse(strXML, env, row)
+            Select Case FnVal(env, "evOprtnTag")
+                Case "M"
+                    Dim pending As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM FRW_tUnAuth WHERE MnuID = @m AND ScrMVal = @k AND Status = 'P'", "@m", FnVal(env, "evMnuId"),
+                        "@k", String.Join("|", If(keys, AcctKeys).Select(Function(k) FnVal(row, k)))) IsNot Nothing
+                    Return New String() {If(pending, "1", "-1"), ""}
+                Case "MC"
+                    Return If(reply(0) = "1", New String() {"-1", ""}, FnMsgReply("0", "V023", FnVal(env, "evUsrBrwLang"), "Record"))
+            End Select
+            Return reply
+        End Function
     End Module
 End Namespace

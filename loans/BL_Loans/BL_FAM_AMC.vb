@@ -9,26 +9,9 @@ Namespace BL_Loans
 
         Private Shared ReadOnly Keys() As String = {"BrID", "AcctID"}
 
-        ''' <summary>
-        ''' "0" with the messages when the asset is not given or not in the register. Else, by
-        ''' operation: a view (V) or create (NC, GC) gives "1" when the asset has a contract and "-1"
-        ''' when it has none; a modify fetch (M) "1" when a change waits for approval, else "-1"; a
-        ''' change (MC) "-1" when the asset has a contract, else "0" with message V023.
-        ''' </summary>
+        ''' <summary>The state of the asset's contract by operation (see AcctRules.FnOpState).</summary>
         Public Function FnRecValdtn(ByVal strUnqID As String, ByVal strXML As String) As String()
-            Dim reply() As String = FnEntryState(strUnqID, strXML, ScrXmlCaption, "LON_tFAMAMC", "LON_tFAMAsset", Keys)
-            If reply(0) = "0" Then Return reply
-            Dim env As DataRow = Nothing, row As DataRow = Nothing
-            FnParse(strXML, env, row)
-            Select Case FnVal(env, "evOprtnTag")
-                Case "M"
-                    Dim pending As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM FRW_tUnAuth WHERE MnuID = @m AND ScrMVal = @k AND Status = 'P'", "@m", FnVal(env, "evMnuId"),
-                        "@k", FnVal(row, "BrID") & "|" & FnVal(row, "AcctID")) IsNot Nothing
-                    Return New String() {If(pending, "1", "-1"), ""}
-                Case "MC"
-                    Return If(reply(0) = "1", New String() {"-1", ""}, FnMsgReply("0", "V023", FnVal(env, "evUsrBrwLang"), "Record"))
-            End Select
-            Return reply
+            Return FnOpState(strUnqID, strXML, ScrXmlCaption, "LON_tFAMAMC", "LON_tFAMAsset", Keys)
         End Function
 
         ''' <summary>"-1" with the asset's name, purchase date (Datofpur) and cost (OCP) when the asset is in the register, else "0" with message V017 or V023.</summary>
