@@ -43,3 +43,7 @@ CREATE TABLE IF NOT EXISTS LON_tFAMAsset (BrID TEXT, AcctID TEXT, Assetname TEXT
 CREATE TABLE IF NOT EXISTS LON_tFAMAMC (BrID TEXT, AcctID TEXT, warranenddate TEXT, Amcstdate TEXT, Amcendate TEXT, Amcamount TEXT, Roapproval TEXT,
   Percent TEXT, Remarks TEXT, MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, AcctID));
 CREATE TABLE IF NOT EXISTS LON_tFAMAMC_H AS SELECT * FROM LON_tFAMAMC WHERE 0;
+-- The post-sanction inspection of a loan account's property (OM_LON_Provision).
+CREATE TABLE IF NOT EXISTS LON_tProvision (BrID TEXT, PrdID TEXT, AcctID TEXT, Asondate TEXT, MarBui TEXT, Property TEXT, TXTNameProp TEXT, TXTNameLegal TEXT,
+  Attach TEXT, Attachnew TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tProvision_H AS SELECT * FROM LON_tProvision WHERE 0;

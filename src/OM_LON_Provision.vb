@@ -590,6 +590,7 @@ Public Class OM_LON_Provision
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             strReturnCode(1) = StrLclRet(1)
+            strReturnCode(0) = StrLclRet(0)
             Return strReturnCode
         Catch ex As Exception
         Finally
