@@ -82,6 +82,12 @@ Namespace DAL_Loans
             Return DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))
         End Function
 
+        ''' <summary>The columns strCols of an account's row (branch, product, account) of strTableName; "1" when it has none.</summary>
+        Protected Function FnAcctRow(ByVal strUnqID As String, ByVal strTableName As String, ByVal strCols As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+            Return FnFound(DataAccess.FnGetDataSet(strUnqID, strTableName, "SELECT " & strCols & " FROM " & strTableName & " WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
+                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+        End Function
+
         ''' <summary>"-1" and the DataSet's XML when its first table has rows, else "1".</summary>
         Friend Shared Function FnFound(ByVal ds As DataSet) As String()
             Return New String() {If(ds.Tables(0).Rows.Count = 0, "1", "-1"), New StrManip().FnDSToXML(ds)}

@@ -15,8 +15,7 @@ Namespace DAL_Loans
 
         ''' <summary>The account's present figures (LON_tInstEnt): sanctioned and loan amount, EMI, rate and tenure; "1" when it does not exist.</summary>
         Public Function FnLngetdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT SancAmt, LnAmt, EMI, ROI, Tenure FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
-                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+            Return FnAcctRow(strUnqID, "LON_tInstEnt", "SancAmt, LnAmt, EMI, ROI, Tenure", strBrID, strPrdID, strAcctID)
         End Function
 
         ''' <summary>

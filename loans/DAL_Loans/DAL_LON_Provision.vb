@@ -16,8 +16,7 @@ Namespace DAL_Loans
 
         ''' <summary>The inspection's security, property and realisable value; "1" when the account has none.</summary>
         Public Function FnLngetSecValdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "LON_tProvision", "SELECT SecId, PropId, RezVal FROM LON_tProvision WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
-                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+            Return FnAcctRow(strUnqID, "LON_tProvision", "SecId, PropId, RezVal", strBrID, strPrdID, strAcctID)
         End Function
 
         ''' <summary>"1" when the date of inspection (yyyy-mm-dd) is no date or lies after today, else "-1".</summary>
