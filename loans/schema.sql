@@ -47,6 +47,12 @@ CREATE TABLE IF NOT EXISTS LON_tFAMAMC_H AS SELECT * FROM LON_tFAMAMC WHERE 0;
 CREATE TABLE IF NOT EXISTS LON_tProvision (BrID TEXT, PrdID TEXT, AcctID TEXT, Asondate TEXT, MarBui TEXT, Property TEXT, TXTNameProp TEXT, TXTNameLegal TEXT,
   Attach TEXT, Attachnew TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE IF NOT EXISTS LON_tProvision_H AS SELECT * FROM LON_tProvision WHERE 0;
+-- The special settlement of a loan account and the amounts it waives per balance type (OM_AcctSplSett), with the history of the approved ones.
+CREATE TABLE IF NOT EXISTS LON_tAcctSplSett (BrID TEXT, PrdID TEXT, AcctID TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+  PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tAcctSplDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, BalnType TEXT, WaiverAmt TEXT, BusnDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tAcctSplSett_H (BrID TEXT, PrdID TEXT, AcctID TEXT, GrdXml TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT,
+  LstApprvdDt TEXT);
 -- Issue 7: post-dated cheques. SAM_tPDC holds a loan account's cheques, one row a cheque; Status O open, C cancelled, P presented.
 CREATE TABLE IF NOT EXISTS SAM_tPDC (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, ChequeNo TEXT NOT NULL, ChequeDt TEXT, ChequeAmt TEXT,
   BankName TEXT, ChqType TEXT, Status TEXT, ChqTransDt TEXT, CancelDt TEXT, Approved TEXT, SendToEdit TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT,

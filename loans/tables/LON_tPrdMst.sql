@@ -1,0 +1,2 @@
+-- The loan products (made by the product module).
+CREATE TABLE IF NOT EXISTS LON_tPrdMst (PrdID TEXT PRIMARY KEY, PrdDesc TEXT);
