@@ -53,7 +53,7 @@ Module Program
             If p.Name.IndexOf("xml", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso Not values.Contains(doc.OuterXml) Then
                 values.Add(doc.OuterXml)
             ElseIf k < rest.Count Then
-                values.Add(rest(k))
+                values.Add(Convert.ChangeType(rest(k), p.ParameterType))
                 k += 1
             Else
                 values.Add(If(p.HasDefaultValue, p.DefaultValue, ""))

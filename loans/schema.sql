@@ -53,6 +53,10 @@ CREATE TABLE IF NOT EXISTS LON_tAcctSplSett (BrID TEXT, PrdID TEXT, AcctID TEXT,
 CREATE TABLE IF NOT EXISTS LON_tAcctSplDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, BalnType TEXT, WaiverAmt TEXT, BusnDt TEXT);
 CREATE TABLE IF NOT EXISTS LON_tAcctSplSett_H (BrID TEXT, PrdID TEXT, AcctID TEXT, GrdXml TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT,
   LstApprvdDt TEXT);
+-- The documents held for a loan account, a row per document type (OM_LonDocDetl), with a copy at each approval.
+CREATE TABLE IF NOT EXISTS LON_tDocDetails (BrID TEXT, PrdID TEXT, AcctID TEXT, DocTypeID TEXT, DocRecDt TEXT, ExpDate TEXT, APPROVE TEXT, REJECT TEXT, SENDTOEDIT TEXT,
+  LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT, CRTDBY TEXT, CRTDDT TEXT, PRIMARY KEY (BrID, PrdID, AcctID, DocTypeID));
+CREATE TABLE IF NOT EXISTS LON_tDocDetails_H AS SELECT * FROM LON_tDocDetails WHERE 0;
 -- Issue 7: post-dated cheques. SAM_tPDC holds a loan account's cheques, one row a cheque; Status O open, C cancelled, P presented.
 CREATE TABLE IF NOT EXISTS SAM_tPDC (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, ChequeNo TEXT NOT NULL, ChequeDt TEXT, ChequeAmt TEXT,
   BankName TEXT, ChqType TEXT, Status TEXT, ChqTransDt TEXT, CancelDt TEXT, Approved TEXT, SendToEdit TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT,

@@ -5,9 +5,7 @@ Imports Xunit
 ''' sample account, a request run by its operation tag, and the jobs they handle alike.
 ''' </summary>
 Public MustInherit Class AcctEntryTest
-    Inherits ScreenTest
-
-    Protected MustOverride Function Screen() As Object
+    Inherits AcctScreenTest
 
     ''' <summary>The screen's tables for an account and a queue, draft or history key; value (when given) goes into ValueField.</summary>
     Protected MustOverride Function Entry(ByVal acct As String, ByVal pk As String, Optional ByVal value As String = Nothing) As String()()
@@ -29,14 +27,10 @@ Public MustInherit Class AcctEntryTest
         Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, SancAmt, LnAmt, EMI, ROI, Tenure) VALUES ('001', 'P1', 'A1', '100000', '80000', '1000', '10', '72')")
     End Sub
 
-    Protected Function Run(ByVal env As String, ByVal tables()() As String) As String()
-        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
-        Dim xml As String = Req("evLogTime=10:00;" & env, tables)
-        Select Case tag
-            Case "D" : Return Screen().FnDeleteFrmDB(xml)
-            Case "N", "M", "U", "V", "H", "G" : Return Screen().FnFetchFrmDB(xml)
-            Case Else : Return Screen().FnSetToDB(xml)
-        End Select
+    Protected Overrides ReadOnly Property EnvPrefix As String = "evLogTime=10:00;"
+
+    Protected Overrides Function Sample() As String()()
+        Return Entry("A1", "")
     End Function
 
     ''' <summary>Enters the tables and has another user approve them.</summary>
@@ -78,12 +72,6 @@ Public MustInherit Class AcctEntryTest
         Dim r = Screen().FnCallFrmUIEvent(Req("", Entry("A1", "")), "SecAmtChk", "onchange")
         Assert.Equal("TSK_DSB", Field(r(1), "evTASKNAME"))
         Assert.Equal("0", Field(r(1), "SecPercentUBound"))
-    End Sub
-
-    <Fact>
-    Public Sub ListItemsComeFromTheListQuery()
-        Sql("INSERT INTO LON_tSectorType (SectorCode, SectorName, Approved) VALUES ('1', 'Agriculture', 'Y')")
-        Assert.Equal("Agriculture", Field(Screen().FnRtnListItem("SectorType", Req("", Entry("A1", ""))), "ItemDesc"))
     End Sub
 
     <Fact>

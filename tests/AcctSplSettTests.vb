@@ -2,9 +2,9 @@ Imports WELNONO.OM_LOANS
 Imports Xunit
 
 Public Class AcctSplSettTests
-    Inherits ScreenTest
+    Inherits AcctScreenTest
 
-    Private Shared Function Screen() As OM_AcctSplSett
+    Protected Overrides Function Screen() As Object
         Return New OM_AcctSplSett With {.ScrXmlSchema = "LON_tAcctSplSett.xml", .ScrXmlCaption = "LON_tInstEnt_Caption.xml"}
     End Function
 
@@ -18,34 +18,21 @@ Public Class AcctSplSettTests
                 New String() {"TBLOMTASK", "CTLID=", "ENABLE=", "VISIBLE=", "READONLY=", "ROWHIDE=", "CLEARCTL=", "FOCUSTOCTRL="}}
     End Function
 
-    Private Shared Function Run(ByVal env As String, ByVal tables()() As String) As String()
-        Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
-        Dim xml As String = Req(env, tables)
-        Select Case tag
-            Case "D" : Return Screen().FnDeleteFrmDB(xml)
-            Case "N", "M", "U", "V", "H", "G" : Return Screen().FnFetchFrmDB(xml)
-            Case Else : Return Screen().FnSetToDB(xml, "N")
-        End Select
+    Protected Overrides Function Sample() As String()()
+        Return Sett()
     End Function
 
     Public Sub New()
         Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, AccountName) VALUES ('001', 'P1', 'A1', 'Asha')")
         Sql("INSERT INTO LON_tBranchMst VALUES ('001', 'Main branch')")
-        Sql("INSERT INTO LON_tPrdMst VALUES ('P1', 'Home loan')")
+        Sql("INSERT INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Home loan')")
         Sql("INSERT INTO LON_tLnAcctBaln VALUES ('001', 'P1', 'A1', 'INT', '4000')")
     End Sub
 
     ''' <summary>Enters a settlement and has another user approve it.</summary>
-    Private Shared Sub Approved(Optional ByVal waiver As String = "1500.50")
+    Private Sub Approved(Optional ByVal waiver As String = "1500.50")
         Assert.Equal("P006", Codes(Run("evOprtnTag=NC", Sett(waiver:=waiver))(1)))
         Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Sett())(1)))
-    End Sub
-
-    <Fact>
-    Public Sub InitPageTakesBranch()
-        Dim r = Screen().FnInitPage(Req("evBrId=042", Sett()))
-        Assert.Equal("042", Field(r(1), "OprBrID"))
-        Assert.Equal("042", Field(r(1), "BrID"))
     End Sub
 
     <Fact>
@@ -143,12 +130,6 @@ Public Class AcctSplSettTests
         Sql("INSERT INTO LON_tAcctSplSett (BrID, PrdID, AcctID, SendToEdit) VALUES ('001', 'P1', 'ZZ', 'Y')")
         Assert.Equal("V099", Codes(Run("evOprtnTag=D", Sett("ZZ"))(1)))
         Assert.Equal("1", Sql("SELECT COUNT(*) FROM LON_tAcctSplSett"))
-    End Sub
-
-    <Fact>
-    Public Sub ListItemsComeFromTheListQuery()
-        Sql("INSERT INTO LON_tSectorType (SectorCode, SectorName, Approved) VALUES ('1', 'Agriculture', 'Y')")
-        Assert.Equal("Agriculture", Field(Screen().FnRtnListItem("SectorType", Req("", Sett())), "ItemDesc"))
     End Sub
 
     <Fact>

@@ -28,11 +28,6 @@ Public Class FAM_AMCTests
     End Sub
 
     <Fact>
-    Public Sub InitPageTakesBranch()
-        Assert.Equal("042", Field(Screen().FnInitPage(Req("evBrId=042", Amc()))(1), "BrID"))
-    End Sub
-
-    <Fact>
     Public Sub NewFillsTheAsset()
         Dim r = Run("evOprtnTag=N", Amc())
         Assert.Equal("-1", r(0))

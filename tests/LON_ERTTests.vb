@@ -27,13 +27,6 @@ Public Class LON_ERTTests
     End Sub
 
     <Fact>
-    Public Sub InitPageTakesBranch()
-        Dim r = Screen().FnInitPage(Req("evBrId=042", Ert()))
-        Assert.Equal("042", Field(r(1), "OprBrID"))
-        Assert.Equal("042", Field(r(1), "BrID"))
-    End Sub
-
-    <Fact>
     Public Sub NewFillsPresentFigures()
         Dim r = Run("evOprtnTag=N", Ert(emi:=""))
         Assert.Equal("-1", r(0))

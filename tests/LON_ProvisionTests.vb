@@ -25,11 +25,6 @@ Public Class LON_ProvisionTests
     Protected Overrides ReadOnly Property ValueField As String = "RezVal"
 
     <Fact>
-    Public Sub InitPageTakesBranch()
-        Assert.Equal("042", Field(Screen().FnInitPage(Req("evBrId=042", Psir()))(1), "OprBrID"))
-    End Sub
-
-    <Fact>
     Public Sub NewOffersValuerOfLatestInspection()
         Assert.Equal("", Field(Run("evOprtnTag=N", Psir(valuer:=""))(1), "TXTNameProp"))
         Approve(Psir(valuer:="R. Iyer"))

@@ -37,13 +37,6 @@ Public Class LoanSuitTests
     End Sub
 
     <Fact>
-    Public Sub InitPageTakesBranchAndMenu()
-        Dim r = Screen().FnInitPage(Req("evBrId=042", Suit()))
-        Assert.Equal("042", Field(r(1), "OprBrID"))
-        Assert.Equal("M01", Field(r(1), "MnuId"))
-    End Sub
-
-    <Fact>
     Public Sub NewChecksTheAccount()
         Assert.Equal("-1", Run("evOprtnTag=N", Suit())(0))
     End Sub
