@@ -57,6 +57,12 @@ CREATE TABLE IF NOT EXISTS LON_tAcctSplSett_H (BrID TEXT, PrdID TEXT, AcctID TEX
 CREATE TABLE IF NOT EXISTS LON_tDocDetails (BrID TEXT, PrdID TEXT, AcctID TEXT, DocTypeID TEXT, DocRecDt TEXT, ExpDate TEXT, APPROVE TEXT, REJECT TEXT, SENDTOEDIT TEXT,
   LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT, CRTDBY TEXT, CRTDDT TEXT, PRIMARY KEY (BrID, PrdID, AcctID, DocTypeID));
 CREATE TABLE IF NOT EXISTS LON_tDocDetails_H AS SELECT * FROM LON_tDocDetails WHERE 0;
+-- The payout types (kept by the payouts module; the tests and example/seed.sql add rows): the credit product and ledger (C or D) of each.
+CREATE TABLE IF NOT EXISTS SAM_tPayOutType (PayOutType TEXT PRIMARY KEY, PayOutTypeName TEXT, CrPrdID TEXT, AmtLdgr TEXT);
+-- The payouts of a loan account (OM_AcctPayOuts), a row per PayOutID, with the history of the approved ones.
+CREATE TABLE IF NOT EXISTS SAM_tAcctPayOuts (BrID TEXT, PrdID TEXT, AcctID TEXT, PayOutID TEXT, PayOutType TEXT, PayOutBrID TEXT, PayOutPrdID TEXT, PayOutAcctID TEXT,
+  CreditPercentage TEXT, Remove TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, PayOutID));
+CREATE TABLE IF NOT EXISTS SAM_tAcctPayOuts_H AS SELECT * FROM SAM_tAcctPayOuts WHERE 0;
 -- Issue 7: post-dated cheques. SAM_tPDC holds a loan account's cheques, one row a cheque; Status O open, C cancelled, P presented.
 CREATE TABLE IF NOT EXISTS SAM_tPDC (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, ChequeNo TEXT NOT NULL, ChequeDt TEXT, ChequeAmt TEXT,
   BankName TEXT, ChqType TEXT, Status TEXT, ChqTransDt TEXT, CancelDt TEXT, Approved TEXT, SendToEdit TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT,
