@@ -5,7 +5,7 @@ Imports Xunit
 ''' sample account, a request run by its operation tag, and the jobs they handle alike.
 ''' </summary>
 Public MustInherit Class AcctEntryTest
-    Inherits AcctScreenTest
+    Inherits LoanScreenTest
 
     ''' <summary>The screen's tables for an account and a queue, draft or history key; value (when given) goes into ValueField.</summary>
     Protected MustOverride Function Entry(ByVal acct As String, ByVal pk As String, Optional ByVal value As String = Nothing) As String()()
@@ -24,7 +24,7 @@ Public MustInherit Class AcctEntryTest
     Protected MustOverride ReadOnly Property EntryTable As String
 
     Public Sub New()
-        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, SancAmt, LnAmt, EMI, ROI, Tenure) VALUES ('001', 'P1', 'A1', '100000', '80000', '1000', '10', '72')")
+        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, SanctionAmt, LnAmt, EMI, ROI, Tenure) VALUES ('001', 'P1', 'A1', '100000', '80000', '1000', '10', '72')")
     End Sub
 
     Protected Overrides ReadOnly Property EnvPrefix As String = "evLogTime=10:00;"

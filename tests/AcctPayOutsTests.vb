@@ -2,7 +2,7 @@ Imports WELNONO.OM_LOANS
 Imports Xunit
 
 Public Class AcctPayOutsTests
-    Inherits AcctScreenTest
+    Inherits LoanScreenTest
 
     Protected Overrides Function Screen() As Object
         Return New OM_AcctPayOuts With {.ScrXmlSchema = "SAM_tAcctPayOuts.xml", .ScrXmlCaption = "SAM_tAcctPayOuts_Caption.xml"}
@@ -30,7 +30,7 @@ Public Class AcctPayOutsTests
     End Function
 
     Public Sub New()
-        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, AccountName) VALUES ('001', 'P1', 'A1', 'Asha'), ('001', 'P1', 'A2', 'Ravi')")
+        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName) VALUES ('001', 'P1', 'A1', 'Asha'), ('001', 'P1', 'A2', 'Ravi')")
         Sql("INSERT INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Savings')")
         Sql("INSERT INTO SAM_tPayOutType VALUES ('T1', 'Own account', 'P1', 'C'), ('T2', 'Other bank', 'P1', 'D')")
     End Sub

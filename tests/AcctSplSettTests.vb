@@ -2,7 +2,7 @@ Imports WELNONO.OM_LOANS
 Imports Xunit
 
 Public Class AcctSplSettTests
-    Inherits AcctScreenTest
+    Inherits LoanScreenTest
 
     Protected Overrides Function Screen() As Object
         Return New OM_AcctSplSett With {.ScrXmlSchema = "LON_tAcctSplSett.xml", .ScrXmlCaption = "LON_tInstEnt_Caption.xml"}
@@ -23,8 +23,8 @@ Public Class AcctSplSettTests
     End Function
 
     Public Sub New()
-        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, AccountName) VALUES ('001', 'P1', 'A1', 'Asha')")
-        Sql("INSERT INTO LON_tBranchMst VALUES ('001', 'Main branch')")
+        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName) VALUES ('001', 'P1', 'A1', 'Asha')")
+        Sql("INSERT INTO GEN_tBranch VALUES ('001', 'Main branch')")
         Sql("INSERT INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Home loan')")
         Sql("INSERT INTO LON_tLnAcctBaln VALUES ('001', 'P1', 'A1', 'INT', '4000')")
     End Sub

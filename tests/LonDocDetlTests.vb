@@ -2,7 +2,7 @@ Imports WELNONO.OM_LOANS
 Imports Xunit
 
 Public Class LonDocDetlTests
-    Inherits AcctScreenTest
+    Inherits LoanScreenTest
 
     Protected Overrides Function Screen() As Object
         Return New OM_LonDocDetl With {.ScrXmlSchema = "LON_tDocDetails.xml", .ScrXmlCaption = "LON_tDocDetails_Caption.xml"}
@@ -22,7 +22,7 @@ Public Class LonDocDetlTests
 
     Public Sub New()
         Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID) VALUES ('001', 'P1', 'A1'), ('001', 'P2', 'A1')")
-        Sql("INSERT INTO LON_tPrdMst VALUES ('P1', 'Home loan', 'Y'), ('P2', 'Gold loan', 'N')")
+        Sql("INSERT INTO LON_tAODPrd VALUES ('P1')")
     End Sub
 
     ''' <summary>Enters the documents and has another user approve them (the approval's reply carries an empty message after P003).</summary>

@@ -42,7 +42,7 @@ Namespace DAL_Loans
             If rows.Rows.Count = 0 Then Return ds
             ds.Tables.Add(DataAccess.FnGetDataSet(strUnqID, "SAM_tAcctPayOuts", "SELECT BrID, PrdID, AcctID, 'Y' AS IsOwnBank, Remove FROM SAM_tAcctPayOuts" & KeyWhr & " LIMIT 1",
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID).Tables(0).Copy())
-            ds.Tables.Add(FnControl(rows, DataAccess.FnScalar(strUnqID, "SELECT AccountName FROM LON_tInstEnt" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)))
+            ds.Tables.Add(FnControl(rows, DataAccess.FnScalar(strUnqID, "SELECT MemLName FROM LON_tInstEnt" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)))
             Return ds
         End Function
 
@@ -114,7 +114,7 @@ Namespace DAL_Loans
 
         ''' <summary>"-1" with the name of the account paid out to, "0" when it does not exist.</summary>
         Public Function FnFetchAcctName(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Dim name As String = DataAccess.FnScalar(strUnqID, "SELECT COALESCE(AccountName, '') FROM LON_tInstEnt" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+            Dim name As String = DataAccess.FnScalar(strUnqID, "SELECT COALESCE(MemLName, '') FROM LON_tInstEnt" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             Return New String() {If(name Is Nothing, "0", "-1"), name}
         End Function
 

@@ -18,8 +18,8 @@ Namespace DAL_Loans
 
         ''' <summary>The names of the account's branch, product and holder; "0" with message V023 when the account does not exist.</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnReply(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT b.BrName, p.PrdDesc, i.AccountName FROM LON_tInstEnt i LEFT JOIN LON_tBranchMst b ON b.BrID = i.BrID " &
-                "LEFT JOIN LON_tPrdMst p ON p.PrdID = i.PrdID WHERE i.BrID = @b AND i.PrdID = @p AND i.AcctID = @a", "@b", strBrID, "@p", strPrdID, "@a", strAcctID), "")
+            If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID) Is Nothing Then Return FnMsgReply("0", "V023", "", "Record")
+            Return New String() {"-1", New StrManip().FnDSToXML(FnAcctDesc(strUnqID, "LON_tInstEnt", strBrID, strPrdID, strAcctID))}
         End Function
 
         ''' <summary>The account (LON_tInstEnt), its balances (LON_tLnAcctBaln) and its waivers (TBLCONTROL), to enter or change a settlement; "0" with message V023 when the account does not exist.</summary>
@@ -42,7 +42,7 @@ Namespace DAL_Loans
             Dim ctl As DataTable = ds.Tables.Add("TBLCONTROL")
             ctl.Columns.Add("GrdAcctSplDetl_GrdXml")
             ctl.Columns.Add("AcctName")
-            ctl.Rows.Add(FnGrid(strUnqID, strBrID, strPrdID, strAcctID), DataAccess.FnScalar(strUnqID, "SELECT AccountName FROM LON_tInstEnt" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+            ctl.Rows.Add(FnGrid(strUnqID, strBrID, strPrdID, strAcctID), DataAccess.FnScalar(strUnqID, "SELECT MemLName FROM LON_tInstEnt" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
             Return ds
         End Function
 

@@ -15,7 +15,7 @@ Namespace DAL_Loans
 
         ''' <summary>The account's present figures (LON_tInstEnt): sanctioned and loan amount, EMI, rate and tenure; "1" when it does not exist.</summary>
         Public Function FnLngetdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnAcctRow(strUnqID, "LON_tInstEnt", "SancAmt, LnAmt, EMI, ROI, Tenure", strBrID, strPrdID, strAcctID)
+            Return FnAcctRow(strUnqID, "LON_tInstEnt", "SanctionAmt AS SancAmt, LnAmt, EMI, ROI, Tenure", strBrID, strPrdID, strAcctID)
         End Function
 
         ''' <summary>

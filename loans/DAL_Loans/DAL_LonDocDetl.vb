@@ -27,12 +27,12 @@ Namespace DAL_Loans
         ''' <summary>
         ''' Whether documents may be entered for the account: "0" with message V023 when the account
         ''' does not exist; else "-1" with a row whose first cell is "-1" when its product takes an
-        ''' AOD (LON_tPrdMst.AODAppl "Y") and "0" when it does not.
+        ''' AOD (LON_tAODPrd) and "0" when it does not.
         ''' </summary>
         Public Function FnLON_sInsDocDetl_Validation(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strXML As String) As String()
             If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID) Is Nothing Then Return FnMsgReply("0", "V023", "", "Record")
             Return New String() {"-1", New StrManip().FnDSToXML(DataAccess.FnGetDataSet(strUnqID, "Result",
-                "SELECT CASE WHEN EXISTS (SELECT 1 FROM LON_tPrdMst WHERE PrdID = @p AND AODAppl = 'Y') THEN '-1' ELSE '0' END AS Applicable", "@p", strPrdID))}
+                "SELECT CASE WHEN EXISTS (SELECT 1 FROM LON_tAODPrd WHERE PrdID = @p) THEN '-1' ELSE '0' END AS Applicable", "@p", strPrdID))}
         End Function
 
         ''' <summary>Enters the documents of the screen's grid for the account, waiting for approval (SENDTOEDIT strSendToEdit); "0" with message E002 when it has documents already.</summary>
@@ -88,7 +88,7 @@ Namespace DAL_Loans
 
         ''' <summary>The branch's name (first table, BrName) and the product's (second table, PrdDesc); "0" with message V023 when the branch is unknown.</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Branch", "SELECT BrName FROM LON_tBranchMst WHERE BrID = @b", "@b", strBrID)
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Branch", "SELECT BrName FROM GEN_tBranch WHERE BrID = @b", "@b", strBrID)
             ds.Tables.Add(DataAccess.FnGetDataSet(strUnqID, "Product", "SELECT PrdDesc FROM LON_tPrdMst WHERE PrdID = @p", "@p", strPrdID).Tables(0).Copy())
             Return FnRowsReply(ds, "")
         End Function

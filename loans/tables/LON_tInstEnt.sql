@@ -1,3 +1,7 @@
--- The loan accounts (made by the loan account module; the tests and example/seed.sql add rows). PendTxn is "1" while a change waits for approval.
-CREATE TABLE IF NOT EXISTS LON_tInstEnt (BrID TEXT, PrdID TEXT, AcctID TEXT, AccountName TEXT, SancAmt TEXT, LnAmt TEXT, EMI TEXT, ROI TEXT, Tenure TEXT, PendTxn TEXT,
+-- Loan accounts (made by the account opening module; rows here come from tests and example/seed.sql). SendToEdit is "Y" while a change waits for approval, "R" after one was rejected. PendTxn is "1" while a special settlement waits for approval.
+CREATE TABLE IF NOT EXISTS LON_tInstEnt (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, CusID TEXT, MemLName TEXT,
+  SanctionAmt TEXT, OpeningDt TEXT, ExpiryDt TEXT, Remarks TEXT, MatAmt TEXT, ClsAmt TEXT, IntAmt TEXT, TDSAmt TEXT, DocID TEXT, ReqID TEXT, LstApprvdDt TEXT,
+  LnAmt TEXT, EMI TEXT, ROI TEXT, Tenure TEXT, OsAmt TEXT, SchBeginDt TEXT,
+  Freezed TEXT, FreezedDt TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT,
+  AlterAcctId TEXT, SanctionDt TEXT, AccStatus TEXT, NpaStatus TEXT, DisbStatus TEXT, FirstDisbDt TEXT, LastDisbDt TEXT, PendTxn TEXT,
   PRIMARY KEY (BrID, PrdID, AcctID));
