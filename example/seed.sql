@@ -1,3 +1,13 @@
+-- Issue 6: a loan account for the suit, SARFAESI, provision, ERT, AMC, settlement and payout screens.
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName, SanctionAmt, LnAmt, EMI, ROI, Tenure) VALUES ('001', 'P1', 'A1', 'Asha', '100000', '80000', '1000', '10', '72');
+INSERT OR IGNORE INTO LON_tFAMAsset (BrID, AcctID, Assetname, Dateofpurchase, OCP) VALUES ('001', 'A1', 'Generator', '2024-03-01', '250000');
+INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName) VALUES ('001', 'P1', 'A2', 'Ravi');
+INSERT OR IGNORE INTO SAM_tPayOutType (PayOutType, PayOutTypeName, CrPrdID, AmtLdgr) VALUES ('T1', 'Own account', 'P1', 'C'), ('T2', 'Other bank', 'P1', 'D');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Home loan');
+INSERT OR IGNORE INTO LON_tAODPrd (PrdID) VALUES ('P1');
+INSERT INTO LON_tLnAcctBaln (BrID, PrdID, AcctID, BalnType, BalnAmt) SELECT '001', 'P1', 'A1', 'INT', '4000'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tLnAcctBaln WHERE BrID = '001' AND PrdID = 'P1' AND AcctID = 'A1');
 -- Rows from modules outside this project, for a try by hand: sqlite3 welnono.db < example/seed.sql
 -- (open the database once through the example first, so that the tables exist).
 -- Issue 8: claims of branch 001 (claim screens); loan account A1 of branch 001 (product P1) with a loan amount, its masters, and the product's charge C1 (demand screens).
