@@ -38,6 +38,19 @@ INSERT OR IGNORE INTO LON_tScrGroup VALUES ('LSDL', 'DL'), ('LSJL', 'JL'), ('LSJ
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SplRt', 'SELECT SplRateID AS ItemCode, SplRateDesc AS ItemDesc FROM LON_tSplRate ORDER BY SplRateID'),
   ('AChrg', 'SELECT ChargeID AS ItemCode, ChargeID AS ItemDesc FROM LON_tPrdCharge WHERE PrdID = @p_PrdID ORDER BY ChargeID');
+-- A product's account settings (the product module's): how accounts are numbered (AutoGenPurp), the default period, rate deviation, renewals.
+CREATE TABLE IF NOT EXISTS LON_tPrdParam (PrdID TEXT PRIMARY KEY, AutoGenPurp TEXT, PerdAllowOverride TEXT, LnPeriodYrs TEXT, LnPeriodMns TEXT, LnPeriodDays TEXT,
+  IsIntDev TEXT, LODIntDev TEXT, LODEligPerc TEXT, MoratoriumFlag TEXT, Renewal INTEGER);
+-- A customer's particulars (the customer module's): Status "A" is active.
+CREATE TABLE IF NOT EXISTS CUS_tCusDetl (CusID TEXT PRIMARY KEY, BrID TEXT, MemLName TEXT, SurType TEXT, MemFatHusLName TEXT, MemId TEXT, DOB TEXT, WhetherRepatriate TEXT, Status TEXT);
+-- The loan application print of the account screen (jewel finance product 73, others): the parameters in their order and the report's query.
+INSERT OR IGNORE INTO LON_tRptParam VALUES ('JwlLnApp', 1, 'BrID', 'LON_tInstEnt', 'BrID', 'D'), ('JwlLnApp', 2, 'PrdID', 'LON_tInstEnt', 'PrdID', 'D'),
+  ('JwlLnApp', 3, 'AcctID', 'LON_tInstEnt', 'AcctID', 'D'), ('JwlLnApp', 4, 'UsrID', '', 'evUsrId', 'H'),
+  ('JFinLnAppln', 1, 'BrID', 'LON_tInstEnt', 'BrID', 'D'), ('JFinLnAppln', 2, 'PrdID', 'LON_tInstEnt', 'PrdID', 'D'),
+  ('JFinLnAppln', 3, 'AcctID', 'LON_tInstEnt', 'AcctID', 'D'), ('JFinLnAppln', 4, 'UsrID', '', 'evUsrId', 'H');
+INSERT OR IGNORE INTO LON_tReport SELECT c, 'SELECT i.BrID, i.PrdID, i.AcctID, i.CusID, i.MemLName, i.SanctionDt, i.SanctionAmt, i.TenureMonths, i.TotNoOfJLItems, i.TotNetWt, ' ||
+  'i.TotJLValue, @UsrID AS PrintedBy FROM LON_tInstEnt i WHERE i.BrID = @BrID AND i.PrdID = @PrdID AND i.AcctID = @AcctID'
+  FROM (SELECT 'JwlLnApp' AS c UNION SELECT 'JFinLnAppln');
 -- Issue 6: suit, SARFAESI, provision, ERT, AMC, documents, special settlement and payout screens.
 -- The suit and SARFAESI entry of a loan account, written on approval.
 CREATE TABLE IF NOT EXISTS LON_tSuitDetl (BrID TEXT, PrdID TEXT, AcctID TEXT,
@@ -285,16 +298,3 @@ CREATE TABLE IF NOT EXISTS LON_tEffDtUpd (BrID TEXT NOT NULL, PrdID TEXT NOT NUL
   MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE IF NOT EXISTS LON_tEffDtUpd_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, Effectivedt TEXT, DepAmt TEXT, PerdMnth TEXT, MatDt TEXT,
   ROI TEXT, Freq TEXT, MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT);
--- A product's account settings (the product module's): how accounts are numbered (AutoGenPurp), the default period, rate deviation, renewals.
-CREATE TABLE IF NOT EXISTS LON_tPrdParam (PrdID TEXT PRIMARY KEY, AutoGenPurp TEXT, PerdAllowOverride TEXT, LnPeriodYrs TEXT, LnPeriodMns TEXT, LnPeriodDays TEXT,
-  IsIntDev TEXT, LODIntDev TEXT, LODEligPerc TEXT, MoratoriumFlag TEXT, Renewal INTEGER);
--- A customer's particulars (the customer module's): Status "A" is active.
-CREATE TABLE IF NOT EXISTS CUS_tCusDetl (CusID TEXT PRIMARY KEY, BrID TEXT, MemLName TEXT, SurType TEXT, MemFatHusLName TEXT, MemId TEXT, DOB TEXT, WhetherRepatriate TEXT, Status TEXT);
--- The loan application print of the account screen (jewel finance product 73, others): the parameters in their order and the report's query.
-INSERT OR IGNORE INTO LON_tRptParam VALUES ('JwlLnApp', 1, 'BrID', 'LON_tInstEnt', 'BrID', 'D'), ('JwlLnApp', 2, 'PrdID', 'LON_tInstEnt', 'PrdID', 'D'),
-  ('JwlLnApp', 3, 'AcctID', 'LON_tInstEnt', 'AcctID', 'D'), ('JwlLnApp', 4, 'UsrID', '', 'evUsrId', 'H'),
-  ('JFinLnAppln', 1, 'BrID', 'LON_tInstEnt', 'BrID', 'D'), ('JFinLnAppln', 2, 'PrdID', 'LON_tInstEnt', 'PrdID', 'D'),
-  ('JFinLnAppln', 3, 'AcctID', 'LON_tInstEnt', 'AcctID', 'D'), ('JFinLnAppln', 4, 'UsrID', '', 'evUsrId', 'H');
-INSERT OR IGNORE INTO LON_tReport SELECT c, 'SELECT i.BrID, i.PrdID, i.AcctID, i.CusID, i.MemLName, i.SanctionDt, i.SanctionAmt, i.TenureMonths, i.TotNoOfJLItems, i.TotNetWt, ' ||
-  'i.TotJLValue, @UsrID AS PrintedBy FROM LON_tInstEnt i WHERE i.BrID = @BrID AND i.PrdID = @PrdID AND i.AcctID = @AcctID'
-  FROM (SELECT 'JwlLnApp' AS c UNION SELECT 'JFinLnAppln');
