@@ -182,12 +182,18 @@ Public Class AcctCreationTests
     End Sub
 
     <Theory, MemberData(NameOf(Groups))>
-    Public Sub DraftIsSavedOpenedAndCreated(ByVal scr As String, ByVal prd As String)
+    Public Sub DraftIsSavedOpenedUpdatedAndCreated(ByVal scr As String, ByVal prd As String)
         Dim nf = Screen().FnSetToDB(SetTag(Opened(scr, prd, "M02"), "NF"), False)
         Assert.Equal("-1", nf(0))
         Dim pk As String = Sql("SELECT MAX(PkID) FROM FRW_tDraft")
         Dim g = Fetch(scr, prd, "G", NewAcct(scr), pk)
         Assert.Equal("-1", g(0))
+        Dim doc As New XmlDocument
+        doc.LoadXml(SetTag(g(1), "GF"))
+        doc.SelectSingleNode("//LON_tInstEnt/SanctionAmt").InnerText = "110000"
+        Assert.Equal("-1", Screen().FnSetToDB(doc.OuterXml, False)(0))
+        g = Fetch(scr, prd, "G", NewAcct(scr), pk)
+        Assert.Equal("110000", Field(g(1), "SanctionAmt"))
         Dim gc = Screen().FnSetToDB(SetTag(g(1), "GC"), False)
         Assert.Equal("-1", gc(0))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
