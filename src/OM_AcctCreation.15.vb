@@ -361,10 +361,10 @@ Partial Public Class OM_AcctCreation
             'Adding the unauthorizartion code
             If rParams(0) = "-1" Then
 
-                ' Unlike the earlier check, "1" here means approval is required, so the full
+                ' Unlike the earlier check, "-1" here means approval is required, so the full
                 ' dataset is queued as an unauthorised change.
                 rParams = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If rParams(0) = "1" Then
+                If rParams(0) = "-1" Then
                     rParams = FnSetUnAuthorize(objTDll.FnDSToXML(ds), strUnqID, strOPRTN, strLogDt, strUID)
                     If rParams(0) = "0" Then
                         strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "E002", "Error", objTDll.FNReadResource("E002", strlang, "MSG"), "")

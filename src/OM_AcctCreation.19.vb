@@ -379,7 +379,7 @@ Partial Public Class OM_AcctCreation
             If arrStr(0) = "-1" Then
                 'Call The UnAuthorized Data 
                 arrStr = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If arrStr(0) = "1" Then
+                If arrStr(0) = "-1" Then
                     ' The full screen dataset is queued, including any reassigned AcctID and
                     ' the refreshed address.
                     arrStr = FnSetUnAuthorize(objTDll.FnDSToXML(ds), strUnqID, strOPRTN, strLogDt, strUID)

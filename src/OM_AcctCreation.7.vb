@@ -377,11 +377,11 @@ Partial Public Class OM_AcctCreation
                                         End If
                                     End If
                                     If ArrRetVal(0) = "-1" Then
-                                        ' "1" means approval is required, so the full ds,
+                                        ' "-1" means approval is required, so the full ds,
                                         ' including addresses and charges, is stored as an
                                         ' unauthorised record. Otherwise the save already stands.
                                         ArrRetVal = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                                        If ArrRetVal(0) = "1" Then
+                                        If ArrRetVal(0) = "-1" Then
                                             ArrRetVal = FnSetUnAuthorize(objTDll.FnDSToXML(ds), strUnqID, strOPRTN, strLogDt, strUID)
                                             If ArrRetVal(0) = "0" Then
                                                 strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V017", "Validation", objTDll.FNReadResource("V017", strlang, "MSG"), "")
@@ -556,7 +556,7 @@ Partial Public Class OM_AcctCreation
 
                     If ArrRetVal(0) = "-1" Then
                         ArrRetVal = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                        If ArrRetVal(0) = "1" Then
+                        If ArrRetVal(0) = "-1" Then
                             ArrRetVal = FnSetUnAuthorize(objTDll.FnDSToXML(ds), strUnqID, strOPRTN, strLogDt, strUID)
                             If ArrRetVal(0) = "0" Then
                                 strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V017", "Validation", objTDll.FNReadResource("V017", strlang, "MSG"), "")
@@ -923,7 +923,7 @@ Partial Public Class OM_AcctCreation
                 If strOPRTN <> "MC" Then
                     If ArrRetVal(0) = "-1" Then
                         ArrRetVal = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                        If ArrRetVal(0) = "1" Then
+                        If ArrRetVal(0) = "-1" Then
                             ArrRetVal = FnSetUnAuthorize(objTDll.FnDSToXML(ds), strUnqID, strOPRTN, strLogDt, strUID)
                             If ArrRetVal(0) = "0" Then
                                 strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V017", "Validation", objTDll.FNReadResource("V017", strlang, "MSG"), "")

@@ -1272,9 +1272,7 @@ Public Class OM_AcctPayOuts
             End If
 
             strxml = objthedll.FnDSToXML(dsnew)
-            ' This compares strings, not numbers, so the result follows string ordering of the
-            ' approval code returned by FnChkApprv.
-            If strchkapp(0) > "0" Then
+            If strchkapp(0) <> "0" Then
                 ' An unset parent menu is Nothing, and VB treats Nothing as equal to "", so this
                 ' branch runs only when a parent menu was actually assigned.
                 If _ParentMnuId <> "" Then

@@ -23,10 +23,10 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
                 "WHERE MnuID = @m AND ScrMVal = @k AND Status = 'P' ORDER BY PkID DESC LIMIT 1", "@m", strMnuID, "@k", strScrMVal)
         End Function
 
-        ''' <summary>"0" when the menu writes at once, "1" when a checker must approve.</summary>
+        ''' <summary>"0" when the menu writes at once, "-1" when a checker must approve.</summary>
         Public Function FnChkApprv(ByVal strUnqID As String, ByVal strMnuID As String) As String()
             Dim req As String = DataAccess.FnScalar(strUnqID, "SELECT AuthReq FROM FRW_tMenu WHERE MnuID = @m", "@m", strMnuID)
-            Return FnReply(If(req = "N", "0", "1"))
+            Return FnReply(If(req = "N", "0", "-1"))
         End Function
 
         ''' <summary>

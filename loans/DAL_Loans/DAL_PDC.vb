@@ -54,7 +54,7 @@ Namespace DAL_Loans
             Const AcctWhere As String = " WHERE BrID = @b AND PrdID = @p AND AcctID = @a"
             If strSendToEdit = "R" Then
                 DataAccess.FnExecute(strUnqID, "UPDATE SAM_tPDC SET SendToEdit = 'R'" & AcctWhere, "@b", b, "@p", p, "@a", a)
-            ElseIf strSendToEdit = "Y" AndAlso New TTUnAuthorized().FnChkApprv(strUnqID, strMnuID)(0) = "1" Then
+            ElseIf strSendToEdit = "Y" AndAlso New TTUnAuthorized().FnChkApprv(strUnqID, strMnuID)(0) <> "0" Then
                 DataAccess.FnExecute(strUnqID, "UPDATE SAM_tPDC SET SendToEdit = 'Y', LSTMODBY = @u, LSTMODDT = @t" & AcctWhere, "@b", b, "@p", p, "@a", a, "@u", strUsrID, "@t", strDtTime)
             Else
                 Dim fixedVals As New Dictionary(Of String, String) From {{"Approved", "Y"}, {"SendToEdit", "N"}}
