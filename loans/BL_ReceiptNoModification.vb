@@ -3,7 +3,7 @@ Imports WELNONOFRW.FRW.TTXMLMessage
 
 ''' <summary>
 ''' The rules of a receipt number change: the branch, product and receipt number named must be
-''' those of deposit accounts (DEP_tDepAcctMst), and a receipt may have one recorded change.
+''' those of deposit accounts' receipts (DEP_tDepReceipt), and a receipt may have one recorded change.
 ''' </summary>
 Public Class BL_ReceiptNoModification
     Public Property ScrXmlSchema As String
@@ -23,13 +23,13 @@ Public Class BL_ReceiptNoModification
         Select Case intMode
             Case 22
                 strCol = "PrdID"
-                strSql = "SELECT 1 FROM DEP_tDepAcctMst WHERE BrID = @b AND PrdID = @v"
+                strSql = "SELECT 1 FROM DEP_tDepReceipt WHERE BrID = @b AND PrdID = @v"
             Case 33
                 strCol = "ReceiptNo"
-                strSql = "SELECT 1 FROM DEP_tDepAcctMst WHERE BrID = @b AND PrdID = @p AND ReceiptNo = @v"
+                strSql = "SELECT 1 FROM DEP_tDepReceipt WHERE BrID = @b AND PrdID = @p AND ReceiptNo = @v"
             Case Else
                 strCol = "BrID"
-                strSql = "SELECT 1 FROM DEP_tDepAcctMst WHERE BrID = @v"
+                strSql = "SELECT 1 FROM DEP_tDepReceipt WHERE BrID = @v"
         End Select
         If DataAccess.FnScalar(strUnqID, strSql, "@b", strBrID, "@p", strPrdID, "@v", strValue) IsNot Nothing Then Return New String() {"-1", ""}
         Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(ScrXmlCaption, "DEP_tDupCertDetl", strCol))

@@ -5,7 +5,7 @@ Imports WELNONOFRW.FRW.TTXMLMessage
 ''' Receipt number changes of deposit accounts (DEP_tDupCertDetl): for an account of a branch and
 ''' product, its receipt number (ReceiptNo) and the number that replaces it (NewReceiptNo). A row
 ''' is Approved "Y" once a checker passed it; SendToEdit is "Y" while a change waits for approval
-''' and "R" after one was rejected. The accounts themselves are in DEP_tDepAcctMst.
+''' and "R" after one was rejected. The accounts' receipts are in DEP_tDepReceipt.
 ''' </summary>
 Public Class DAL_ReceiptNoModification
     Public Property ScrXmlSchema As String
@@ -15,7 +15,7 @@ Public Class DAL_ReceiptNoModification
 
     ''' <summary>The deposit account of the branch, product and account that holds the receipt; "0" when there is none.</summary>
     Public Function FnGetARCAmt(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strReceiptNo As String) As String()
-        Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "DEP_tDepAcctMst", "SELECT BrID, PrdID, AcctID, ReceiptNo FROM DEP_tDepAcctMst " &
+        Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "DEP_tDepReceipt", "SELECT BrID, PrdID, AcctID, ReceiptNo FROM DEP_tDepReceipt " &
             "WHERE BrID = @b AND PrdID = @p AND AcctID = @a AND ReceiptNo = @r", "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@r", strReceiptNo), "")
     End Function
 
@@ -36,7 +36,7 @@ Public Class DAL_ReceiptNoModification
 
     ''' <summary>"-1" when the new receipt number is free in the branch and product, "0" when an account or another change holds it.</summary>
     Public Function Fn_checkrecptID(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strNewReceiptNo As String) As String()
-        Dim taken As Object = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM DEP_tDepAcctMst WHERE BrID = @b AND PrdID = @p AND ReceiptNo = @r " &
+        Dim taken As Object = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM DEP_tDepReceipt WHERE BrID = @b AND PrdID = @p AND ReceiptNo = @r " &
             "UNION SELECT 1 FROM DEP_tDupCertDetl WHERE BrID = @b AND PrdID = @p AND NewReceiptNo = @r", "@b", strBrID, "@p", strPrdID, "@r", strNewReceiptNo)
         Return New String() {If(taken Is Nothing, "-1", "0"), ""}
     End Function

@@ -1,9 +1,7 @@
-Imports TTDataAccess.FRW.TTDataAccess
-
-''' <summary>Which screens keep a history copy of each write of their records (LON_tScrHist).</summary>
+''' <summary>Whether a screen keeps a history copy of each write of its records, for the screens that ask it unqualified (FnIsHistory).</summary>
 Public Module ScrHistory
-    ''' <summary>"Y" when the screen keeps a history of its records, else "N".</summary>
+    ''' <summary>"Y" when the screen (or its menu) keeps history, by the rules of LON_tHistReq as DAL_ChgSanAmt.FnIsHistoryReq reads them; else "N".</summary>
     Public Function FnIsHistory(ByVal strUnqID As String, ByVal strScrID As String, ByVal strMnuID As String) As String
-        Return If(DataAccess.FnScalar(strUnqID, "SELECT KeepHist FROM LON_tScrHist WHERE ScrID = @s", "@s", strScrID), "N")
+        Return New DAL_Loans.DAL_ChgSanAmt().FnIsHistoryReq(strUnqID, strScrID, strMnuID)
     End Function
 End Module

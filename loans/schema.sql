@@ -9,33 +9,103 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SectorType', 'SELECT SectorCode AS ItemCode, SectorName AS ItemDesc FROM LON_tSectorType WHERE Approved = ''Y'' ORDER BY SectorCode');
 -- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
 CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
--- Issue 9: loan application, in-principle, risk, letter of credit and receipt number screens.
--- Screens that keep a history copy of each write of their records (FnIsHistory).
-CREATE TABLE IF NOT EXISTS LON_tScrHist (ScrID TEXT PRIMARY KEY, KeepHist TEXT NOT NULL);
-INSERT OR IGNORE INTO LON_tScrHist VALUES ('RNM01', 'Y'), ('RNM02', 'Y');
--- Receipt number changes of deposit accounts.
-CREATE TABLE IF NOT EXISTS DEP_tDupCertDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT, NewReceiptNo TEXT, Remarks TEXT,
-  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
-CREATE TABLE IF NOT EXISTS DEP_tDupCertDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT,
-  NewReceiptNo TEXT, Remarks TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+-- Issue 10: loan account creation (OM_AcctCreation).
+-- The loan group each screen routes on, and the product each menu opens.
+CREATE TABLE IF NOT EXISTS LON_tScrGroup (ScrID TEXT PRIMARY KEY, GroupID TEXT NOT NULL);
+CREATE TABLE IF NOT EXISTS LON_tMnuPrd (MnuID TEXT PRIMARY KEY, PrdID TEXT NOT NULL);
+-- A product's charges (a percentage of the sanctioned amount, at least MinAmt) and an account's.
+CREATE TABLE IF NOT EXISTS LON_tPrdCharge (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, ChrgPerc REAL, MinAmt REAL, PRIMARY KEY (PrdID, ChargeID));
+CREATE TABLE IF NOT EXISTS LON_tAcctCharges (BrID TEXT, PrdID TEXT, AcctID TEXT, ChargeID TEXT, APPROVE TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT);
+-- Gold-loan items of an account (the gold market rate is LON_tJLRate of the market rate screen).
+CREATE TABLE IF NOT EXISTS LON_tJLDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, SeqNo TEXT, Coll_ID TEXT, ItemDesc TEXT, NoOfItems TEXT, GrossWt TEXT, NetWt TEXT,
+  ItemValue TEXT, GrdRecStatus TEXT, APPROVE TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT);
+-- Rates: a product's slabs from a date (ISO), the special rates added to them, and the rate each account got.
+CREATE TABLE IF NOT EXISTS LON_tIntSlab (PrdID TEXT NOT NULL, EffDate TEXT NOT NULL, FromAmt REAL, ToAmt REAL, FromMonths REAL, ToMonths REAL, ROI REAL);
+CREATE TABLE IF NOT EXISTS LON_tSplRate (SplRateID TEXT PRIMARY KEY, SplRateDesc TEXT, Rate REAL);
+CREATE TABLE IF NOT EXISTS LON_tIntRateDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, EffDate TEXT, GrossROI REAL, NetROI REAL, BusnsDt TEXT, CrtdBy TEXT);
+-- Interest parameters: a product's (an XML with the row ITEMDET) and an account's, with their history.
+CREATE TABLE IF NOT EXISTS LON_tPrdIntParam (PrdID TEXT PRIMARY KEY, ParamXml TEXT NOT NULL);
+CREATE TABLE IF NOT EXISTS LON_tActIntParam (BrID TEXT, PrdID TEXT, AcctID TEXT, ParamXml TEXT, PrdParamXml TEXT, Approved TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tActIntParam_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, ParamXml TEXT, PrdParamXml TEXT, Approved TEXT, LnkID INTEGER);
+-- The deposit products a loan against deposit may lend on.
+CREATE TABLE IF NOT EXISTS LON_tLODDepPrd (LnPrdID TEXT NOT NULL, DepPrdID TEXT NOT NULL, DepPrdDesc TEXT, PRIMARY KEY (LnPrdID, DepPrdID));
+-- Postings of gold loans (disbursement, cash paid on a renewal).
+CREATE TABLE IF NOT EXISTS LON_tTxn (TxnID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnDt TEXT, Kind TEXT, Amount REAL, CrtdBy TEXT);
+-- The parameters of a report in their order, read from the screen data (section D) or its environment (H).
+CREATE TABLE IF NOT EXISTS LON_tRptParam (RptCode TEXT NOT NULL, ParamOrder INTEGER NOT NULL, ParameterName TEXT, ParamTblName TEXT, ParameterField TEXT, ParamSection TEXT,
+  PRIMARY KEY (RptCode, ParamOrder));
+INSERT OR IGNORE INTO LON_tScrGroup VALUES ('LSDL', 'DL'), ('LSJL', 'JL'), ('LSJLS', 'JL'), ('LSJLB', 'JL'), ('LSLOD', 'LOD'), ('LSCCR', 'CCR'), ('LS11', 'JL'), ('LS14', 'JL'), ('LS15', 'JL');
 INSERT OR IGNORE INTO LON_tListQuery VALUES
-  ('DepProduct', 'SELECT DISTINCT PrdID AS ItemCode, PrdID AS ItemDesc FROM DEP_tDepAcctMst WHERE BrID = @p_BrID ORDER BY PrdID');
--- Risk and in-principle assessments; the loan accounts' records they read; risk rates by product and score.
-CREATE TABLE IF NOT EXISTS BRS_tInstEnt (BrID TEXT, PrdID TEXT, AcctID TEXT, SeqNo TEXT, OBnkID TEXT, OBrID TEXT, AcctName TEXT, SigAuthority TEXT,
-  BnkAcctID TEXT, AcctOpeningDate TEXT, Status TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
-CREATE TABLE IF NOT EXISTS BRS_tInstEnt_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, SeqNo TEXT, OBnkID TEXT, OBrID TEXT,
-  AcctName TEXT, SigAuthority TEXT, BnkAcctID TEXT, AcctOpeningDate TEXT, Status TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
-CREATE TABLE IF NOT EXISTS LON_tAcctMIS (AcctID TEXT PRIMARY KEY, occup TEXT, SANC_IIR TEXT, incomeapp TEXT, Purpose TEXT, SANC_LCR TEXT);
-CREATE TABLE IF NOT EXISTS LON_tRiskRate (PrdID TEXT, MinScore REAL, MaxScore REAL, RiskRate TEXT);
--- Loan applications and their joint applicants.
-CREATE TABLE IF NOT EXISTS LON_tLnApplnReg (BrID TEXT, PrdID TEXT, LANo TEXT, CusID TEXT, MemNo TEXT, Title TEXT, Initial TEXT, MemLName TEXT, ReceiptDate TEXT,
-  LnAmt TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, LANo));
-CREATE TABLE IF NOT EXISTS LON_tLnApplnReg_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, LANo TEXT, CusID TEXT, MemNo TEXT, Title TEXT,
-  Initial TEXT, MemLName TEXT, ReceiptDate TEXT, LnAmt TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
-CREATE TABLE IF NOT EXISTS LON_tLnApplnRegdetl (BrID TEXT, PrdID TEXT, LANo TEXT, SlNo INTEGER, JointID TEXT, MemberNo TEXT, AppFName TEXT, AppLName TEXT,
-  PRIMARY KEY (BrID, PrdID, LANo, SlNo));
-INSERT OR IGNORE INTO LON_tListQuery VALUES
-  ('LoanProduct', 'SELECT PrdID AS ItemCode, PrdDesc AS ItemDesc FROM LON_tPrdMst ORDER BY PrdID');
+  ('SplRt', 'SELECT SplRateID AS ItemCode, SplRateDesc AS ItemDesc FROM LON_tSplRate ORDER BY SplRateID'),
+  ('AChrg', 'SELECT ChargeID AS ItemCode, ChargeID AS ItemDesc FROM LON_tPrdCharge WHERE PrdID = @p_PrdID ORDER BY ChargeID');
+-- A product's account settings (the product module's): how accounts are numbered (AutoGenPurp), the default period, rate deviation, renewals.
+CREATE TABLE IF NOT EXISTS LON_tPrdParam (PrdID TEXT PRIMARY KEY, AutoGenPurp TEXT, PerdAllowOverride TEXT, LnPeriodYrs TEXT, LnPeriodMns TEXT, LnPeriodDays TEXT,
+  IsIntDev TEXT, LODIntDev TEXT, LODEligPerc TEXT, MoratoriumFlag TEXT, Renewal INTEGER);
+-- A customer's particulars (the customer module's): Status "A" is active.
+CREATE TABLE IF NOT EXISTS CUS_tCusDetl (CusID TEXT PRIMARY KEY, BrID TEXT, MemLName TEXT, SurType TEXT, MemFatHusLName TEXT, MemId TEXT, DOB TEXT, WhetherRepatriate TEXT, Status TEXT);
+-- The loan application print of the account screen (jewel finance product 73, others): the parameters in their order and the report's query.
+INSERT OR IGNORE INTO LON_tRptParam VALUES ('JwlLnApp', 1, 'BrID', 'LON_tInstEnt', 'BrID', 'D'), ('JwlLnApp', 2, 'PrdID', 'LON_tInstEnt', 'PrdID', 'D'),
+  ('JwlLnApp', 3, 'AcctID', 'LON_tInstEnt', 'AcctID', 'D'), ('JwlLnApp', 4, 'UsrID', '', 'evUsrId', 'H'),
+  ('JFinLnAppln', 1, 'BrID', 'LON_tInstEnt', 'BrID', 'D'), ('JFinLnAppln', 2, 'PrdID', 'LON_tInstEnt', 'PrdID', 'D'),
+  ('JFinLnAppln', 3, 'AcctID', 'LON_tInstEnt', 'AcctID', 'D'), ('JFinLnAppln', 4, 'UsrID', '', 'evUsrId', 'H');
+INSERT OR IGNORE INTO LON_tReport SELECT c, 'SELECT i.BrID, i.PrdID, i.AcctID, i.CusID, i.MemLName, i.SanctionDt, i.SanctionAmt, i.TenureMonths, i.TotNoOfJLItems, i.TotNetWt, ' ||
+  'i.TotJLValue, @UsrID AS PrintedBy FROM LON_tInstEnt i WHERE i.BrID = @BrID AND i.PrdID = @PrdID AND i.AcctID = @AcctID'
+  FROM (SELECT 'JwlLnApp' AS c UNION SELECT 'JFinLnAppln');
+-- Issue 6: suit, SARFAESI, provision, ERT, AMC, documents, special settlement and payout screens.
+-- The suit and SARFAESI entry of a loan account, written on approval.
+CREATE TABLE IF NOT EXISTS LON_tSuitDetl (BrID TEXT, PrdID TEXT, AcctID TEXT,
+  PreliminDt TEXT, Decreeamt TEXT, FinalDecDt TEXT, FDPAmt TEXT, ExecutionDt TEXT, SuitRemarks TEXT, PropAddr TEXT, 
+  Measurements TEXT, Border TEXT, Eastby TEXT, westby TEXT, Southby TEXT, Northby TEXT, DemandNoticedt TEXT, DNdt1 TEXT, 
+  DNdt2 TEXT, DNdt3 TEXT, DNdt4 TEXT, DMDAMT1 TEXT, DMDAMT2 TEXT, DMDAMT3 TEXT, DMDAMT4 TEXT, PublicationDt TEXT, 
+  PossesionDt TEXT, Possesion TEXT, SymPublicationDt TEXT, Fillingdt TEXT, PhyPossesionDT TEXT, Valuationdt TEXT, 
+  NatureofProp TEXT, Marketval TEXT, DistressOrForced TEXT, ReserveDt1 TEXT, SaleDt1 TEXT, PublicationsaleDT1 TEXT, 
+  AuctionDt1 TEXT, NOofBidders1 TEXT, BidderName1 TEXT, BidAmt1 TEXT, CertsaleDt1 TEXT, SarfesiRemarks1 TEXT, ReserveDt2 
+  TEXT, SaleDt2 TEXT, PublicationsaleDT2 TEXT, AuctionDt2 TEXT, NOofBidders2 TEXT, BidderName2 TEXT, BidAmt2 TEXT, 
+  CertsaleDt2 TEXT, SarfesiRemarks2 TEXT, ReserveDt3 TEXT, SaleDt3 TEXT, PublicationsaleDT3 TEXT, AuctionDt3 TEXT, 
+  NOofBidders3 TEXT, BidderName3 TEXT, BidAmt3 TEXT, CertsaleDt3 TEXT, SarfesiRemarks3 TEXT, RerservePrice1 TEXT, 
+  RerservePrice2 TEXT, RerservePrice3 TEXT, Dateofsiuit TEXT, Plaintamt TEXT, Appeal TEXT, FDPNO TEXT, EPFailed TEXT, 
+  Ntrofsuit TEXT, SuitNo TEXT, NamePanlAdvct TEXT, AppealNo TEXT, DtOfJudgment TEXT, DtOfJudgmentEp TEXT, SymDtPosTkn 
+  TEXT, PhyDtPosTkn TEXT, NmeEnforagncy TEXT, Litigation TEXT, NameofCourt TEXT, CaseNO TEXT, Outcomeofcase TEXT, 
+  NmeofpnlVlr TEXT,
+  MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+-- Its history: a copy of the row at each write, keyed by rowid.
+CREATE TABLE IF NOT EXISTS LON_tSuitDetl_H AS SELECT * FROM LON_tSuitDetl WHERE 0;
+-- The revision of a loan account's EMI, rate and tenure (OM_LON_ERT).
+CREATE TABLE IF NOT EXISTS SAM_tERT (BrID TEXT, PrdID TEXT, AcctID TEXT, SancAmt TEXT, LnAmt TEXT, EMI TEXT, ROI TEXT, Tenr TEXT, ExEMI TEXT, ExROI TEXT,
+  ExTenr TEXT, RevLnAmt TEXT, ChequeDt TEXT, MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS SAM_tERT_H AS SELECT * FROM SAM_tERT WHERE 0;
+-- A revision's cheque date (dd/mm/yyyy) lies within six months of today.
+INSERT INTO LON_tBRRule (TblName, OprTag, RuleSql, MsgCode, MsgParam) SELECT 'SAM_tERT', 'MC',
+  'SELECT COALESCE(@ChequeDt, '''') = '''' OR substr(@ChequeDt, 7, 4) || ''-'' || substr(@ChequeDt, 4, 2) || ''-'' || substr(@ChequeDt, 1, 2) BETWEEN date(''now'', ''-6 months'') AND date(''now'', ''+6 months'')',
+  'V007', 'Cheque date|six months from current date.'
+  WHERE NOT EXISTS (SELECT 1 FROM LON_tBRRule WHERE TblName = 'SAM_tERT' AND MsgCode = 'V007');
+-- The fixed asset register (made by the fixed asset module; the tests and example/seed.sql add rows) and the assets' maintenance contracts (OM_FAM_AMC),
+-- both keyed by branch and account.
+CREATE TABLE IF NOT EXISTS LON_tFAMAsset (BrID TEXT, AcctID TEXT, Assetname TEXT, Dateofpurchase TEXT, OCP TEXT, PRIMARY KEY (BrID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tFAMAMC (BrID TEXT, AcctID TEXT, warranenddate TEXT, Amcstdate TEXT, Amcendate TEXT, Amcamount TEXT, Roapproval TEXT,
+  Percent TEXT, Remarks TEXT, MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tFAMAMC_H AS SELECT * FROM LON_tFAMAMC WHERE 0;
+-- The post-sanction inspection of a loan account's property (OM_LON_Provision).
+CREATE TABLE IF NOT EXISTS LON_tProvision (BrID TEXT, PrdID TEXT, AcctID TEXT, Asondate TEXT, MarBui TEXT, Property TEXT, TXTNameProp TEXT, TXTNameLegal TEXT,
+  Attach TEXT, Attachnew TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, MkrID TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tProvision_H AS SELECT * FROM LON_tProvision WHERE 0;
+-- The special settlement of a loan account and the amounts it waives per balance type (OM_AcctSplSett), with the history of the approved ones.
+CREATE TABLE IF NOT EXISTS LON_tAcctSplSett (BrID TEXT, PrdID TEXT, AcctID TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT,
+  PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS LON_tAcctSplDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, BalnType TEXT, WaiverAmt TEXT, BusnDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tAcctSplSett_H (BrID TEXT, PrdID TEXT, AcctID TEXT, GrdXml TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT,
+  LstApprvdDt TEXT);
+-- The products that take an acknowledgement of debt (AOD), and the documents held for a loan account, a row per document type (OM_LonDocDetl), with a copy at each approval.
+CREATE TABLE IF NOT EXISTS LON_tAODPrd (PrdID TEXT PRIMARY KEY);
+CREATE TABLE IF NOT EXISTS LON_tDocDetails (BrID TEXT, PrdID TEXT, AcctID TEXT, DocTypeID TEXT, DocRecDt TEXT, ExpDate TEXT, APPROVE TEXT, REJECT TEXT, SENDTOEDIT TEXT,
+  LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT, CRTDBY TEXT, CRTDDT TEXT, PRIMARY KEY (BrID, PrdID, AcctID, DocTypeID));
+CREATE TABLE IF NOT EXISTS LON_tDocDetails_H AS SELECT * FROM LON_tDocDetails WHERE 0;
+-- The payout types (kept by the payouts module; the tests and example/seed.sql add rows): the credit product and ledger (C or D) of each.
+CREATE TABLE IF NOT EXISTS SAM_tPayOutType (PayOutType TEXT PRIMARY KEY, PayOutTypeName TEXT, CrPrdID TEXT, AmtLdgr TEXT);
+-- The payouts of a loan account (OM_AcctPayOuts), a row per PayOutID, with the history of the approved ones.
+CREATE TABLE IF NOT EXISTS SAM_tAcctPayOuts (BrID TEXT, PrdID TEXT, AcctID TEXT, PayOutID TEXT, PayOutType TEXT, PayOutBrID TEXT, PayOutPrdID TEXT, PayOutAcctID TEXT,
+  CreditPercentage TEXT, Remove TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, PayOutID));
+CREATE TABLE IF NOT EXISTS SAM_tAcctPayOuts_H AS SELECT * FROM SAM_tAcctPayOuts WHERE 0;
 -- Issue 5: security, collateral, guarantor, insurance and advance screens.
 -- The mortgage details of a loan account (OM_LoanMort).
 CREATE TABLE IF NOT EXISTS LON_tLoanMort (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, MortBy TEXT, DODeedDt TEXT, DOCDt TEXT, DOMDt TEXT,
@@ -196,13 +266,6 @@ CREATE TABLE IF NOT EXISTS LON_tInterestMst (CODE TEXT PRIMARY KEY, DESCR TEXT, 
 CREATE TABLE IF NOT EXISTS LON_tInterestMst_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, CODE TEXT, DESCR TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('InterestMaster', 'SELECT CODE AS ItemCode, DESCR AS ItemDesc FROM LON_tInterestMst WHERE Approved = ''Y'' ORDER BY CODE');
--- Letters of credit, with the status, transaction and remarks of their last entry.
-CREATE TABLE IF NOT EXISTS LON_tLCCreation (BrID TEXT, PrdID TEXT, AcctID TEXT, CustomerID TEXT, BenName TEXT, BenCharges TEXT, BenBankCredit TEXT, TypeOfLC TEXT,
-  DateofIssue TEXT, ExpiryDate TEXT, Place TEXT, Country TEXT, Amount TEXT, Variation TEXT, Creditavailwith TEXT, Creditavailby TEXT, Usance TEXT,
-  DraftsToBeDrawn TEXT, Deferredpayment TEXT, Partialshipment TEXT, Transshipments TEXT, Shipmentfrom TEXT, Shipmentto TEXT, LatestShipDt TEXT,
-  GoodsDescription TEXT, Documents TEXT, Conditions TEXT, PresentedDoc TEXT, Instruction TEXT, Status TEXT, TxnID TEXT, Remarks TEXT, AcctLevelAdd TEXT,
-  Approve TEXT, Reject TEXT, SendToEdit TEXT,
-  ApprvdBy TEXT, ApprvdDt TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 -- Issue 4: account status, sanction and limit screens.
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('LoanProduct', 'SELECT PrdID AS ItemCode, PrdDesc AS ItemDesc FROM LON_tPrdMst ORDER BY PrdID');
@@ -235,3 +298,35 @@ CREATE TABLE IF NOT EXISTS LON_tEffDtUpd (BrID TEXT NOT NULL, PrdID TEXT NOT NUL
   MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE IF NOT EXISTS LON_tEffDtUpd_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, Effectivedt TEXT, DepAmt TEXT, PerdMnth TEXT, MatDt TEXT,
   ROI TEXT, Freq TEXT, MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT);
+-- Issue 9: loan application, in-principle, risk, letter of credit and receipt number screens.
+-- The receipts of deposit accounts (made by the deposits module), and the changes of their numbers.
+CREATE TABLE IF NOT EXISTS DEP_tDepReceipt (BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS DEP_tDupCertDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT, NewReceiptNo TEXT, Remarks TEXT,
+  Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS DEP_tDupCertDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT,
+  NewReceiptNo TEXT, Remarks TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('DepProduct', 'SELECT DISTINCT PrdID AS ItemCode, PrdID AS ItemDesc FROM DEP_tDepReceipt WHERE BrID = @p_BrID ORDER BY PrdID');
+-- Risk and in-principle assessments; the loan accounts' records they read; risk rates by product and score.
+CREATE TABLE IF NOT EXISTS BRS_tInstEnt (BrID TEXT, PrdID TEXT, AcctID TEXT, SeqNo TEXT, OBnkID TEXT, OBrID TEXT, AcctName TEXT, SigAuthority TEXT,
+  BnkAcctID TEXT, AcctOpeningDate TEXT, Status TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS BRS_tInstEnt_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, SeqNo TEXT, OBnkID TEXT, OBrID TEXT,
+  AcctName TEXT, SigAuthority TEXT, BnkAcctID TEXT, AcctOpeningDate TEXT, Status TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tAcctMIS (AcctID TEXT PRIMARY KEY, occup TEXT, SANC_IIR TEXT, incomeapp TEXT, Purpose TEXT, SANC_LCR TEXT);
+CREATE TABLE IF NOT EXISTS LON_tRiskRate (PrdID TEXT, MinScore REAL, MaxScore REAL, RiskRate TEXT);
+-- Loan applications and their joint applicants.
+CREATE TABLE IF NOT EXISTS LON_tLnApplnReg (BrID TEXT, PrdID TEXT, LANo TEXT, CusID TEXT, MemNo TEXT, Title TEXT, Initial TEXT, MemLName TEXT, ReceiptDate TEXT,
+  LnAmt TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, LANo));
+CREATE TABLE IF NOT EXISTS LON_tLnApplnReg_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, LANo TEXT, CusID TEXT, MemNo TEXT, Title TEXT,
+  Initial TEXT, MemLName TEXT, ReceiptDate TEXT, LnAmt TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
+CREATE TABLE IF NOT EXISTS LON_tLnApplnRegdetl (BrID TEXT, PrdID TEXT, LANo TEXT, SlNo INTEGER, JointID TEXT, MemberNo TEXT, AppFName TEXT, AppLName TEXT,
+  PRIMARY KEY (BrID, PrdID, LANo, SlNo));
+INSERT OR IGNORE INTO LON_tListQuery VALUES
+  ('LoanProduct', 'SELECT PrdID AS ItemCode, PrdDesc AS ItemDesc FROM LON_tPrdMst ORDER BY PrdID');
+-- Letters of credit, with the status, transaction and remarks of their last entry.
+CREATE TABLE IF NOT EXISTS LON_tLCCreation (BrID TEXT, PrdID TEXT, AcctID TEXT, CustomerID TEXT, BenName TEXT, BenCharges TEXT, BenBankCredit TEXT, TypeOfLC TEXT,
+  DateofIssue TEXT, ExpiryDate TEXT, Place TEXT, Country TEXT, Amount TEXT, Variation TEXT, Creditavailwith TEXT, Creditavailby TEXT, Usance TEXT,
+  DraftsToBeDrawn TEXT, Deferredpayment TEXT, Partialshipment TEXT, Transshipments TEXT, Shipmentfrom TEXT, Shipmentto TEXT, LatestShipDt TEXT,
+  GoodsDescription TEXT, Documents TEXT, Conditions TEXT, PresentedDoc TEXT, Instruction TEXT, Status TEXT, TxnID TEXT, Remarks TEXT, AcctLevelAdd TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT,
+  ApprvdBy TEXT, ApprvdDt TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));

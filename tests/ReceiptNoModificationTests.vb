@@ -8,10 +8,8 @@ Public Class ReceiptNoModificationTests
         Return New WELNONO.OM_ReceiptNoModification With {.ScrXmlSchema = "DEP_tDupCertDetl.xml", .ScrXmlCaption = "DEP_tDupCertDetl_Caption.xml"}
     End Function
 
-    Protected Overridable ReadOnly Property ScrID As String = "RNM01"
-
     Public Sub New()
-        Sql("INSERT INTO DEP_tDepAcctMst (BrID, PrdID, AcctID, ReceiptNo) VALUES ('001', 'FD', 'A1', 'R100'), ('001', 'FD', 'A2', 'R200')")
+        Sql("INSERT INTO DEP_tDepReceipt (BrID, PrdID, AcctID, ReceiptNo) VALUES ('001', 'FD', 'A1', 'R100'), ('001', 'FD', 'A2', 'R200')")
         Sql("INSERT INTO GL_tHeadMst (GLHeadID, GLHeadName) VALUES ('GL01', 'Deposits')")
     End Sub
 
@@ -22,7 +20,7 @@ Public Class ReceiptNoModificationTests
 
     Private Function Run(ByVal env As String, ByVal tables()() As String) As String()
         Dim tag As String = env.Split(";"c).First(Function(s) s.StartsWith("evOprtnTag=")).Substring(11)
-        Dim xml As String = Req("evScrId=" & ScrID & ";" & env, tables)
+        Dim xml As String = Req(env, tables)
         If tag = "D" Then Return Screen().FnDeleteFrmDB(xml, False)
         Return If(tag.Length = 1 AndAlso "NMUVHG".Contains(tag), Screen().FnFetchFrmDB(xml, False), Screen().FnSetToDB(xml, False))
     End Function

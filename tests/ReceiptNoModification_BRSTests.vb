@@ -5,6 +5,4 @@ Public Class ReceiptNoModification_BRSTests
     Protected Overrides Function Screen() As Object
         Return New WELNONO.OM_ReceiptNoModification_BRS With {.ScrXmlSchema = "DEP_tDupCertDetl.xml", .ScrXmlCaption = "DEP_tDupCertDetl_Caption.xml"}
     End Function
-
-    Protected Overrides ReadOnly Property ScrID As String = "RNM02"
 End Class

@@ -104,7 +104,7 @@ Namespace DAL_Loans
 
         ''' <summary>"Y" when the request's menu needs approval, else "N".</summary>
         Private Function FnPending(ByVal strUnqID As String, ByVal env As DataRow) As String
-            Return If(New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized().FnChkApprv(strUnqID, FnVal(env, "evMnuId"))(0) = "1", "Y", "N")
+            Return If(New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized().FnChkApprv(strUnqID, FnVal(env, "evMnuId"))(0) <> "0", "Y", "N")
         End Function
 
         Private Sub FnRead(ByVal strXML As String, ByRef env As DataRow, ByRef row As DataRow)
