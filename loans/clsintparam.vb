@@ -137,4 +137,26 @@ Public Class clsintparam
             "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@e", strSanctionDt, "@g", gross, "@n", FnNum(rate("NETROI")) + dblAdjAmt, "@d", strLogDt, "@u", strUsrID)
         Return New String() {"-1", ""}
     End Function
+
+    ''' <summary>
+    ''' The rate of a revised schedule on the date (dd-MM-yyyy or another date form): the product's slab
+    ''' for the revised amount and months, else the account's present gross rate, each with the revised
+    ''' variance and the special rate (EffDate, GrossROI, NETROI); "0" with V023 when neither exists.
+    ''' </summary>
+    Public Function FnGetROI_Rephase(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strDate As String,
+                                     ByVal strFlag As String, ByVal strRevMonths As String, ByVal strRevDays As String, ByVal strRevLnAmt As String, ByVal strIntVariance As String,
+                                     ByVal strIntVarRate As String, ByVal strSplRateID As String, ByVal strReOptn As String) As String()
+        Dim reply() As String = FnGetROI(strUnqID, strPrdID, DAL_AcctSchDetl.FnIsoDate(strDate), strFlag, strRevMonths, strRevDays, strRevLnAmt, strIntVariance, strIntVarRate, strSplRateID)
+        If reply(0) = "-1" Then Return reply
+        Dim gross As Object = DataAccess.FnScalar(strUnqID, "SELECT GrossROI FROM LON_tIntRateDetl WHERE " & AcctKey & " ORDER BY RowID DESC LIMIT 1", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+        If gross Is Nothing Then Return reply
+        Return New String() {"-1", New StrManip().FnDSToXML(FnRateDS(strUnqID, strDate, FnNum(gross), strIntVariance, FnNum(strIntVarRate), strSplRateID))}
+    End Function
+
+    ''' <summary>The account's present rate record: its key (Irid), its source (Irsrc: SPL under a special rate, else SLAB) and NETROI; "0" with V023 when it has none.</summary>
+    Public Function FNGetAcctREVSlabROI(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strDate As String) As String()
+        Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT r.RowID AS Irid, CASE WHEN COALESCE(i.SplRateID, '') <> '' THEN 'SPL' ELSE 'SLAB' END AS Irsrc, " &
+            "r.NetROI AS NETROI FROM LON_tIntRateDetl r LEFT JOIN LON_tInstEnt i ON i.BrID = r.BrID AND i.PrdID = r.PrdID AND i.AcctID = r.AcctID " &
+            "WHERE r.BrID = @b AND r.PrdID = @p AND r.AcctID = @a ORDER BY r.RowID DESC LIMIT 1", "@b", strBrID, "@p", strPrdID, "@a", strAcctID), "")
+    End Function
 End Class

@@ -64,3 +64,12 @@ CREATE TABLE IF NOT EXISTS SAM_tPDCInstr (BrID TEXT NOT NULL, Instrno TEXT NOT N
   LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT, PRIMARY KEY (BrID, Instrno, ProcessDt, CMPID));
 CREATE TABLE IF NOT EXISTS BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink TEXT NOT NULL, CmpName TEXT, BrID TEXT NOT NULL, PRDID TEXT NOT NULL, AcctID TEXT NOT NULL,
   AcctName TEXT, StaffNo TEXT, InstAmt TEXT, PRIMARY KEY (BRID_BRS_tInstrAcctLink, BrID, PRDID, AcctID));
+-- Issue 11: repayment schedule revisions (OM_AcctSchDetl). A revision RevID of a loan account: its date, purpose, revised amount, tenure,
+-- expiry and rate variance, the installment amounts, the rate record it took (IRId, IRSrc); dates as the screen writes them (dd-MM-yyyy).
+CREATE TABLE IF NOT EXISTS LON_tAcctSchDetl (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, RevID TEXT NOT NULL, RevDate TEXT, EffDate TEXT, PurPose TEXT,
+  RevType TEXT, RevLnAmt TEXT, RevDays TEXT, RevMonths TEXT, RevExpDate TEXT, RevIntVariance TEXT, RevIntVarRate TEXT, conEMI TEXT, EMiNew TEXT, EFI TEXT, PrinRepayamt TEXT,
+  FirstmonInstAmt TEXT, RestMonInstAmt TEXT, IntRepayType TEXT, IRId TEXT, IRSrc TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT,
+  PRIMARY KEY (BrID, PrdID, AcctID, RevID));
+CREATE TABLE IF NOT EXISTS LON_tAcctSchDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, RevID TEXT, RevDate TEXT, EffDate TEXT, PurPose TEXT,
+  RevType TEXT, RevLnAmt TEXT, RevDays TEXT, RevMonths TEXT, RevExpDate TEXT, RevIntVariance TEXT, RevIntVarRate TEXT, conEMI TEXT, EMiNew TEXT, EFI TEXT, PrinRepayamt TEXT,
+  FirstmonInstAmt TEXT, RestMonInstAmt TEXT, IntRepayType TEXT, IRId TEXT, IRSrc TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);

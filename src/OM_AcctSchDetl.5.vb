@@ -49,6 +49,8 @@ Partial Public Class OM_AcctSchDetl
 #Region "ROI"
             If ctrlname = "BTNRateofInterest" And Eventname = "ServerClick" Then
                 Dim dsout As New DataSet
+                strUnqID = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrId") + objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evMnuId") + Replace(objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evDateTime"), " ", "")
+                strConn = objBConfg.GetCnStr
                 objDATxn.FuncCreateConnection(strUnqID, strConn)
                 Dim strRoiStr() As String
                 Dim RoiXml() As String
@@ -275,7 +277,7 @@ Partial Public Class OM_AcctSchDetl
                             If ds.Tables("TBLCONTROL").Rows(0).Item("TenureOptn") = "Decrease" Then
                                 numTenureMths = ds.Tables("LON_tInstEnt").Rows(0).Item("TenureMonths") - ds.Tables("TBLCONTROL").Rows(0).Item("ExtendedMonths")
                             Else
-                                numTenureMths = ds.Tables("LON_tInstEnt").Rows(0).Item("TenureMonths") + ds.Tables("TBLCONTROL").Rows(0).Item("ExtendedMonths")
+                                numTenureMths = Val(ds.Tables("LON_tInstEnt").Rows(0).Item("TenureMonths")) + Val(ds.Tables("TBLCONTROL").Rows(0).Item("ExtendedMonths"))
                             End If
 
                             numTenureDays = ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevDays")

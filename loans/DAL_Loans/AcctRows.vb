@@ -60,7 +60,7 @@ Namespace DAL_Loans
         Friend Function FnIsoDt(ByVal strDate As Object) As String
             Dim s As String = Convert.ToString(strDate).Trim()
             Dim d As Date
-            If Date.TryParseExact(s, {"dd/MM/yyyy", "d/M/yyyy", "yyyy-MM-dd", "dd/MM/yyyy HH:mm:ss", "yyyy-MM-dd HH:mm:ss", "dd-MMM-yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d.ToString("yyyy-MM-dd")
+            If Date.TryParseExact(s, {"dd/MM/yyyy", "d/M/yyyy", "yyyy-MM-dd", "dd-MM-yyyy", "dd/MM/yyyy HH:mm:ss", "yyyy-MM-dd HH:mm:ss", "dd-MMM-yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d.ToString("yyyy-MM-dd")
             Return ""
         End Function
 

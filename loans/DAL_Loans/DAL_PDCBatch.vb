@@ -26,10 +26,10 @@ Namespace DAL_Loans
         ''' <summary>The batch's cheques (of the branches strWhere picks, with its parameters prms) as tables Table and Table1; "0" when none.</summary>
         Protected Function FnBatchReply(ByVal strUnqID As String, ByVal strWhere As String, ByVal strFromChqDt As String, ByVal strToChqDt As String, ByVal strType As String, ByVal ParamArray prms() As Object) As String()
             Dim where As String = " FROM SAM_tPDC WHERE " & strWhere & " AND Status = 'O' AND Approved = 'Y' AND COALESCE(SendToEdit, 'N') <> 'Y' " &
-                "AND " & FnIsoDt("ChequeDt") & " BETWEEN " & FnIsoDt("@f") & " AND " & FnIsoDt("@t") & " AND (@ty = '' OR ChqType = @ty)"
+                "AND " & FnIsoDtSql("ChequeDt") & " BETWEEN " & FnIsoDtSql("@f") & " AND " & FnIsoDtSql("@t") & " AND (@ty = '' OR ChqType = @ty)"
             Dim all() As Object = New Object() {"@f", strFromChqDt, "@t", strToChqDt, "@ty", If(strType, "")}.Concat(prms).ToArray()
             Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT '' AS BRDID, BrID AS BRID_BRS_tInstrAcctLink, BrID, PrdID, AcctID, ChequeNo, ChequeDt, ChequeAmt, BankName, " &
-                "'Yes' AS Chequesubmission" & where & " ORDER BY " & FnIsoDt("ChequeDt") & ", AcctID, ChequeNo", all)
+                "'Yes' AS Chequesubmission" & where & " ORDER BY " & FnIsoDtSql("ChequeDt") & ", AcctID, ChequeNo", all)
             If ds.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
             ds.Tables.Add(DataAccess.FnGetDataSet(strUnqID, "Table1", "SELECT SUM(ChequeAmt) AS Amount" & where, all).Tables(0).Copy())
             Return New String() {"-1", New StrManip().FnDSToXML(ds)}

@@ -65,7 +65,7 @@ Namespace DAL_Loans
         End Function
 
         ''' <summary>SQL that turns a dd/mm/yyyy date (a column or a parameter) into yyyymmdd, which sorts as the date does.</summary>
-        Friend Function FnIsoDt(ByVal strExpr As String) As String
+        Friend Function FnIsoDtSql(ByVal strExpr As String) As String
             Return "(substr(" & strExpr & ", 7, 4) || substr(" & strExpr & ", 4, 2) || substr(" & strExpr & ", 1, 2))"
         End Function
 
