@@ -13,3 +13,4 @@ INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName, LnAmt, Tenure
 INSERT INTO LON_tIntRateDetl (BrID, PrdID, AcctID, EffDate, GrossROI, NetROI) SELECT '001', 'HL', '500', '15/10/2026', 12, 12
   WHERE NOT EXISTS (SELECT 1 FROM LON_tIntRateDetl WHERE BrID = '001' AND PrdID = 'HL' AND AcctID = '500');
 INSERT OR IGNORE INTO LON_tAcctBaln (BrID, PrdID, AcctID, TotOs, AdvColln, TotPrinDueFrm, EMIAmt, DmdStarted) VALUES ('001', 'HL', '500', '100000', '0', '0', '10662', 'Y');
+INSERT OR IGNORE INTO LON_tSplRate (SplRateID, SplRateDesc, Rate) VALUES ('STAFF', 'Staff rate', -1);
