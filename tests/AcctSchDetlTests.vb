@@ -83,6 +83,21 @@ Public Class AcctSchDetlTests
     End Function
 
     <Fact>
+    Public Sub NewIsRefusedAfterCollectionInTheMonth()
+        Sql("INSERT INTO LON_tDemand (BrID, PrdID, AcctID, DemandDt, DemandAmt, PaidAmt) VALUES ('001', 'HL', '500', '2026-12-01', 10662, 10662)")
+        Dim r = Screen().FnFetchFrmDB(Rq("evOprtnTag=N"))
+        Assert.Equal("1", r(0))
+        Assert.Contains("Can Not Modify This Month", r(1))
+    End Sub
+
+    <Fact>
+    Public Sub NewIsRefusedWhileRevisionAwaitsApproval()
+        SetToDB("evOprtnTag=NC")
+        Dim r = Screen().FnFetchFrmDB(Rq("evOprtnTag=N"))
+        Assert.Contains("Approval Pending", r(1))
+    End Sub
+
+    <Fact>
     Public Sub RateOfInterestTakesProductSlabOnRevisionDate()
         Dim r = UiEvent("BTNRateofInterest", Rq("evOprtnTag=NC"))
         Assert.Equal("-1", r(0))
@@ -123,6 +138,13 @@ Public Class AcctSchDetlTests
         Dim r = SetToDB("evOprtnTag=NC;evMnuId=M02", "RevMonths=301")
         Assert.Equal("0", r(0))
         Assert.Equal("V331", Codes(r(1)))
+        Assert.Null(Rev())
+    End Sub
+
+    <Fact>
+    Public Sub CreateWithoutPurposeGivesV017()
+        Dim r = SetToDB("evOprtnTag=NC;evMnuId=M02", "PurPose=")
+        Assert.Equal("V017", Codes(r(1)))
         Assert.Null(Rev())
     End Sub
 
