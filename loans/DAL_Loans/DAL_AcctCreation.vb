@@ -185,11 +185,12 @@ Namespace DAL_Loans
         ''' <summary>
         ''' An account with what belongs to it: LON_tInstEnt (with OldAcctID, AcctLevelAdd, ...),
         ''' Table1 (its charges, where it has any), CUS_tCusMst (its holder) and, for a gold loan,
-        ''' LON_tJLDetl (its items). With strHistID the copy of that history row is read instead.
+        ''' LON_tJLDetl (its items), for a loan against deposit Table3 (the deposit its lien is on).
+        ''' With strHistID the copy of that history row is read instead. dsAcct receives the tables.
         ''' "0" with message V002 when there is none.
         ''' </summary>
         Public Function FnLONSelAcctMst(ByVal strUnqID As String, ByVal strOprtn As String, ByVal strScrID As String, ByVal strBrID As String, ByVal strPrdID As String,
-                                        ByVal strAcctID As String, ByVal strHistID As String, ByVal dsIn As DataSet) As String()
+                                        ByVal strAcctID As String, ByVal strHistID As String, ByRef dsAcct As DataSet) As String()
             Dim ds As DataSet
             If strHistID <> "" Then
                 ds = DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT * FROM LON_tInstEnt_H WHERE HistID = @h", "@h", strHistID)
@@ -206,6 +207,11 @@ Namespace DAL_Loans
                 "@c", FnVal(row, "CusID")))
             Dim jl As DataSet = DataAccess.FnGetDataSet(strUnqID, "LON_tJLDetl", "SELECT * FROM LON_tJLDetl WHERE " & AcctKey & " ORDER BY CAST(SeqNo AS INTEGER)", "@b", b, "@p", p, "@a", a)
             If jl.Tables(0).Rows.Count > 0 Then FnAddTable(ds, jl)
+            Dim lien As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table3", "SELECT l.DepBrID AS BrID_SAM_tLienRefDet, l.DepPrdID AS PrdID_SAM_tLienRefDet, l.DepAcctID AS AcctID_SAM_tLienRefDet, " &
+                "d.DepAmt, d.DepDt, l.EligibleAmt FROM SAM_tLienRefDet l LEFT JOIN DEP_tDepAcctMst d ON d.BrID = l.DepBrID AND d.PrdID = l.DepPrdID AND d.AcctID = l.DepAcctID " &
+                "WHERE l.BrID = @b AND l.PrdID = @p AND l.AcctID = @a", "@b", b, "@p", p, "@a", a)
+            If lien.Tables(0).Rows.Count > 0 Then FnAddTable(ds, lien)
+            dsAcct = ds
             Return FnDSReply(ds)
         End Function
 
@@ -234,13 +240,13 @@ Namespace DAL_Loans
             Dim extra As New Dictionary(Of String, String) From {{"AcctID", acct}, {"Approved", FnVal(row, "APPROVE")}, {"LstModBy", FnVal(row, "CRTDBY")}, {"LstModDt", FnVal(row, "CRTDDT")}}
             If FnVal(row, "AcctID") <> acct Then extra("OldAcctID") = FnVal(row, "AcctID")
             FnInsRow(strUnqID, "LON_tInstEnt", row, extra)
-            FnChildren(strUnqID, ds, b, p, acct, row)
+            FnChildren(strUnqID, env, ds, b, p, acct)
             FnHistCopy(strUnqID, "LON_tInstEnt", AcctKey, "@b", b, "@p", p, "@a", acct)
             Return New String() {"-1", strErr, acct}
         End Function
 
-        ''' <summary>Writes the account's charges, gold-loan items and deposit lien from the screen data, replacing what was on file.</summary>
-        Private Sub FnChildren(ByVal strUnqID As String, ByVal ds As DataSet, ByVal b As String, ByVal p As String, ByVal a As String, ByVal row As DataRow)
+        ''' <summary>Writes the account's charges, gold-loan items (on a gold-loan screen) and deposit lien from the screen data, replacing what was on file.</summary>
+        Private Sub FnChildren(ByVal strUnqID As String, ByVal env() As Collection, ByVal ds As DataSet, ByVal b As String, ByVal p As String, ByVal a As String)
             Dim keys As New Dictionary(Of String, String) From {{"BrID", b}, {"PrdID", p}, {"AcctID", a}}
             If ds.Tables.Contains("LON_tAcctCharges") Then
                 DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tAcctCharges WHERE " & AcctKey, "@b", b, "@p", p, "@a", a)
@@ -251,7 +257,8 @@ Namespace DAL_Loans
                 Next
             End If
             Dim ctl As DataRow = If(ds.Tables.Contains("TBLCONTROL") AndAlso ds.Tables("TBLCONTROL").Rows.Count > 0, ds.Tables("TBLCONTROL").Rows(0), Nothing)
-            If FnVal(ctl, "JLDetlGrid_GrdXml") <> "" Then
+            Dim group As String = DataAccess.FnScalar(strUnqID, "SELECT GroupID FROM LON_tScrGroup WHERE ScrID = @s", "@s", New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(env, "evScrId"))
+            If group = "JL" AndAlso FnVal(ctl, "JLDetlGrid_GrdXml") <> "" Then
                 Dim items As DataSet = New StrManip().FnXMLToDS(FnVal(ctl, "JLDetlGrid_GrdXml"))
                 If items.Tables.Contains("ITEMDET") Then
                     DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tJLDetl WHERE " & AcctKey, "@b", b, "@p", p, "@a", a)
@@ -272,9 +279,10 @@ Namespace DAL_Loans
         End Sub
 
         ''' <summary>
-        ''' Writes a change to an account from the screen XML. With SENDTOEDIT "N" (or none given)
-        ''' the values are written and the account is approved; with "Y" (queued for approval) or
-        ''' "R" (rejected) only the flag and the stamp. "0" with V023 when the account is not on file.
+        ''' Writes a change to an account from the screen XML. An approval (evOprtnTag A), or a
+        ''' change with SENDTOEDIT "N" (or none given), writes the values and approves the account;
+        ''' a change queued for approval (SENDTOEDIT "Y") or a rejection (R) writes only the flag
+        ''' ("Y" or "R") and the stamp. "0" with V023 when the account is not on file.
         ''' </summary>
         Public Function FnLONUpdAcctMst(ByVal strUnqID As String, ByVal strXML As String, ByVal AllowOverride As Object, Optional ByVal strLienKey As String = "") As String()
             Dim objMsg As New clsXMLMessage
@@ -285,14 +293,19 @@ Namespace DAL_Loans
             If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE " & AcctKey, "@b", b, "@p", p, "@a", a) Is Nothing Then
                 Return New String() {"0", FnMsgReply("0", "V023", "", "Record")(1), a}
             End If
-            Dim flag As String = FnVal(row, "SENDTOEDIT")
+            Dim oprtn As String = New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(env, "evOprtnTag")
+            Dim flag As String = If(oprtn = "A", "N", If(oprtn = "R", "R", FnVal(row, "SENDTOEDIT")))
             Dim by As String = If(FnVal(row, "LSTAPPRVDBY") <> "", FnVal(row, "LSTAPPRVDBY"), FnVal(row, "CRTDBY"))
             Dim dt As String = If(FnVal(row, "LSTAPPRVDDT") <> "", FnVal(row, "LSTAPPRVDDT"), FnVal(row, "CRTDDT"))
             If flag = "Y" OrElse flag = "R" Then
                 DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE " & AcctKey, "@s", flag, "@u", by, "@t", dt, "@b", b, "@p", p, "@a", a)
             Else
-                FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", "Y"}, {"SendToEdit", "N"}, {"LstModBy", by}, {"LstModDt", dt}}, "BrID", "PrdID", "AcctID")
-                FnChildren(strUnqID, ds, b, p, a, row)
+                ' A renewal keeps the account it renewed, which the screen does not carry back.
+                Dim old As String = If(FnVal(row, "OldAcctID") <> "", FnVal(row, "OldAcctID"),
+                    If(DataAccess.FnScalar(strUnqID, "SELECT OldAcctID FROM LON_tInstEnt WHERE " & AcctKey, "@b", b, "@p", p, "@a", a), ""))
+                FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", "Y"}, {"SendToEdit", "N"}, {"LstModBy", by}, {"LstModDt", dt}, {"OldAcctID", old}},
+                    "BrID", "PrdID", "AcctID")
+                FnChildren(strUnqID, env, ds, b, p, a)
             End If
             FnHistCopy(strUnqID, "LON_tInstEnt", AcctKey, "@b", b, "@p", p, "@a", a)
             Return New String() {"-1", strErr, a}
@@ -349,7 +362,7 @@ Namespace DAL_Loans
 
         ''' <summary>"-1" when no transaction was posted to the account; else "0" with a row (ERRORNO V083, VALUE the account) that forbids the delete.</summary>
         Public Function FnLnDLChkChildexist(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT 'V083' AS ERRORNO, AcctID AS VALUE FROM LON_tInstEnt WHERE " & AcctKey & " AND CAST(COALESCE(NULLIF(LnAmt, ''), 0) AS REAL) <> 0",
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT DISTINCT 'V083' AS ERRORNO, AcctID AS VALUE FROM LON_tTxn WHERE " & AcctKey,
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             Return New String() {If(ds.Tables(0).Rows.Count = 0, "-1", "0"), New StrManip().FnDSToXML(ds)}
         End Function
