@@ -4,7 +4,7 @@ INSERT OR IGNORE INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, CmpName, BrID
 -- Issue 11: rows of other modules for the repayment schedule screen (OM_AcctSchDetl): branch 001, product HL with its rate slab and
 -- interest parameters (EFI, monthly), loan account 500 opened 15/10/2026 for 120000 over 12 months, its rate and its balances.
 INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main');
-INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc, Scheme) VALUES ('HL', 'Home loan', 'Standard');
+INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Home loan');
 INSERT OR IGNORE INTO LON_tPrdIntParam (PrdID, ParamXml) VALUES ('HL', '<NewDataSet><ITEMDET><IntRepayType>EFI</IntRepayType><IntRepayFreq>M</IntRepayFreq><IntRateType>FLT</IntRateType><IRTAllowOverride>True</IRTAllowOverride><ICTAllowOverride>False</ICTAllowOverride><ICmpFAllowOverride>False</ICmpFAllowOverride><ICmpFTAllowOverride>False</ICmpFTAllowOverride><ICFAllowOverride>False</ICFAllowOverride><ICFTAllowOverride>False</ICFTAllowOverride><PDCTAllowOverride>False</PDCTAllowOverride><IRFAllowOverride>False</IRFAllowOverride><IRFTAllowOverride>False</IRFTAllowOverride><IRepTAllowOverride>False</IRepTAllowOverride><ICapFAllowOverride>False</ICapFAllowOverride><ICapFTAllowOverride>False</ICapFTAllowOverride><IAFAllowOverride>False</IAFAllowOverride><IAFTAllowOverride>False</IAFTAllowOverride><IDFAllowOverride>False</IDFAllowOverride><IDFTAllowOverride>False</IDFTAllowOverride></ITEMDET></NewDataSet>');
 INSERT INTO LON_tIntSlab (PrdID, EffDate, FromAmt, ToAmt, FromMonths, ToMonths, ROI) SELECT 'HL', '2026-01-01', 0, 10000000, 0, 400, 12
   WHERE NOT EXISTS (SELECT 1 FROM LON_tIntSlab WHERE PrdID = 'HL');

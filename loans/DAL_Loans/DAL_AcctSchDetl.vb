@@ -21,14 +21,15 @@ Namespace DAL_Loans
 
         ''' <summary>
         ''' The account as the screen shows it for a revision: the loan (amount, tenure, dates,
-        ''' variance), its balances, the product, and, from the approved revisions, the previous
-        ''' revision date and the current installment, rate and tenure; the revision RevID's own date
-        ''' and purpose when it exists. strMnuID is the caller's menu.
+        ''' variance), its balances, the product (its description as PrdName and Scheme), and, from
+        ''' the approved revisions, the previous revision date and the current installment, rate and
+        ''' tenure; the revision RevID's own date and purpose when it exists. strMnuID is the
+        ''' caller's menu.
         ''' </summary>
         Public Function FnFetchAcctSchDetl(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String,
                                            ByVal strOprtn As String, ByVal strRevID As String) As String()
             Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "LON_tAcctSchDetl", "SELECT i.LnAmt, i.TenureDays, i.TenureMonths, i.OpeningDt, i.ExpiryDt, i.IntVariance, i.IntVarRate, " &
-                "i.SplRateID, i.MemLName AS AcctName, i.RepayStDt AS EMIStDt, p.PrdDesc AS PrdName, p.Scheme, COALESCE(b.TotOs, '0') AS TotOs, b.LstDmdDt, b.NxtDmdDt, " &
+                "i.SplRateID, i.MemLName AS AcctName, i.RepayStDt AS EMIStDt, p.PrdDesc AS PrdName, p.PrdDesc AS Scheme, COALESCE(b.TotOs, '0') AS TotOs, b.LstDmdDt, b.NxtDmdDt, " &
                 "COALESCE(b.AdvColln, '0') AS AdvColln, COALESCE(b.TotPrinDueFrm, '0') AS TotPrinDueFrm, b.DmdStarted, b.EMIAmt FROM LON_tInstEnt i " &
                 "LEFT JOIN LON_tPrdMst p ON p.PrdID = i.PrdID LEFT JOIN LON_tAcctBaln b ON b.BrID = i.BrID AND b.PrdID = i.PrdID AND b.AcctID = i.AcctID " &
                 "WHERE i.BrID = @b AND i.PrdID = @p AND i.AcctID = @a AND i.Approved = 'Y'", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
