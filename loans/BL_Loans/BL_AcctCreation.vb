@@ -23,8 +23,7 @@ Namespace BL_Loans
 
         ''' <summary>"-1" when the account of the key is on file (so a new request opens it), else "0" without a message.</summary>
         Public Function FnKeyFieldValdtion1(ByVal strUnqID As String, ByVal strXML As String) As String()
-            Dim reply() As String = FnCheck(strXML, Function(env, ds, row) If(FnVal(row, "AcctID") <> "" AndAlso FnAcctExists(strUnqID, row), Nothing, New String() {"0", ""}))
-            Return reply
+            Return FnCheck(strXML, Function(env, ds, row) If(FnVal(row, "AcctID") <> "" AndAlso FnAcctExists(strUnqID, row), Nothing, New String() {"0", ""}))
         End Function
 
         ''' <summary>"-1" when the record passes the rules of its operation, else "0"; slot 1 is the screen XML with the messages.</summary>
@@ -38,7 +37,7 @@ Namespace BL_Loans
                         Return If(FnAcctExists(strUnqID, row), Nothing, FnMsgReply("0", "V002", lang, FnCaption("AcctID")))
                     End If
                     If FnVal(row, "CusID") = "" Then Return FnMsgReply("0", "V017", lang, FnCaption("CusID"))
-                    If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM CUS_tCusMst WHERE CusID = @c", "@c", FnVal(row, "CusID")) Is Nothing Then Return FnMsgReply("0", "V002", lang, FnCaption("CusID"))
+                    If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM CUS_tCusDetl WHERE CusID = @c", "@c", FnVal(row, "CusID")) Is Nothing Then Return FnMsgReply("0", "V002", lang, FnCaption("CusID"))
                     If FnNum(FnVal(row, "SanctionAmt")) <= 0 Then Return FnMsgReply("0", "V017", lang, FnCaption("SanctionAmt"))
                     If FnVal(row, "SanctionDt") = "" Then Return FnMsgReply("0", "V017", lang, FnCaption("SanctionDt"))
                     If strOprtn = "MC" AndAlso Not FnAcctExists(strUnqID, row) Then Return FnMsgReply("0", "V002", lang, FnCaption("AcctID"))

@@ -50,14 +50,15 @@ Namespace DAL_Loans
             Return vals
         End Function
 
-        ''' <summary>Copies the rows of strTable that match the where clause into its history table strTable_H.</summary>
+        ''' <summary>Copies the rows of strTable that match the where clause into its history table strTable_H (the columns both have).</summary>
         Friend Sub FnHistCopy(ByVal strUnqID As String, ByVal strTable As String, ByVal strWhere As String, ByVal ParamArray prms() As Object)
-            Dim cols As String = String.Join(", ", FnColumns(strUnqID, strTable))
+            Dim hist As List(Of String) = FnColumns(strUnqID, strTable & "_H")
+            Dim cols As String = String.Join(", ", FnColumns(strUnqID, strTable).Where(Function(c) hist.Contains(c, StringComparer.OrdinalIgnoreCase)))
             DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H (" & cols & ") SELECT " & cols & " FROM " & strTable & " WHERE " & strWhere, prms)
         End Sub
 
         ''' <summary>A date of the screen (dd/MM/yyyy, or ISO) as yyyy-MM-dd, so that dates compare as text; "" when it is no date.</summary>
-        Friend Function FnIsoDt(ByVal strDate As Object) As String
+        Friend Function FnDateIso(ByVal strDate As Object) As String
             Dim s As String = Convert.ToString(strDate).Trim()
             Dim d As Date
             If Date.TryParseExact(s, {"dd/MM/yyyy", "d/M/yyyy", "yyyy-MM-dd", "dd-MM-yyyy", "dd/MM/yyyy HH:mm:ss", "yyyy-MM-dd HH:mm:ss", "dd-MMM-yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d.ToString("yyyy-MM-dd")

@@ -67,7 +67,7 @@ Namespace DAL_Loans
         ''' </summary>
         Public Function FnChkAcctColl(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String,
                                       ByVal strDate As String) As String()
-            Dim acct As DataSet = DataAccess.FnGetDataSet(strUnqID, "Acct", "SELECT ClosedDt, AcctStatus FROM LON_tInstEnt WHERE " & AcctKey & " AND Approved = 'Y'",
+            Dim acct As DataSet = DataAccess.FnGetDataSet(strUnqID, "Acct", "SELECT ClosedDt FROM LON_tInstEnt WHERE " & AcctKey & " AND Approved = 'Y'",
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             Dim code As String, closed As String = ""
             If acct.Tables(0).Rows.Count = 0 OrElse FnVal(acct.Tables(0).Rows(0), "ClosedDt") <> "" Then

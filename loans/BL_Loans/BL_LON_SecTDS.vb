@@ -1,0 +1,6 @@
+Namespace BL_Loans
+    ''' <summary>The rules of the security details for TDS (see BL_AcctDetail).</summary>
+    Public Class BL_LON_SecTDS
+        Inherits BL_AcctDetail
+    End Class
+End Namespace
