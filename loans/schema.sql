@@ -298,6 +298,15 @@ CREATE TABLE IF NOT EXISTS LON_tEffDtUpd (BrID TEXT NOT NULL, PrdID TEXT NOT NUL
   MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE IF NOT EXISTS LON_tEffDtUpd_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, Effectivedt TEXT, DepAmt TEXT, PerdMnth TEXT, MatDt TEXT,
   ROI TEXT, Freq TEXT, MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT);
+-- Issue 11: repayment schedule revisions (OM_AcctSchDetl). A revision RevID of a loan account: its date, purpose, revised amount, tenure,
+-- expiry and rate variance, the installment amounts, the rate record it took (IRId, IRSrc); dates as the screen writes them (dd-MM-yyyy).
+CREATE TABLE IF NOT EXISTS LON_tAcctSchDetl (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, RevID TEXT NOT NULL, RevDate TEXT, EffDate TEXT, PurPose TEXT,
+  RevType TEXT, RevLnAmt TEXT, RevDays TEXT, RevMonths TEXT, RevExpDate TEXT, RevIntVariance TEXT, RevIntVarRate TEXT, conEMI TEXT, EMiNew TEXT, EFI TEXT, PrinRepayamt TEXT,
+  FirstmonInstAmt TEXT, RestMonInstAmt TEXT, IntRepayType TEXT, IRId TEXT, IRSrc TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT,
+  PRIMARY KEY (BrID, PrdID, AcctID, RevID));
+CREATE TABLE IF NOT EXISTS LON_tAcctSchDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, RevID TEXT, RevDate TEXT, EffDate TEXT, PurPose TEXT,
+  RevType TEXT, RevLnAmt TEXT, RevDays TEXT, RevMonths TEXT, RevExpDate TEXT, RevIntVariance TEXT, RevIntVarRate TEXT, conEMI TEXT, EMiNew TEXT, EFI TEXT, PrinRepayamt TEXT,
+  FirstmonInstAmt TEXT, RestMonInstAmt TEXT, IntRepayType TEXT, IRId TEXT, IRSrc TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 -- Issue 9: loan application, in-principle, risk, letter of credit and receipt number screens.
 -- The receipts of deposit accounts (made by the deposits module), and the changes of their numbers.
 CREATE TABLE IF NOT EXISTS DEP_tDepReceipt (BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
