@@ -10,9 +10,6 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
 -- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
 CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
 -- Issue 10: loan account creation (OM_AcctCreation).
--- The loan group each screen routes on, and the product each menu opens.
-CREATE TABLE IF NOT EXISTS LON_tScrGroup (ScrID TEXT PRIMARY KEY, GroupID TEXT NOT NULL);
-CREATE TABLE IF NOT EXISTS LON_tMnuPrd (MnuID TEXT PRIMARY KEY, PrdID TEXT NOT NULL);
 -- A product's charges (a percentage of the sanctioned amount, at least MinAmt) and an account's.
 CREATE TABLE IF NOT EXISTS LON_tPrdCharge (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, ChrgPerc REAL, MinAmt REAL, PRIMARY KEY (PrdID, ChargeID));
 CREATE TABLE IF NOT EXISTS LON_tAcctCharges (BrID TEXT, PrdID TEXT, AcctID TEXT, ChargeID TEXT, APPROVE TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT);
