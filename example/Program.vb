@@ -53,10 +53,10 @@ Module Program
             If p.Name.IndexOf("xml", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso Not values.Contains(doc.OuterXml) Then
                 values.Add(doc.OuterXml)
             ElseIf k < rest.Count Then
-                values.Add(If(p.ParameterType Is GetType(Boolean), CObj(CBool(rest(k))), rest(k)))
+                values.Add(rest(k))
                 k += 1
             Else
-                values.Add(If(p.HasDefaultValue, p.DefaultValue, If(p.ParameterType Is GetType(Boolean), CObj(False), "")))
+                values.Add(If(p.HasDefaultValue, p.DefaultValue, ""))
             End If
         Next
         Dim ps() As ParameterInfo = m.GetParameters()
