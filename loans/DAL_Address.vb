@@ -22,7 +22,7 @@ Public Class DAL_Address
 
     ''' <summary>The owner's addresses as the last copy in the history kept them; "0" with V023 when there is none.</summary>
     Public Function FuncFetchAddDetail_H(ByVal strUnqID As String, ByVal strID As String, ByVal strPurpose As String, Optional ByVal strSubID As String = "") As String()
-        Return FnRowsReply(FnSelect(strUnqID, "SAM_tAddDetl_H", " AND HISTNO = (SELECT MAX(HISTNO) FROM SAM_tAddDetl_H WHERE PURPOSE = @p AND ID = @i)", strID, strPurpose, strSubID), "")
+        Return FnRowsReply(FnSelect(strUnqID, "SAM_tAddDetl_H", " AND HISTNO = (SELECT MAX(HISTNO) FROM SAM_tAddDetl_H WHERE PURPOSE = @p AND ID = @i AND (@s = '' OR SUBID = @s))", strID, strPurpose, strSubID), "")
     End Function
 
     ''' <summary>

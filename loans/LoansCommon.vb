@@ -16,10 +16,10 @@ Friend Module LoansCommon
         Return CStr(row(strCol))
     End Function
 
-    ''' <summary>A reply with code strRet and an ERRMSG block holding the message strCode, its parameters filled.</summary>
+    ''' <summary>A reply with code strRet and an ERRMSG block holding the message strCode (a PROCESS message for a P code, else VALIDATION), its parameters filled.</summary>
     Friend Function FnMsgReply(ByVal strRet As String, ByVal strCode As String, ByVal strLang As String, ByVal strParam As String) As String()
         Dim text As String = clsXMLMessage.FnAssgnMsgParam(strParam, New StrManip().FNReadResource(strCode, strLang, "MSG"))
-        Return New String() {strRet, New clsXMLMessage().FuncAppendMessage("<ERRMSG></ERRMSG>", strCode, "VALIDATION", text)}
+        Return New String() {strRet, New clsXMLMessage().FuncAppendMessage("<ERRMSG></ERRMSG>", strCode, If(strCode.StartsWith("P"), "PROCESS", "VALIDATION"), text)}
     End Function
 
     ''' <summary>A reply with "-1" and the DataSet's XML when it has rows, else "0" with message V023 on "Record".</summary>

@@ -26,9 +26,11 @@ Namespace TTDataAccess.FRW.TTDataAccess
             trnSerializable = Serializable
         End Enum
 
-        ''' <summary>Opens the key's connection unless it is open already.</summary>
+        ''' <summary>Opens the key's connection unless it is open already to that database.</summary>
         Public Function FuncCreateConnection(ByVal strUnqID As String, ByVal strConn As String) As Boolean
-            If DataAccess.FnConnection(strUnqID) IsNot Nothing Then Return True
+            Dim cn = DataAccess.FnConnection(strUnqID)
+            If cn IsNot Nothing AndAlso (String.IsNullOrEmpty(strConn) OrElse cn.ConnectionString = strConn) Then Return True
+            If cn IsNot Nothing Then FuncCloseConnection(strUnqID)
             DataAccess.FnSetConnection(strUnqID, DataAccess.FnOpen(strConn))
             Return True
         End Function

@@ -18,9 +18,10 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
             Return New String() {code, If(ds Is Nothing, "", objStr.FnDSToXML(ds))}
         End Function
 
-        Private Function FnPending(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strScrMVal As String) As DataSet
+        ''' <summary>The record's latest pending entry, in the branch given or in any.</summary>
+        Private Function FnPending(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strScrMVal As String, Optional ByVal strBrID As String = Nothing) As DataSet
             Return DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT ScrXml, PkID, BrID, DispFlds, CrtdBy AS MkrID, CrtdDt AS MkrDt FROM FRW_tUnAuth " &
-                "WHERE MnuID = @m AND ScrMVal = @k AND Status = 'P' ORDER BY PkID DESC LIMIT 1", "@m", strMnuID, "@k", strScrMVal)
+                "WHERE MnuID = @m AND ScrMVal = @k AND Status = 'P' AND (@b IS NULL OR BrID = @b) ORDER BY PkID DESC LIMIT 1", "@m", strMnuID, "@k", strScrMVal, "@b", strBrID)
         End Function
 
         ''' <summary>"0" when the menu writes at once, "-1" when a checker must approve.</summary>
@@ -71,7 +72,7 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
                 "@m", strMnuID, "@k", strScrMVal, "@b", strBrID)
             If last.Tables(0).Rows.Count = 0 Then Return FnReply("2")
             If Convert.ToString(last.Tables(0).Rows(0)("Status")) = "R" Then Return FnReply("5")
-            Dim ds As DataSet = FnPending(strUnqID, strMnuID, strScrMVal)
+            Dim ds As DataSet = FnPending(strUnqID, strMnuID, strScrMVal, strBrID)
             If ds.Tables(0).Rows.Count = 0 Then Return FnReply("2")
             Dim row As DataRow = ds.Tables(0).Rows(0)
             If Convert.ToString(row("MkrID")) = strUsrID Then Return FnReply("4")

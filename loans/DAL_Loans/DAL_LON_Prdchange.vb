@@ -1,4 +1,5 @@
 Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONOFRW.FRW.TTDeveloper
 Imports WELNONOFRW.FRW.TTSeqCreator
 
 Namespace DAL_Loans
@@ -37,13 +38,15 @@ Namespace DAL_Loans
             Return FnReply(DataAccess.FnGetDataSet(strUnqID, "Lon_tprdchange", "SELECT " & Cols & " FROM LON_tPrdChange_H WHERE HistID = @h", "@h", strHistID))
         End Function
 
-        ''' <summary>Files the request of strXML, waiting for approval, under strTxnID (branch and number of the sequence PRDCHANGE, which it issues).</summary>
+        ''' <summary>Files the request of strXML, waiting for approval, under the number that the sequence PRDCHANGE of the branch issues for strTxnID (the branch and the number shown); "-1" with that TxnID.</summary>
         Public Function FnInsertprdcha(ByVal strUnqID As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDtTime As String, ByVal strTxnID As String) As String()
             Dim row As DataRow = FnFirstRow(strXML, "Lon_tprdchange")
             Dim br As String = FnVal(row, "BrID")
-            Call New DAComCon_SeqCreator().SetNextValue(strUnqID, If(strTxnID.StartsWith(br), strTxnID.Substring(br.Length), strTxnID), "PRDCHANGE", "", br)
-            FnWrite(strUnqID, row, strTxnID, "P", strUsrID, strDtTime)
-            Return New String() {"-1", strTxnID}
+            Dim prefix As String = If(strTxnID.StartsWith(br), br, "")
+            Dim seq As String = New DAComCon_SeqCreator().SetNextValue(strUnqID, strTxnID.Substring(prefix.Length), "PRDCHANGE", "", br)
+            Dim txn As String = prefix & CStr(New StrManip().FnXMLToDS(seq).Tables(0).Rows(0)("Value"))
+            FnWrite(strUnqID, row, txn, "P", strUsrID, strDtTime)
+            Return New String() {"-1", txn}
         End Function
 
         ''' <summary>
