@@ -34,14 +34,14 @@ Namespace DAL_Loans
             Return New String() {"-1", New StrManip().FnDSToXML(ds)}
         End Function
 
-        ''' <summary>The group of products that the screen serves, as GroupID.</summary>
+        ''' <summary>The group of products that the screen serves, as GroupID (as the account screens read it).</summary>
         Public Function FnFetchGroupID(ByVal strUnqID As String, ByVal strScrID As String) As String()
-            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT GroupID FROM LON_tScrGroup WHERE ScrID = @s", "@s", strScrID), "")
+            Return New DAL_AcctCreation().FnFetchGroupID(strUnqID, strScrID)
         End Function
 
-        ''' <summary>The product that a menu opens, as PrdID.</summary>
+        ''' <summary>The product that a menu opens, as PrdID (as the account screens read it).</summary>
         Public Function FnGetPrdID(ByVal strUnqID As String, ByVal strMnuID As String) As String()
-            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT PrdID FROM LON_tMnuPrd WHERE MnuID = @m", "@m", strMnuID), "")
+            Return New DAL_AcctCreation().FnGetPrdID(strUnqID, strMnuID)
         End Function
 
         ''' <summary>
