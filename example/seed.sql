@@ -1,8 +1,11 @@
+-- Rows from modules outside this project (branches, products, customers, loan accounts, ...), for a try by hand:
+--   sqlite3 welnono.db < example/seed.sql   (after a first run through the example has created the tables)
+-- Loan account 001/P1/A1 and customer C1 serve the screens of several issues, so each is one row here.
 -- Issue 6: a loan account for the suit, SARFAESI, provision, ERT, AMC, settlement and payout screens.
-INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName, SanctionAmt, LnAmt, EMI, ROI, Tenure) VALUES ('001', 'P1', 'A1', 'Asha', '100000', '80000', '1000', '10', '72');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, SanctionAmt, LnAmt, EMI, ROI, Tenure, Freezed, FreezedDt, OpeningDt, MatAmt, DocID, SendToEdit)
+  VALUES ('001', 'P1', 'A1', 'C1', 'Asha Rao', '100000', '80000', '1000', '10', '72', 'N', '', '01/04/2026', '120000', 'D7', 'N');
 INSERT OR IGNORE INTO LON_tFAMAsset (BrID, AcctID, Assetname, Dateofpurchase, OCP) VALUES ('001', 'A1', 'Generator', '2024-03-01', '250000');
 INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
-INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName) VALUES ('001', 'P1', 'A2', 'Ravi');
 INSERT OR IGNORE INTO SAM_tPayOutType (PayOutType, PayOutTypeName, CrPrdID, AmtLdgr) VALUES ('T1', 'Own account', 'P1', 'C'), ('T2', 'Other bank', 'P1', 'D');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Home loan');
 INSERT OR IGNORE INTO LON_tAODPrd (PrdID) VALUES ('P1');
@@ -21,31 +24,17 @@ INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL) VALUES
 INSERT OR IGNORE INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, CmpName, BrID, PRDID, AcctID, AcctName, StaffNo, InstAmt) VALUES
   ('C1', 'Acme', '001', 'HL', '77', 'Asha', 'S1', '4000'), ('C1', 'Acme', '001', 'HL', '78', 'Ravi', 'S2', '3000');
 INSERT OR IGNORE INTO LON_tMnuPrd (MnuID, PrdID) VALUES ('M01', 'LC'), ('M02', 'LC');
-INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Traders');
+INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Rao');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('LC', 'Letter of credit');
--- Rows from modules outside this project, for a try by hand: sqlite3 welnono.db < example/seed.sql
--- (open the database once through the example first, so that the tables exist).
 -- Issue 8: claims of branch 001 (claim screens); loan account A1 of branch 001 (product P1) with a loan amount, its masters, and the product's charge C1 (demand screens).
 INSERT OR IGNORE INTO LON_tClaim VALUES ('C1', '001', 'P1', 'A1', 'CLM', '2026-12-01', 'Asha', '1500'), ('C2', '001', 'P1', 'A2', 'CLM', '2026-12-10', 'Ravi', '700');
-INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, LnAmt) VALUES ('001', 'P1', 'A1', 'CU1', '50000');
 INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
-INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Personal loan');
-INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('CU1', 'Asha Rao');
 INSERT OR IGNORE INTO LON_tPrdChrg VALUES ('P1', 'C1', 'Processing fee', 'F', '1', '100', '1', 'Y');
 INSERT OR IGNORE INTO LON_tDmdOptn VALUES ('P1', 'F', 'Fixed');
--- Issue 7: rows of the bills module for the post-dated cheque screens: company C1's staff and their loan accounts.
-INSERT OR IGNORE INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, CmpName, BrID, PRDID, AcctID, AcctName, StaffNo, InstAmt) VALUES
-  ('C1', 'Acme', '001', 'HL', '77', 'Asha', 'S1', '4000'), ('C1', 'Acme', '001', 'HL', '78', 'Ravi', 'S2', '3000');
--- Sample rows from modules outside this project, for trying the screens by hand:
---   sqlite3 welnono.db < example/seed.sql   (after a first run has created the tables)
 -- Issue 4: a branch, a product, a customer and a loan account.
 INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
-INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Gold loan');
-INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Rao');
-INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, Freezed, FreezedDt, SanctionAmt, OpeningDt, MatAmt, DocID, SendToEdit)
-  VALUES ('001', 'P1', 'A1', 'C1', 'Rao', 'N', '', '50000', '01/04/2026', '120000', 'D7', 'N');
-INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, SanctionAmt, LnAmt, EMI, ROI, Tenure, OsAmt, SchBeginDt, SendToEdit)
-  VALUES ('001', 'P1', 'A2', '100000', '60000', '2000', '10', '36', '55000', '01/01/2026', 'N');
+INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName, SanctionAmt, LnAmt, EMI, ROI, Tenure, OsAmt, SchBeginDt, SendToEdit)
+  VALUES ('001', 'P1', 'A2', 'Ravi', '100000', '60000', '2000', '10', '36', '55000', '01/01/2026', 'N');
 INSERT OR IGNORE INTO Lon_tNachmandate (Uniqueid, BrID, PrdID, AcctID) VALUES ('U100', '001', 'P1', 'A1');
 INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL, APPROVE) VALUES ('CUS', 'C1', '1', 'P', '1 Main Street', 'Y');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P2', 'Salary loan');

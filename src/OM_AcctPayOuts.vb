@@ -945,8 +945,8 @@ Public Class OM_AcctPayOuts
 
             Dim strScriptGrid As String
 
-            ' The script is pre-escaped so it can travel inside the XML event variable.
             strConn = objBConfg.GetCnStr
+            ' The script is pre-escaped so it can travel inside the XML event variable.
             strScriptGrid = "&lt;SCRIPT language='javascript'&gt;beforeGridAdd('" + "GRDGrdAcctPayOut" + "');&lt;/SCRIPT&gt;"
             objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, dstemp, StrErrMsg, _ScrXmlSchema)
             objXMLMsg.FuncGetXMLString(xmlstr, dsTemp1, dsTemp2, StrErrMsg)

@@ -837,8 +837,7 @@ Public Class OM_LON_SecValue
     End Function
     ''' <summary>
     ''' Only the "D" tag opens a connection and deletes. AssetCode is read before the tag is
-    ''' checked, so every call needs that column in the screen table. Only StrRet(1) is filled, from
-    ''' the request data and messages.
+    ''' checked, so every call needs that column in the screen table.
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal strXML As String, Optional ByVal blnAllowOverride As Boolean = False) As Object
         Try
