@@ -566,7 +566,6 @@ Public Class OM_LonDocDetl
             End If
 
             strFrmDBRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
-            objTxn.FuncCloseConnection(strUnqID)
             Return strFrmDBRetVal
 
 
@@ -617,7 +616,6 @@ Public Class OM_LonDocDetl
             strLclBrID = dsOM.Tables("LON_tDocDetails").Rows(0).Item("BrID")
             strRecDt = dsOM.Tables("LON_tDocDetails").Rows(0).Item("DocRecDt")
             dsOM = FnFetchDate(strLclBrID, strPrdID, strAcctID)
-            objTxn.FuncCloseConnection(strUnqID)
             strRetVal(0) = "-1"
             strRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return strRetVal
