@@ -399,8 +399,7 @@ Partial Public Class OM_AcctCreation
                             Dim stracctId As String
                             stracctId = dt_Risk.Rows(0).Item("AcctID")
                             ' The modify screen shows OldAcctID in the account field. The loaded
-                            ' AcctID is kept in stracctId and goes out as NewAccountID, but only
-                            ' in the named-table path.
+                            ' AcctID is kept in stracctId and goes out as NewAccountID.
                             dt_Risk.Rows(0).Item("AcctID") = dt_Risk.Rows(0).Item("OldAcctID")
                             intTenureMonths = dsDtl.Tables(0).Rows(0).Item("TenureMonths")
                             intTenureYears = dsDtl.Tables(0).Rows(0).Item("TenureYears")

@@ -464,10 +464,9 @@ Partial Public Class OM_AcctCreation
             strlang = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
 
             strOprBrID = ds.Tables("LON_tInstEnt").Rows(0).Item("OprBrID")
-            ' The renewal screens queue and write the new account, as FnJLApprove reads it.
+            ' The renewal screens queue the new account (TBLCONTROL.NewAccountID), as FnApprove reads it.
             If strScrID = "LS11" Or strScrID = "LS14" Or strScrID = "LS15" Then
                 ds.Tables("LON_tInstEnt").Rows(0).Item("AcctID") = ds.Tables("TBLCONTROL").Rows(0).Item("NewAccountID")
-                strXml = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
             End If
             strScrMVal = ds.Tables("LON_tInstEnt").Rows(0).Item("BrID") + "|"
             strScrMVal = strScrMVal + ds.Tables("LON_tInstEnt").Rows(0).Item("PrdID") + "|"

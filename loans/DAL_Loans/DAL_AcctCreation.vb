@@ -232,8 +232,7 @@ Namespace DAL_Loans
             Dim env() As Collection = Nothing, ds As DataSet = Nothing, strErr As String = ""
             objMsg.FuncGetXMLString(strXML, env, ds, strErr)
             Dim row As DataRow = ds.Tables("LON_tInstEnt").Rows(0)
-            Dim ctl As DataRow = If(ds.Tables.Contains("TBLCONTROL") AndAlso ds.Tables("TBLCONTROL").Rows.Count > 0, ds.Tables("TBLCONTROL").Rows(0), Nothing)
-            Dim acct As String = If(FnVal(ctl, "NewAccountID") <> "", FnVal(ctl, "NewAccountID"), FnVal(row, "AcctID"))
+            Dim acct As String = FnScrAcct(ds, FnVal(row, "AcctID"))
             Dim b As String = FnVal(row, "BrID"), p As String = FnVal(row, "PrdID")
             If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE " & AcctKey, "@b", b, "@p", p, "@a", acct) IsNot Nothing Then
                 Return New String() {"0", FnMsgReply("0", "E002", "", acct)(1), acct}
@@ -244,6 +243,12 @@ Namespace DAL_Loans
             FnChildren(strUnqID, env, ds, b, p, acct)
             FnHistCopy(strUnqID, "LON_tInstEnt", AcctKey, "@b", b, "@p", p, "@a", acct)
             Return New String() {"-1", strErr, acct}
+        End Function
+
+        ''' <summary>The account the screen data is about: TBLCONTROL.NewAccountID where it carries one (the new account of a renewal), else strAcctID.</summary>
+        Private Shared Function FnScrAcct(ByVal ds As DataSet, ByVal strAcctID As String) As String
+            Dim ctl As DataRow = If(ds.Tables.Contains("TBLCONTROL") AndAlso ds.Tables("TBLCONTROL").Rows.Count > 0, ds.Tables("TBLCONTROL").Rows(0), Nothing)
+            Return If(FnVal(ctl, "NewAccountID") <> "", FnVal(ctl, "NewAccountID"), strAcctID)
         End Function
 
         ''' <summary>Writes the account's charges, gold-loan items (on a gold-loan screen) and deposit lien (on a loan against deposit screen) from the screen data, replacing what was on file.</summary>
@@ -283,14 +288,15 @@ Namespace DAL_Loans
         ''' Writes a change to an account from the screen XML. An approval (evOprtnTag A), or a
         ''' change with SENDTOEDIT "N" (or none given), writes the values and approves the account;
         ''' a change queued for approval (SENDTOEDIT "Y") or a rejection (R) writes only the flag
-        ''' ("Y" or "R") and the stamp. "0" with V023 when the account is not on file.
+        ''' ("Y" or "R") and the stamp. The account is TBLCONTROL.NewAccountID where the screen
+        ''' carries one. "0" with V023 when the account is not on file.
         ''' </summary>
         Public Function FnLONUpdAcctMst(ByVal strUnqID As String, ByVal strXML As String, ByVal AllowOverride As Object, Optional ByVal strLienKey As String = "") As String()
             Dim objMsg As New clsXMLMessage
             Dim env() As Collection = Nothing, ds As DataSet = Nothing, strErr As String = ""
             objMsg.FuncGetXMLString(strXML, env, ds, strErr)
             Dim row As DataRow = ds.Tables("LON_tInstEnt").Rows(0)
-            Dim b As String = FnVal(row, "BrID"), p As String = FnVal(row, "PrdID"), a As String = FnVal(row, "AcctID")
+            Dim b As String = FnVal(row, "BrID"), p As String = FnVal(row, "PrdID"), a As String = FnScrAcct(ds, FnVal(row, "AcctID"))
             If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE " & AcctKey, "@b", b, "@p", p, "@a", a) Is Nothing Then
                 Return New String() {"0", FnMsgReply("0", "V023", "", "Record")(1), a}
             End If
@@ -304,7 +310,7 @@ Namespace DAL_Loans
                 ' A renewal keeps the account it renewed, which the screen does not carry back.
                 Dim old As String = If(FnVal(row, "OldAcctID") <> "", FnVal(row, "OldAcctID"),
                     If(DataAccess.FnScalar(strUnqID, "SELECT OldAcctID FROM LON_tInstEnt WHERE " & AcctKey, "@b", b, "@p", p, "@a", a), ""))
-                FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", "Y"}, {"SendToEdit", "N"}, {"LstModBy", by}, {"LstModDt", dt}, {"OldAcctID", old}},
+                FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", "Y"}, {"SendToEdit", "N"}, {"LstModBy", by}, {"LstModDt", dt}, {"OldAcctID", old}, {"AcctID", a}},
                     "BrID", "PrdID", "AcctID")
                 FnChildren(strUnqID, env, ds, b, p, a)
             End If
@@ -312,19 +318,21 @@ Namespace DAL_Loans
             Return New String() {"-1", strErr, a}
         End Function
 
-        ''' <summary>Approves an account as the attribute-format XML gives it (strApp "A"): the values are written and it is approved.</summary>
+        ''' <summary>Approves an account as the attribute-format XML gives it (strApp "A"): the values are written and it is approved; the account is TBLCONTROL.NewAccountID where the XML carries one.</summary>
         Public Function FuncSetToDBLoan(ByVal strUnqID As String, ByVal strXML As String, ByVal strSendToEdit As String, ByVal strScrMVal As String, ByVal strApp As String) As String()
             Dim ds As DataSet = New StrManip().FnXMLToDS(strXML)
             If Not ds.Tables.Contains("LON_tInstEnt") OrElse ds.Tables("LON_tInstEnt").Rows.Count = 0 Then Return FnMsgReply("0", "V023", "", "Record")
             Dim row As DataRow = ds.Tables("LON_tInstEnt").Rows(0)
-            Dim n As Integer = FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", If(strApp = "A", "Y", "N")}, {"SendToEdit", strSendToEdit}},
+            Dim n As Integer = FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", If(strApp = "A", "Y", "N")}, {"SendToEdit", strSendToEdit},
+                {"AcctID", FnScrAcct(ds, FnVal(row, "AcctID"))}},
                 "BrID", "PrdID", "AcctID")
             If n = 0 Then Return FnMsgReply("0", "V023", "", "Record")
             Return New String() {"-1", ""}
         End Function
 
-        ''' <summary>Deletes an account and what belongs to it (charges, items, lien, interest parameters).</summary>
-        Private Function FnDelAcct(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strLang As String) As String()
+        ''' <summary>Deletes an account and what belongs to it (charges, items, lien, interest parameters): TBLCONTROL.NewAccountID where the screen XML carries one, else strAcctID.</summary>
+        Private Function FnDelAcct(ByVal strUnqID As String, ByVal strXML As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strLang As String) As String()
+            strAcctID = FnScrAcct(New StrManip().FnXMLToDS(strXML), strAcctID)
             Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tInstEnt WHERE " & AcctKey, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             If n = 0 Then Return FnMsgReply("0", "V023", strLang, "Record")
             For Each t As String In {"LON_tAcctCharges", "LON_tJLDetl", "SAM_tLienRefDet", "LON_tActIntParam"}
@@ -336,19 +344,19 @@ Namespace DAL_Loans
         ''' <summary>Deletes a gold-loan account.</summary>
         Public Function FnLnJLDelAcctMst(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strBrID As String,
                                          ByVal strPrdID As String, ByVal strAcctID As String, ByVal strPurpose As String, ByVal strLang As String) As String()
-            Return FnDelAcct(strUnqID, strBrID, strPrdID, strAcctID, strLang)
+            Return FnDelAcct(strUnqID, strXML, strBrID, strPrdID, strAcctID, strLang)
         End Function
 
         ''' <summary>Deletes a demand or secured loan account.</summary>
         Public Function FnLnDLDelAcctMst(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strBrID As String,
                                          ByVal strPrdID As String, ByVal strAcctID As String, ByVal strPurpose As String, ByVal strScrMVal As String, ByVal strLang As String) As String()
-            Return FnDelAcct(strUnqID, strBrID, strPrdID, strAcctID, strLang)
+            Return FnDelAcct(strUnqID, strXML, strBrID, strPrdID, strAcctID, strLang)
         End Function
 
         ''' <summary>Deletes a loan against deposit account.</summary>
         Public Function FnLCCDelAcctMst(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strBrID As String,
                                         ByVal strPrdID As String, ByVal strAcctID As String, ByVal strPurpose As String, ByVal strScrMVal As String, ByVal strLang As String) As String()
-            Return FnDelAcct(strUnqID, strBrID, strPrdID, strAcctID, strLang)
+            Return FnDelAcct(strUnqID, strXML, strBrID, strPrdID, strAcctID, strLang)
         End Function
 
         ''' <summary>"-1" when the account was never approved (a pending new account may be deleted), else "0".</summary>
