@@ -51,6 +51,10 @@ Partial Public Class OM_AcctCreation
                 ' that table out of the XML passed to the delete call.
                 dsParentEntCols = ds.Copy()
                 dsParentEntCols.Tables.Remove("TBLOMTASK")
+                ' The renewal screens delete the new account and its pending entry, as FnJLApprove reads it.
+                If strScrID = "LS11" Or strScrID = "LS14" Or strScrID = "LS15" Then
+                    dsParentEntCols.Tables("LON_tInstEnt").Rows(0)("AcctID") = dsParentEntCols.Tables("TBLCONTROL").Rows(0)("NewAccountID")
+                End If
                 strBrID = dsParentEntCols.Tables("LON_tInstEnt").Rows(0)("BrID")
                 strPrdID = dsParentEntCols.Tables("LON_tInstEnt").Rows(0)("PrdID")
                 strAcctID = dsParentEntCols.Tables("LON_tInstEnt").Rows(0)("AcctID")
