@@ -209,21 +209,33 @@ Public Class AcctCreationTests
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tInstEnt WHERE AcctID = @a", "@a", NewAcct(scr)))
     End Sub
 
+    ''' <summary>A UI event on the opened new account fills or changes its field: setVal ("Table/Col=Value") first gives the input it needs or blanks or alters that field.</summary>
     <Theory>
-    <InlineData("LSJL", "12", "TXTCusID", "TextChanged"), InlineData("LSJL", "12", "TTCSanctionAmt", "TextChanged"), InlineData("LSJL", "12", "CBOJLOptionChg", "SelectedIndexChanged")>
-    <InlineData("LSJL", "12", "CHKAcctLevelAdd", "CheckedChanged"), InlineData("LSJL", "12", "BTNInterestParameter", "ServerClick"), InlineData("LSJL", "12", "BTNADDRESS", "ServerClick")>
-    <InlineData("LSJL", "12", "BTNInterestRate", "ServerClick"), InlineData("LSJL", "12", "BTNHIDDEN", "ServerClick")>
-    <InlineData("LSDL", "11", "TXTCusID", "TextChanged"), InlineData("LSCCR", "14", "CHKAcctLevelAdd", "CheckedChanged"), InlineData("LSDL", "11", "BTNADDRESS", "ServerClick")>
-    <InlineData("LSDL", "11", "BTNInterestRate", "ServerClick"), InlineData("LSCCR", "14", "BTNInterestParameter", "ServerClick"), InlineData("LSDL", "11", "BTNHIDDEN", "ServerClick")>
-    <InlineData("LSLOD", "13", "CHKAcctLevelAdd", "CheckedChanged"), InlineData("LSLOD", "13", "BTNInterestRate", "ServerClick"), InlineData("LSLOD", "13", "BTNInterestParameter", "ServerClick")>
-    <InlineData("LSLOD", "13", "BTNADDRESS", "ServerClick"), InlineData("LSLOD", "13", "TXTAcctID_SAM_tLienRefDet", "TextChanged"), InlineData("LSLOD", "13", "BTNHIDDEN", "ServerClick")>
-    Public Sub UIEventAnswersOnNewAccount(ByVal scr As String, ByVal prd As String, ByVal ctrl As String, ByVal evt As String)
+    <InlineData("LSDL", "11", "TXTCusID", "TextChanged", "LON_tInstEnt/MemLName=", "MemLName", "Asha Rao")>
+    <InlineData("LSJL", "12", "TTCSanctionAmt", "TextChanged", "LON_tInstEnt/TotEligibleAmt=200000", "AppraiserFee", "600.00")>
+    <InlineData("LSJL", "12", "CBOJLOptionChg", "SelectedIndexChanged", "LON_tInstEnt/JLOptionChg=Indi", "CTLID", "TTNGrWt")>
+    <InlineData("LSJL", "12", "CHKAcctLevelAdd", "CheckedChanged", "LON_tInstEnt/AcctLevelAdd=Y", "AddressRdOnly", "N")>
+    <InlineData("LSCCR", "14", "CHKAcctLevelAdd", "CheckedChanged", "LON_tInstEnt/AcctLevelAdd=Y", "AddressRdOnly", "N")>
+    <InlineData("LSLOD", "13", "CHKAcctLevelAdd", "CheckedChanged", "LON_tInstEnt/AcctLevelAdd=Y", "AddressRdOnly", "N")>
+    <InlineData("LSJL", "12", "BTNInterestRate", "ServerClick", "TBLCONTROL/ROI=", "ROI", "NETROI=""9.00""")>
+    <InlineData("LSDL", "11", "BTNInterestRate", "ServerClick", "TBLCONTROL/ROI=", "ROI", "NETROI=""11.00""")>
+    <InlineData("LSLOD", "13", "BTNInterestRate", "ServerClick", "TBLCONTROL/ROI=", "ROI", "NETROI=""9.00""")>
+    <InlineData("LSJL", "12", "BTNInterestParameter", "ServerClick", "", "evOMSplValue", "/Includes/IntParam.aspx")>
+    <InlineData("LSCCR", "14", "BTNInterestParameter", "ServerClick", "", "evOMSplValue", "/Includes/IntParam.aspx")>
+    <InlineData("LSLOD", "13", "BTNInterestParameter", "ServerClick", "", "evOMSplValue", "/Includes/IntParam.aspx")>
+    <InlineData("LSJL", "12", "BTNADDRESS", "ServerClick", "", "evOMSplValue", "/Includes/UL_Address.aspx")>
+    <InlineData("LSDL", "11", "BTNADDRESS", "ServerClick", "", "evOMSplValue", "/Includes/UL_Address.aspx")>
+    <InlineData("LSLOD", "13", "BTNADDRESS", "ServerClick", "", "evOMSplValue", "/Includes/UL_Address.aspx")>
+    <InlineData("LSLOD", "13", "TXTAcctID_SAM_tLienRefDet", "TextChanged", "LON_tInstEnt/TotEligibleAmt=200000", "TotEligibleAmt", "96300")>
+    <InlineData("LSJL", "12", "BTNHIDDEN", "ServerClick", "LON_tInstEnt/JLOptionChg=Indi", "CTLID", "TTNTotGrWt")>
+    <InlineData("LSLOD", "13", "BTNHIDDEN", "ServerClick", "SAM_tLienRefDet/DPrdID_SAM_tLienRefDet=", "DPrdID_SAM_tLienRefDet", "Fixed deposit")>
+    Public Sub UIEventFillsItsField(ByVal scr As String, ByVal prd As String, ByVal ctrl As String, ByVal evt As String, ByVal setVal As String, ByVal fld As String, ByVal expected As String)
         Dim doc As New XmlDocument
         doc.LoadXml(Opened(scr, prd, "M02"))
-        doc.SelectSingleNode("//LON_tInstEnt/AcctLevelAdd").InnerText = "Y"
-        doc.SelectSingleNode("//LON_tInstEnt/TotEligibleAmt").InnerText = "200000"
+        If setVal <> "" Then doc.SelectSingleNode("//DATA/" & setVal.Split("="c)(0)).InnerText = setVal.Split("="c, 2)(1)
         Dim r = Screen().FnCallFrmUIEvent(doc.OuterXml, ctrl, evt)
         Assert.True(r(0) = "-1", Codes(r(1)))
+        Assert.Contains(expected, Field(r(1), fld))
     End Sub
 
     <Fact>
