@@ -85,11 +85,6 @@ Friend Module AcctScreen
         Return New String() {"-1", ""}
     End Function
 
-    ''' <summary>The columns of a table.</summary>
-    Friend Function FnColumns(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
-        Return DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable).Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
-    End Function
-
     ''' <summary>The names of an account's branch (BrName), product (PrdDesc) and holder (AccountName), as table strName.</summary>
     Friend Function FnAcctDesc(ByVal strUnqID As String, ByVal strName As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As DataSet
         Return DataAccess.FnGetDataSet(strUnqID, strName, "SELECT (SELECT BrName FROM GEN_tBranch WHERE BrID = @b) AS BrName, (SELECT PrdDesc FROM LON_tPrdMst WHERE PrdID = @p) AS PrdDesc, " &

@@ -33,7 +33,7 @@ Public Class DAL_Address
     ''' </summary>
     Public Function FuncSetToDB(ByVal strUnqID As String, ByVal strXML As String, ByVal strHist As String, Optional ByVal strOprtn As String = "") As String()
         Dim ds As DataSet = New StrManip().FnXMLToDS(strXML)
-        Dim cols As List(Of String) = FnColumns(strUnqID)
+        Dim cols As List(Of String) = FnColumns(strUnqID, "SAM_tAddDetl")
         Dim owners As New List(Of Object())
         For Each dt As DataTable In ds.Tables
             For Each row As DataRow In dt.Rows
@@ -79,12 +79,7 @@ Public Class DAL_Address
 
     ''' <summary>The owner's rows of a table (SUBID matched only when given), with STATUS "U", as ITEMDET.</summary>
     Private Function FnSelect(ByVal strUnqID As String, ByVal strTable As String, ByVal strWhere As String, ByVal strID As String, ByVal strPurpose As String, ByVal strSubID As String) As DataSet
-        Return DataAccess.FnGetDataSet(strUnqID, "ITEMDET", "SELECT " & String.Join(", ", FnColumns(strUnqID)) & ", 'U' AS STATUS FROM " & strTable &
+        Return DataAccess.FnGetDataSet(strUnqID, "ITEMDET", "SELECT " & String.Join(", ", FnColumns(strUnqID, "SAM_tAddDetl")) & ", 'U' AS STATUS FROM " & strTable &
             " WHERE PURPOSE = @p AND ID = @i AND (@s = '' OR SUBID = @s)" & strWhere & " ORDER BY SUBID, ADDTYPE", "@p", strPurpose, "@i", strID, "@s", If(strSubID, ""))
-    End Function
-
-    ''' <summary>The columns of SAM_tAddDetl, so that a column added to its table file is read and written without a change here.</summary>
-    Private Function FnColumns(ByVal strUnqID As String) As List(Of String)
-        Return DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info('SAM_tAddDetl')").Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
     End Function
 End Class

@@ -5,9 +5,7 @@ Imports WELNONOFRW.FRW.TTXMLMessage
 Friend Module LoansCommon
     ''' <summary>The first row of a table in an XML, or Nothing.</summary>
     Friend Function FnFirstRow(ByVal strXML As String, ByVal strTable As String) As DataRow
-        Dim ds As DataSet = New StrManip().FnXMLToDS(strXML)
-        Dim dt As DataTable = ds.Tables(strTable)
-        Return If(dt Is Nothing OrElse dt.Rows.Count = 0, Nothing, dt.Rows(0))
+        Return FnFirstRow(New StrManip().FnXMLToDS(strXML).Tables(strTable))
     End Function
 
     ''' <summary>A value of a row as text: "" where the row lacks the column or holds null.</summary>
@@ -32,5 +30,44 @@ Friend Module LoansCommon
     Friend Function FnUnqID(ByVal dsEnv As DataSet) As String
         Dim env As DataRow = dsEnv.Tables(0).Rows(0)
         Return FnVal(env, "evUsrId") & FnVal(env, "evMnuId") & Replace(FnVal(env, "evDateTime"), " ", "")
+    End Function
+
+    ''' <summary>The first row of a table, or Nothing where there is no table or it has no rows.</summary>
+    Friend Function FnFirstRow(ByVal dt As DataTable) As DataRow
+        Return If(dt Is Nothing OrElse dt.Rows.Count = 0, Nothing, dt.Rows(0))
+    End Function
+
+    ''' <summary>The first row of a table of a screen XML (SCREEN with ENVVAR and DATA), or Nothing; and the user's language.</summary>
+    Friend Function FnScreenRow(ByVal strXML As String, ByVal strTable As String, ByRef strLang As String) As DataRow
+        Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
+        Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
+        strLang = FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang")
+        Return FnFirstRow(ds.Tables(strTable))
+    End Function
+
+    ''' <summary>The column names of a database table, in their order.</summary>
+    Friend Function FnColumns(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
+        Dim ds As DataSet = TTDataAccess.FRW.TTDataAccess.DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable)
+        Return ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToList()
+    End Function
+
+    ''' <summary>A date of the screen or the database (dd/MM/yyyy, dd-MM-yyyy, yyyy-MM-dd, with or without a time, or dd-MMM-yyyy); Date.MinValue when it is none.</summary>
+    Friend Function FnDateOf(ByVal value As Object) As Date
+        Dim d As Date
+        Date.TryParseExact(Convert.ToString(value).Trim(), {"dd/MM/yyyy", "d/M/yyyy", "yyyy-MM-dd", "dd-MM-yyyy", "d-M-yyyy", "dd/MM/yyyy HH:mm:ss", "yyyy-MM-dd HH:mm:ss", "dd-MMM-yyyy"},
+                           Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d)
+        Return d
+    End Function
+
+    ''' <summary>A date (as FnDateOf reads it) as yyyy-MM-dd, so that dates compare as text; "" when it is no date.</summary>
+    Friend Function FnDateIso(ByVal value As Object) As String
+        Dim d As Date = FnDateOf(value)
+        Return If(d = Date.MinValue, "", d.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture))
+    End Function
+
+    ''' <summary>A date (as FnDateOf reads it) as the screen writes it, dd-MM-yyyy; "" when it is no date.</summary>
+    Friend Function FnDateScr(ByVal value As Object) As String
+        Dim d As Date = FnDateOf(value)
+        Return If(d = Date.MinValue, "", d.ToString("dd-MM-yyyy", Globalization.CultureInfo.InvariantCulture))
     End Function
 End Module

@@ -4,12 +4,6 @@ Imports TTDataAccess.FRW.TTDataAccess
 Namespace DAL_Loans
     ''' <summary>What the loan account classes share: writing a screen row into the table of its name, and dates.</summary>
     Friend Module AcctRows
-        ''' <summary>The columns of a database table.</summary>
-        Friend Function FnColumns(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable)
-            Return ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToList()
-        End Function
-
         ''' <summary>
         ''' Inserts a row into strTable: the values of the row's columns that the table has (matched
         ''' in any case), then the extra values, which win over the row's.

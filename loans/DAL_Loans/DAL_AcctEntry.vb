@@ -60,7 +60,7 @@ Namespace DAL_Loans
         ''' </summary>
         Protected Sub FnWrite(ByVal strUnqID As String, ByVal row As DataRow, ByVal strUsrID As String, ByVal strDtTime As String)
             Dim own As New HashSet(Of String)({"SendToEdit", "LstModBy", "LstModDt"}, StringComparer.OrdinalIgnoreCase)
-            Dim cols As List(Of String) = FnColumns(strUnqID).Where(Function(c) Not own.Contains(c) AndAlso row.Table.Columns.Contains(c)).ToList()
+            Dim cols As List(Of String) = FnColumns(strUnqID, strTable).Where(Function(c) Not own.Contains(c) AndAlso row.Table.Columns.Contains(c)).ToList()
             Dim prms As New List(Of Object) From {"@u", strUsrID, "@t", strDtTime}
             prms.AddRange(FnKeyPrms(row))
             For Each c As String In cols.Except(strKeys, StringComparer.OrdinalIgnoreCase)
@@ -76,10 +76,6 @@ Namespace DAL_Loans
         ''' <summary>Sets SendToEdit of the account's entry; False when it has none.</summary>
         Protected Function FnMark(ByVal strUnqID As String, ByVal row As DataRow, ByVal strSendToEdit As String) As Boolean
             Return DataAccess.FnExecute(strUnqID, "UPDATE " & strTable & " SET SendToEdit = @s" & KeyWhr, New Object() {"@s", strSendToEdit}.Concat(FnKeyPrms(row)).ToArray()) > 0
-        End Function
-
-        Private Function FnColumns(ByVal strUnqID As String) As IEnumerable(Of String)
-            Return DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))
         End Function
 
         ''' <summary>The columns strCols of an account's row (branch, product, account) of strTableName; "1" when it has none.</summary>

@@ -112,8 +112,7 @@ Namespace DAL_Loans
             Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing
             Call New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, "")
             Dim strUnqID As String = FnUnqID(dsEnv)
-            Dim cols As List(Of String) = DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info('LON_tDocDetails')").Tables(0).Rows.Cast(Of DataRow).
-                Select(Function(r) CStr(r(0))).Where(Function(c) ds.Tables(0).Columns.Contains(c)).ToList()
+            Dim cols As List(Of String) = FnColumns(strUnqID, "LON_tDocDetails").Where(Function(c) ds.Tables(0).Columns.Contains(c)).ToList()
             For Each row As DataRow In ds.Tables(0).Rows
                 Dim prms As List(Of Object) = cols.SelectMany(Function(c) New Object() {"@" & c, FnVal(row, c)}).ToList()
                 Dim n As Integer = DataAccess.FnExecute(strUnqID, "UPDATE LON_tDocDetails SET " & String.Join(", ", cols.Select(Function(c) c & " = @" & c)) &

@@ -16,19 +16,13 @@ Namespace DAL_Loans
             Return New String() {"-1", New StrManip().FnDSToXML(ds)}
         End Function
 
-        ''' <summary>The columns of a table of the database.</summary>
-        Friend Function FnTableCols(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable)
-            Return ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("name"))).ToList()
-        End Function
-
         ''' <summary>
         ''' Writes each row of dt into strTable: a new key is inserted, an existing one has the
         ''' columns that dt carries (and the fixed values) replaced. Only the table's own columns
         ''' are written. Returns the number of rows written.
         ''' </summary>
         Friend Function FnUpsertRows(ByVal strUnqID As String, ByVal strTable As String, ByVal dt As DataTable, ByVal keys() As String, ByVal fixedVals As Dictionary(Of String, String)) As Integer
-            Dim tblCols As List(Of String) = FnTableCols(strUnqID, strTable)
+            Dim tblCols As List(Of String) = FnColumns(strUnqID, strTable)
             Dim cols As List(Of String) = dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).
                 Where(Function(c) tblCols.Contains(c) AndAlso Not fixedVals.ContainsKey(c)).ToList()
             cols.AddRange(fixedVals.Keys)
