@@ -10,13 +10,6 @@ Imports WELNONOFRW.FRW.TTXMLMessage
 Friend Module ClaimCommon
     Private Const ClaimCols As String = "c.ClaimID, c.BrID, c.PrdID, c.AcctID, c.TxnType, c.TxnDt, c.Payee, c.Amount"
 
-    ''' <summary>A date given as dd/MM/yyyy or yyyy-MM-dd written as yyyy-MM-dd; "" when it is neither.</summary>
-    Friend Function FnIsoDate(ByVal strDate As String) As String
-        Dim d As Date
-        If Date.TryParseExact(strDate, {"dd/MM/yyyy", "yyyy-MM-dd"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then Return d.ToString("yyyy-MM-dd")
-        Return ""
-    End Function
-
     ''' <summary>
     ''' The rules of a claim filter (table SAM_tClaim of the screen XML): branch and both dates
     ''' are required, and the period may not end before it starts. "-1", else "0" with the message.
@@ -30,7 +23,7 @@ Friend Module ClaimCommon
         For Each col As String In {"Brid", "Fromdate", "Todate"}
             If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaption, "SAM_tClaim", col))
         Next
-        Dim strFrom As String = FnIsoDate(FnVal(row, "Fromdate")), strTo As String = FnIsoDate(FnVal(row, "Todate"))
+        Dim strFrom As String = FnDateIso(FnVal(row, "Fromdate")), strTo As String = FnDateIso(FnVal(row, "Todate"))
         If strFrom = "" OrElse strTo = "" OrElse String.CompareOrdinal(strFrom, strTo) > 0 Then
             Return FnMsgReply("0", "V801", strLang, clsXMLMessage.FnReadCaption(strCaption, "SAM_tClaim", "Fromdate") & "|" & clsXMLMessage.FnReadCaption(strCaption, "SAM_tClaim", "Todate"))
         End If
@@ -51,7 +44,7 @@ Friend Module ClaimCommon
             "FROM LON_tClaim c LEFT JOIN (SELECT DISTINCT ClaimID FROM LON_tClaimExport) e ON e.ClaimID = c.ClaimID " &
             "WHERE c.BrID = @b AND c.TxnDt BETWEEN @f AND @t AND (@x = '' OR c.TxnType = @x) AND (@p = '' OR c.PrdID = @p) AND (@a = '' OR c.AcctID = @a) " &
             "AND (@w = '' OR (@w = 'P') = (e.ClaimID IS NULL)) ORDER BY c.TxnDt, c.ClaimID LIMIT @n",
-            "@b", strBrID, "@f", FnIsoDate(strFrom), "@t", FnIsoDate(strTo), "@x", If(strTxnType, ""), "@p", If(strPrdID, ""), "@a", If(strAcctID, ""),
+            "@b", strBrID, "@f", FnDateIso(strFrom), "@t", FnDateIso(strTo), "@x", If(strTxnType, ""), "@p", If(strPrdID, ""), "@a", If(strAcctID, ""),
             "@w", strWhich, "@n", intTot)
     End Function
 

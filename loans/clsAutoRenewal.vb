@@ -25,7 +25,7 @@ Public Class clsAutoRenewal
         Dim acct As String = If(FnVal(ctl, "NewAccountID") <> "", FnVal(ctl, "NewAccountID"), FnVal(row, "AcctID"))
         Dim amt As Double = If(dblAmt Is Nothing OrElse WELNONO.DAL_Loans.FnNum(dblAmt) = 0, WELNONO.DAL_Loans.FnNum(FnVal(row, "SanctionAmt")), WELNONO.DAL_Loans.FnNum(dblAmt))
         DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tTxn (BrID, PrdID, AcctID, TxnDt, Kind, Amount, CrtdBy) VALUES (@b, @p, @a, @d, @k, @m, @u)",
-            "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", acct, "@d", WELNONO.DAL_Loans.FnDateIso(strDate), "@k", strKind, "@m", amt, "@u", strUsrID)
+            "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", acct, "@d", FnDateIso(strDate), "@k", strKind, "@m", amt, "@u", strUsrID)
         Dim id As String = DataAccess.FnScalar(strUnqID, "SELECT last_insert_rowid()")
         Return New String() {"-1", id}
     End Function

@@ -15,7 +15,7 @@ Public Class clsIRC_IntRoutine
         Dim dt As DataTable = res.Tables.Add("Table")
         If ds.Tables(0).Rows.Count = 0 Then Return res
         Dim row As DataRow = ds.Tables(0).Rows(0)
-        Dim fromDt As String = WELNONO.DAL_Loans.FnDateIso(row("DepDt")), toDt As String = WELNONO.DAL_Loans.FnDateIso(strToDt)
+        Dim fromDt As String = FnDateIso(row("DepDt")), toDt As String = FnDateIso(strToDt)
         Dim days As Double = If(fromDt = "" OrElse toDt = "", 0, Math.Max(0, (Date.Parse(toDt) - Date.Parse(fromDt)).TotalDays))
         dt.Columns.Add("INTEREST", GetType(String))
         dt.Rows.Add(Math.Round(WELNONO.DAL_Loans.FnNum(row("DepAmt")) * WELNONO.DAL_Loans.FnNum(row("ROI")) / 100 * days / 365, 2).ToString(Globalization.CultureInfo.InvariantCulture))

@@ -146,7 +146,7 @@ Public Class clsintparam
     Public Function FnGetROI_Rephase(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strDate As String,
                                      ByVal strFlag As String, ByVal strRevMonths As String, ByVal strRevDays As String, ByVal strRevLnAmt As String, ByVal strIntVariance As String,
                                      ByVal strIntVarRate As String, ByVal strSplRateID As String, ByVal strReOptn As String) As String()
-        Dim reply() As String = FnGetROI(strUnqID, strPrdID, DAL_AcctSchDetl.FnIsoDate(strDate), strFlag, strRevMonths, strRevDays, strRevLnAmt, strIntVariance, strIntVarRate, strSplRateID)
+        Dim reply() As String = FnGetROI(strUnqID, strPrdID, FnDateIso(strDate), strFlag, strRevMonths, strRevDays, strRevLnAmt, strIntVariance, strIntVarRate, strSplRateID)
         If reply(0) = "-1" Then Return reply
         Dim gross As Object = DataAccess.FnScalar(strUnqID, "SELECT GrossROI FROM LON_tIntRateDetl WHERE " & AcctKey & " ORDER BY RowID DESC LIMIT 1", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
         If gross Is Nothing Then Return reply

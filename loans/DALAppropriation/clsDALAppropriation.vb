@@ -14,7 +14,7 @@ Namespace DALAppropriation
                 "printf('%g', COALESCE(SUM(CASE WHEN DemandDt < @d THEN DemandAmt - COALESCE(PaidAmt, 0) END), 0)) AS OverDueAmt, " &
                 "printf('%g', COALESCE(SUM(CASE WHEN DemandDt = @d THEN DemandAmt - COALESCE(PaidAmt, 0) END), 0)) AS PendAmt " &
                 "FROM LON_tDemand WHERE BrID = @b AND PrdID = @p AND AcctID = @a AND DemandDt <= @d",
-                "@t", strOptnTypeID, "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@d", WELNONO.DAL_Loans.FnDateIso(strToDt))
+                "@t", strOptnTypeID, "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@d", FnDateIso(strToDt))
             Return New StrManip().FnDSToXML(ds)
         End Function
     End Class

@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports TTDataAccess.FRW.TTDataAccess
 
 Namespace DAL_Loans
-    ''' <summary>What the loan account classes share: writing a screen row into the table of its name, and dates.</summary>
+    ''' <summary>What the loan account classes share: writing a screen row into the table of its name.</summary>
     Friend Module AcctRows
         ''' <summary>
         ''' Inserts a row into strTable: the values of the row's columns that the table has (matched
@@ -50,14 +50,6 @@ Namespace DAL_Loans
             Dim cols As String = String.Join(", ", FnColumns(strUnqID, strTable).Where(Function(c) hist.Contains(c, StringComparer.OrdinalIgnoreCase)))
             DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H (" & cols & ") SELECT " & cols & " FROM " & strTable & " WHERE " & strWhere, prms)
         End Sub
-
-        ''' <summary>A date of the screen (dd/MM/yyyy, or ISO) as yyyy-MM-dd, so that dates compare as text; "" when it is no date.</summary>
-        Friend Function FnDateIso(ByVal strDate As Object) As String
-            Dim s As String = Convert.ToString(strDate).Trim()
-            Dim d As Date
-            If Date.TryParseExact(s, {"dd/MM/yyyy", "d/M/yyyy", "yyyy-MM-dd", "dd-MM-yyyy", "dd/MM/yyyy HH:mm:ss", "yyyy-MM-dd HH:mm:ss", "dd-MMM-yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return d.ToString("yyyy-MM-dd")
-            Return ""
-        End Function
 
         ''' <summary>A number of the screen; 0 when it is blank or no number.</summary>
         Friend Function FnNum(ByVal value As Object) As Double

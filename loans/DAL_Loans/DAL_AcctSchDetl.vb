@@ -49,7 +49,7 @@ Namespace DAL_Loans
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
             row("CurTenure") = If(last Is Nothing, FnVal(row, "TenureMonths"), FnVal(last, "RevMonths"))
             For Each c As String In {"OpeningDt", "ExpiryDt", "EMIStDt", "LstDmdDt", "NxtDmdDt", "PreviousRevisedDate", "RevDate"}
-                row(c) = FnScrDt(row(c))
+                row(c) = FnDateScr(row(c))
             Next
             Return FnDSReply(ds)
         End Function
@@ -74,7 +74,7 @@ Namespace DAL_Loans
                 code = "NV"
                 If acct.Tables(0).Rows.Count > 0 Then closed = FnVal(acct.Tables(0).Rows(0), "ClosedDt")
             Else
-                Dim month As String = Left(FnIsoDate(strDate), 7)
+                Dim month As String = Left(FnDateIso(strDate), 7)
                 code = If(DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tDemand WHERE " & AcctKey & " AND substr(DemandDt, 1, 7) = @m AND PaidAmt > 0",
                     "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@m", month) Is Nothing, "N", "Y")
             End If
@@ -92,7 +92,7 @@ Namespace DAL_Loans
                     "@b", strBrID, "@p", strPrdID, "@a", strAcctID) IsNot Nothing Then
                 code = "AN"
             ElseIf DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tAcctSchDetl WHERE " & AcctKey & " AND Approved = 'Y' AND RevDate = @d",
-                    "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@d", FnScrDt(strDate)) IsNot Nothing Then
+                    "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@d", FnDateScr(strDate)) IsNot Nothing Then
                 code = "AY"
             End If
             Return FnDSReply(DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT @c AS errcode", "@c", code))
@@ -159,7 +159,7 @@ Namespace DAL_Loans
             If acct.Tables(0).Rows.Count = 0 Then Return "0"
             Dim row As DataRow = acct.Tables(0).Rows(0)
             Dim total As Double = FnNum(If(Convert.ToString(strRevMonths).Trim() = "", FnVal(row, "TenureMonths"), strRevMonths))
-            Dim run As Long = DateDiff(DateInterval.Month, FnDate(FnVal(row, "OpeningDt")), dtDate)
+            Dim run As Long = DateDiff(DateInterval.Month, FnDateOf(FnVal(row, "OpeningDt")), dtDate)
             Return Math.Max(0, CLng(total) - run).ToString(CultureInfo.InvariantCulture)
         End Function
 
@@ -266,25 +266,6 @@ Namespace DAL_Loans
         Private Shared Function FnRow(ByVal ds As DataSet, ByVal strTable As String) As DataRow
             Dim dt As DataTable = ds.Tables(strTable)
             Return If(dt Is Nothing OrElse dt.Rows.Count = 0, Nothing, dt.Rows(0))
-        End Function
-
-        ''' <summary>A date (dd-MM-yyyy, dd/MM/yyyy or yyyy-MM-dd); Date.MinValue when it is none.</summary>
-        Friend Shared Function FnDate(ByVal value As Object) As Date
-            Dim d As Date
-            Date.TryParseExact(Convert.ToString(value).Trim(), {"dd-MM-yyyy", "dd/MM/yyyy", "yyyy-MM-dd", "d-M-yyyy", "d/M/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, d)
-            Return d
-        End Function
-
-        ''' <summary>A date as the screen writes it (dd-MM-yyyy); "" when it is none.</summary>
-        Friend Shared Function FnScrDt(ByVal value As Object) As String
-            Dim d As Date = FnDate(value)
-            Return If(d = Date.MinValue, "", d.ToString("dd-MM-yyyy", CultureInfo.InvariantCulture))
-        End Function
-
-        ''' <summary>A date as yyyy-MM-dd; "" when it is none.</summary>
-        Friend Shared Function FnIsoDate(ByVal value As Object) As String
-            Dim d As Date = FnDate(value)
-            Return If(d = Date.MinValue, "", d.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture))
         End Function
     End Class
 End Namespace

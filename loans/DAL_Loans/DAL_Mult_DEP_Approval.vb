@@ -31,7 +31,7 @@ Namespace DAL_Loans
                 ds = DataAccess.FnGetDataSet(strUnqID, "SAM_tClaim", "SELECT c.ClaimID, c.BrID, c.PrdID, c.AcctID, c.TxnType, c.TxnDt, c.Payee, c.Amount FROM LON_tClaim c " &
                     "JOIN LON_tClaimApprv a ON a.ClaimID = c.ClaimID WHERE a.Status = 'C' AND a.MkrBy = @u AND c.TxnDt BETWEEN @f AND @t AND (@x = '' OR c.TxnType = @x) " &
                     "AND (@p = '' OR c.PrdID = @p) AND (@a = '' OR c.AcctID = @a) ORDER BY c.TxnDt, c.ClaimID LIMIT @n",
-                    "@u", strBrOrUsr, "@f", FnIsoDate(strFromDate), "@t", FnIsoDate(strToDate), "@x", If(strTxnType, ""), "@p", If(strPrdID, ""), "@a", If(strAcctID, ""), "@n", intTot)
+                    "@u", strBrOrUsr, "@f", FnDateIso(strFromDate), "@t", FnDateIso(strToDate), "@x", If(strTxnType, ""), "@p", If(strPrdID, ""), "@a", If(strAcctID, ""), "@n", intTot)
             Else
                 ds = FnClaims(strUnqID, strBrOrUsr, strFromDate, strToDate, strTxnType, strPrdID, strAcctID, "", "P")
                 For Each r As DataRow In ds.Tables(0).Select()
