@@ -18,7 +18,7 @@ Friend Module AcctScreen
         Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
         Dim env As DataRow = dsEnv.Tables(0).Rows(0)
         Dim strLang As String = FnVal(env, "evUsrBrwLang")
-        Dim row As DataRow = If(ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, Nothing, ds.Tables(0).Rows(0))
+        Dim row As DataRow = FnFirstRow(If(ds.Tables.Count = 0, Nothing, ds.Tables(0)))
         Dim strTable As String = If(row Is Nothing, "", row.Table.TableName)
         For Each col As String In {"BrID", "PrdID", "AcctID"}
             If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaption, strTable, col))
@@ -39,7 +39,7 @@ Friend Module AcctScreen
     Friend Function FnAcctDetails(ByVal strUnqID As String, ByVal strXML As String, ByVal strSql As String) As String()
         Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
         Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
-        Dim row As DataRow = If(ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, Nothing, ds.Tables(0).Rows(0))
+        Dim row As DataRow = FnFirstRow(If(ds.Tables.Count = 0, Nothing, ds.Tables(0)))
         Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", strSql, "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")),
                            FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang"))
     End Function

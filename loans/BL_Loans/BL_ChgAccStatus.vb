@@ -25,13 +25,5 @@ Namespace BL_Loans
             End If
             Return New String() {"1", ""}
         End Function
-
-        ''' <summary>The first row of a table of a screen XML (Nothing where it has none), and the user's language.</summary>
-        Friend Shared Function FnScreenRow(ByVal strXML As String, ByVal strTable As String, ByRef strLang As String) As DataRow
-            Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
-            Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
-            strLang = FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang")
-            Return If(ds.Tables(strTable) Is Nothing OrElse ds.Tables(strTable).Rows.Count = 0, Nothing, ds.Tables(strTable).Rows(0))
-        End Function
     End Class
 End Namespace

@@ -13,7 +13,7 @@ Namespace BL_Loans
         ''' it yet; "0" with V017 when CusID is blank, with V023 when there is no such customer.
         ''' </summary>
         Public Function FnRecValdtn(ByVal strUnqID As String, ByVal strXML As String) As String()
-            Dim strLang As String = "", row As DataRow = FnRow(strXML, "LON_tDefaultersList", strLang)
+            Dim strLang As String = "", row As DataRow = FnScreenRow(strXML, "LON_tDefaultersList", strLang)
             Dim cusID As String = FnVal(row, "CusID")
             If cusID = "" Then Return FnMsgReply("0", "V017", strLang, FnCaption("LON_tDefaultersList", "CusID"))
             If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM CUS_tCusMst WHERE CusID = @c", "@c", cusID) Is Nothing Then Return FnMsgReply("0", "V023", strLang, FnCaption("LON_tDefaultersList", "CusID"))
@@ -22,7 +22,7 @@ Namespace BL_Loans
 
         ''' <summary>"-1" when the grid keeps at least one default and each default kept has its AcctID and DefaultDt; else "0" with V017.</summary>
         Public Function FnChkDefaulterlst(ByVal strUnqID As String, ByVal strXML As String) As String()
-            Dim strLang As String = "", ctl As DataRow = FnRow(strXML, "TBLCONTROL", strLang)
+            Dim strLang As String = "", ctl As DataRow = FnScreenRow(strXML, "TBLCONTROL", strLang)
             Dim kept As Integer = 0
             For Each dt As DataTable In New StrManip().FnXMLToDS(FnVal(ctl, "GDefaulterLst_GrdXml")).Tables
                 For Each g As DataRow In dt.Rows
@@ -34,14 +34,6 @@ Namespace BL_Loans
                 Next
             Next
             Return If(kept = 0, FnMsgReply("0", "V017", strLang, FnCaption("ITEMDET", "AcctID")), New String() {"-1", ""})
-        End Function
-
-        Private Shared Function FnRow(ByVal strXML As String, ByVal strTable As String, ByRef strLang As String) As DataRow
-            Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
-            Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
-            strLang = FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang")
-            Dim dt As DataTable = ds.Tables(strTable)
-            Return If(dt Is Nothing OrElse dt.Rows.Count = 0, Nothing, dt.Rows(0))
         End Function
 
         Private Function FnCaption(ByVal strTable As String, ByVal strCol As String) As String

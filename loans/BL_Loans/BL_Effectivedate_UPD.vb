@@ -10,7 +10,7 @@ Namespace BL_Loans
         Public Function FnRecValdtn(ByVal strUnqID As String, ByVal strXML As String) As String()
             Dim r() As String = BL_ChgAccStatus.FnAcctValdtn(strUnqID, strXML, "SAM_tERT", ScrXmlCaption)
             If r(0) <> "1" Then Return New String() {"0", r(1)}
-            Dim row As DataRow = BL_ChgAccStatus.FnScreenRow(strXML, "SAM_tERT", "")
+            Dim row As DataRow = FnScreenRow(strXML, "SAM_tERT", "")
             Return New String() {If(DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tEffDtUpd WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
                 "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")) Is Nothing, "-1", "1"), ""}
         End Function
@@ -24,7 +24,7 @@ Namespace BL_Loans
             Dim r() As String = BL_ChgAccStatus.FnAcctValdtn(strUnqID, strXML, "SAM_tERT", ScrXmlCaption)
             If r(0) <> "1" Then Return New String() {"0", r(1)}
             Dim strLang As String = ""
-            Dim row As DataRow = BL_ChgAccStatus.FnScreenRow(strXML, "SAM_tERT", strLang)
+            Dim row As DataRow = FnScreenRow(strXML, "SAM_tERT", strLang)
             Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tSecDetl", "SELECT DepEffDt AS depeffdt, DepAmt, PerdMnth, MatDt AS matdt, ROI, IntFreq AS INTFreq, MatAmt, " &
                 "CASE WHEN CAST(COALESCE(MatAmt, 0) AS REAL) > 0 THEN 'Y' ELSE 'N' END AS matamtchk FROM LON_tSecDetl WHERE BrID = @b AND PrdID = @p AND AcctID = @a ORDER BY SecID LIMIT 1",
                 "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")), strLang)

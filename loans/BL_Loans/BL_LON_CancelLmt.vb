@@ -16,7 +16,7 @@ Namespace BL_Loans
             Dim r() As String = BL_ChgAccStatus.FnAcctValdtn(strUnqID, strXML, "SAM_tERT", ScrXmlCaption)
             If r(0) <> "1" Then Return New String() {"0", r(1)}
             Dim strLang As String = ""
-            Dim row As DataRow = BL_ChgAccStatus.FnScreenRow(strXML, "SAM_tERT", strLang)
+            Dim row As DataRow = FnScreenRow(strXML, "SAM_tERT", strLang)
             Dim prms() As Object = {"@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")}
             If FnVal(row, "LnCancelAmt") <> "" AndAlso FnVal(row, "Purpose") <> "Part Payment" AndAlso Val(FnVal(row, "LnCancelAmt")) >
                     Val(DataAccess.FnScalar(strUnqID, "SELECT CAST(COALESCE(SanctionAmt, 0) AS REAL) - CAST(COALESCE(LnAmt, 0) AS REAL) FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a", prms)) Then

@@ -10,7 +10,7 @@ Namespace BL_Loans
         Public Function FnRecValdtn(ByVal strUnqID As String, ByVal strXML As String) As String()
             Dim r() As String = BL_ChgAccStatus.FnAcctValdtn(strUnqID, strXML, "Lon_tprdchange", ScrXmlCaption)
             If r(0) <> "1" Then Return New String() {"0", r(1)}
-            Dim row As DataRow = BL_ChgAccStatus.FnScreenRow(strXML, "Lon_tprdchange", "")
+            Dim row As DataRow = FnScreenRow(strXML, "Lon_tprdchange", "")
             Return New String() {If(DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tPrdChange WHERE BrID = @b AND PrdID = @p AND AcctID = @a AND Status = 'P'",
                 "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")) Is Nothing, "-1", "1"), ""}
         End Function

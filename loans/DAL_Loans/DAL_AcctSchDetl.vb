@@ -172,10 +172,10 @@ Namespace DAL_Loans
                                          ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal AllowOverride As String, ByVal strMnuID As String, ByVal strOprtn As String,
                                          ByVal strLang As String, ByVal strChkApp As String, ByVal strIRId As String, ByVal strIRSrc As String, ByVal strPurpose As String) As String()
             Dim ds As DataSet = FnScrDS(strXML)
-            Dim row As DataRow = FnRow(ds, "LON_tAcctSchDetl")
+            Dim row As DataRow = FnFirstRow(ds.Tables("LON_tAcctSchDetl"))
             Dim k() As Object = FnKeyPrms(row)
             If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tAcctSchDetl WHERE " & RevKey, k) IsNot Nothing Then Return FnMsgReply("0", "E002", strLang, "")
-            Dim extra As Dictionary(Of String, String) = FnAmounts(row, FnRow(ds, "TBLCONTROL"))
+            Dim extra As Dictionary(Of String, String) = FnAmounts(row, FnFirstRow(ds.Tables("TBLCONTROL")))
             extra("Approved") = strApp : extra("SendToEdit") = strSendToEdit : extra("LstModBy") = strUsrID : extra("LstModDt") = strLogDt
             If strIRId <> "" Then extra("IRId") = strIRId : extra("IRSrc") = strIRSrc
             If FnInsRow(strUnqID, "LON_tAcctSchDetl", row, extra) = 0 Then Return FnMsgReply("0", "E002", strLang, "")
@@ -193,11 +193,11 @@ Namespace DAL_Loans
                                          ByVal AllowOverride As String, ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal strMnuID As String, ByVal strOprtn As String,
                                          ByVal strLang As String, ByVal strChkApp As String, ByVal strIRId As String, ByVal strIRSrc As String, ByVal strPurpose As String) As String()
             Dim ds As DataSet = FnScrDS(strXML)
-            Dim row As DataRow = FnRow(ds, "LON_tAcctSchDetl")
+            Dim row As DataRow = FnFirstRow(ds.Tables("LON_tAcctSchDetl"))
             Dim k() As Object = FnKeyPrms(row)
             Dim n As Integer
             If strSendToEdit = "N" Then
-                Dim extra As Dictionary(Of String, String) = FnAmounts(row, FnRow(ds, "TBLCONTROL"))
+                Dim extra As Dictionary(Of String, String) = FnAmounts(row, FnFirstRow(ds.Tables("TBLCONTROL")))
                 extra("Approved") = "Y" : extra("SendToEdit") = "N" : extra("LstModBy") = strUsrID : extra("LstModDt") = strLogDt
                 If strIRId <> "" Then extra("IRId") = strIRId : extra("IRSrc") = strIRSrc
                 n = FnUpdRow(strUnqID, "LON_tAcctSchDetl", row, extra, "BrID", "PrdID", "AcctID", "RevID")
@@ -261,11 +261,6 @@ Namespace DAL_Loans
                 Return ds
             End If
             Return New StrManip().FnXMLToDS(strXML)
-        End Function
-
-        Private Shared Function FnRow(ByVal ds As DataSet, ByVal strTable As String) As DataRow
-            Dim dt As DataTable = ds.Tables(strTable)
-            Return If(dt Is Nothing OrElse dt.Rows.Count = 0, Nothing, dt.Rows(0))
         End Function
     End Class
 End Namespace

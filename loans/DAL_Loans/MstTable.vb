@@ -53,9 +53,7 @@ Namespace DAL_Loans
         ''' <summary>The first row of a table in an XML that is either a whole screen (SCREEN with DATA) or a DataSet's XML.</summary>
         Friend Shared Function FnScreenRow(ByVal strXML As String, ByVal strTable As String) As DataRow
             If Not strXML.TrimStart().StartsWith("<SCREEN") Then Return FnFirstRow(strXML, strTable)
-            Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
-            Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
-            Return If(ds.Tables(strTable) Is Nothing OrElse ds.Tables(strTable).Rows.Count = 0, Nothing, ds.Tables(strTable).Rows(0))
+            Return LoansCommon.FnScreenRow(strXML, strTable, "")
         End Function
 
         ''' <summary>strOk with the DataSet's XML when it has rows, else strNone with message V023.</summary>
