@@ -4,25 +4,25 @@ Imports WELNONOFRW.FRW.TTXMLMessage
 Namespace BL_Loans
     ''' <summary>The rules that the screens of an entry per loan account share: the account of the screen's first table must be given and exist.</summary>
     Friend Module AcctRules
-        ''' <summary>The environment row and the first row of the first table of a screen XML (Nothing when it has none).</summary>
-        Friend Sub FnParse(ByVal strXML As String, ByRef env As DataRow, ByRef row As DataRow)
+        ''' <summary>The environment row and the first row of the first table of a screen XML, or of strTable where given (Nothing when it has none).</summary>
+        Friend Sub FnParse(ByVal strXML As String, ByRef env As DataRow, ByRef row As DataRow, Optional ByVal strTable As String = Nothing)
             Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing
             Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, "")
             env = dsEnv.Tables(0).Rows(0)
-            row = If(ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, Nothing, ds.Tables(0).Rows(0))
+            row = FnFirstRow(If(strTable IsNot Nothing, ds.Tables(strTable), If(ds.Tables.Count = 0, Nothing, ds.Tables(0))))
         End Sub
 
-        ''' <summary>"-1" when the screen's account (BrID, PrdID, AcctID of its first table) is given and exists in strMaster, else "0" with message V017 or V023.</summary>
+        ''' <summary>"-1" when the screen's account (BrID, PrdID, AcctID of its first table, or of strTable where given) is given and exists in strMaster, else "0" with message V017 or V023.</summary>
         Friend Function FnChkAcct(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaptionFile As String, Optional ByVal strMaster As String = "LON_tInstEnt",
-                                  Optional ByVal keys() As String = Nothing) As String()
+                                  Optional ByVal keys() As String = Nothing, Optional ByVal strTable As String = Nothing) As String()
             Dim env As DataRow = Nothing, row As DataRow = Nothing
-            FnParse(strXML, env, row)
+            FnParse(strXML, env, row, strTable)
             Dim strLang As String = FnVal(env, "evUsrBrwLang")
             For Each col As String In If(keys, AcctKeys)
-                If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, row.Table.TableName, col))
+                If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, If(strTable, row.Table.TableName), col))
             Next
             If Not FnHas(strUnqID, strMaster, row, keys) Then
-                Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, row.Table.TableName, "AcctID"))
+                Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, If(strTable, row.Table.TableName), "AcctID"))
             End If
             Return New String() {"-1", ""}
         End Function

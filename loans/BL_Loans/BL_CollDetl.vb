@@ -17,23 +17,14 @@ Namespace BL_Loans
             Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
             Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
             Dim strLang As String = FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang"), strUnqID As String = FnUnqID(dsEnv)
-            Dim acct As DataRow = FnFirst(ds, "LON_tCollatAcctLink")
-            For Each col As String In {"BrID", "PrdID", "AcctID"}
-                If FnVal(acct, col) = "" Then Return FnMsgReply("0", "V017", strLang, FnCaption("LON_tCollatAcctLink", col))
-            Next
-            If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", FnVal(acct, "BrID"), "@p", FnVal(acct, "PrdID"),
-                                   "@a", FnVal(acct, "AcctID")) Is Nothing Then Return FnMsgReply("0", "V023", strLang, FnCaption("LON_tCollatAcctLink", "AcctID"))
-            Dim strSec As String = FnVal(FnFirst(ds, "LON_tCollatDetl"), "SecCode")
+            Dim reply() As String = FnChkAcct(strUnqID, strXML, ScrXmlCaption, strTable:="LON_tCollatAcctLink")
+            If reply(0) <> "-1" Then Return reply
+            Dim strSec As String = FnVal(FnFirstRow(ds.Tables("LON_tCollatDetl")), "SecCode")
             If strSec = "" Then Return New String() {"-1", ""}
             Dim sec As DataSet = DataAccess.FnGetDataSet(strUnqID, "Security", "SELECT SecCode, SecName FROM LON_tSecMaster WHERE SecCode = @s", "@s", strSec)
             If sec.Tables(0).Rows.Count = 0 Then Return FnMsgReply("0", "V023", strLang, FnCaption("LON_tCollatDetl", "SecCode"))
             sec.Tables.Add(DataAccess.FnGetDataSet(strUnqID, "TypeMargin", "SELECT SecType AS secType, Margin FROM LON_tSecMaster WHERE SecCode = @s", "@s", strSec).Tables(0).Copy())
             Return New String() {"-1", New StrManip().FnDSToXML(sec)}
-        End Function
-
-        Private Function FnFirst(ByVal ds As DataSet, ByVal strTable As String) As DataRow
-            Dim dt As DataTable = ds.Tables(strTable)
-            Return If(dt Is Nothing OrElse dt.Rows.Count = 0, Nothing, dt.Rows(0))
         End Function
 
         Private Function FnCaption(ByVal strTable As String, ByVal strCol As String) As String

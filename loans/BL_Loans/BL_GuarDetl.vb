@@ -13,23 +13,17 @@ Namespace BL_Loans
         ''' exist; else "1" when the account has guarantors, "-1" when it has none.
         ''' </summary>
         Public Function FnRecValdtn(ByVal strUnqID As String, ByVal strXML As String, ByVal strProc As String) As String()
-            Dim ds As DataSet = Nothing, strLang As String = FnRead(strXML, ds)
-            Dim row As DataRow = FnFirst(ds, "Lon_tguaracctlink")
-            For Each col As String In {"BrID", "PrdID", "AcctID"}
-                If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, FnCaption(col))
-            Next
-            Dim prms() As Object = {"@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")}
-            If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a", prms) Is Nothing Then
-                Return FnMsgReply("0", "V023", strLang, FnCaption("AcctID"))
-            End If
-            Dim linked As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tGuarAcctLink WHERE BrID = @b AND PrdID = @p AND AcctID = @a", prms) IsNot Nothing
-            Return New String() {If(linked, "1", "-1"), ""}
+            Dim reply() As String = FnChkAcct(strUnqID, strXML, ScrXmlCaption, strTable:="Lon_tguaracctlink")
+            If reply(0) <> "-1" Then Return reply
+            Dim ds As DataSet = Nothing
+            FnRead(strXML, ds)
+            Return New String() {If(FnHas(strUnqID, "LON_tGuarAcctLink", FnFirstRow(ds.Tables("Lon_tguaracctlink"))), "1", "-1"), ""}
         End Function
 
         ''' <summary>"-1" when the guarantor grid has a row with a guarantor id, else "0" with message V017.</summary>
         Public Function FnRecordValidation(ByVal strUnqID As String, ByVal strXML As String) As String()
             Dim ds As DataSet = Nothing, strLang As String = FnRead(strXML, ds)
-            Dim grid As DataSet = New StrManip().FnXMLToDS(FnVal(FnFirst(ds, "TBLCONTROL"), "GrdGuarDetl_GrdXml"))
+            Dim grid As DataSet = New StrManip().FnXMLToDS(FnVal(FnFirstRow(ds.Tables("TBLCONTROL")), "GrdGuarDetl_GrdXml"))
             If grid.Tables.Count = 0 OrElse Not grid.Tables(0).Rows.Cast(Of DataRow)().Any(Function(r) FnVal(r, "GuarID") <> "") Then
                 Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(ScrXmlCaption, "LON_tGuarDetl", "GuarID"))
             End If
@@ -41,15 +35,6 @@ Namespace BL_Loans
             Dim dsEnv As DataSet = Nothing, strErr As String = ""
             Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
             Return FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang")
-        End Function
-
-        Private Function FnFirst(ByVal ds As DataSet, ByVal strTable As String) As DataRow
-            Dim dt As DataTable = ds.Tables(strTable)
-            Return If(dt Is Nothing OrElse dt.Rows.Count = 0, Nothing, dt.Rows(0))
-        End Function
-
-        Private Function FnCaption(ByVal strCol As String) As String
-            Return clsXMLMessage.FnReadCaption(ScrXmlCaption, "Lon_tguaracctlink", strCol)
         End Function
     End Class
 End Namespace
