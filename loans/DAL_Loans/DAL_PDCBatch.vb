@@ -37,8 +37,7 @@ Namespace DAL_Loans
 
         ''' <summary>The cheques of a loan account; "1" when it has none.</summary>
         Public Function Fngetdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnRowsOr1(DataAccess.FnGetDataSet(strUnqID, "SAM_tPDC", "SELECT " & PdcCols & " FROM SAM_tPDC WHERE BrID = @b AND PrdID = @p AND AcctID = @a ORDER BY ChequeNo",
-                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+            Return FnPdcRows(strUnqID, strBrID, strPrdID, strAcctID)
         End Function
 
         ''' <summary>A history copy of a cheque by its key; "1" when there is none.</summary>

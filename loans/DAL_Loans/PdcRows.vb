@@ -10,6 +10,12 @@ Namespace DAL_Loans
         Friend Const PdcCols As String = "BrID, PrdID, AcctID, ChequeNo, ChequeDt, ChequeAmt, BankName, Status, ChqTransDt, CancelDt, Approved, SendToEdit, " &
             "LSTMODBY, LSTMODDT, LSTAPPRVDBY, LSTAPPRVDDT"
 
+        ''' <summary>The cheques of a loan account by cheque number: "-1" with their XML, "1" when it has none.</summary>
+        Friend Function FnPdcRows(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+            Return FnRowsOr1(DataAccess.FnGetDataSet(strUnqID, "SAM_tPDC", "SELECT " & PdcCols & " FROM SAM_tPDC WHERE BrID = @b AND PrdID = @p AND AcctID = @a ORDER BY ChequeNo",
+                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+        End Function
+
         ''' <summary>"-1" with the DataSet's XML when it has rows, else "1" (nothing found).</summary>
         Friend Function FnRowsOr1(ByVal ds As DataSet) As String()
             If ds.Tables(0).Rows.Count = 0 Then Return New String() {"1", ""}
