@@ -68,8 +68,8 @@ Namespace DAL_Loans
             End If
             If DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET " & sets & ", LstModBy = @u, LstModDt = @t" & Key, prms.ToArray()) = 0 Then Return FnMsgReply("0", "V023", strLang, "Account")
             If blnHist AndAlso apply Then
-                Dim cols As String = String.Join(", ", DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info('LON_tInstEnt_H') WHERE name <> 'HistID' " &
-                    "AND name IN (SELECT name FROM pragma_table_info('LON_tInstEnt'))").Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))))
+                Dim own As List(Of String) = FnColumns(strUnqID, "LON_tInstEnt")
+                Dim cols As String = String.Join(", ", FnColumns(strUnqID, "LON_tInstEnt_H").Where(Function(c) c <> "HistID" AndAlso own.Contains(c)))
                 DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tInstEnt_H (" & cols & ") SELECT " & cols & " FROM LON_tInstEnt" & Key, prms.ToArray())
             End If
             Return New String() {"-1", ""}

@@ -46,13 +46,13 @@ Namespace DAL_Loans
         Public Function FnInsDefaultLst(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal strLstModBy As String,
                                         ByVal strEditAllow As String, ByVal intApp As Integer, ByVal AllowOverride As Object, ByVal strMode As String, ByVal strLang As String) As String()
             Dim ds As DataSet = FnTables(strXML)
-            Dim row As DataRow = FnRow(ds, "LON_tDefaultersList")
+            Dim row As DataRow = FnFirstRow(ds.Tables("LON_tDefaultersList"))
             Dim cusID As String = FnVal(row, "CusID")
             Dim prms() As Object = {"@c", cusID, "@r", FnVal(row, "Remarks"), "@a", If(intApp = 1, "Y", "N"), "@s", If(intApp = 1, "N", strEditAllow), "@u", strUsrID, "@t", strDtTime}
             If DataAccess.FnExecute(strUnqID, "UPDATE LON_tDefaultersList SET Remarks = @r, Approved = CASE WHEN Approved = 'Y' THEN 'Y' ELSE @a END, SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE CusID = @c", prms) = 0 Then
                 DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tDefaultersList (CusID, Remarks, Approved, SendToEdit, LstModBy, LstModDt) VALUES (@c, @r, @a, @s, @u, @t)", prms)
             End If
-            Dim grid As String = FnVal(FnRow(ds, "TBLCONTROL"), "GDefaulterLst_GrdXml")
+            Dim grid As String = FnVal(FnFirstRow(ds.Tables("TBLCONTROL")), "GDefaulterLst_GrdXml")
             For Each dt As DataTable In New StrManip().FnXMLToDS(grid).Tables
                 For Each g As DataRow In dt.Rows
                     FnWriteDefault(strUnqID, cusID, g)
@@ -69,7 +69,7 @@ Namespace DAL_Loans
         ''' </summary>
         Public Function FnUpdDefaultLst(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal AllowOverride As Object,
                                         ByVal strEditAllow As String, ByVal intApp As Integer, ByVal strMode As String, ByVal strLang As String) As String()
-            Dim row As DataRow = FnRow(FnTables(strXML), "LON_tDefaultersList")
+            Dim row As DataRow = FnFirstRow(FnTables(strXML).Tables("LON_tDefaultersList"))
             Dim sets As String = If(strEditAllow = "N", "Remarks = @r, Approved = 'Y', ", "")
             If DataAccess.FnExecute(strUnqID, "UPDATE LON_tDefaultersList SET " & sets & "SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE CusID = @c",
                     "@c", FnVal(row, "CusID"), "@r", FnVal(row, "Remarks"), "@s", strEditAllow, "@u", strUsrID, "@t", strDtTime) = 0 Then Return FnMsgReply("0", "V023", strLang, "Customer")
@@ -120,10 +120,6 @@ Namespace DAL_Loans
             Dim ds As DataSet = New StrManip().FnXMLToDS(strXML)
             If ds.DataSetName = "SCREEN" Then Call New clsXMLMessage().FuncGetXMLString(strXML, New DataSet, ds, "")
             Return ds
-        End Function
-
-        Private Shared Function FnRow(ByVal ds As DataSet, ByVal strTable As String) As DataRow
-            Return If(ds.Tables(strTable) Is Nothing OrElse ds.Tables(strTable).Rows.Count = 0, Nothing, ds.Tables(strTable).Rows(0))
         End Function
 
         ''' <summary>"1" with the defaults and the entry's table in one XML; "0" with V023 when the entry's table is empty.</summary>
