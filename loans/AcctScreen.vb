@@ -18,7 +18,7 @@ Friend Module AcctScreen
         Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
         Dim env As DataRow = dsEnv.Tables(0).Rows(0)
         Dim strLang As String = FnVal(env, "evUsrBrwLang")
-        Dim row As DataRow = If(ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, Nothing, ds.Tables(0).Rows(0))
+        Dim row As DataRow = FnFirstRow(If(ds.Tables.Count = 0, Nothing, ds.Tables(0)))
         Dim strTable As String = If(row Is Nothing, "", row.Table.TableName)
         For Each col As String In {"BrID", "PrdID", "AcctID"}
             If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaption, strTable, col))
@@ -39,7 +39,7 @@ Friend Module AcctScreen
     Friend Function FnAcctDetails(ByVal strUnqID As String, ByVal strXML As String, ByVal strSql As String) As String()
         Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
         Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
-        Dim row As DataRow = If(ds.Tables.Count = 0 OrElse ds.Tables(0).Rows.Count = 0, Nothing, ds.Tables(0).Rows(0))
+        Dim row As DataRow = FnFirstRow(If(ds.Tables.Count = 0, Nothing, ds.Tables(0)))
         Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", strSql, "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")),
                            FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang"))
     End Function
@@ -83,11 +83,6 @@ Friend Module AcctScreen
                                  " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", FnVal(key, "BrID"), "@p", FnVal(key, "PrdID"), "@a", FnVal(key, "AcctID"))
         End If
         Return New String() {"-1", ""}
-    End Function
-
-    ''' <summary>The columns of a table.</summary>
-    Friend Function FnColumns(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
-        Return DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable).Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
     End Function
 
     ''' <summary>The names of an account's branch (BrName), product (PrdDesc) and holder (AccountName), as table strName.</summary>

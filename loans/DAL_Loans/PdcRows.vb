@@ -10,16 +10,16 @@ Namespace DAL_Loans
         Friend Const PdcCols As String = "BrID, PrdID, AcctID, ChequeNo, ChequeDt, ChequeAmt, BankName, Status, ChqTransDt, CancelDt, Approved, SendToEdit, " &
             "LSTMODBY, LSTMODDT, LSTAPPRVDBY, LSTAPPRVDDT"
 
+        ''' <summary>The cheques of a loan account by cheque number: "-1" with their XML, "1" when it has none.</summary>
+        Friend Function FnPdcRows(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+            Return FnRowsOr1(DataAccess.FnGetDataSet(strUnqID, "SAM_tPDC", "SELECT " & PdcCols & " FROM SAM_tPDC WHERE BrID = @b AND PrdID = @p AND AcctID = @a ORDER BY ChequeNo",
+                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+        End Function
+
         ''' <summary>"-1" with the DataSet's XML when it has rows, else "1" (nothing found).</summary>
         Friend Function FnRowsOr1(ByVal ds As DataSet) As String()
             If ds.Tables(0).Rows.Count = 0 Then Return New String() {"1", ""}
             Return New String() {"-1", New StrManip().FnDSToXML(ds)}
-        End Function
-
-        ''' <summary>The columns of a table of the database.</summary>
-        Friend Function FnTableCols(ByVal strUnqID As String, ByVal strTable As String) As List(Of String)
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Col", "SELECT name FROM pragma_table_info(@t)", "@t", strTable)
-            Return ds.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("name"))).ToList()
         End Function
 
         ''' <summary>
@@ -28,7 +28,7 @@ Namespace DAL_Loans
         ''' are written. Returns the number of rows written.
         ''' </summary>
         Friend Function FnUpsertRows(ByVal strUnqID As String, ByVal strTable As String, ByVal dt As DataTable, ByVal keys() As String, ByVal fixedVals As Dictionary(Of String, String)) As Integer
-            Dim tblCols As List(Of String) = FnTableCols(strUnqID, strTable)
+            Dim tblCols As List(Of String) = FnColumns(strUnqID, strTable)
             Dim cols As List(Of String) = dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).
                 Where(Function(c) tblCols.Contains(c) AndAlso Not fixedVals.ContainsKey(c)).ToList()
             cols.AddRange(fixedVals.Keys)
