@@ -5,7 +5,7 @@
 INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, SanctionAmt, LnAmt, EMI, ROI, Tenure, Freezed, FreezedDt, OpeningDt, MatAmt, DocID, SendToEdit)
   VALUES ('001', 'P1', 'A1', 'C1', 'Asha Rao', '100000', '80000', '1000', '10', '72', 'N', '', '01/04/2026', '120000', 'D7', 'N');
 INSERT OR IGNORE INTO LON_tFAMAsset (BrID, AcctID, Assetname, Dateofpurchase, OCP) VALUES ('001', 'A1', 'Generator', '2024-03-01', '250000');
-INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
+INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
 INSERT OR IGNORE INTO SAM_tPayOutType (PayOutType, PayOutTypeName, CrPrdID, AmtLdgr) VALUES ('T1', 'Own account', 'P1', 'C'), ('T2', 'Other bank', 'P1', 'D');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Home loan');
 INSERT OR IGNORE INTO LON_tAODPrd (PrdID) VALUES ('P1');
@@ -59,7 +59,6 @@ INSERT OR IGNORE INTO LON_tPrdIntParam SELECT p, '<NewDataSet><ITEMDET IntRepayT
 -- Issue 5: loan accounts (HL A1 and HL 1), a branch, a product, customers and a security.
 INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, CusID, MemLName, AlterAcctId, SanctionAmt, SanctionDt, AccStatus, FirstDisbDt, Tenure, ROI, EMI)
   VALUES ('001', 'HL', 'A1', 'C1', 'Asha Rao', 'F-A1', '900000', '2026-01-02', 'L', '2026-01-05', '120', '9.5', '12900');
-INSERT OR IGNORE INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main branch');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan');
 INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Rao'), ('C2', 'Ravi Iyer');
 INSERT OR IGNORE INTO CUS_tCusEmpDetl (CusID, BrID, Occupation, YrsinService) VALUES ('C1', '001', 'Teacher', '9'), ('C2', '001', 'Clerk', '4');

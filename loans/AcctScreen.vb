@@ -87,7 +87,7 @@ Friend Module AcctScreen
 
     ''' <summary>The names of an account's branch (BrName), product (PrdDesc) and holder (AccountName), as table strName.</summary>
     Friend Function FnAcctDesc(ByVal strUnqID As String, ByVal strName As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As DataSet
-        Return DataAccess.FnGetDataSet(strUnqID, strName, "SELECT (SELECT BrName FROM GEN_tBranch WHERE BrID = @b) AS BrName, (SELECT PrdDesc FROM LON_tPrdMst WHERE PrdID = @p) AS PrdDesc, " &
+        Return DataAccess.FnGetDataSet(strUnqID, strName, "SELECT (SELECT BrName FROM SAM_tBrMst WHERE BrID = @b) AS BrName, (SELECT PrdDesc FROM LON_tPrdMst WHERE PrdID = @p) AS PrdDesc, " &
             "(SELECT MemLName FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a) AS AccountName", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
     End Function
 

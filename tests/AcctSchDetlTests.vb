@@ -15,7 +15,7 @@ Public Class AcctSchDetlTests
 
     Public Sub New()
         ' Rows of other modules: the branch, the product with its rate slab and interest parameters, the loan account 500 and its balances.
-        Sql("INSERT INTO GEN_tBranch (BrID, BrName) VALUES ('001', 'Main')")
+        Sql("INSERT INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main')")
         Sql("INSERT INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Home loan')")
         Sql("INSERT INTO LON_tPrdIntParam (PrdID, ParamXml) VALUES ('HL', @x)", "@x", IntParam)
         Sql("INSERT INTO LON_tIntSlab (PrdID, EffDate, FromAmt, ToAmt, FromMonths, ToMonths, ROI) VALUES ('HL', '2026-01-01', 0, 10000000, 0, 400, 12)")

@@ -24,7 +24,7 @@ Public Class AcctSplSettTests
 
     Public Sub New()
         Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName) VALUES ('001', 'P1', 'A1', 'Asha')")
-        Sql("INSERT INTO GEN_tBranch VALUES ('001', 'Main branch')")
+        Sql("INSERT INTO SAM_tBrMst VALUES ('001', 'Main branch')")
         Sql("INSERT INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P1', 'Home loan')")
         Sql("INSERT INTO LON_tLnAcctBaln VALUES ('001', 'P1', 'A1', 'INT', '4000')")
     End Sub

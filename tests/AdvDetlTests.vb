@@ -39,7 +39,7 @@ Public Class AdvDetlTests
 
     <Fact>
     Public Sub NewGivesNextIdAndBranchName()
-        Sql("INSERT INTO GEN_tBranch VALUES ('001', 'Main branch')")
+        Sql("INSERT INTO SAM_tBrMst VALUES ('001', 'Main branch')")
         Sql("INSERT INTO FRW_tSequence VALUES ('AdvId', '', 6)")
         Dim r = Run("evOprtnTag=N", Adv(""))
         Assert.Equal("7", Field(r(1), "AdvId"))

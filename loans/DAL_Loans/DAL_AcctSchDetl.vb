@@ -101,7 +101,7 @@ Namespace DAL_Loans
         ''' <summary>The names of the branch, the product and the account holder.</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
             Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tAcctSchDetl", "SELECT g.BrName, p.PrdDesc, i.MemLName AS AccountName FROM LON_tInstEnt i " &
-                "LEFT JOIN GEN_tBranch g ON g.BrID = i.BrID LEFT JOIN LON_tPrdMst p ON p.PrdID = i.PrdID WHERE i.BrID = @b AND i.PrdID = @p AND i.AcctID = @a",
+                "LEFT JOIN SAM_tBrMst g ON g.BrID = i.BrID LEFT JOIN LON_tPrdMst p ON p.PrdID = i.PrdID WHERE i.BrID = @b AND i.PrdID = @p AND i.AcctID = @a",
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID), "")
         End Function
 

@@ -36,12 +36,12 @@ Namespace DAL_Loans
         ''' <summary>The name of the branch (BrName) and of the advocate (AdvocateName).</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strAdvId As String) As String()
             Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "SAM_tAdvDetl", "SELECT b.BrName, a.AdvLName AS AdvocateName FROM SAM_tAdvDetl a " &
-                "LEFT JOIN GEN_tBranch b ON b.BrID = @b WHERE a.AdvId = @a", "@b", strBrID, "@a", strAdvId), "")
+                "LEFT JOIN SAM_tBrMst b ON b.BrID = @b WHERE a.AdvId = @a", "@b", strBrID, "@a", strAdvId), "")
         End Function
 
         ''' <summary>The name of the branch (BrName).</summary>
         Public Function FnGetDescFldBr(ByVal strUnqID As String, ByVal strBrID As String) As String()
-            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "GEN_tBranch", "SELECT BrName FROM GEN_tBranch WHERE BrID = @b", "@b", strBrID), "")
+            Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "SAM_tBrMst", "SELECT BrName FROM SAM_tBrMst WHERE BrID = @b", "@b", strBrID), "")
         End Function
 
         ''' <summary>

@@ -88,7 +88,7 @@ Namespace DAL_Loans
 
         ''' <summary>The branch's name (first table, BrName) and the product's (second table, PrdDesc); "0" with message V023 when the branch is unknown.</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String) As String()
-            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Branch", "SELECT BrName FROM GEN_tBranch WHERE BrID = @b", "@b", strBrID)
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Branch", "SELECT BrName FROM SAM_tBrMst WHERE BrID = @b", "@b", strBrID)
             ds.Tables.Add(DataAccess.FnGetDataSet(strUnqID, "Product", "SELECT PrdDesc FROM LON_tPrdMst WHERE PrdID = @p", "@p", strPrdID).Tables(0).Copy())
             Return FnRowsReply(ds, "")
         End Function
