@@ -14,22 +14,11 @@ Friend Module AcctScreen
     ''' approval in the menu's queue, "-1" when none does.
     ''' </summary>
     Friend Function FnAcctValdtn(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaption As String) As String()
-        Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
-        Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
-        Dim env As DataRow = dsEnv.Tables(0).Rows(0)
-        Dim strLang As String = FnVal(env, "evUsrBrwLang")
-        Dim row As DataRow = FnFirstRow(If(ds.Tables.Count = 0, Nothing, ds.Tables(0)))
-        Dim strTable As String = If(row Is Nothing, "", row.Table.TableName)
-        For Each col As String In {"BrID", "PrdID", "AcctID"}
-            If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaption, strTable, col))
-        Next
-        If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
-                               "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")) Is Nothing Then
-            Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(strCaption, strTable, "AcctID"))
-        End If
-        Dim pending As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM FRW_tUnAuth WHERE MnuID = @m AND ScrMVal = @k AND Status = 'P'", "@m", FnVal(env, "evMnuId"),
-                                                     "@k", FnVal(row, "BrID") & "|" & FnVal(row, "PrdID") & "|" & FnVal(row, "AcctID")) IsNot Nothing
-        Return New String() {If(pending, "1", "-1"), ""}
+        Dim reply() As String = BL_Loans.AcctRules.FnChkAcct(strUnqID, strXML, strCaption)
+        If reply(0) <> "-1" Then Return reply
+        Dim env As DataRow = Nothing, row As DataRow = Nothing
+        BL_Loans.AcctRules.FnParse(strXML, env, row)
+        Return New String() {If(BL_Loans.AcctRules.FnPending(strUnqID, env, row), "1", "-1"), ""}
     End Function
 
     ''' <summary>

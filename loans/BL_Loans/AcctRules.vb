@@ -18,11 +18,12 @@ Namespace BL_Loans
             Dim env As DataRow = Nothing, row As DataRow = Nothing
             FnParse(strXML, env, row, strTable)
             Dim strLang As String = FnVal(env, "evUsrBrwLang")
+            Dim strCapTbl As String = If(strTable, If(row Is Nothing, "", row.Table.TableName))
             For Each col As String In If(keys, AcctKeys)
-                If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, If(strTable, row.Table.TableName), col))
+                If FnVal(row, col) = "" Then Return FnMsgReply("0", "V017", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, strCapTbl, col))
             Next
             If Not FnHas(strUnqID, strMaster, row, keys) Then
-                Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, If(strTable, row.Table.TableName), "AcctID"))
+                Return FnMsgReply("0", "V023", strLang, clsXMLMessage.FnReadCaption(strCaptionFile, strCapTbl, "AcctID"))
             End If
             Return New String() {"-1", ""}
         End Function
@@ -62,13 +63,17 @@ Namespace BL_Loans
             FnParse(strXML, env, row)
             Select Case FnVal(env, "evOprtnTag")
                 Case "M"
-                    Dim pending As Boolean = DataAccess.FnScalar(strUnqID, "SELECT 1 FROM FRW_tUnAuth WHERE MnuID = @m AND ScrMVal = @k AND Status = 'P'", "@m", FnVal(env, "evMnuId"),
-                        "@k", String.Join("|", If(keys, AcctKeys).Select(Function(k) FnVal(row, k)))) IsNot Nothing
-                    Return New String() {If(pending, "1", "-1"), ""}
+                    Return New String() {If(FnPending(strUnqID, env, row, keys), "1", "-1"), ""}
                 Case "MC"
                     Return If(reply(0) = "1", New String() {"-1", ""}, FnMsgReply("0", "V023", FnVal(env, "evUsrBrwLang"), "Record"))
             End Select
             Return reply
+        End Function
+
+        ''' <summary>True when a change of the row's entry (the values of the key columns, by default AcctKeys, joined by "|") waits for approval in the menu's queue.</summary>
+        Friend Function FnPending(ByVal strUnqID As String, ByVal env As DataRow, ByVal row As DataRow, Optional ByVal keys() As String = Nothing) As Boolean
+            Return DataAccess.FnScalar(strUnqID, "SELECT 1 FROM FRW_tUnAuth WHERE MnuID = @m AND ScrMVal = @k AND Status = 'P'", "@m", FnVal(env, "evMnuId"),
+                "@k", String.Join("|", If(keys, AcctKeys).Select(Function(k) FnVal(row, k)))) IsNot Nothing
         End Function
     End Module
 End Namespace
