@@ -102,8 +102,7 @@ Friend Module AcctScreen
 
     ''' <summary>Deletes the account's row (strScrMVal is BrID|PrdID|AcctID) from strTable: "-1", or "0" when there was none.</summary>
     Friend Function FnDeleteAcct(ByVal strUnqID As String, ByVal strTable As String, ByVal strScrMVal As String) As String()
-        Dim k() As String = (strScrMVal & "||").Split("|"c)
-        Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM " & strTable & " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", k(0), "@p", k(1), "@a", k(2))
+        Dim n As Integer = DAL_Loans.AcctRows.FnDelKey(strUnqID, strTable, strScrMVal, BL_Loans.AcctRules.AcctKeys)
         Return New String() {If(n > 0, "-1", "0"), ""}
     End Function
 End Module

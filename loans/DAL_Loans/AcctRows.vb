@@ -51,6 +51,13 @@ Namespace DAL_Loans
             DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H (" & cols & ") SELECT " & cols & " FROM " & strTable & " WHERE " & strWhere, prms)
         End Sub
 
+        ''' <summary>Deletes the rows of strTable whose key columns have the values of strScrMVal (joined by "|", in the keys' order; a missing one is blank): the rows deleted.</summary>
+        Friend Function FnDelKey(ByVal strUnqID As String, ByVal strTable As String, ByVal strScrMVal As String, ByVal ParamArray keys() As String) As Integer
+            Dim v() As String = If(strScrMVal, "").Split("|"c)
+            Return DataAccess.FnExecute(strUnqID, "DELETE FROM " & strTable & " WHERE " & String.Join(" AND ", keys.Select(Function(k) k & " = @" & k)),
+                keys.SelectMany(Function(k, i) New Object() {"@" & k, If(i < v.Length, v(i), "")}).ToArray())
+        End Function
+
         ''' <summary>A number of the screen; 0 when it is blank or no number.</summary>
         Friend Function FnNum(ByVal value As Object) As Double
             Dim d As Double

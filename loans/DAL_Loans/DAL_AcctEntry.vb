@@ -43,7 +43,7 @@ Namespace DAL_Loans
 
         ''' <summary>Deletes the entry of the key value strScrMVal (e.g. "branch|product|account"); "0" with message V023 when there is none.</summary>
         Public Function FndeleteAst(ByVal strUnqID As String, ByVal strScrID As String, ByVal strScrMVal As String, ByVal strCurStat As String, ByVal blnAllowAdd As Boolean) As String()
-            Dim n As Integer = DataAccess.FnExecute(strUnqID, "DELETE FROM " & strTable & KeyWhr, FnKeyPrms(strScrMVal.Split("|"c)))
+            Dim n As Integer = FnDelKey(strUnqID, strTable, strScrMVal, strKeys)
             Return If(n = 0, FnMsgReply("0", "V023", "", "Record"), New String() {"-1", ""})
         End Function
 
