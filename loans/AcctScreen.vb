@@ -67,9 +67,7 @@ Friend Module AcctScreen
         Next
         FnPutRow(strUnqID, strTable, key, vals)
         If intHist = 1 Then
-            Dim cols As String = String.Join(", ", FnColumns(strUnqID, strTable))
-            DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H (" & cols & ") SELECT " & cols & " FROM " & strTable &
-                                 " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", FnVal(key, "BrID"), "@p", FnVal(key, "PrdID"), "@a", FnVal(key, "AcctID"))
+            DAL_Loans.AcctRows.FnHistCopy(strUnqID, strTable, "BrID = @b AND PrdID = @p AND AcctID = @a", "@b", FnVal(key, "BrID"), "@p", FnVal(key, "PrdID"), "@a", FnVal(key, "AcctID"))
         End If
         Return New String() {"-1", ""}
     End Function

@@ -12,12 +12,12 @@ Namespace DAL_Loans
         Protected ReadOnly strTable As String
         ''' <summary>The key columns, in the order of the screen's key value ("branch|product|account").</summary>
         Private ReadOnly strKeys() As String
-        Private ReadOnly KeyWhr As String
+        Private ReadOnly KeyCond As String
 
         Protected Sub New(ByVal strTableName As String, ByVal ParamArray keys() As String)
             strTable = strTableName
             strKeys = If(keys.Length = 0, {"BrID", "PrdID", "AcctID"}, keys)
-            KeyWhr = " WHERE " & String.Join(" AND ", strKeys.Select(Function(k) k & " = @" & k))
+            KeyCond = String.Join(" AND ", strKeys.Select(Function(k) k & " = @" & k))
         End Sub
 
         ''' <summary>The key columns as parameters, valued from values in their order.</summary>
@@ -33,7 +33,7 @@ Namespace DAL_Loans
         ''' <summary>The account's entry as the screen's table SAM_tERT; "1" when it has none.</summary>
         Public Overridable Function Fngetdata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
             Dim byName As New Dictionary(Of String, String) From {{"BrID", strBrID}, {"PrdID", strPrdID}, {"AcctID", strAcctID}}
-            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "SAM_tERT", "SELECT * FROM " & strTable & KeyWhr, FnKeyPrms(strKeys.Select(Function(k) byName(k)).ToList())))
+            Return FnFound(DataAccess.FnGetDataSet(strUnqID, "SAM_tERT", "SELECT * FROM " & strTable & " WHERE " & KeyCond, FnKeyPrms(strKeys.Select(Function(k) byName(k)).ToList())))
         End Function
 
         ''' <summary>A copy from the history by its key; "1" when there is none.</summary>
@@ -70,12 +70,12 @@ Namespace DAL_Loans
             DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & " (" & String.Join(", ", cols) & ", SendToEdit, LstModBy, LstModDt) VALUES (" &
                 String.Join(", ", cols.Select(Function(c) "@" & c)) & ", 'N', @u, @t) ON CONFLICT (" & String.Join(", ", strKeys) & ") DO UPDATE SET " &
                 String.Join(", ", cols.Select(Function(c) c & " = excluded." & c)) & ", SendToEdit = 'N', LstModBy = @u, LstModDt = @t", prms.ToArray())
-            DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & "_H SELECT * FROM " & strTable & KeyWhr, prms.ToArray())
+            FnHistCopy(strUnqID, strTable, KeyCond, prms.ToArray())
         End Sub
 
         ''' <summary>Sets SendToEdit of the account's entry; False when it has none.</summary>
         Protected Function FnMark(ByVal strUnqID As String, ByVal row As DataRow, ByVal strSendToEdit As String) As Boolean
-            Return DataAccess.FnExecute(strUnqID, "UPDATE " & strTable & " SET SendToEdit = @s" & KeyWhr, New Object() {"@s", strSendToEdit}.Concat(FnKeyPrms(row)).ToArray()) > 0
+            Return DataAccess.FnExecute(strUnqID, "UPDATE " & strTable & " SET SendToEdit = @s WHERE " & KeyCond, New Object() {"@s", strSendToEdit}.Concat(FnKeyPrms(row)).ToArray()) > 0
         End Function
 
         ''' <summary>The columns strCols of an account's row (branch, product, account) of strTableName; "1" when it has none.</summary>
