@@ -35,20 +35,18 @@ Friend Module AcctScreen
 
     ''' <summary>"-1" with the DataSet's XML when its first table has rows, else "1" (the screens read "1" as not found).</summary>
     Friend Function FnFoundReply(ByVal ds As DataSet) As String()
-        If ds.Tables(0).Rows.Count = 0 Then Return New String() {"1", ""}
-        Return New String() {"-1", New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(ds)}
+        Return DAL_Loans.DAL_AcctEntry.FnFound(ds, False)
     End Function
 
-    ''' <summary>The stored row of the account in strTable, as table strName.</summary>
-    Friend Function FnAcctRow(ByVal strUnqID As String, ByVal strTable As String, ByVal strName As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As DataSet
-        Return DataAccess.FnGetDataSet(strUnqID, strName, "SELECT * FROM " & strTable & " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+    ''' <summary>The columns strCols (by default all) of the account's stored row in strTable, as table strName.</summary>
+    Friend Function FnAcctRow(ByVal strUnqID As String, ByVal strTable As String, ByVal strName As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String,
+                              Optional ByVal strCols As String = "*") As DataSet
+        Return DataAccess.FnGetDataSet(strUnqID, strName, "SELECT " & strCols & " FROM " & strTable & " WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
     End Function
 
     ''' <summary>A history row of strTable by its key, without the key.</summary>
     Friend Function FnHistRow(ByVal strUnqID As String, ByVal strTable As String, ByVal strHistID As String) As String()
-        Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, strTable, "SELECT * FROM " & strTable & "_H WHERE HistID = @h", "@h", strHistID)
-        ds.Tables(0).Columns.Remove("HistID")
-        Return FnFoundReply(ds)
+        Return FnFoundReply(DAL_Loans.DAL_AcctEntry.FnHistDS(strUnqID, strTable, strTable, strHistID, False))
     End Function
 
     ''' <summary>

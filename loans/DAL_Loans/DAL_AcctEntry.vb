@@ -38,7 +38,14 @@ Namespace DAL_Loans
 
         ''' <summary>A copy from the history by its key; "1" when there is none.</summary>
         Public Function FnGetHist(ByVal strUnqID As String, ByVal strHistID As String) As String()
-            Return FnFound(DataAccess.FnGetDataSet(strUnqID, strTable & "_H", "SELECT rowid AS HistID, * FROM " & strTable & "_H WHERE rowid = @h", "@h", strHistID))
+            Return FnFound(FnHistDS(strUnqID, strTable, strTable & "_H", strHistID, True))
+        End Function
+
+        ''' <summary>The copy of strTableName's history (_H) with rowid strHistID, as table strName: with its rowid as HistID first where blnWithID, else without the column HistID.</summary>
+        Friend Shared Function FnHistDS(ByVal strUnqID As String, ByVal strTableName As String, ByVal strName As String, ByVal strHistID As String, ByVal blnWithID As Boolean) As DataSet
+            Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, strName, "SELECT " & If(blnWithID, "rowid AS HistID, ", "") & "* FROM " & strTableName & "_H WHERE rowid = @h", "@h", strHistID)
+            If Not blnWithID Then ds.Tables(0).Columns.Remove("HistID")
+            Return ds
         End Function
 
         ''' <summary>Deletes the entry of the key value strScrMVal (e.g. "branch|product|account"); "0" with message V023 when there is none.</summary>
@@ -80,13 +87,13 @@ Namespace DAL_Loans
 
         ''' <summary>The columns strCols of an account's row (branch, product, account) of strTableName; "1" when it has none.</summary>
         Protected Function FnAcctRow(ByVal strUnqID As String, ByVal strTableName As String, ByVal strCols As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnFound(DataAccess.FnGetDataSet(strUnqID, strTableName, "SELECT " & strCols & " FROM " & strTableName & " WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
-                "@b", strBrID, "@p", strPrdID, "@a", strAcctID))
+            Return FnFound(AcctScreen.FnAcctRow(strUnqID, strTableName, strTableName, strBrID, strPrdID, strAcctID, strCols))
         End Function
 
-        ''' <summary>"-1" and the DataSet's XML when its first table has rows, else "1".</summary>
-        Friend Shared Function FnFound(ByVal ds As DataSet) As String()
-            Return New String() {If(ds.Tables(0).Rows.Count = 0, "1", "-1"), New StrManip().FnDSToXML(ds)}
+        ''' <summary>"-1" and the DataSet's XML when its first table has rows, else "1" (with the XML too unless blnXmlIfNone is False).</summary>
+        Friend Shared Function FnFound(ByVal ds As DataSet, Optional ByVal blnXmlIfNone As Boolean = True) As String()
+            Dim blnNone As Boolean = ds.Tables(0).Rows.Count = 0
+            Return New String() {If(blnNone, "1", "-1"), If(blnNone AndAlso Not blnXmlIfNone, "", New StrManip().FnDSToXML(ds))}
         End Function
     End Class
 End Namespace
