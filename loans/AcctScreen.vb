@@ -78,22 +78,7 @@ Friend Module AcctScreen
 
     ''' <summary>Inserts or replaces a row of strTable from the row's columns that the table has, and the values of extra.</summary>
     Friend Sub FnPutRow(ByVal strUnqID As String, ByVal strTable As String, ByVal row As DataRow, ByVal extra As Dictionary(Of String, String))
-        Dim cols As New List(Of String), prms As New List(Of Object)
-        Dim ex As New Dictionary(Of String, String)(extra, StringComparer.OrdinalIgnoreCase)
-        For Each name As String In FnColumns(strUnqID, strTable)
-            Dim v As String = Nothing
-            If ex.ContainsKey(name) Then
-                v = ex(name)
-            ElseIf row.Table.Columns.Contains(name) Then
-                v = FnVal(row, name)
-            End If
-            If v Is Nothing Then Continue For
-            cols.Add(name)
-            prms.Add("@" & cols.Count)
-            prms.Add(v)
-        Next
-        DataAccess.FnExecute(strUnqID, "INSERT OR REPLACE INTO " & strTable & " (" & String.Join(", ", cols) & ") VALUES (" &
-                             String.Join(", ", Enumerable.Range(1, cols.Count).Select(Function(i) "@" & i)) & ")", prms.ToArray())
+        DAL_Loans.AcctRows.FnInsRow(strUnqID, strTable, row, extra, True)
     End Sub
 
     ''' <summary>Deletes the account's row (strScrMVal is BrID|PrdID|AcctID) from strTable: "-1", or "0" when there was none.</summary>

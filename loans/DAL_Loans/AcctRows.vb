@@ -6,17 +6,19 @@ Namespace DAL_Loans
     Friend Module AcctRows
         ''' <summary>
         ''' Inserts a row into strTable: the values of the row's columns that the table has (matched
-        ''' in any case), then the extra values, which win over the row's.
+        ''' in any case), then the extra values, which win over the row's. With blnReplace a row of
+        ''' the same key is replaced, and the row's empty values are written blank.
         ''' </summary>
-        Friend Function FnInsRow(ByVal strUnqID As String, ByVal strTable As String, ByVal row As DataRow, ByVal extra As Dictionary(Of String, String)) As Integer
-            Dim vals As Dictionary(Of String, String) = FnValues(strUnqID, strTable, row, extra)
-            If vals.Count = 0 Then Return 0
+        Friend Function FnInsRow(ByVal strUnqID As String, ByVal strTable As String, ByVal row As DataRow, ByVal extra As Dictionary(Of String, String),
+                                 Optional ByVal blnReplace As Boolean = False) As Integer
+            Dim vals As Dictionary(Of String, String) = FnValues(strUnqID, strTable, row, extra, blnReplace)
+            If vals.Count = 0 AndAlso Not blnReplace Then Return 0
             Dim prms As New List(Of Object)
             Dim i As Integer = 0
             For Each kv In vals
                 prms.Add("@p" & i) : prms.Add(kv.Value) : i += 1
             Next
-            Return DataAccess.FnExecute(strUnqID, "INSERT INTO " & strTable & " (" & String.Join(", ", vals.Keys) & ") VALUES (" &
+            Return DataAccess.FnExecute(strUnqID, If(blnReplace, "INSERT OR REPLACE INTO ", "INSERT INTO ") & strTable & " (" & String.Join(", ", vals.Keys) & ") VALUES (" &
                 String.Join(", ", Enumerable.Range(0, vals.Count).Select(Function(n) "@p" & n)) & ")", prms.ToArray())
         End Function
 
@@ -35,10 +37,11 @@ Namespace DAL_Loans
             Return DataAccess.FnExecute(strUnqID, "UPDATE " & strTable & " SET " & String.Join(", ", sets) & " WHERE " & String.Join(" AND ", wh), prms.ToArray())
         End Function
 
-        Private Function FnValues(ByVal strUnqID As String, ByVal strTable As String, ByVal row As DataRow, ByVal extra As Dictionary(Of String, String)) As Dictionary(Of String, String)
+        Private Function FnValues(ByVal strUnqID As String, ByVal strTable As String, ByVal row As DataRow, ByVal extra As Dictionary(Of String, String),
+                                  Optional ByVal blnNullBlank As Boolean = False) As Dictionary(Of String, String)
             Dim vals As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             For Each col As String In FnColumns(strUnqID, strTable)
-                If row IsNot Nothing AndAlso row.Table.Columns.Contains(col) AndAlso Not row.IsNull(col) Then vals(col) = CStr(row(col))
+                If row IsNot Nothing AndAlso row.Table.Columns.Contains(col) AndAlso (blnNullBlank OrElse Not row.IsNull(col)) Then vals(col) = FnVal(row, col)
                 If extra IsNot Nothing AndAlso extra.ContainsKey(col) Then vals(col) = extra(col)
             Next
             Return vals
