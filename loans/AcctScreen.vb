@@ -63,7 +63,7 @@ Friend Module AcctScreen
                 If t.Rows.Count > 0 AndAlso Not vals.ContainsKey(c.ColumnName) Then vals(c.ColumnName) = FnVal(t.Rows(0), c.ColumnName)
             Next
         Next
-        FnPutRow(strUnqID, strTable, key, vals)
+        DAL_Loans.AcctRows.FnInsRow(strUnqID, strTable, key, vals, True)
         If intHist = 1 Then
             DAL_Loans.AcctRows.FnHistCopy(strUnqID, strTable, "BrID = @b AND PrdID = @p AND AcctID = @a", "@b", FnVal(key, "BrID"), "@p", FnVal(key, "PrdID"), "@a", FnVal(key, "AcctID"))
         End If
@@ -75,11 +75,6 @@ Friend Module AcctScreen
         Return DataAccess.FnGetDataSet(strUnqID, strName, "SELECT (SELECT BrName FROM SAM_tBrMst WHERE BrID = @b) AS BrName, (SELECT PrdDesc FROM LON_tPrdMst WHERE PrdID = @p) AS PrdDesc, " &
             "(SELECT MemLName FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a) AS AccountName", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
     End Function
-
-    ''' <summary>Inserts or replaces a row of strTable from the row's columns that the table has, and the values of extra.</summary>
-    Friend Sub FnPutRow(ByVal strUnqID As String, ByVal strTable As String, ByVal row As DataRow, ByVal extra As Dictionary(Of String, String))
-        DAL_Loans.AcctRows.FnInsRow(strUnqID, strTable, row, extra, True)
-    End Sub
 
     ''' <summary>Deletes the account's row (strScrMVal is BrID|PrdID|AcctID) from strTable: "-1", or "0" when there was none.</summary>
     Friend Function FnDeleteAcct(ByVal strUnqID As String, ByVal strTable As String, ByVal strScrMVal As String) As String()

@@ -99,7 +99,7 @@ Namespace DAL_Loans
             Dim grid As DataSet = New StrManip().FnXMLToDS(FnVal(ctl, "ColtDetGrd_GrdXml"))
             If grid.Tables.Count > 0 Then
                 For Each coll As DataRow In grid.Tables(0).Rows
-                    FnPutRow(strUnqID, "LON_tCollatDetl", coll, flags)
+                    FnInsRow(strUnqID, "LON_tCollatDetl", coll, flags, True)
                     DataAccess.FnExecute(strUnqID, "INSERT OR REPLACE INTO LON_tCollatAcctLink (BrID, PrdID, AcctID, Coll_ID, Approved, SendToEdit, LstModBy, LstModDt) " &
                         "VALUES (@b, @p, @a, @c, @ap, @e, @u, @t)", key.Concat({"@c", FnVal(coll, "Coll_ID"), "@ap", strApp, "@e", strEdit}).ToArray())
                 Next
