@@ -26,11 +26,10 @@ Friend Module AcctScreen
     ''' @p, @a) gives, else "0" with message V023.
     ''' </summary>
     Friend Function FnAcctDetails(ByVal strUnqID As String, ByVal strXML As String, ByVal strSql As String) As String()
-        Dim dsEnv As DataSet = Nothing, ds As DataSet = Nothing, strErr As String = ""
-        Call New clsXMLMessage().FuncGetXMLString(strXML, dsEnv, ds, strErr)
-        Dim row As DataRow = FnFirstRow(If(ds.Tables.Count = 0, Nothing, ds.Tables(0)))
+        Dim env As DataRow = Nothing, row As DataRow = Nothing
+        BL_Loans.AcctRules.FnParse(strXML, env, row)
         Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", strSql, "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID")),
-                           FnVal(dsEnv.Tables(0).Rows(0), "evUsrBrwLang"))
+                           FnVal(env, "evUsrBrwLang"))
     End Function
 
     ''' <summary>"-1" with the DataSet's XML when its first table has rows, else "1" (the screens read "1" as not found).</summary>
