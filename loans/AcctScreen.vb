@@ -1,5 +1,4 @@
 Imports TTDataAccess.FRW.TTDataAccess
-Imports WELNONOFRW.FRW.TTXMLMessage
 
 ''' <summary>
 ''' What the screens that keep details of a loan account share (mortgage, security value,
