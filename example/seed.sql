@@ -17,7 +17,6 @@ INSERT OR IGNORE INTO GL_tHeadMst (GLHeadID, GLHeadName) VALUES ('GL01', 'Deposi
 -- Issue 9: loan accounts' records, products, branches and risk rates for the risk, in-principle and loan application screens.
 INSERT OR IGNORE INTO LON_tAcctMIS (AcctID, occup, SANC_IIR, incomeapp, Purpose, SANC_LCR) VALUES ('A1', 'Farmer', '35', '40000', 'House', '70'), ('HL', 'Farmer', '35', '40000', 'House', '70');
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('HL', 'Housing loan');
-INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
 INSERT OR IGNORE INTO LON_tRiskRate (PrdID, MinScore, MaxScore, RiskRate) VALUES ('HL', 0, 10, 'Low'), ('HL', 10.5, 25, 'High');
 INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL) VALUES ('CUS', 'C1', '', 'HOME', '5 Lake Rd'), ('CUS', 'C2', '', 'HOME', '7 Bay Rd');
 -- Issue 7: rows of the bills module for the post-dated cheque screens: company C1's staff and their loan accounts.
@@ -28,11 +27,9 @@ INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C1', 'Asha Rao')
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('LC', 'Letter of credit');
 -- Issue 8: claims of branch 001 (claim screens); loan account A1 of branch 001 (product P1) with a loan amount, its masters, and the product's charge C1 (demand screens).
 INSERT OR IGNORE INTO LON_tClaim VALUES ('C1', '001', 'P1', 'A1', 'CLM', '2026-12-01', 'Asha', '1500'), ('C2', '001', 'P1', 'A2', 'CLM', '2026-12-10', 'Ravi', '700');
-INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
 INSERT OR IGNORE INTO LON_tPrdChrg VALUES ('P1', 'C1', 'Processing fee', 'F', '1', '100', '1', 'Y');
 INSERT OR IGNORE INTO LON_tDmdOptn VALUES ('P1', 'F', 'Fixed');
 -- Issue 4: a branch, a product, a customer and a loan account.
-INSERT OR IGNORE INTO SAM_tBrMst (BrID, BrName) VALUES ('001', 'Main branch');
 INSERT OR IGNORE INTO LON_tInstEnt (BrID, PrdID, AcctID, MemLName, SanctionAmt, LnAmt, EMI, ROI, Tenure, OsAmt, SchBeginDt, SendToEdit)
   VALUES ('001', 'P1', 'A2', 'Ravi', '100000', '60000', '2000', '10', '36', '55000', '01/01/2026', 'N');
 INSERT OR IGNORE INTO Lon_tNachmandate (Uniqueid, BrID, PrdID, AcctID) VALUES ('U100', '001', 'P1', 'A1');
