@@ -15,6 +15,8 @@ Module Program
             Console.Error.WriteLine("usage: Class Method request.xml [--set Name=Value]... [--Property=Value]... [arguments]")
             Return 2
         End If
+        ' as the web front end's server: dates read and written as dd/MM/yyyy
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("en-GB")
         Dim doc As New XmlDocument
         doc.Load(args(2))
         Dim props As New Dictionary(Of String, String)

@@ -359,6 +359,14 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
+    Public Sub RepaymentScheduleReadsDatesDayFirst()
+        Dim n = Screen().FnFetchFrmDB(Acct("evOprtnTag=N;evScrId=LSDL;evMnuId=M02", "LON_tInstEnt.PrdID=11", "LON_tInstEnt.RepayStDt=15/02/2027"))
+        Dim r = Screen().FnCallFrmUIEvent(n(1), "BTNRepaymentSch", "ServerClick")
+        Assert.True(r(0) = "-1", "R: " & Codes(r(1)))
+        Assert.StartsWith("<NewDataSet><RPYLIST><InstNo>1</InstNo><DueDate>01/02/2027</DueDate>", Field(r(1), "RepayTemp"))
+    End Sub
+
+    <Fact>
     Public Sub CustomerLookupFillsNameAndAddress()
         Dim r = Screen().FnCallFrmUIEvent(Acct("evOprtnTag=N;evScrId=LSJL;evMnuId=M02", "LON_tInstEnt.PrdID=12", "LON_tInstEnt.MemLName="), "TXTCusID", "TextChanged")
         Assert.True(r(0) = "-1", "R: " & Codes(r(1)))

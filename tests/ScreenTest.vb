@@ -14,6 +14,7 @@ Public MustInherit Class ScreenTest
 
     Protected Sub New()
         Directory.CreateDirectory(dir)
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("en-GB")
         Environment.SetEnvironmentVariable("WELNONO_DB", "Data Source=" & Path.Combine(dir, "t.db") & ";Pooling=False")
     End Sub
 
