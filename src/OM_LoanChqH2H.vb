@@ -697,8 +697,8 @@ Public Class OM_LoanChqH2H
         Dim dsseq As New DataSet
         Dim retval As String
 
-        ' Depends on strunqid and strconn set by an earlier call that ran FnAssgnEvToStr. This
-        ' method does not close the connection.
+        ' Runs on strunqid and strconn of an earlier call that ran FnAssgnEvToStr, else on the configured
+        ' database. This method does not close the connection.
         objDATxn.FuncCreateConnection(strunqid, strconn)
         retval = objdal.FnSequence(strunqid, pupose, locn, mode, "")
         Return retval

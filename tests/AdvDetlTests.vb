@@ -47,6 +47,12 @@ Public Class AdvDetlTests
     End Sub
 
     <Fact>
+    Public Sub NewAfterACreateOffersTheNextId()
+        Approved()
+        Assert.Equal("2", Field(Run("evOprtnTag=N", Adv(""))(1), "AdvId"))
+    End Sub
+
+    <Fact>
     Public Sub CreateOnDirectMenuIsApprovedWithAddress()
         Approved()
         Assert.Equal("Y", Sql("SELECT Approve FROM SAM_tAdvDetl WHERE AdvId = '1'"))

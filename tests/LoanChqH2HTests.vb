@@ -58,4 +58,13 @@ Public Class LoanChqH2HTests
             Call New DAComCon().FuncCloseConnection("U1LS012026-12-15 10:00:00")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub SequenceCalledOnItsOwnIssuesFromTheDatabase()
+        For Each expected As String In {"1", "2"}
+            Assert.Equal(expected, CStr(Screen().FnSequence("CHQ", "205", "S")))
+            Call New DAComCon().FuncCloseConnection(Nothing)
+        Next
+        Assert.Equal("2", Sql("SELECT LastValue FROM FRW_tSequence WHERE Purpose = 'CHQ' AND BrID = '205'"))
+    End Sub
 End Class

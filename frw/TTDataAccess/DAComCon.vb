@@ -31,7 +31,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
             Dim cn = DataAccess.FnConnection(strUnqID)
             If cn IsNot Nothing AndAlso (String.IsNullOrEmpty(strConn) OrElse cn.ConnectionString = strConn) Then Return True
             If cn IsNot Nothing Then FuncCloseConnection(strUnqID)
-            DataAccess.FnSetConnection(strUnqID, DataAccess.FnOpen(strConn))
+            DataAccess.FnSetConnection(strUnqID, DataAccess.FnOpen(If(String.IsNullOrEmpty(strConn), WELNONOFRW.FRW.CBS_Config.CBS_Config.GetCnStr(), strConn)))
             Return True
         End Function
 
