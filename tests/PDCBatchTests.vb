@@ -80,6 +80,14 @@ Public MustInherit Class PDCBatchJobs
     End Sub
 
     <Fact>
+    Public Sub CreateOnDirectMenuPresentsChosenChequesAndPostsBills()
+        Cheques()
+        Assert.Equal("P020", Codes(Run("evOprtnTag=NC;evMnuId=M02", Batch(Grid()))(1)))
+        Assert.Equal("PN", StatusOf("100001"))
+        Assert.Equal("2|900", Sql("SELECT COUNT(*) || '|' || MAX(BRSAcctId) FROM BRS_tBillsReceivDet"))
+    End Sub
+
+    <Fact>
     Public Sub CreateOnApprovalMenuIsQueued()
         Dim r = Run("evOprtnTag=NC", Batch())
         Assert.Equal("P006", Codes(r(1)))

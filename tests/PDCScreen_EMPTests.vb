@@ -81,6 +81,15 @@ Public Class PDCScreen_EMPTests
     End Sub
 
     <Fact>
+    Public Sub CreateOnApprovalMenuThenApproveApprovesStaffCheques()
+        Staff()
+        Dim g = Field(Run("evOprtnTag=M", Instr())(1), "DataGrid1")
+        Assert.Equal("P006", Codes(Run("evOprtnTag=NC", Instr(g))(1)))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Instr(g))(1)))
+        Assert.Equal("YN|4000", Cheque("77"))
+    End Sub
+
+    <Fact>
     Public Sub CreateWithoutInstrumentNumberIsRefusedWithV017()
         Dim r = Run("evOprtnTag=NC", Instr(instrno:=""))
         Assert.Equal("V017", Codes(r(1)))

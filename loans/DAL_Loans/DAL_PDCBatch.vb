@@ -79,12 +79,25 @@ Namespace DAL_Loans
         Protected Friend Overridable ReadOnly Property HeaderTable As String = "SAM_tPDCBatch"
         Protected Friend Overridable ReadOnly Property HeaderKeys As String() = {"BrID", "FromChqDt", "ToChqDt"}
 
-        ''' <summary>Records the batch of strXML (TBLCONTROL and BRS_tBillsReceivDet) with the approval flags given; "0" with message E002 when it exists.</summary>
+        ''' <summary>
+        ''' Records the batch of strXML (TBLCONTROL and BRS_tBillsReceivDet) with the approval flags
+        ''' given and writes its cheques (FnInsertWork); "0" with message E002 when it exists.
+        ''' </summary>
         Public Function FnInsertPDC(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String,
                                     ByVal strApp As String, ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal strMode As String, ByVal strLang As String, ByVal AllowOverride As Object) As String()
             Dim ctl As DataRow = FnFirstRow(strXML, "TBLCONTROL")
             If FnHeaderExists(strUnqID, HeaderKeys.Select(Function(c) FnVal(ctl, c)).ToArray()) Then Return FnMsgReply("0", "E002", strLang, "")
             FnWriteBatch(strUnqID, strXML, New Dictionary(Of String, String) From {{"Approved", strApp}, {"SendToEdit", strSendToEdit}, {"CrtdBy", strUsrID}, {"CrtdDt", strDtTime}})
+            Return FnInsertWork(strUnqID, strMnuID, strXML, strDtTime, strUsrID, strApp, strSendToEdit, intHist, strMode, strLang, AllowOverride)
+        End Function
+
+        ''' <summary>A batch recorded as approved (strApp "Y") presents the grid's chosen cheques and posts them as bills, as its approval does.</summary>
+        Protected Overridable Function FnInsertWork(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String,
+                                                    ByVal strApp As String, ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal strMode As String, ByVal strLang As String, ByVal AllowOverride As Object) As String()
+            Dim ctl As DataRow = FnFirstRow(strXML, "TBLCONTROL")
+            If strApp = "Y" AndAlso FnUpdPDC(strMnuID, strUnqID, strXML, strDtTime, strUsrID, AllowOverride, "N", intHist, strMode, strLang)(0) = "-1" Then
+                Call New BRS_DAL.DAL_BillsEnty().FnPDC_sPosting(strUnqID, FnVal(ctl, "BrID"), FnVal(ctl, "ProcessDt"), strUsrID, FnVal(ctl, "ToChqDt"), strMnuID, "", "", FnVal(ctl, "DataGrid1"))
+            End If
             Return New String() {"-1", ""}
         End Function
 

@@ -37,6 +37,16 @@ Namespace DAL_Loans
         ''' approval; "0" with the message when an account has that cheque number already.
         ''' </summary>
         Public Function PDC_sChequeInsertEMP(ByVal strUnqID As String, ByVal strXML As String) As String()
+            Return FnInsertWork(strUnqID, "", strXML, "", "", "N", "Y", 0, "", "", Nothing)
+        End Function
+
+        ''' <summary>
+        ''' Adds the cheques that the grid of strXML chooses to their accounts with the flags given
+        ''' (with intHist 1 copied into the history); "0" with the message when an account has that
+        ''' cheque number already.
+        ''' </summary>
+        Protected Overrides Function FnInsertWork(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String,
+                                                  ByVal strApp As String, ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal strMode As String, ByVal strLang As String, ByVal AllowOverride As Object) As String()
             Dim rows() As DataRow = FnGridRows(strXML)
             For Each r As DataRow In rows
                 If DataAccess.FnScalar(strUnqID, "SELECT 1 FROM SAM_tPDC" & ChqIn, FnChqPrms(r)) IsNot Nothing Then
@@ -46,8 +56,9 @@ Namespace DAL_Loans
             Dim ctl As DataRow = FnFirstRow(strXML, "TBLCONTROL")
             For Each r As DataRow In rows
                 DataAccess.FnExecute(strUnqID, "INSERT INTO SAM_tPDC (BrID, PrdID, AcctID, ChequeNo, ChequeDt, ChequeAmt, BankName, ChqType, ChqTransDt, Status, Approved, SendToEdit) " &
-                    "VALUES (@b, @p, @a, @c, @d, @amt, @bank, @ty, @pd, 'O', 'N', 'Y')", FnChqPrms(r).Concat(New Object() {"@d", FnVal(r, "ChequeDt"), "@amt", FnVal(r, "ChequeAmt"),
-                    "@bank", FnVal(r, "BankName"), "@ty", FnVal(ctl, "ChequeType"), "@pd", FnVal(ctl, "ProcessDt")}).ToArray())
+                    "VALUES (@b, @p, @a, @c, @d, @amt, @bank, @ty, @pd, 'O', @ap, @se)", FnChqPrms(r).Concat(New Object() {"@d", FnVal(r, "ChequeDt"), "@amt", FnVal(r, "ChequeAmt"),
+                    "@bank", FnVal(r, "BankName"), "@ty", FnVal(ctl, "ChequeType"), "@pd", FnVal(ctl, "ProcessDt"), "@ap", strApp, "@se", strSendToEdit}).ToArray())
+                If intHist = 1 Then FnPdcHist(strUnqID, FnVal(r, "BrID"), FnVal(r, "PrdID"), FnVal(r, "AcctID"), "ChequeNo = @c", "@c", FnVal(r, "ChequeNo"))
             Next
             Return New String() {"-1", ""}
         End Function
