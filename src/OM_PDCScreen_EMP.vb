@@ -1046,10 +1046,11 @@ Public Class OM_PDCScreen_EMP
     Public Function FnCallFrmUIEvent(ByVal xmlstr As String, ByVal ctrlname As String, ByVal Eventname As String, Optional ByVal blnAllowOverride As Boolean = False)
         Try
             objxmlmsg.FuncGetXMLString(xmlstr, colnEntVar, ds, StrErrMsg, _ScrXmlSchema)
-            ' With SecAmtChk "Y", StrRet is returned as it was left by an earlier call on this
-            ' instance. Only the "N" path rebuilds it and zeroes both percent bounds.
+            ' Only the "N" path zeroes both percent bounds.
             If ds.Tables(0).Rows(0).Item("SecAmtChk") = "Y" Then
                 objWELNONOGEN.FnChngEntColValues(colnEntVar, "evTASKNAME", "TSK_ENB")
+                StrRet(0) = "-1"
+                StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                 Return StrRet
             Else
                 objWELNONOGEN.FnChngEntColValues(colnEntVar, "evTASKNAME", "TSK_DSB")

@@ -164,6 +164,12 @@ Public Class PDCScreen_EMPTests
     End Sub
 
     <Fact>
+    Public Sub SecurityCheckOnEnablesTask()
+        Dim r = Screen().FnCallFrmUIEvent(Req("", Instr()).Replace("<SecAmtChk>N<", "<SecAmtChk>Y<"), "SecAmtChk", "onchange")
+        Assert.Equal("TSK_ENB", Field(r(1), "evTASKNAME"))
+    End Sub
+
+    <Fact>
     Public Sub ListItemsAreAccountsWithApprovedCheques()
         Run("evOprtnTag=A;evUsrId=U2", Instr(Queued()))
         Assert.Equal("001|HL|77", Field(Screen().FnRtnListItem("PDCAcct", Req("", Instr())), "ItemCode"))
