@@ -110,6 +110,12 @@ Public Class PDCScreen_EMPTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalRecordsCreator()
+        Run("evOprtnTag=A;evUsrId=U2", Instr(Queued()))
+        Assert.Equal("U2", Sql("SELECT CrtdBy FROM SAM_tPDCInstr"))
+    End Sub
+
+    <Fact>
     Public Sub ChequeNumberAnAccountHasIsRefused()
         Staff()
         Dim g = Field(Run("evOprtnTag=M", Instr())(1), "DataGrid1")

@@ -25,12 +25,12 @@ Namespace DAL_Loans
         ''' <summary>
         ''' Writes each row of dt into strTable: a new key is inserted, an existing one has the
         ''' columns that dt carries (and the fixed values) replaced. Only the table's own columns
-        ''' are written. Returns the number of rows written.
+        ''' are written, their names matched without case. Returns the number of rows written.
         ''' </summary>
         Friend Function FnUpsertRows(ByVal strUnqID As String, ByVal strTable As String, ByVal dt As DataTable, ByVal keys() As String, ByVal fixedVals As Dictionary(Of String, String)) As Integer
             Dim tblCols As List(Of String) = FnColumns(strUnqID, strTable)
             Dim cols As List(Of String) = dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).
-                Where(Function(c) tblCols.Contains(c) AndAlso Not fixedVals.ContainsKey(c)).ToList()
+                Where(Function(c) tblCols.Contains(c, StringComparer.OrdinalIgnoreCase) AndAlso Not fixedVals.Keys.Contains(c, StringComparer.OrdinalIgnoreCase)).ToList()
             cols.AddRange(fixedVals.Keys)
             Dim upd As String = String.Join(", ", cols.Where(Function(c) Not keys.Contains(c)).Select(Function(c) c & " = excluded." & c))
             Dim sql As String = "INSERT INTO " & strTable & " (" & String.Join(", ", cols) & ") VALUES (" & String.Join(", ", cols.Select(Function(c) "@" & c)) & ") " &
