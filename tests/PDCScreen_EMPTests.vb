@@ -81,6 +81,15 @@ Public Class PDCScreen_EMPTests
     End Sub
 
     <Fact>
+    Public Sub CreateOnApprovalMenuThenApproveApprovesStaffCheques()
+        Staff()
+        Dim g = Field(Run("evOprtnTag=M", Instr())(1), "DataGrid1")
+        Assert.Equal("P006", Codes(Run("evOprtnTag=NC", Instr(g))(1)))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Instr(g))(1)))
+        Assert.Equal("YN|4000", Cheque("77"))
+    End Sub
+
+    <Fact>
     Public Sub CreateWithoutInstrumentNumberIsRefusedWithV017()
         Dim r = Run("evOprtnTag=NC", Instr(instrno:=""))
         Assert.Equal("V017", Codes(r(1)))
@@ -98,6 +107,12 @@ Public Class PDCScreen_EMPTests
         Assert.Equal("YN|3000", Cheque("78"))
         Assert.Equal("Y", Sql("SELECT Approved FROM SAM_tPDCInstr"))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub ApprovalRecordsCreator()
+        Run("evOprtnTag=A;evUsrId=U2", Instr(Queued()))
+        Assert.Equal("U2", Sql("SELECT CrtdBy FROM SAM_tPDCInstr"))
     End Sub
 
     <Fact>
@@ -152,6 +167,12 @@ Public Class PDCScreen_EMPTests
         Dim r = Screen().FnCallFrmUIEvent(Req("", Instr()), "SecAmtChk", "onchange")
         Assert.Equal("TSK_DSB", Field(r(1), "evTASKNAME"))
         Assert.Equal("0", Field(r(1), "SecPercentUBound"))
+    End Sub
+
+    <Fact>
+    Public Sub SecurityCheckOnEnablesTask()
+        Dim r = Screen().FnCallFrmUIEvent(Req("", Instr()).Replace("<SecAmtChk>N<", "<SecAmtChk>Y<"), "SecAmtChk", "onchange")
+        Assert.Equal("TSK_ENB", Field(r(1), "evTASKNAME"))
     End Sub
 
     <Fact>
