@@ -9,14 +9,16 @@ Imports TTDataAccess.FRW.TTDataAccess
 Friend Module AcctScreen
     ''' <summary>
     ''' Checks the account of the screen XML: "0" with message V017 when a key field is empty or
-    ''' V023 when the account does not exist; else "1" when a change of the record waits for
-    ''' approval in the menu's queue, "-1" when none does.
+    ''' V023 when the account does not exist; else for a view (V) "1" when the account's row is
+    ''' stored in strTable, otherwise "1" when a change of the record waits for approval in the
+    ''' menu's queue; "-1" when not.
     ''' </summary>
-    Friend Function FnAcctValdtn(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaption As String) As String()
+    Friend Function FnAcctValdtn(ByVal strUnqID As String, ByVal strXML As String, ByVal strCaption As String, ByVal strTable As String) As String()
         Dim reply() As String = BL_Loans.AcctRules.FnChkAcct(strUnqID, strXML, strCaption)
         If reply(0) <> "-1" Then Return reply
         Dim env As DataRow = Nothing, row As DataRow = Nothing
         BL_Loans.AcctRules.FnParse(strXML, env, row)
+        If FnVal(env, "evOprtnTag") = "V" Then Return New String() {If(BL_Loans.AcctRules.FnHas(strUnqID, strTable, row), "1", "-1"), ""}
         Return New String() {If(BL_Loans.AcctRules.FnPending(strUnqID, env, row), "1", "-1"), ""}
     End Function
 

@@ -115,8 +115,8 @@ Public Class LON_SecValueTests
     End Sub
 
     <Fact>
-    Public Sub ViewWithNothingPendingGivesV002()
-        Approved()
+    Public Sub ViewWithoutStoredValuationGivesV002()
+        Account("A1")
         Assert.Equal("V002", Codes(Run("evOprtnTag=V", Sec())(1)))
     End Sub
 

@@ -105,6 +105,14 @@ Public Class LoanMortTests
     End Sub
 
     <Fact>
+    Public Sub ViewOfApprovedRecordShowsStoredDetails()
+        Approved()
+        Dim v = Run("evOprtnTag=V", Mort(by:=""))
+        Assert.Equal("-1", v(0))
+        Assert.Equal("Owner", Field(v(1), "MortBy"))
+    End Sub
+
+    <Fact>
     Public Sub HistoryShowsEarlierVersion()
         Approved()
         Run("evOprtnTag=MC", Mort(by:="Bank"))

@@ -4,7 +4,7 @@ Namespace BL_Loans
         Inherits BL_AcctDetail
 
         Public Sub New()
-            MyBase.New("SELECT CusID AS Cusid, MemLName, AccStatus AS acctstatus, SanctionDt AS sanctiondate, DisbStatus AS Disburstatus, " &
+            MyBase.New("LON_tInsurance", "SELECT CusID AS Cusid, MemLName, AccStatus AS acctstatus, SanctionDt AS sanctiondate, DisbStatus AS Disburstatus, " &
                 "Tenure AS Loantenure, ExpiryDt AS Loanexpiry, ROI AS loanroi, EMI AS loanemi FROM LON_tInstEnt WHERE BrID = @b AND PrdID = @p AND AcctID = @a")
         End Sub
     End Class

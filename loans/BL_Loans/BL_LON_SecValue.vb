@@ -7,7 +7,7 @@ Namespace BL_Loans
         Inherits BL_AcctDetail
 
         Public Sub New()
-            MyBase.New("SELECT i.AlterAcctId, i.SanctionAmt, i.AccStatus, i.NpaStatus AS Status, i.LnAmt AS Lnamt, " &
+            MyBase.New("LON_tSecValue", "SELECT i.AlterAcctId, i.SanctionAmt, i.AccStatus, i.NpaStatus AS Status, i.LnAmt AS Lnamt, " &
                 "COALESCE(i.FirstDisbDt, '1900-01-01') AS firstdisbdt, COALESCE(i.LastDisbDt, '1900-01-01') AS Lastdisbdt, s.SecID AS Securityid, s.PropID AS Propertyid, " &
                 "s.RezVal AS Securtiyval, s.DMSEC AS Datsecchar, s.DSSEC AS Datesatis, s.Bulk AS DateBulksatis, COALESCE(s.Asondate, '1900-01-01') AS Lastupdate, " &
                 "(SELECT group_concat(l.AcctID, ',') FROM LON_tInstEnt l WHERE l.CusID = i.CusID AND l.AcctID <> i.AcctID) AS LinkLoanList " &
