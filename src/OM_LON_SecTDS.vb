@@ -671,9 +671,7 @@ Public Class OM_LON_SecTDS
             strScrMVal = DS.Tables(strTblName).Rows(0).Item("BrID") + "|" + DS.Tables(strTblName).Rows(0).Item("PrdID") + "|" + DS.Tables(strTblName).Rows(0).Item("AcctID")  'To assign the key fields
             strBrID = DS.Tables(strTblName).Rows(0).Item("BrID")
             strPrdID = DS.Tables(strTblName).Rows(0).Item("PrdID")
-            ' strAcctID comes from the sequence generator on every call, in every mode. strScrMVal
-            ' above uses the AcctID that arrived with the screen.
-            strAcctID = FuncGenCode(strunqid, strPrdID, strBrID)
+            strAcctID = DS.Tables(strTblName).Rows(0).Item("AcctID")
             strscreenxml = objthedll.FnDSToXML(DS) 'To convert the ds to xml 
             ' Every caller depends on TBLCONTROLDEF being present. Without it this line fails and
             ' the exception is rethrown.

@@ -8,11 +8,7 @@ Public Class LON_SecTDSTests
         Return New OM_LON_SecTDS With {.ScrXmlSchema = "LON_SecTDS.xml", .ScrXmlCaption = "LON_SecTDS_Caption.xml"}
     End Function
 
-    ''' <summary>
-    ''' The security of account 1 (the screen reads the stored details under the next number of
-    ''' the product's sequence, which is 1 while none was issued), with the values given; "pk=n"
-    ''' sets HDU_PK_ID.
-    ''' </summary>
+    ''' <summary>The security of account 1, with the values given; "pk=n" sets HDU_PK_ID.</summary>
     Private Shared Function Tds(ByVal ParamArray vals() As String) As String()()
         Dim row = Values("BrID=001;PrdID=HL;AcctID=1;AssetCode=;SecAmtChk=N;SecPercentLBound=;SecPercentUBound=;SecId=S1;PropId=P1;RezVal=500000;pk=", vals)
         Return {New String() {"SAM_tERT"}.Concat(row.Where(Function(x) x.Key <> "pk").Select(Function(x) x.Key & "=" & x.Value)).ToArray(),
@@ -61,6 +57,14 @@ Public Class LON_SecTDSTests
     Public Sub ModifyShowsStoredDetails()
         Approved()
         Assert.Equal("S1", Field(Run("evOprtnTag=M", Tds("SecId="))(1), "SecId"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyReadsDetailsOfScreensAccount()
+        Sql("INSERT INTO LON_tInstEnt (BrID, PrdID, AcctID) VALUES ('001', 'HL', 'A2')")
+        Run("evOprtnTag=NC", Tds("AcctID=A2"))
+        Run("evOprtnTag=A;evUsrId=U2", Tds("AcctID=A2"))
+        Assert.Equal("S1", Field(Run("evOprtnTag=M", Tds("AcctID=A2", "SecId="))(1), "SecId"))
     End Sub
 
     <Fact>
