@@ -377,7 +377,7 @@ Public Class OM_AdvDetl
                         If ds.Tables(0).Rows(0)("AdvID") <> AdvId Then
                             ds.Tables(0).Rows(0)("AdvID") = AdvId
                             StringXml = objthedll.FnDSToXML(ds)
-                            strScrMVal = ds.Tables(strTblName).Rows(0)("AdvID")
+                            strScrMVal = ds.Tables(strTblName).Rows(0)("BrID") + "|" + ds.Tables(strTblName).Rows(0)("AdvID")
                             StrMsgParam = TTXML.FnReadCaption(ScrXmlCaption, strTblName, "AdvID")
                             StrMsgParam = TTXML.FnAssgnMsgParam(StrMsgParam + "|" + StrMsgParam, objthedll.FNReadResource("P010", strlang, "MSG"))
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", StrMsgParam + " " + AdvId)

@@ -67,6 +67,13 @@ Public Class AdvDetlTests
     End Sub
 
     <Fact>
+    Public Sub RenumberedCreateIsApproved()
+        Run("evOprtnTag=NC", Adv())
+        Assert.Contains("P010", Codes(Run("evOprtnTag=NC", Adv(name:="Iyer"))(1)))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Adv("2"))(1)))
+    End Sub
+
+    <Fact>
     Public Sub CreateWithoutNameIsRefusedWithV017()
         Dim r = Run("evOprtnTag=NC", Adv(name:=""))
         Assert.Equal("0", r(0))
