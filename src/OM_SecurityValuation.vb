@@ -78,7 +78,7 @@ Public Class OM_SecurityValuation
             TxnFlag = True
             Select Case strOPRTN
                 Case "N"
-                    dsobj.Tables(0).Rows(0)("ValuationID") = FnGetAutoNum(strUnqID, "SECD", Brid)
+                    dsobj.Tables(0).Rows(0)("ValuationID") = FnGetAutoNum(strUnqID, "SECD", "")
                     XMLStr = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     RetStr(0) = "-1"
                     RetStr(1) = XMLStr

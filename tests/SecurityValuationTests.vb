@@ -46,9 +46,9 @@ Public Class SecurityValuationTests
     End Sub
 
     <Fact>
-    Public Sub NewGivesNextValuationIdOfBranch()
-        Sql("INSERT INTO FRW_tSequence VALUES ('SECD', '001', 6)")
-        Assert.Equal("7", Field(Run("evOprtnTag=N", Val("ValuationID="))(1), "ValuationID"))
+    Public Sub NewAfterCreateOffersNextValuationId()
+        Run("evOprtnTag=NC", Val())
+        Assert.Equal("2", Field(Run("evOprtnTag=N", Val("ValuationID="))(1), "ValuationID"))
     End Sub
 
     <Fact>
