@@ -333,25 +333,16 @@ Public Class OM_SecurityValuation
                             End If
                         Else
 
-                            RetStr = objuna.FnFetchFrmUnAuth(strUnqID, strScrID, strScrMVal, StrOprBrID)
+                            RetStr = objuna.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
 
                             If RetStr(0) = "0" Then
-                                StrLclRet = objDAL.FnUPDSecDetl(strScrID, strUnqID, StringXml, strLogDt, _
-                                                   strUsrID, AllowOverride, ModAuth, ChkCtr)
-                                If StrLclRet(0) <> "-1" Then
-                                    RetVal = "0"
-                                End If
-
-
-                                StrLclRet = objuna.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, _
-                                                StrOprBrID, LstDipFlds, StringXml, strUsrID, strLogDate)
+                                StrLclRet = objuna.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, _
+                                                StrOprBrID, LstDipFlds, strUsrID, strLogDate, StringXml)
                                 If StrLclRet(0) <> "-1" Then
                                     RetVal = "0"
                                 End If
 
                             Else
-                                StrLclRet = objDAL.FnUPDSecDetl(strScrID, strUnqID, StringXml, strLogDt, _
-                                                   strUsrID, AllowOverride, ModAuth, ChkCtr)
                                 StrLclRet = objuna.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, _
                                                 StrOprBrID, LstDipFlds, StringXml, strUsrID, strLogDate)
 

@@ -76,6 +76,15 @@ Public Class SecurityValuationTests
     End Sub
 
     <Fact>
+    Public Sub ChangeOfApprovedValuationWaitsForApproval()
+        Approved()
+        Run("evOprtnTag=MC", Val("Market_Value=650000"))
+        Assert.Equal("500000", Sql("SELECT Market_Value FROM LON_tSecValuation"))
+        Run("evOprtnTag=A;evUsrId=U2", Val())
+        Assert.Equal("650000", Sql("SELECT Market_Value FROM LON_tSecValuation"))
+    End Sub
+
+    <Fact>
     Public Sub ChangeOfPendingCreationRevisesTheEntry()
         Run("evOprtnTag=NC", Val())
         Run("evOprtnTag=MC", Val("Market_Value=650000"))
