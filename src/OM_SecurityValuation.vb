@@ -78,7 +78,7 @@ Public Class OM_SecurityValuation
             TxnFlag = True
             Select Case strOPRTN
                 Case "N"
-                    dsobj.Tables(0).Rows(0)("ValuationID") = FnGetAutoNum(strUnqID, "SECD", Brid)
+                    dsobj.Tables(0).Rows(0)("ValuationID") = FnGetAutoNum(strUnqID, "SECD", "")
                     XMLStr = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     RetStr(0) = "-1"
                     RetStr(1) = XMLStr
@@ -333,25 +333,16 @@ Public Class OM_SecurityValuation
                             End If
                         Else
 
-                            RetStr = objuna.FnFetchFrmUnAuth(strUnqID, strScrID, strScrMVal, StrOprBrID)
+                            RetStr = objuna.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
 
                             If RetStr(0) = "0" Then
-                                StrLclRet = objDAL.FnUPDSecDetl(strScrID, strUnqID, StringXml, strLogDt, _
-                                                   strUsrID, AllowOverride, ModAuth, ChkCtr)
-                                If StrLclRet(0) <> "-1" Then
-                                    RetVal = "0"
-                                End If
-
-
-                                StrLclRet = objuna.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, _
-                                                StrOprBrID, LstDipFlds, StringXml, strUsrID, strLogDate)
+                                StrLclRet = objuna.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, _
+                                                StrOprBrID, LstDipFlds, strUsrID, strLogDate, StringXml)
                                 If StrLclRet(0) <> "-1" Then
                                     RetVal = "0"
                                 End If
 
                             Else
-                                StrLclRet = objDAL.FnUPDSecDetl(strScrID, strUnqID, StringXml, strLogDt, _
-                                                   strUsrID, AllowOverride, ModAuth, ChkCtr)
                                 StrLclRet = objuna.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, _
                                                 StrOprBrID, LstDipFlds, StringXml, strUsrID, strLogDate)
 

@@ -46,9 +46,9 @@ Public Class SecurityValuationTests
     End Sub
 
     <Fact>
-    Public Sub NewGivesNextValuationIdOfBranch()
-        Sql("INSERT INTO FRW_tSequence VALUES ('SECD', '001', 6)")
-        Assert.Equal("7", Field(Run("evOprtnTag=N", Val("ValuationID="))(1), "ValuationID"))
+    Public Sub NewAfterCreateOffersNextValuationId()
+        Run("evOprtnTag=NC", Val())
+        Assert.Equal("2", Field(Run("evOprtnTag=N", Val("ValuationID="))(1), "ValuationID"))
     End Sub
 
     <Fact>
@@ -72,6 +72,15 @@ Public Class SecurityValuationTests
         Approved()
         Dim r = Run("evOprtnTag=MC;evMnuId=M02", Val("Market_Value=650000"))
         Assert.Equal("Prc001", Codes(r(1)))
+        Assert.Equal("650000", Sql("SELECT Market_Value FROM LON_tSecValuation"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeOfApprovedValuationWaitsForApproval()
+        Approved()
+        Run("evOprtnTag=MC", Val("Market_Value=650000"))
+        Assert.Equal("500000", Sql("SELECT Market_Value FROM LON_tSecValuation"))
+        Run("evOprtnTag=A;evUsrId=U2", Val())
         Assert.Equal("650000", Sql("SELECT Market_Value FROM LON_tSecValuation"))
     End Sub
 
