@@ -58,9 +58,10 @@ Public Class DAL_ReceiptNoModification
     End Function
 
     ''' <summary>
-    ''' Writes a change. With strSendToEdit "N" the values of strXML are written and the row is
-    ''' approved; with "Y" (queued for approval) or "R" (rejected) only the flag and the stamp.
-    ''' A history copy follows when strHist is "Y"; "0" with message V023 when there is no row.
+    ''' Writes a change. With strSendToEdit "N" the values of strXML are written, the row is approved
+    ''' and the deposit's receipt takes the new number; with "Y" (queued for approval) or "R"
+    ''' (rejected) only the flag and the stamp. A history copy follows when strHist is "Y"; "0" with
+    ''' message V023 when there is no row.
     ''' </summary>
     Public Function FnUpdate(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strXML As String, ByVal strScrID As String,
                              ByVal strHist As String, ByVal strUsrID As String, ByVal strLogDt As String, ByVal strOprtn As String, ByVal strSendToEdit As String) As String()
@@ -70,6 +71,8 @@ Public Class DAL_ReceiptNoModification
             n = DataAccess.FnExecute(strUnqID, "UPDATE DEP_tDupCertDetl SET ReceiptNo = @r, NewReceiptNo = @n, Remarks = @m, Approved = 'Y', SendToEdit = 'N', LstModBy = @u, LstModDt = @t " &
                 "WHERE BrID = @b AND PrdID = @p AND AcctID = @a", "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@r", FnVal(row, "ReceiptNo"), "@n", FnVal(row, "NewReceiptNo"),
                 "@m", FnVal(row, "Remarks"), "@u", strUsrID, "@t", strLogDt)
+            If n > 0 Then DataAccess.FnExecute(strUnqID, "UPDATE DEP_tDepReceipt SET ReceiptNo = @n WHERE BrID = @b AND PrdID = @p AND AcctID = @a AND ReceiptNo = @r",
+                "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@r", FnVal(row, "ReceiptNo"), "@n", FnVal(row, "NewReceiptNo"))
         Else
             n = DataAccess.FnExecute(strUnqID, "UPDATE DEP_tDupCertDetl SET SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID, "@s", strSendToEdit, "@u", strUsrID, "@t", strLogDt)

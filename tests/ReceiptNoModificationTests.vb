@@ -82,6 +82,12 @@ Public Class ReceiptNoModificationTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalPutsTheNewNumberOnTheDeposit()
+        Approved()
+        Assert.Equal("R900", Sql("SELECT ReceiptNo FROM DEP_tDepReceipt WHERE AcctID = 'A1'"))
+    End Sub
+
+    <Fact>
     Public Sub MakerCannotApproveOwnEntry()
         Run("evOprtnTag=NC", Rcpt())
         Assert.Equal("P008", Codes(Run("evOprtnTag=A", Rcpt())(1)))
@@ -99,7 +105,7 @@ Public Class ReceiptNoModificationTests
     <Fact>
     Public Sub ModifyFetchShowsCurrentAndNewNumber()
         Approved()
-        Dim m = Run("evOprtnTag=M", Rcpt(""))
+        Dim m = Run("evOprtnTag=M", Rcpt("", rcptNo:="R900"))
         Assert.Equal("-1", m(0))
         Assert.Equal("R900", Ctl(m(1), "NewReceiptNo"))
         Assert.Equal("R100", Ctl(m(1), "CurrentRcptNo"))
@@ -131,7 +137,7 @@ Public Class ReceiptNoModificationTests
     <Fact>
     Public Sub ViewShowsNewNumberAndUnknownReceiptGivesV652()
         Approved()
-        Dim v = Run("evOprtnTag=V", Rcpt(""))
+        Dim v = Run("evOprtnTag=V", Rcpt("", rcptNo:="R900"))
         Assert.Equal("-1", v(0))
         Assert.Equal("R900", Ctl(v(1), "NewReceiptNo"))
         Dim bad = Run("evOprtnTag=V", Rcpt("", rcptNo:="R999"))
@@ -162,7 +168,7 @@ Public Class ReceiptNoModificationTests
 
     <Fact>
     Public Sub CreateFromDraftOfRecordedReceiptIsRefusedWithE002()
-        Approved()
+        Run("evOprtnTag=NC", Rcpt())
         Dim gc = Run("evOprtnTag=GC", Rcpt("R902", pk:="1"))
         Assert.Equal("0", gc(0))
         Assert.Equal("E002", Codes(gc(1)))
