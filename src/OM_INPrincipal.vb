@@ -1282,7 +1282,7 @@ Public Class OM_InPrincipal
 
     Function GETRiskRateom(ByVal UniqueId As String, ByVal TXTPrdID As String, ByVal TXTAmtReq As String, ByVal TXTCusID As String, ByVal TXTTotMonInc As String, ByVal TXTTotMonDed As String, ByVal TXTProjCost As String, ByVal TXTFinDis As String, ByVal TXTbantxn As String, ByVal TXTprim As String, ByVal TXTperf As String, ByVal TXTmod As String)
         Try
-            objdal.GetRiskRate(UniqueId, TXTPrdID, TXTAmtReq, TXTCusID, TXTTotMonInc, TXTTotMonDed, TXTProjCost, TXTFinDis, TXTbantxn, TXTprim, TXTperf, TXTmod)
+            Return objdal.GetRiskRate(UniqueId, TXTPrdID, TXTAmtReq, TXTCusID, TXTTotMonInc, TXTTotMonDed, TXTProjCost, TXTFinDis, TXTbantxn, TXTprim, TXTperf, TXTmod)
         Catch ex As Exception
             Throw
         End Try

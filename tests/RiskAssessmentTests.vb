@@ -67,10 +67,13 @@ Public Class RiskAssessmentTests
         Assert.Equal("1", Sql("SELECT COUNT(*) FROM BRS_tInstEnt_H"))
     End Sub
 
+    ''' <summary>SendToEdit of a create on a menu that needs approval: "Y" where the screen queues it.</summary>
+    Protected Overridable ReadOnly Property CreateFlag As String = "Y"
+
     <Fact>
-    Public Sub CreateFromDraftOnApprovalMenuIsPending()
+    Public Sub CreateFromDraftOnApprovalMenuIsPendingWhereQueued()
         Run("evOprtnTag=GC", Risk())
-        Assert.Equal("Y", Row("SendToEdit"))
+        Assert.Equal(CreateFlag, Row("SendToEdit"))
     End Sub
 
     <Fact>
@@ -113,6 +116,15 @@ Public Class RiskAssessmentTests
         Run("evOprtnTag=MC", Risk("Meera", addr:=Addr))
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Risk("Meera"))(1)))
         Assert.Equal("R", Row("SendToEdit"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyOnApprovalMenuLeavesRecordUntilApproved()
+        Run("evOprtnTag=NC;evMnuId=M02", Risk())
+        Run("evOprtnTag=MC", Risk("Meera", addr:=Addr))
+        Assert.Equal("Asha|Y", Row("AcctName || '|' || SendToEdit"))
+        Run("evOprtnTag=R;evUsrId=U2", Risk("Meera"))
+        Assert.Equal("Asha|R", Row("AcctName || '|' || SendToEdit"))
     End Sub
 
     <Fact>

@@ -8,6 +8,9 @@ Namespace DAL_Loans
     Public Class DAL_InPrincipal
         Inherits DAL_RiskAssessment
 
+        ''' <summary>The in-principle screen stores a create without queueing it.</summary>
+        Protected Overrides ReadOnly Property CreateQueued As Boolean = False
+
         Protected Overrides Function FnAcctID(ByVal row As DataRow) As String
             Return FnVal(row, "PrdID")
         End Function

@@ -14,6 +14,9 @@ Namespace DAL_Loans
         Protected Const Cols As String = "BrID, PrdID, AcctID, SeqNo, OBnkID, OBrID, AcctName, SigAuthority, BnkAcctID, AcctOpeningDate, Status, SendToEdit, LstModBy, LstModDt"
         Private Const Where As String = " WHERE BrID = @b AND PrdID = @p AND AcctID = @a"
 
+        ''' <summary>Whether the screen queues a create for approval; one that it does not queue is stored approved.</summary>
+        Protected Overridable ReadOnly Property CreateQueued As Boolean = True
+
         ''' <summary>The account that a row of the screen stands for: its AcctID.</summary>
         Protected Overridable Function FnAcctID(ByVal row As DataRow) As String
             Return FnVal(row, "AcctID")
@@ -56,8 +59,8 @@ Namespace DAL_Loans
         End Function
 
         ''' <summary>
-        ''' Inserts the assessment of the screen XML under the number drawn, pending ("Y") when its
-        ''' menu needs approval; "0" with message E002 when it exists.
+        ''' Inserts the assessment of the screen XML under the number drawn, pending ("Y") when the
+        ''' screen queues it and its menu needs approval; "0" with message E002 when it exists.
         ''' </summary>
         Public Function FuncBRS_sINSAcctCreation(ByVal strUnqID As String, ByVal strSeqNo As String, ByVal strXML As String, ByVal AllowOverride As String) As String()
             Dim env As DataRow = Nothing, row As DataRow = Nothing
@@ -66,24 +69,30 @@ Namespace DAL_Loans
             DataAccess.FnExecute(strUnqID, "INSERT INTO BRS_tInstEnt (" & Cols & ") VALUES (@b, @p, @a, @q, @ob, @obr, @n, @s, @ba, @od, @st, @e, @u, @t)",
                 "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnAcctID(row), "@q", strSeqNo, "@ob", FnVal(row, "OBnkID"), "@obr", FnVal(row, "OBrID"),
                 "@n", FnVal(row, "AcctName"), "@s", FnVal(row, "SigAuthority"), "@ba", FnVal(row, "BnkAcctID"), "@od", FnVal(row, "AcctOpeningDate"), "@st", FnVal(row, "Status"),
-                "@e", FnPending(strUnqID, env), "@u", FnVal(env, "evUsrId"), "@t", FnVal(env, "evDateTime"))
+                "@e", If(CreateQueued, FnPending(strUnqID, env), "N"), "@u", FnVal(env, "evUsrId"), "@t", FnVal(env, "evDateTime"))
             FnHist(strUnqID, row)
             Return New String() {"-1", ""}
         End Function
 
         ''' <summary>
-        ''' Writes the values of the screen XML to its assessment and sets SendToEdit by the
-        ''' operation: "R" on a reject, "N" on an approval, else "Y" when the menu needs approval;
-        ''' "0" with message V023 when there is no such assessment.
+        ''' Sets SendToEdit of the assessment by the operation: "R" on a reject, "N" on an approval,
+        ''' else "Y" when the menu needs approval; only with "N" are the values of the screen XML
+        ''' written. "0" with message V023 when there is no such assessment.
         ''' </summary>
         Public Function FuncBRS_sUpdAcctCreation(ByVal strUnqID As String, ByVal strPkID As String, ByVal strXML As String, ByVal AllowOverride As String) As String()
             Dim env As DataRow = Nothing, row As DataRow = Nothing
             FnRead(strXML, env, row)
             Dim strEdit As String = FnEditFlag(FnVal(env, "evOprtnTag"), strUnqID, env)
-            Dim n As Integer = DataAccess.FnExecute(strUnqID, "UPDATE BRS_tInstEnt SET OBnkID = @ob, OBrID = @obr, AcctName = @n, SigAuthority = @s, BnkAcctID = @ba, AcctOpeningDate = @od, " &
-                "Status = @st, SendToEdit = @e, LstModBy = @u, LstModDt = @t" & Where, "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnAcctID(row),
-                "@ob", FnVal(row, "OBnkID"), "@obr", FnVal(row, "OBrID"), "@n", FnVal(row, "AcctName"), "@s", FnVal(row, "SigAuthority"), "@ba", FnVal(row, "BnkAcctID"),
-                "@od", FnVal(row, "AcctOpeningDate"), "@st", FnVal(row, "Status"), "@e", strEdit, "@u", FnVal(env, "evUsrId"), "@t", FnVal(env, "evDateTime"))
+            Dim n As Integer
+            If strEdit = "N" Then
+                n = DataAccess.FnExecute(strUnqID, "UPDATE BRS_tInstEnt SET OBnkID = @ob, OBrID = @obr, AcctName = @n, SigAuthority = @s, BnkAcctID = @ba, AcctOpeningDate = @od, " &
+                    "Status = @st, SendToEdit = @e, LstModBy = @u, LstModDt = @t" & Where, "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnAcctID(row),
+                    "@ob", FnVal(row, "OBnkID"), "@obr", FnVal(row, "OBrID"), "@n", FnVal(row, "AcctName"), "@s", FnVal(row, "SigAuthority"), "@ba", FnVal(row, "BnkAcctID"),
+                    "@od", FnVal(row, "AcctOpeningDate"), "@st", FnVal(row, "Status"), "@e", strEdit, "@u", FnVal(env, "evUsrId"), "@t", FnVal(env, "evDateTime"))
+            Else
+                n = DataAccess.FnExecute(strUnqID, "UPDATE BRS_tInstEnt SET SendToEdit = @e, LstModBy = @u, LstModDt = @t" & Where, "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"),
+                    "@a", FnAcctID(row), "@e", strEdit, "@u", FnVal(env, "evUsrId"), "@t", FnVal(env, "evDateTime"))
+            End If
             If n = 0 Then Return FnMsgReply("0", "V023", FnVal(env, "evUsrBrwLang"), "Record")
             FnHist(strUnqID, row)
             Return New String() {"-1", ""}
