@@ -121,6 +121,12 @@ Public Class AstEntTests
     End Sub
 
     <Fact>
+    Public Sub DeleteMessageTellsOfTheDelete()
+        Approved("1")
+        Assert.Contains("deleted", Field(Run("evOprtnTag=D", Asset("1"))(1), "TEXT"))
+    End Sub
+
+    <Fact>
     Public Sub SecurityCheckEventTogglesBoundsTask()
         Assert.Equal("TSK_ENB", Field(Screen().FnCallFrmUIEvent(Req("", Asset("1")), "SecAmtChk", "onchange")(1), "evTASKNAME"))
         Dim r = Screen().FnCallFrmUIEvent(Req("", Asset("1", chk:="N")), "SecAmtChk", "onchange")

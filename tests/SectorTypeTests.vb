@@ -69,7 +69,7 @@ Public Class SectorTypeTests
         Approved("1")
         Dim r = Run("evOprtnTag=NC;evMnuId=M02", Sector("1", "Dairy"))
         Assert.Equal("P010,P020", Codes(r(1)))
-        Assert.Contains("Sector code", Field(r(1), "TEXT"))
+        Assert.EndsWith(" 2", Field(r(1), "TEXT"))
         Assert.Equal("Dairy", Sql("SELECT SectorName FROM LON_tSectorType WHERE SectorCode = '2'"))
     End Sub
 
