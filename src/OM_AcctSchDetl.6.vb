@@ -244,6 +244,7 @@ Partial Public Class OM_AcctSchDetl
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
                     End If
+                    StrRet(0) = StrLclRet(0)
 
             End Select
             ' The reply is rebuilt from dsobj, the request data parsed by FnAssgnEvToStr,
@@ -251,8 +252,7 @@ Partial Public Class OM_AcctSchDetl
             ' in StrLclRet(1) above.
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
 
-            ' StrRet(0) stays "-1" whatever the outcome, so success or failure reaches the
-            ' caller only through the messages in StrRet(1).
+            ' StrRet(0) is the delete's own result ("-1" when it was done).
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception

@@ -575,7 +575,7 @@ Public Class OM_Effectivedate_UPD
 
 
     ''' <summary>
-    ''' Only mode "D" opens a connection and deletes, and only element 1 of the result is filled.
+    ''' Only mode "D" opens a connection and deletes; element 0 is the delete's own result.
     ''' The screen table must have an AssetCode column. Exceptions are caught without rethrow, so
     ''' the caller then receives Nothing, and Finally rolls back an open transaction.
     ''' </summary>
@@ -615,6 +615,7 @@ Public Class OM_Effectivedate_UPD
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             strDelRet(1) = StrLclRet(1)
+            strDelRet(0) = StrLclRet(0)
             Return strDelRet
         Catch ex As Exception
         Finally

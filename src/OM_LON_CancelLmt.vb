@@ -746,6 +746,7 @@ Public Class OM_LON_CancelLmt
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
+            StrRet(0) = StrLclRet(0)
             Return StrRet
 
         Catch ex As Exception

@@ -842,6 +842,7 @@ Public Class OM_LON_Prdchange
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             arrRet(1) = StrLclRet(1)
+            arrRet(0) = StrLclRet(0)
             Return arrRet
         Catch ex As Exception
         Finally

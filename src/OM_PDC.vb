@@ -799,6 +799,7 @@ Public Class OM_PDC
 
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             strRetStat(1) = StrLclRet(1)
+            strRetStat(0) = StrLclRet(0)
             Return strRetStat
 
         Catch ex As Exception

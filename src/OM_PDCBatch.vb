@@ -860,6 +860,7 @@ Public Class OM_PDCBatch
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
+            StrRet(0) = StrLclRet(0)
             Return StrRet
         Catch ex As Exception
 

@@ -884,6 +884,7 @@ LastLine:
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             strFnRetvAry(1) = StrLclRet(1)
+            strFnRetvAry(0) = StrLclRet(0)
             FnDeleteFrmDB = strFnRetvAry
         Catch ex As Exception
             GoTo LastLine

@@ -578,6 +578,7 @@ Public Class OM_PDCCancel
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrOutArr(1) = StrLclRet(1)
+            StrOutArr(0) = StrLclRet(0)
             Return StrOutArr
         Catch objException As Exception
         Finally

@@ -584,6 +584,7 @@ Public Class OM_PDCCancel_CCC
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             strarr(1) = StrLclRet(1)
+            strarr(0) = StrLclRet(0)
             Return strarr
         Catch ex As Exception
 

@@ -843,6 +843,7 @@ Public Class OM_PDCScreen_EMP
 
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             strRetArr(1) = StrLclRet(1)
+            strRetArr(0) = StrLclRet(0)
             Return strRetArr
         Catch ex As Exception
 

@@ -714,6 +714,7 @@ Public Class OM_PDCScreen_NEW
             StrLclRet(1) = (objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg))
 
             lclRet(1) = StrLclRet(1)
+            lclRet(0) = StrLclRet(0)
             FnDeleteFrmDB = lclRet
 
         Catch ex As Exception

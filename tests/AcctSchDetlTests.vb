@@ -246,6 +246,13 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub DeleteOfMissingRevisionIsNotDone()
+        Dim r = Screen().FnDeleteFrmDB(Rq("evOprtnTag=D;evMnuId=M02"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("V023", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ListItemsOfferSpecialRates()
         Sql("INSERT INTO LON_tSplRate (SplRateID, SplRateDesc, Rate) VALUES ('STAFF', 'Staff', -1)")
         Assert.Contains("<ItemCode>STAFF</ItemCode>", Screen().FnRtnListItem("SplRt", Rq("")))

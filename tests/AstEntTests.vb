@@ -121,6 +121,13 @@ Public Class AstEntTests
     End Sub
 
     <Fact>
+    Public Sub DeleteAnswersItsOwnResult()
+        Approved("1")
+        Assert.Equal("-1", Run("evOprtnTag=D", Asset("1"))(0))
+        Assert.Equal("0", Run("evOprtnTag=D", Asset("1"))(0))
+    End Sub
+
+    <Fact>
     Public Sub DeleteMessageTellsOfTheDelete()
         Approved("1")
         Assert.Contains("deleted", Field(Run("evOprtnTag=D", Asset("1"))(1), "TEXT"))

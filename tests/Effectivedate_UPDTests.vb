@@ -77,6 +77,13 @@ Public Class Effectivedate_UPDTests
     End Sub
 
     <Fact>
+    Public Sub DeleteAnswersItsOwnResult()
+        Approved()
+        Assert.Equal("-1", Run("evOprtnTag=D")(0))
+        Assert.Equal("0", Run("evOprtnTag=D")(0))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedChangedFetchedAndCreated()
         Assert.Equal("P005", Codes(Run("evOprtnTag=NF")(1)))
         Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Upd("02/03/2026", pk:="1"))(1)))

@@ -77,6 +77,13 @@ Public Class LON_CancelLmtTests
     End Sub
 
     <Fact>
+    Public Sub DeleteAnswersItsOwnResult()
+        Approved()
+        Assert.Equal("-1", Run("evOprtnTag=D")(0))
+        Assert.Equal("0", Run("evOprtnTag=D")(0))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedChangedFetchedAndCreated()
         Assert.Equal("P005", Codes(Run("evOprtnTag=NF")(1)))
         Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Ert("35000", pk:="1"))(1)))

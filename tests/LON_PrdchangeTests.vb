@@ -72,6 +72,13 @@ Public Class LON_PrdchangeTests
     End Sub
 
     <Fact>
+    Public Sub DeleteAnswersItsOwnResult()
+        Run("evOprtnTag=NC")
+        Assert.Equal("-1", Run("evOprtnTag=D")(0))
+        Assert.Equal("0", Run("evOprtnTag=D")(0))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedChangedFetchedAndCreated()
         Assert.Equal("P005", Codes(Run("evOprtnTag=NF")(1)))
         Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Chg("Better rate", "1"))(1)))

@@ -156,6 +156,13 @@ Public Class PDCTests
     End Sub
 
     <Fact>
+    Public Sub DeleteAnswersItsOwnResult()
+        Run("evOprtnTag=NC;evMnuId=M02", Pdc())
+        Assert.Equal("-1", CStr(Screen().FnDeleteFrmDB(Req("evLogTime=10:00;evOprtnTag=D", Pdc()))(0)))
+        Assert.Equal("0", CStr(Screen().FnDeleteFrmDB(Req("evLogTime=10:00;evOprtnTag=D", Pdc()))(0)))
+    End Sub
+
+    <Fact>
     Public Sub SecurityCheckOffDisablesTaskAndClearsBounds()
         Dim r = Screen().FnCallFrmUIEvent(Req("", Pdc()), "SecAmtChk", "onchange")
         Assert.Equal("TSK_DSB", Field(r(1), "evTASKNAME"))
