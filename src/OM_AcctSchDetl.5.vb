@@ -461,8 +461,8 @@ Partial Public Class OM_AcctSchDetl
                     Dim dtM As Integer
                     Dim dty As Integer
                     ' dtM starts as the calendar month of RevDate, and only the DBM
-                    ' Rephase/ROIChange path passes it on as that. The other paths overwrite it
-                    ' with tenure minus the term from FngetRephTerm, e.g. 60 - 18 = 42.
+                    ' Rephase/ROIChange path passes it on as that. The other paths start the
+                    ' schedule in the month after RevDate.
                     dtM = Month(strNextInstDt)
                     dty = Year(strNextInstDt)
                     objDalRepayment.ScrXmlSchema = _ScrXmlSchema
@@ -506,11 +506,11 @@ Partial Public Class OM_AcctSchDetl
                             If ds.Tables("TBLCONTROL").Rows(0).Item("TmpRevMon") = "" Then
 
                                 result = objDAL.FngetRephTerm(strUnqID, rbrId, rprdId, rAcctID, dtRevDate, ds.Tables("TBLCONTROL").Rows(0).Item("TmpRevMon"))
-                                dtM = numTenureMths - result
+                                dtM = Month(strNextInstDt) + 1
 
                             Else
                                 result = objDAL.FngetRephTerm(strUnqID, rbrId, rprdId, rAcctID, dtRevDate, ds.Tables("TBLCONTROL").Rows(0).Item("TmpRevMon"))
-                                dtM = numTenureMths - result
+                                dtM = Month(strNextInstDt) + 1
                             End If
                             strIntRepayFrom = objDalRepayment.FnRepaymentList(strIntRepayType, numOPrinOS, numMoratoriumMths, numTenureMths, numTenureDays, strROI, strRepayFreq, dty, dtM)
 
@@ -553,13 +553,13 @@ Partial Public Class OM_AcctSchDetl
                         objDATxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
                         If ds.Tables("TBLCONTROL").Rows(0).Item("TmpRevMon") = "" Then
                             result = objDAL.FngetRephTerm(strUnqID, rbrId, rprdId, rAcctID, dtRevDate, ds.Tables("TBLCONTROL").Rows(0).Item("TmpRevMon"))
-                            dtM = numTenureMths - result
+                            dtM = Month(strNextInstDt) + 1
                         Else
                             result = objDAL.FngetRephTerm(strUnqID, rbrId, rprdId, rAcctID, dtRevDate, ds.Tables("TBLCONTROL").Rows(0).Item("TmpRevMon"))
-                            dtM = numTenureMths - result
+                            dtM = Month(strNextInstDt) + 1
                         End If
                         ' On this path the tenure comes from the purpose branches above, and dtM
-                        ' is that tenure minus the term from FngetRephTerm.
+                        ' is the month after RevDate.
                         strIntRepayFrom = objDalRepayment.FnRepaymentList(strIntRepayType, numOPrinOS, numMoratoriumMths, numTenureMths, numTenureDays, strROI, strRepayFreq, dty, dtM)
 
                         If strIntRepayFrom(0) = "-1" Then

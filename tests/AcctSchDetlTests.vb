@@ -125,6 +125,12 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub RepaymentScheduleOfFetchedScreenStartsAfterRevisionDate()
+        Dim r = UiEvent("BTNRepSch", Rq("evOprtnTag=NC", "Emidt=15-11-2026"))
+        Assert.StartsWith("<NewDataSet><RPYLIST><InstNo>1</InstNo><DueDate>01/01/2027</DueDate>", Field(r(1), "RepayTemp"))
+    End Sub
+
+    <Fact>
     Public Sub CreateOnDirectMenuSavesApprovedRevisionWithHistory()
         Dim r = SetToDB("evOprtnTag=NC;evMnuId=M02")
         Assert.Equal("-1", r(0))

@@ -66,8 +66,9 @@ Namespace DALCommon
         End Function
 
         ''' <summary>
-        ''' The schedule from the year and month of the first installment: slot 1 a row whose
-        ''' ShowResult_GrdXml holds the schedule in attribute form, slot 2 the schedule (RPYLIST:
+        ''' The schedule from the year and month of the first installment (a month past 12 falls in
+        ''' the next year): slot 1 a row whose ShowResult_GrdXml holds the schedule in attribute
+        ''' form, slot 2 the schedule (RPYLIST:
         ''' InstNo, DueDate, Installment, Principal, Interest, Balance). "0" with V001 where the
         ''' tenure holds no installment.
         ''' </summary>
@@ -84,7 +85,7 @@ Namespace DALCommon
                 dt.Columns.Add(c, GetType(String))
             Next
             Dim bal As Double = dblAmt
-            Dim due As New Date(intYear, intMonth, 1)
+            Dim due As Date = DateSerial(intYear, intMonth, 1)
             For k As Integer = 1 To n
                 Dim intr As Double = bal * r
                 Dim prin As Double = If(strRepayType = "DBM", dblAmt / n, emi - intr)
