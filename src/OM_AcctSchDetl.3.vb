@@ -691,11 +691,16 @@ Partial Public Class OM_AcctSchDetl
                     TxnFlag = True
                     strConn = objBConfg.GetCnStr
 
-                    ' Reject acts only on the unauthorised queue entry for strScrMVal. On failure
-                    ' it adds E001 and rolls back.
+                    ' Reject marks the unauthorised queue entry for strScrMVal and then the
+                    ' revision with sedit "R". On failure it adds E001 and rolls back.
                     StrLclRet = objuna.FnReject(strUnqID, strMnuID, strScrMVal, StrOprBrID)
                     If (StrLclRet(0) <> "-1") Then
                         strretval = "0"
+                    Else
+                        StrLclRet = objDAL.FnUPDAcctSchDetl(strUnqID, revrecid, StringXml, strLogDt, strUsrID, AllowOverride, sedit, inthist, strMnuID, strOPRTN, strlang, "1", "", "", strpurpose)
+                        If StrLclRet(0) <> "-1" Then
+                            strretval = "0"
+                        End If
                     End If
 
                     If (strretval = "-1") Then

@@ -210,6 +210,13 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub RejectEndsPendingRevision()
+        SetToDB("evOprtnTag=NC")
+        SetToDB("evOprtnTag=R;evUsrId=U2")
+        Assert.DoesNotContain("Approval Pending", Screen().FnFetchFrmDB(Rq("evOprtnTag=N"))(1))
+    End Sub
+
+    <Fact>
     Public Sub ViewShowsRevision()
         SetToDB("evOprtnTag=NC;evMnuId=M02")
         Dim r = Screen().FnFetchFrmDB(Rq("evOprtnTag=V"))
