@@ -739,9 +739,11 @@ Partial Public Class OM_AcctSchDetl
                     If StrIntFreq = "DBM" And ds.Tables("LON_tAcctSchDetl").Rows(0).Item("Purpose") = "ROIChange" Then
                         StrRepvAmt = ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevLnAmt")
                         ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevLnAmt") = CInt(ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevLnAmt"))
+                        RepayDt = ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevDate")
                     ElseIf StrIntFreq = "DBM" And ds.Tables("LON_tAcctSchDetl").Rows(0).Item("Purpose") = "Rephase" Then
                         StrRepvAmt = ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevLnAmt")
                         ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevLnAmt") = CInt(ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevLnAmt"))
+                        RepayDt = ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevDate")
                     Else
                         StrRepvAmt = CInt(ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevLnAmt"))
                     End If

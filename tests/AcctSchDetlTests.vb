@@ -131,6 +131,13 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub RepaymentCalculatorGivesPrincipalInstallmentOfDbmProduct()
+        Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC", "IntParam=" & IntParam.Replace(">EFI<", ">DBM<")))
+        Assert.Equal("", Codes(r(1)))
+        Assert.Equal("9333.33", Field(r(1), "PrinRepayamt"))
+    End Sub
+
+    <Fact>
     Public Sub CreateOnDirectMenuSavesApprovedRevisionWithHistory()
         Dim r = SetToDB("evOprtnTag=NC;evMnuId=M02")
         Assert.Equal("-1", r(0))
