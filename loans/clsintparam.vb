@@ -81,10 +81,14 @@ Public Class clsintparam
         Return New String() {"-1", New StrManip().FnDSToXML(FnRateDS(strUnqID, strDate, FnNum(v), strIntVariance, FnNum(strIntVarRate), strSplRateID))}
     End Function
 
-    ''' <summary>The latest rate recorded for the account (LON_tIntRateDetl): EffDate, GrossROI, NETROI; "0" with V023 when none is.</summary>
+    ''' <summary>The latest rate recorded for the account (LON_tIntRateDetl): EffDate (dd-MM-yyyy), GrossROI, NETROI; "0" with V023 when none is.</summary>
     Public Function FnGetAcctROI(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strDate As String) As String()
-        Return FnRowsReply(DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT EffDate, GrossROI, NetROI AS NETROI FROM LON_tIntRateDetl WHERE " & AcctKey & " ORDER BY RowID DESC LIMIT 1",
-            "@b", strBrID, "@p", strPrdID, "@a", strAcctID), "")
+        Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT EffDate, GrossROI, NetROI AS NETROI FROM LON_tIntRateDetl WHERE " & AcctKey & " ORDER BY RowID DESC LIMIT 1",
+            "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+        For Each r As DataRow In ds.Tables(0).Rows
+            r("EffDate") = FnDateScr(r("EffDate"))
+        Next
+        Return FnRowsReply(ds, "")
     End Function
 
     ''' <summary>
@@ -141,16 +145,16 @@ Public Class clsintparam
     ''' <summary>
     ''' The rate of a revised schedule on the date (dd-MM-yyyy or another date form): the product's slab
     ''' for the revised amount and months, else the account's present gross rate, each with the revised
-    ''' variance and the special rate (EffDate, GrossROI, NETROI); "0" with V023 when neither exists.
+    ''' variance and the special rate (EffDate dd-MM-yyyy, GrossROI, NETROI); "0" with V023 when neither exists.
     ''' </summary>
     Public Function FnGetROI_Rephase(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strDate As String,
                                      ByVal strFlag As String, ByVal strRevMonths As String, ByVal strRevDays As String, ByVal strRevLnAmt As String, ByVal strIntVariance As String,
                                      ByVal strIntVarRate As String, ByVal strSplRateID As String, ByVal strReOptn As String) As String()
-        Dim reply() As String = FnGetROI(strUnqID, strPrdID, FnDateIso(strDate), strFlag, strRevMonths, strRevDays, strRevLnAmt, strIntVariance, strIntVarRate, strSplRateID)
+        Dim reply() As String = FnGetROI(strUnqID, strPrdID, FnDateScr(strDate), strFlag, strRevMonths, strRevDays, strRevLnAmt, strIntVariance, strIntVarRate, strSplRateID)
         If reply(0) = "-1" Then Return reply
         Dim gross As Object = DataAccess.FnScalar(strUnqID, "SELECT GrossROI FROM LON_tIntRateDetl WHERE " & AcctKey & " ORDER BY RowID DESC LIMIT 1", "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
         If gross Is Nothing Then Return reply
-        Return New String() {"-1", New StrManip().FnDSToXML(FnRateDS(strUnqID, strDate, FnNum(gross), strIntVariance, FnNum(strIntVarRate), strSplRateID))}
+        Return New String() {"-1", New StrManip().FnDSToXML(FnRateDS(strUnqID, FnDateScr(strDate), FnNum(gross), strIntVariance, FnNum(strIntVarRate), strSplRateID))}
     End Function
 
     ''' <summary>The account's present rate record: its key (Irid), its source (Irsrc: SPL under a special rate, else SLAB) and NETROI; "0" with V023 when it has none.</summary>

@@ -105,6 +105,16 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub RateOfInterestAnswersRevisionDateAsScreenShowsIt()
+        Assert.Contains("EffDate=""15-12-2026""", Field(UiEvent("BTNRateofInterest", Rq("evOprtnTag=NC"))(1), "ROI"))
+    End Sub
+
+    <Fact>
+    Public Sub RateOfInterestForForeclosureAnswersAccountRateDateAsScreenShowsIt()
+        Assert.Contains("EffDate=""15-10-2026""", Field(UiEvent("BTNRateofInterest", Rq("evOprtnTag=NC", "PurPose=Foreclosure"))(1), "ROI"))
+    End Sub
+
+    <Fact>
     Public Sub RepaymentScheduleListsTwelveInstallments()
         Dim r = UiEvent("BTNRepSch", Rq("evOprtnTag=NC"))
         Assert.Equal("-1", r(0))
@@ -255,6 +265,12 @@ Public Class AcctSchDetlTests
         Assert.Contains("90000", Sql("SELECT ScrXml FROM FRW_tDraft"))
         Assert.Equal("P006", Codes(SetToDB("evOprtnTag=GC", "HDU_PK_ID=1")(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryShowsAccountDatesAsScreenShowsThem()
+        SetToDB("evOprtnTag=NC;evMnuId=M02")
+        Assert.Equal("15-10-2026", Field(Screen().FnFetchFrmDB(Rq("evOprtnTag=H", "HDU_PK_ID=1"))(1), "OpeningDt"))
     End Sub
 
     <Fact>

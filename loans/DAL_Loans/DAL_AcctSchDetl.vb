@@ -137,13 +137,16 @@ Namespace DAL_Loans
             Return If(last IsNot Nothing AndAlso FnVal(last, "RevID") = CStr(strRevID), "-1", "0")
         End Function
 
-        ''' <summary>A revision from the history by its key (LON_tAcctSchDetl), with the account's loan (LON_tInstEnt).</summary>
+        ''' <summary>A revision from the history by its key (LON_tAcctSchDetl), with the account's loan (LON_tInstEnt, its dates dd-MM-yyyy).</summary>
         Public Function FnGetHist(ByVal strUnqID As String, ByVal strHistID As String) As String()
             Dim ds As DataSet = DataAccess.FnGetDataSet(strUnqID, "LON_tAcctSchDetl", "SELECT * FROM LON_tAcctSchDetl_H WHERE HistID = @h", "@h", strHistID)
             If ds.Tables(0).Rows.Count = 0 Then Return FnRowsReply(ds, "")
             Dim h As DataRow = ds.Tables(0).Rows(0)
             FnAddTable(ds, DataAccess.FnGetDataSet(strUnqID, "LON_tInstEnt", "SELECT LnAmt, TenureDays, TenureMonths, OpeningDt, ExpiryDt, IntVariance, IntVarRate, SplRateID " &
                 "FROM LON_tInstEnt WHERE " & AcctKey, "@b", FnVal(h, "BrID"), "@p", FnVal(h, "PrdID"), "@a", FnVal(h, "AcctID")))
+            For Each r As DataRow In ds.Tables("LON_tInstEnt").Rows
+                r("OpeningDt") = FnDateScr(r("OpeningDt")) : r("ExpiryDt") = FnDateScr(r("ExpiryDt"))
+            Next
             Return FnDSReply(ds)
         End Function
 
