@@ -76,7 +76,7 @@ Partial Public Class OM_AcctSchDetl
                                 ' FnSetRevID may return a different revision id from the posted
                                 ' one. In that case StringXml and the queue key strScrMVal are
                                 ' rebuilt with the new id, and P010 reports it. If the id is
-                                ' unchanged, both keep their earlier values.
+                                ' unchanged, the key keeps its earlier value.
                                 revid = FnSetRevID(strUnqID, "REV")
                                 If (ds.Tables(0).Rows(0)("RevID") <> revid) Then
                                     ds.Tables(0).Rows(0)("RevID") = revid
@@ -94,6 +94,7 @@ Partial Public Class OM_AcctSchDetl
                                 End If
 
                                 ds.Tables("LON_tAcctSchDetl").Rows(0)("RevMonths") = ds.Tables("TBLCONTROL").Rows(0)("RevTenure")
+                                StringXml = objthedll.FnDSToXML(ds)
 
                                 dsnew = ds.Copy
                                 dsnew.Tables.Remove("TBLCONTROLDEF")

@@ -122,22 +122,15 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
-    Public Sub RepaymentCalculatorGivesEqualInstallment()
-        Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC"))
-        Assert.Equal("8884.88", Field(r(1), "EFI"))
-    End Sub
-
-    <Fact>
-    Public Sub EmiChangeWorksOutRevisedTenure()
-        Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC", "PurPose=EMIChange", "EMiNew=9000"))
-        Assert.Equal("12", Field(r(1), "RevTenure"))
-        Assert.Equal("9000", Field(r(1), "EFI"))
-    End Sub
-
-    <Fact>
     Public Sub RepaymentScheduleOfFetchedScreenStartsAfterRevisionDate()
         Dim r = UiEvent("BTNRepSch", Rq("evOprtnTag=NC", "Emidt=15-11-2026"))
         Assert.StartsWith("<NewDataSet><RPYLIST><InstNo>1</InstNo><DueDate>01/01/2027</DueDate>", Field(r(1), "RepayTemp"))
+    End Sub
+
+    <Fact>
+    Public Sub RepaymentCalculatorGivesEqualInstallment()
+        Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC"))
+        Assert.Equal("8884.88", Field(r(1), "EFI"))
     End Sub
 
     <Fact>
@@ -145,6 +138,13 @@ Public Class AcctSchDetlTests
         Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC", "IntParam=" & IntParam.Replace(">EFI<", ">DBM<")))
         Assert.Equal("", Codes(r(1)))
         Assert.Equal("9333.33", Field(r(1), "PrinRepayamt"))
+    End Sub
+
+    <Fact>
+    Public Sub EmiChangeWorksOutRevisedTenure()
+        Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC", "PurPose=EMIChange", "EMiNew=9000"))
+        Assert.Equal("12", Field(r(1), "RevTenure"))
+        Assert.Equal("9000", Field(r(1), "EFI"))
     End Sub
 
     <Fact>
@@ -186,11 +186,25 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalKeepsRevisedTenure()
+        SetToDB("evOprtnTag=NC", "RevTenure=30")
+        SetToDB("evOprtnTag=A;evUsrId=U2")
+        Assert.Equal("Y|N|30", Rev().Substring(0, 6))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksQueuedEntryRejected()
         SetToDB("evOprtnTag=NC")
         Dim r = SetToDB("evOprtnTag=R;evUsrId=U2")
         Assert.Equal("P004", Codes(r(1)))
         Assert.Equal("R", Sql("SELECT Status FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub RejectEndsPendingRevision()
+        SetToDB("evOprtnTag=NC")
+        SetToDB("evOprtnTag=R;evUsrId=U2")
+        Assert.DoesNotContain("Approval Pending", Screen().FnFetchFrmDB(Rq("evOprtnTag=N"))(1))
     End Sub
 
     <Fact>
@@ -227,13 +241,6 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
-    Public Sub RejectEndsPendingRevision()
-        SetToDB("evOprtnTag=NC")
-        SetToDB("evOprtnTag=R;evUsrId=U2")
-        Assert.DoesNotContain("Approval Pending", Screen().FnFetchFrmDB(Rq("evOprtnTag=N"))(1))
-    End Sub
-
-    <Fact>
     Public Sub ViewShowsRevision()
         SetToDB("evOprtnTag=NC;evMnuId=M02")
         Dim r = Screen().FnFetchFrmDB(Rq("evOprtnTag=V"))
@@ -257,6 +264,12 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub HistoryShowsAccountDatesAsScreenShowsThem()
+        SetToDB("evOprtnTag=NC;evMnuId=M02")
+        Assert.Equal("15-10-2026", Field(Screen().FnFetchFrmDB(Rq("evOprtnTag=H", "HDU_PK_ID=1"))(1), "OpeningDt"))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedFetchedUpdatedAndCreated()
         Assert.Equal("P005", Codes(SetToDB("evOprtnTag=NF")(1)))
         Dim g = Screen().FnFetchFrmDB(Rq("evOprtnTag=G", "HDU_PK_ID=1"))
@@ -265,12 +278,6 @@ Public Class AcctSchDetlTests
         Assert.Contains("90000", Sql("SELECT ScrXml FROM FRW_tDraft"))
         Assert.Equal("P006", Codes(SetToDB("evOprtnTag=GC", "HDU_PK_ID=1")(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
-    End Sub
-
-    <Fact>
-    Public Sub HistoryShowsAccountDatesAsScreenShowsThem()
-        SetToDB("evOprtnTag=NC;evMnuId=M02")
-        Assert.Equal("15-10-2026", Field(Screen().FnFetchFrmDB(Rq("evOprtnTag=H", "HDU_PK_ID=1"))(1), "OpeningDt"))
     End Sub
 
     <Fact>
