@@ -193,6 +193,12 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub ApprovedRateChangeBecomesAccountRate()
+        SetToDB("evOprtnTag=NC;evMnuId=M02", "PurPose=ROIChange", "ProROI=11.5")
+        Assert.Equal("11.5", Field(Screen().FnFetchFrmDB(Rq("evOprtnTag=N;evBusnsDt=15-01-2027", "BusnsDate=15-01-2027"))(1), "CurROI"))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksQueuedEntryRejected()
         SetToDB("evOprtnTag=NC")
         Dim r = SetToDB("evOprtnTag=R;evUsrId=U2")

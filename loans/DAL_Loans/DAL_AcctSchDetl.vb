@@ -169,7 +169,7 @@ Namespace DAL_Loans
         ''' <summary>
         ''' Inserts the revision of strXML (LON_tAcctSchDetl, its installment amounts from TBLCONTROL
         ''' where the row lacks them) with the approval flags given; "0" with E002 when the revision
-        ''' exists. intHist 1 copies it into the history.
+        ''' exists. intHist 1 copies it into the history; an approved ROIChange records its rate.
         ''' </summary>
         Public Function FnInsAcctSchDetl(ByVal strUnqID As String, ByVal strXML As String, ByVal strLogDt As String, ByVal strUsrID As String, ByVal strApp As String,
                                          ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal AllowOverride As String, ByVal strMnuID As String, ByVal strOprtn As String,
@@ -183,6 +183,7 @@ Namespace DAL_Loans
             If strIRId <> "" Then extra("IRId") = strIRId : extra("IRSrc") = strIRSrc
             If FnInsRow(strUnqID, "LON_tAcctSchDetl", row, extra) = 0 Then Return FnMsgReply("0", "E002", strLang, "")
             If intHist = 1 Then FnHistCopy(strUnqID, "LON_tAcctSchDetl", RevKey, k)
+            If strApp = "Y" Then FnRevRate(strUnqID, ds, row, strPurpose, strLogDt, strUsrID)
             Return New String() {"-1", ""}
         End Function
 
@@ -190,7 +191,8 @@ Namespace DAL_Loans
         ''' Writes a change of a revision. With SendToEdit "N" the values of strXML (and the rate
         ''' record IRId of source IRSrc) are written and the revision is approved; with "Y" (a change
         ''' queued for approval) or "R" only the flag and the stamp. "0" with V023 when there is no
-        ''' such revision; intHist 1 copies it into the history. strMnuRecID is the caller's menu.
+        ''' such revision; intHist 1 copies it into the history; an approved ROIChange records its
+        ''' rate. strMnuRecID is the caller's menu.
         ''' </summary>
         Public Function FnUPDAcctSchDetl(ByVal strUnqID As String, ByVal strMnuRecID As String, ByVal strXML As String, ByVal strLogDt As String, ByVal strUsrID As String,
                                          ByVal AllowOverride As String, ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal strMnuID As String, ByVal strOprtn As String,
@@ -210,8 +212,16 @@ Namespace DAL_Loans
             End If
             If n = 0 Then Return FnMsgReply("0", "V023", strLang, "Record")
             If intHist = 1 Then FnHistCopy(strUnqID, "LON_tAcctSchDetl", RevKey, k)
+            If strSendToEdit = "N" Then FnRevRate(strUnqID, ds, row, strPurpose, strLogDt, strUsrID)
             Return New String() {"-1", ""}
         End Function
+
+        ''' <summary>An approved revision of the rate (ROIChange) records its rate (TBLCONTROL.ProROI) for the account from its effective date.</summary>
+        Private Sub FnRevRate(ByVal strUnqID As String, ByVal ds As DataSet, ByVal row As DataRow, ByVal strPurpose As String, ByVal strLogDt As String, ByVal strUsrID As String)
+            If strPurpose <> "ROIChange" Then Return
+            Dim roi As Double = FnNum(FnVal(FnFirstRow(ds.Tables("TBLCONTROL")), "ProROI"))
+            Call New DAL_AcctCreation().FnInsIntRateDetl(strUnqID, FnVal(row, "BrID"), FnVal(row, "PrdID"), FnVal(row, "AcctID"), FnVal(row, "EffDate"), roi, roi, strLogDt, strUsrID)
+        End Sub
 
         ''' <summary>Deletes a revision; "0" with V023 when there is none.</summary>
         Public Function FnDelAcctSchdetl(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strOprtn As String, ByVal strBrID As Object,
