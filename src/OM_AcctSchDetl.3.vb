@@ -76,7 +76,7 @@ Partial Public Class OM_AcctSchDetl
                                 ' FnSetRevID may return a different revision id from the posted
                                 ' one. In that case StringXml and the queue key strScrMVal are
                                 ' rebuilt with the new id, and P010 reports it. If the id is
-                                ' unchanged, both keep their earlier values.
+                                ' unchanged, the key keeps its earlier value.
                                 revid = FnSetRevID(strUnqID, "REV")
                                 If (ds.Tables(0).Rows(0)("RevID") <> revid) Then
                                     ds.Tables(0).Rows(0)("RevID") = revid
@@ -94,6 +94,7 @@ Partial Public Class OM_AcctSchDetl
                                 End If
 
                                 ds.Tables("LON_tAcctSchDetl").Rows(0)("RevMonths") = ds.Tables("TBLCONTROL").Rows(0)("RevTenure")
+                                StringXml = objthedll.FnDSToXML(ds)
 
                                 dsnew = ds.Copy
                                 dsnew.Tables.Remove("TBLCONTROLDEF")
@@ -691,11 +692,16 @@ Partial Public Class OM_AcctSchDetl
                     TxnFlag = True
                     strConn = objBConfg.GetCnStr
 
-                    ' Reject acts only on the unauthorised queue entry for strScrMVal. On failure
-                    ' it adds E001 and rolls back.
+                    ' Reject marks the unauthorised queue entry for strScrMVal and then the
+                    ' revision with sedit "R". On failure it adds E001 and rolls back.
                     StrLclRet = objuna.FnReject(strUnqID, strMnuID, strScrMVal, StrOprBrID)
                     If (StrLclRet(0) <> "-1") Then
                         strretval = "0"
+                    Else
+                        StrLclRet = objDAL.FnUPDAcctSchDetl(strUnqID, revrecid, StringXml, strLogDt, strUsrID, AllowOverride, sedit, inthist, strMnuID, strOPRTN, strlang, "1", "", "", strpurpose)
+                        If StrLclRet(0) <> "-1" Then
+                            strretval = "0"
+                        End If
                     End If
 
                     If (strretval = "-1") Then

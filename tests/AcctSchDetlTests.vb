@@ -105,6 +105,16 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub RateOfInterestAnswersRevisionDateAsScreenShowsIt()
+        Assert.Contains("EffDate=""15-12-2026""", Field(UiEvent("BTNRateofInterest", Rq("evOprtnTag=NC"))(1), "ROI"))
+    End Sub
+
+    <Fact>
+    Public Sub RateOfInterestForForeclosureAnswersAccountRateDateAsScreenShowsIt()
+        Assert.Contains("EffDate=""15-10-2026""", Field(UiEvent("BTNRateofInterest", Rq("evOprtnTag=NC", "PurPose=Foreclosure"))(1), "ROI"))
+    End Sub
+
+    <Fact>
     Public Sub RepaymentScheduleListsTwelveInstallments()
         Dim r = UiEvent("BTNRepSch", Rq("evOprtnTag=NC"))
         Assert.Equal("-1", r(0))
@@ -112,9 +122,22 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub RepaymentScheduleOfFetchedScreenStartsAfterRevisionDate()
+        Dim r = UiEvent("BTNRepSch", Rq("evOprtnTag=NC", "Emidt=15-11-2026"))
+        Assert.StartsWith("<NewDataSet><RPYLIST><InstNo>1</InstNo><DueDate>01/01/2027</DueDate>", Field(r(1), "RepayTemp"))
+    End Sub
+
+    <Fact>
     Public Sub RepaymentCalculatorGivesEqualInstallment()
         Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC"))
         Assert.Equal("8884.88", Field(r(1), "EFI"))
+    End Sub
+
+    <Fact>
+    Public Sub RepaymentCalculatorGivesPrincipalInstallmentOfDbmProduct()
+        Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC", "IntParam=" & IntParam.Replace(">EFI<", ">DBM<")))
+        Assert.Equal("", Codes(r(1)))
+        Assert.Equal("9333.33", Field(r(1), "PrinRepayamt"))
     End Sub
 
     <Fact>
@@ -163,11 +186,31 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalKeepsRevisedTenure()
+        SetToDB("evOprtnTag=NC", "RevTenure=30")
+        SetToDB("evOprtnTag=A;evUsrId=U2")
+        Assert.Equal("Y|N|30", Rev().Substring(0, 6))
+    End Sub
+
+    <Fact>
+    Public Sub ApprovedRateChangeBecomesAccountRate()
+        SetToDB("evOprtnTag=NC;evMnuId=M02", "PurPose=ROIChange", "ProROI=11.5")
+        Assert.Equal("11.5", Field(Screen().FnFetchFrmDB(Rq("evOprtnTag=N;evBusnsDt=15-01-2027", "BusnsDate=15-01-2027"))(1), "CurROI"))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksQueuedEntryRejected()
         SetToDB("evOprtnTag=NC")
         Dim r = SetToDB("evOprtnTag=R;evUsrId=U2")
         Assert.Equal("P004", Codes(r(1)))
         Assert.Equal("R", Sql("SELECT Status FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub RejectEndsPendingRevision()
+        SetToDB("evOprtnTag=NC")
+        SetToDB("evOprtnTag=R;evUsrId=U2")
+        Assert.DoesNotContain("Approval Pending", Screen().FnFetchFrmDB(Rq("evOprtnTag=N"))(1))
     End Sub
 
     <Fact>
@@ -224,6 +267,12 @@ Public Class AcctSchDetlTests
         Dim r = Screen().FnFetchFrmDB(Rq("evOprtnTag=H", "HDU_PK_ID=1"))
         Assert.Equal("-1", r(0))
         Assert.Equal("8884.88", Field(r(1), "EFI"))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryShowsAccountDatesAsScreenShowsThem()
+        SetToDB("evOprtnTag=NC;evMnuId=M02")
+        Assert.Equal("15-10-2026", Field(Screen().FnFetchFrmDB(Rq("evOprtnTag=H", "HDU_PK_ID=1"))(1), "OpeningDt"))
     End Sub
 
     <Fact>
