@@ -69,11 +69,11 @@ Friend Module ClaimCommon
         Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), "", New WELNONOFRW.FRW.TTDeveloper.StrManip().FnDSToXML(ds)}
     End Function
 
-    ''' <summary>The claims still to export for the filter of a request (its SAM_tClaim, at most TotNoPrint of them).</summary>
-    Private Function FnRequestClaims(ByVal strUnqID As String, ByVal doc As XmlDocument) As DataTable
+    ''' <summary>The claims of the filter of a request (its SAM_tClaim, at most TotNoPrint of them) that strWhich keeps (see FnClaims): by default those still to export.</summary>
+    Private Function FnRequestClaims(ByVal strUnqID As String, ByVal doc As XmlDocument, Optional ByVal strWhich As String = "P") As DataTable
         Dim f As XmlNode = doc.SelectSingleNode("//DATA/SAM_tClaim")
         Dim v = Function(name As String) If(f?.SelectSingleNode(name)?.InnerText, "")
-        Return FnClaims(strUnqID, v("Brid"), v("Fromdate"), v("Todate"), v("Txntype"), v("PRDID"), v("AcctID"), v("TotNoPrint"), "P").Tables(0)
+        Return FnClaims(strUnqID, v("Brid"), v("Fromdate"), v("Todate"), v("Txntype"), v("PRDID"), v("AcctID"), v("TotNoPrint"), strWhich).Tables(0)
     End Function
 
     ''' <summary>Records each claim of dt as exported (or printed, with no file) by the user.</summary>
@@ -88,20 +88,25 @@ Friend Module ClaimCommon
     ''' Writes the claims still to export for the filter of the request to a CSV file in the
     ''' temporary folder, named after strKind, the user and the time, and records each claim as
     ''' exported. "-1" with the file's path and the number of claims; "0" with message V023 when no
-    ''' claim is left to export.
+    ''' claim is left to export. In place of the user, strUsrID "ErrorExport" writes the claims of the
+    ''' filter exported already (those a checked new pay file refuses), "CalcExport" the number and
+    ''' total amount of the claims still to export; neither records an export, so the pay file still
+    ''' takes its claims.
     ''' </summary>
     Friend Function FnExportClaims(ByVal strUnqID As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDtTime As String, ByVal strKind As String) As String()
         Dim doc As New XmlDocument
         doc.LoadXml(strXML)
-        Dim dt As DataTable = FnRequestClaims(strUnqID, doc)
+        Dim dt As DataTable = FnRequestClaims(strUnqID, doc, If(strUsrID = "ErrorExport", "E", "P"))
         If dt.Rows.Count = 0 Then Return FnMsgReply("0", "V023", If(doc.SelectSingleNode("//ENVVAR/evUsrBrwLang")?.InnerText, ""), "Claim")
         Dim sb As New StringBuilder("ClaimID,BrID,PrdID,AcctID,TxnType,TxnDt,Payee,Amount" & vbCrLf)
         For Each r As DataRow In dt.Rows
             sb.AppendLine(String.Join(",", {"ClaimID", "BrID", "PrdID", "AcctID", "TxnType", "TxnDt", "Payee", "Amount"}.Select(Function(c) FnCsv(FnVal(r, c)))))
         Next
+        If strUsrID = "CalcExport" Then sb = New StringBuilder("Claims,Amount" & vbCrLf & dt.Rows.Count & "," &
+            dt.Rows.Cast(Of DataRow).Sum(Function(r) Decimal.Parse(FnVal(r, "Amount"), Globalization.CultureInfo.InvariantCulture)).ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf)
         Dim strFile As String = Path.Combine(Path.GetTempPath(), String.Format("{0}_{1}_{2:yyyyMMddHHmmssfff}.csv", If(String.IsNullOrEmpty(strKind), "Claims", strKind), strUsrID, DateTime.Now))
         File.WriteAllText(strFile, sb.ToString())
-        FnMarkExported(strUnqID, dt, strFile, strUsrID, strDtTime)
+        If strUsrID <> "ErrorExport" AndAlso strUsrID <> "CalcExport" Then FnMarkExported(strUnqID, dt, strFile, strUsrID, strDtTime)
         Return New String() {"-1", strFile, CStr(dt.Rows.Count)}
     End Function
 

@@ -15,15 +15,16 @@ Public Class LoanChqH2HTests
     End Function
 
     <Fact>
-    Public Sub ErrorAndCalcExportsWriteFilesUnderTheirTags()
+    Public Sub ErrorExportWritesClaimsExportedAlreadyCalcExportTheTotalAndNeitherRecordsAnExport()
         SeedClaims()
+        SeedExported()
         Dim e As String() = Screen().FnErrorExport(Filter())
         CloseExport()
-        Assert.Equal("2", Sql("SELECT COUNT(*) FROM LON_tClaimExport WHERE ExportedBy = 'ErrorExport'"))
-        Sql("DELETE FROM LON_tClaimExport")
         Dim c As String() = Screen().FnCalcExport(Filter())
         CloseExport()
-        Assert.Equal("2", Sql("SELECT COUNT(*) FROM LON_tClaimExport WHERE ExportedBy = 'CalcExport'"))
+        Assert.Equal({"ClaimID,BrID,PrdID,AcctID,TxnType,TxnDt,Payee,Amount", "C1,001,P1,A1,CLM,2026-12-01,Asha,1500"}, File.ReadAllLines(e(1)))
+        Assert.Equal({"Claims,Amount", "1,700"}, File.ReadAllLines(c(1)))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM LON_tClaimExport"))
         File.Delete(e(1))
         File.Delete(c(1))
     End Sub

@@ -30,7 +30,7 @@ Namespace DAL_Loans
             Return FnPendingClaims(strUnqID, strBrID, strFromDate, strToDate, strTxnType, strPrdID, strAcctID, strNoOfTxns, If(strPayFileType = "New", "P", "E"))
         End Function
 
-        ''' <summary>Writes the claims still to export to a CSV file named after strSpType and marks them exported.</summary>
+        ''' <summary>Writes the claims still to export to a CSV file named after strSpType and marks them exported; under the tag "ErrorExport" or "CalcExport" (in strUsrID) the error or calculation file, marking none (see FnExportClaims).</summary>
         Public Function FnExport(ByVal strUnqID As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDtTime As String, ByVal strSpType As String) As String()
             Return FnExportClaims(strUnqID, strXML, strUsrID, strDtTime, strSpType)
         End Function
