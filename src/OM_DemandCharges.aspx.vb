@@ -478,13 +478,20 @@ Public Class OM_DemandCharges
                     If strmode = "NC" Or strmode = "GC" Then
                         ' For NC and GC the sequence is set from the entered header ID. When it
                         ' reports Changed other than "0", its returned value replaces the entered
-                        ' one.
+                        ' one, and the record key, the XML to validate and a P010 message follow it.
                         dsobj.Tables("LON_tDemandHdr").Rows(0)("DemandHdrID") = FuncSetDHdrID(strunqid, dhdrid, "DMD")
+                        If dsobj.Tables("LON_tDemandHdr").Rows(0)("DemandHdrID") <> dhdrid Then
+                            dhdrid = dsobj.Tables("LON_tDemandHdr").Rows(0)("DemandHdrID")
+                            strScrMVal = brid + "|" + prdid + "|" + acctid + "|" + dhdrid
+                            StrMsgParam = FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, strTblName, "DemandHdrID")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam & "|" & StrMsgParam, objthedll.FNReadResource("P010", strLang, "MSG")) + " : " + dhdrid, "")
+                            XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                        End If
                     End If
 
-                    ' XMLStr was built from the original screen XML, so validation sees the header
-                    ' ID as entered. The ID set just above reaches the database only through
-                    ' dsobj, which is serialized again before the insert or update.
+                    ' XMLStr carries the header ID that is saved, so validation checks that one.
+                    ' The ID reaches the database through dsobj, which is serialized again before
+                    ' the insert or update.
                     StrLclRet = objbl.FnRecValdtn(strunqid, XMLStr)
                     TxnFlag = True
                     If StrLclRet(0) = "-1" Then

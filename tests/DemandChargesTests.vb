@@ -37,6 +37,16 @@ Public Class DemandChargesTests
     End Sub
 
     <Fact>
+    Public Sub CreateWhenShownNumberWasTakenIsQueuedUnderTheNextNumberAndSaysSo()
+        SeedAccounts()
+        Approved()
+        Dim r = Run("evOprtnTag=NC;evUsrId=U2", Demand("1", Grid("90")))
+        Assert.Equal("P010,P006", Codes(r(1)))
+        Assert.Equal("2", Field(r(1), "DemandHdrID"))
+        Assert.Equal("001|P1|A1|2", Sql("SELECT ScrMVal FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub DeleteOfDemandWithPendingChangeIsRefusedWithV099()
         SeedAccounts()
         Approved()
