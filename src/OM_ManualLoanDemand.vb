@@ -507,9 +507,9 @@ Public Class OM_ManualLoanDemand
 
                         Dim strgendmdid As String
                         ' SetNextValue checks the number given out in mode N. When it reports
-                        ' Changed other than "0", its Value replaces that number. The header,
-                        ' every grid row, the globals and strScrMVal are all rewritten below so
-                        ' the saved record and its queue key agree.
+                        ' Changed other than "0", its Value replaces that number. The header (also
+                        ' in the answer), every grid row, the globals and strScrMVal are all rewritten
+                        ' below so the saved record, its queue key and the answer agree.
                         strgendmdid = FuncGenCodeChk(strunqid, dsobj.Tables("LON_tDemandHdr").Rows(0).Item("DemandHdrID"), "DMD", dsobj.Tables("LON_tDemandHdr").Rows(0).Item("BrID"))
                         If dsobj.Tables("LON_tDemandHdr").Rows(0).Item("DemandHdrID") <> strgendmdid Then
 
@@ -517,6 +517,7 @@ Public Class OM_ManualLoanDemand
                             Dim strErrMsgParam As String
 
                             inputds.Tables(0).Rows(0).Item("DemandHdrID") = strgendmdid
+                            dsobj.Tables("LON_tDemandHdr").Rows(0).Item("DemandHdrID") = strgendmdid
 
                             strscreenxml = objthedll.FnDSToXML(inputds)
                             ' Initialise Global Var(s) from inside the Xml

@@ -42,10 +42,12 @@ Public Class ManualLoanDemandTests
     End Sub
 
     <Fact>
-    Public Sub CreateWhenShownNumberWasTakenSavesUnderNextNumber()
+    Public Sub CreateWhenShownNumberWasTakenSavesUnderNextNumberAndSaysSo()
         SeedAccounts()
         Approved()
-        Run("evOprtnTag=NC;evMnuId=M02;evUsrId=U2", Demand("1", Grid("90")))
+        Dim r = Run("evOprtnTag=NC;evMnuId=M02;evUsrId=U2", Demand("1", Grid("90")))
+        Assert.Equal("P010,P020", Codes(r(1)))
+        Assert.Equal("2", Field(r(1), "DemandHdrID"))
         Assert.Equal("150", Amount("1"))
         Assert.Equal("90", Amount("2"))
     End Sub

@@ -36,15 +36,16 @@ Namespace DAL_Loans
         ''' <summary>
         ''' Writes a new demand, or marks a change of an existing one waiting. Through a menu that
         ''' writes at once (no approval) the new demand is approved at once; else it is written with
-        ''' the flags given (approved strApprove, waiting strSendToEdit). "-1" with the message:
-        ''' P020 created, or P006 sent for approval.
+        ''' the flags given (approved strApprove, waiting strSendToEdit). "-1" with the messages of
+        ''' strXML and P020 created, or P006 sent for approval.
         ''' </summary>
         Public Function FnINSDmdDet(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal strApprove As String,
                                     ByVal strSendToEdit As String, ByVal strUpdFlag As String, ByVal AllowOverride As String, ByVal strMode As String, ByVal strLang As String) As String()
             Dim direct As Boolean = New TTUnAuthorized().FnChkApprv(strUnqID, strMnuID)(0) = "0"
             Dim ret() As String = FnSaveDemand(strUnqID, strXML, GridCol, strUsrID, strDtTime, If(direct, "Y", strApprove), If(direct, "N", strSendToEdit))
             If ret(0) <> "-1" Then Return ret
-            Return FnMsgReply("-1", If(direct, "P020", "P006"), strLang, "")
+            Dim strCode As String = If(direct, "P020", "P006")
+            Return New String() {"-1", New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncAppendMessage(strXML, strCode, "PROCESS", New StrManip().FNReadResource(strCode, strLang, "MSG"))}
         End Function
 
         ''' <summary>Writes a change: with strSendToEdit "N" the values (approved), with "R" the rejection mark only.</summary>
