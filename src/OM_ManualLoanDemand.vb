@@ -131,10 +131,10 @@ Public Class OM_ManualLoanDemand
                                 ' A new demand number is issued only when Fn_LON_sgetLnAmt_Dmd
                                 ' returns "Y". Any other reply returns V177 with status "0".
                                 If StrTxnAllwd = "Y" Then
-                                    ' The demand number is drawn here from the "DMD" sequence for
-                                    ' the operating branch, and the save in NC or GC mode checks
-                                    ' it again.
-                                    dsobj.Tables(strTblName).Rows(0).Item("DemandHdrID") = FuncGenDhdrID(strunqid, "DMD", StrOprBrID)
+                                    ' The demand number is drawn here from the "DMD" sequence with
+                                    ' no branch, the one counter of both demand screens, and the
+                                    ' save in NC or GC mode checks it again.
+                                    dsobj.Tables(strTblName).Rows(0).Item("DemandHdrID") = FuncGenDhdrID(strunqid, "DMD", "")
                                     StrRet = objdal.FnGetDescFld(strunqid, brid, prdid, acctid)
                                     If StrRet(0) = "-1" Then
                                         DSXML = objthedll.FnXMLToDS(StrRet(1), "")
@@ -510,7 +510,7 @@ Public Class OM_ManualLoanDemand
                         ' Changed other than "0", its Value replaces that number. The header (also
                         ' in the answer), every grid row, the globals and strScrMVal are all rewritten
                         ' below so the saved record, its queue key and the answer agree.
-                        strgendmdid = FuncGenCodeChk(strunqid, dsobj.Tables("LON_tDemandHdr").Rows(0).Item("DemandHdrID"), "DMD", dsobj.Tables("LON_tDemandHdr").Rows(0).Item("BrID"))
+                        strgendmdid = FuncGenCodeChk(strunqid, dsobj.Tables("LON_tDemandHdr").Rows(0).Item("DemandHdrID"), "DMD", "")
                         If dsobj.Tables("LON_tDemandHdr").Rows(0).Item("DemandHdrID") <> strgendmdid Then
 
                             Dim strCaption As String

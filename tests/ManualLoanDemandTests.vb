@@ -53,6 +53,15 @@ Public Class ManualLoanDemandTests
     End Sub
 
     <Fact>
+    Public Sub NewNumberFollowsTheChargeDemandsOfTheAccount()
+        SeedAccounts()
+        Dim charges As New OM_DemandCharges With {.ScrXmlSchema = "DemandCharges.xml", .ScrXmlCaption = "Demand_Caption.xml"}
+        Assert.Equal("-1", charges.FnSetToDB(Req("evOprtnTag=NC;evMnuId=M02", {"LON_tDemandHdr", "DemandHdrID=1", "BrID=001", "PrdID=P1", "AcctID=A1", "BusnDt=15/12/2026"},
+                                                  {"TBLCONTROL", "DemandCharges_GrdXml=" & Grid("200")}, {"TBLCONTROLDEF", "HDU_PK_ID="}), "N")(0))
+        Assert.Equal("2", Field(Run("evOprtnTag=N", Demand(""))(1), "DemandHdrID"))
+    End Sub
+
+    <Fact>
     Public Sub ChargeAndOptionEventsFillTheirFields()
         SeedAccounts()
         Assert.Equal("F", Field(UIEvent("TXTChargeID", Demand("1"))(1), "OptnType"))
