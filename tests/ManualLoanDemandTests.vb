@@ -42,12 +42,23 @@ Public Class ManualLoanDemandTests
     End Sub
 
     <Fact>
-    Public Sub CreateWhenShownNumberWasTakenSavesUnderNextNumber()
+    Public Sub CreateWhenShownNumberWasTakenSavesUnderNextNumberAndSaysSo()
         SeedAccounts()
         Approved()
-        Run("evOprtnTag=NC;evMnuId=M02;evUsrId=U2", Demand("1", Grid("90")))
+        Dim r = Run("evOprtnTag=NC;evMnuId=M02;evUsrId=U2", Demand("1", Grid("90")))
+        Assert.Equal("P010,P020", Codes(r(1)))
+        Assert.Equal("2", Field(r(1), "DemandHdrID"))
         Assert.Equal("150", Amount("1"))
         Assert.Equal("90", Amount("2"))
+    End Sub
+
+    <Fact>
+    Public Sub NewNumberFollowsTheChargeDemandsOfTheAccount()
+        SeedAccounts()
+        Dim charges As New OM_DemandCharges With {.ScrXmlSchema = "DemandCharges.xml", .ScrXmlCaption = "Demand_Caption.xml"}
+        Assert.Equal("-1", charges.FnSetToDB(Req("evOprtnTag=NC;evMnuId=M02", {"LON_tDemandHdr", "DemandHdrID=1", "BrID=001", "PrdID=P1", "AcctID=A1", "BusnDt=15/12/2026"},
+                                                  {"TBLCONTROL", "DemandCharges_GrdXml=" & Grid("200")}, {"TBLCONTROLDEF", "HDU_PK_ID="}), "N")(0))
+        Assert.Equal("2", Field(Run("evOprtnTag=N", Demand(""))(1), "DemandHdrID"))
     End Sub
 
     <Fact>
