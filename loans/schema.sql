@@ -9,7 +9,7 @@ INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SectorType', 'SELECT SectorCode AS ItemCode, SectorName AS ItemDesc FROM LON_tSectorType WHERE Approved = ''Y'' ORDER BY SectorCode');
 -- Business rules (BRValidation.ClsBRValidation): a query per table and operation that holds when it gives a true value.
 CREATE TABLE IF NOT EXISTS LON_tBRRule (TblName TEXT NOT NULL, OprTag TEXT NOT NULL, RuleSql TEXT NOT NULL, MsgCode TEXT NOT NULL, MsgParam TEXT);
--- Issue 10: loan account creation (OM_AcctCreation).
+-- Loan account creation (OM_AcctCreation).
 -- A product's charges (a percentage of the sanctioned amount, at least MinAmt) and an account's.
 CREATE TABLE IF NOT EXISTS LON_tPrdCharge (PrdID TEXT NOT NULL, ChargeID TEXT NOT NULL, ChrgPerc REAL, MinAmt REAL, PRIMARY KEY (PrdID, ChargeID));
 CREATE TABLE IF NOT EXISTS LON_tAcctCharges (BrID TEXT, PrdID TEXT, AcctID TEXT, ChargeID TEXT, APPROVE TEXT, SENDTOEDIT TEXT, CRTDBY TEXT, CRTDDT TEXT);
@@ -48,7 +48,7 @@ INSERT OR IGNORE INTO LON_tRptParam VALUES ('JwlLnApp', 1, 'BrID', 'LON_tInstEnt
 INSERT OR IGNORE INTO LON_tReport SELECT c, 'SELECT i.BrID, i.PrdID, i.AcctID, i.CusID, i.MemLName, i.SanctionDt, i.SanctionAmt, i.TenureMonths, i.TotNoOfJLItems, i.TotNetWt, ' ||
   'i.TotJLValue, @UsrID AS PrintedBy FROM LON_tInstEnt i WHERE i.BrID = @BrID AND i.PrdID = @PrdID AND i.AcctID = @AcctID'
   FROM (SELECT 'JwlLnApp' AS c UNION SELECT 'JFinLnAppln');
--- Issue 6: suit, SARFAESI, provision, ERT, AMC, documents, special settlement and payout screens.
+-- Suit, SARFAESI, provision, ERT, AMC, documents, special settlement and payout screens.
 -- The suit and SARFAESI entry of a loan account, written on approval.
 CREATE TABLE IF NOT EXISTS LON_tSuitDetl (BrID TEXT, PrdID TEXT, AcctID TEXT,
   PreliminDt TEXT, Decreeamt TEXT, FinalDecDt TEXT, FDPAmt TEXT, ExecutionDt TEXT, SuitRemarks TEXT, PropAddr TEXT, 
@@ -103,7 +103,7 @@ CREATE TABLE IF NOT EXISTS SAM_tPayOutType (PayOutType TEXT PRIMARY KEY, PayOutT
 CREATE TABLE IF NOT EXISTS SAM_tAcctPayOuts (BrID TEXT, PrdID TEXT, AcctID TEXT, PayOutID TEXT, PayOutType TEXT, PayOutBrID TEXT, PayOutPrdID TEXT, PayOutAcctID TEXT,
   CreditPercentage TEXT, Remove TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, PayOutID));
 CREATE TABLE IF NOT EXISTS SAM_tAcctPayOuts_H AS SELECT * FROM SAM_tAcctPayOuts WHERE 0;
--- Issue 5: security, collateral, guarantor, insurance and advance screens.
+-- Security, collateral, guarantor, insurance and advance screens.
 -- The mortgage details of a loan account (OM_LoanMort).
 CREATE TABLE IF NOT EXISTS LON_tLoanMort (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, MortBy TEXT, DODeedDt TEXT, DOCDt TEXT, DOMDt TEXT,
   EcumFrmDt TEXT, EcumToDt TEXT, FurEcumFrmDt TEXT, FurEcumToDt TEXT, Pincode TEXT, DocType TEXT, SubReg TEXT, DocNum TEXT, District TEXT, Taluka TEXT,
@@ -180,7 +180,7 @@ CREATE TABLE IF NOT EXISTS LON_tSecTDS_H (HistID INTEGER PRIMARY KEY AUTOINCREME
   LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('SecTDS', 'SELECT AcctID AS ItemCode, SecId AS ItemDesc FROM LON_tSecTDS ORDER BY AcctID');
--- Issue 8: claims, their exports, and the demand screens.
+-- Claims, their exports, and the demand screens.
 -- The claims of the claim screens (dates as yyyy-MM-dd); an export records each claim it wrote to a file.
 CREATE TABLE IF NOT EXISTS LON_tClaim (ClaimID TEXT PRIMARY KEY, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnType TEXT, TxnDt TEXT, Payee TEXT, Amount TEXT);
 CREATE TABLE IF NOT EXISTS LON_tClaimExport (ExportID INTEGER PRIMARY KEY AUTOINCREMENT, ClaimID TEXT, BrID TEXT, FileName TEXT, ExportedBy TEXT, ExportedDt TEXT);
@@ -203,7 +203,7 @@ CREATE TABLE IF NOT EXISTS LON_tPrdChrg (PrdID TEXT, ChargeID TEXT, ChrgDesc TEX
 CREATE TABLE IF NOT EXISTS LON_tDmdOptn (PrdID TEXT, OptnType TEXT, OptnDesc TEXT, PRIMARY KEY (PrdID, OptnType));
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('DemandCharge', 'SELECT DISTINCT ChargeID AS ItemCode, ChrgDesc AS ItemDesc FROM LON_tPrdChrg WHERE IsActive = ''Y'' ORDER BY ChargeID');
--- Issue 7: post-dated cheques. SAM_tPDC holds a loan account's cheques, one row a cheque; Status O open, C cancelled, P presented.
+-- Post-dated cheques. SAM_tPDC holds a loan account's cheques, one row a cheque; Status O open, C cancelled, P presented.
 CREATE TABLE IF NOT EXISTS SAM_tPDC (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, ChequeNo TEXT NOT NULL, ChequeDt TEXT, ChequeAmt TEXT,
   BankName TEXT, ChqType TEXT, Status TEXT, ChqTransDt TEXT, CancelDt TEXT, Approved TEXT, SendToEdit TEXT, LSTMODBY TEXT, LSTMODDT TEXT, LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT,
   PRIMARY KEY (BrID, PrdID, AcctID, ChequeNo));
@@ -228,7 +228,7 @@ CREATE TABLE IF NOT EXISTS SAM_tPDCInstr (BrID TEXT NOT NULL, Instrno TEXT NOT N
   LSTAPPRVDBY TEXT, LSTAPPRVDDT TEXT, PRIMARY KEY (BrID, Instrno, ProcessDt, CMPID));
 CREATE TABLE IF NOT EXISTS BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink TEXT NOT NULL, CmpName TEXT, BrID TEXT NOT NULL, PRDID TEXT NOT NULL, AcctID TEXT NOT NULL,
   AcctName TEXT, StaffNo TEXT, InstAmt TEXT, PRIMARY KEY (BRID_BRS_tInstrAcctLink, BrID, PRDID, AcctID));
--- Issue 3: masters of asset class, charges, document type, inspection, interest, special rate, security and jewel market rate.
+-- Masters of asset class, charges, document type, inspection, interest, special rate, security and jewel market rate.
 CREATE TABLE IF NOT EXISTS LON_tAssetClass (AssetCode TEXT PRIMARY KEY, AssetDesc TEXT, SecAmtChk TEXT, SecPercentLBound TEXT, SecPercentUBound TEXT,
   Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 CREATE TABLE IF NOT EXISTS LON_tAssetClass_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, AssetCode TEXT, AssetDesc TEXT, SecAmtChk TEXT, SecPercentLBound TEXT,
@@ -263,7 +263,7 @@ CREATE TABLE IF NOT EXISTS LON_tInterestMst (CODE TEXT PRIMARY KEY, DESCR TEXT, 
 CREATE TABLE IF NOT EXISTS LON_tInterestMst_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, CODE TEXT, DESCR TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('InterestMaster', 'SELECT CODE AS ItemCode, DESCR AS ItemDesc FROM LON_tInterestMst WHERE Approved = ''Y'' ORDER BY CODE');
--- Issue 4: account status, sanction and limit screens.
+-- Account status, sanction and limit screens.
 INSERT OR IGNORE INTO LON_tListQuery VALUES
   ('LoanProduct', 'SELECT PrdID AS ItemCode, PrdDesc AS ItemDesc FROM LON_tPrdMst ORDER BY PrdID');
 -- Which screens (ScrID) or menus (MnuID) keep history of their changes; "*" stands for any.
@@ -295,7 +295,7 @@ CREATE TABLE IF NOT EXISTS LON_tEffDtUpd (BrID TEXT NOT NULL, PrdID TEXT NOT NUL
   MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE IF NOT EXISTS LON_tEffDtUpd_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, Effectivedt TEXT, DepAmt TEXT, PerdMnth TEXT, MatDt TEXT,
   ROI TEXT, Freq TEXT, MatAmt TEXT, MatAmtChk TEXT, SecId TEXT, PropId TEXT, RezVal TEXT);
--- Issue 11: repayment schedule revisions (OM_AcctSchDetl). A revision RevID of a loan account: its date, purpose, revised amount, tenure,
+-- Repayment schedule revisions (OM_AcctSchDetl). A revision RevID of a loan account: its date, purpose, revised amount, tenure,
 -- expiry and rate variance, the installment amounts, the rate record it took (IRId, IRSrc); dates as the screen writes them (dd-MM-yyyy).
 CREATE TABLE IF NOT EXISTS LON_tAcctSchDetl (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, RevID TEXT NOT NULL, RevDate TEXT, EffDate TEXT, PurPose TEXT,
   RevType TEXT, RevLnAmt TEXT, RevDays TEXT, RevMonths TEXT, RevExpDate TEXT, RevIntVariance TEXT, RevIntVarRate TEXT, conEMI TEXT, EMiNew TEXT, EFI TEXT, PrinRepayamt TEXT,
@@ -304,7 +304,7 @@ CREATE TABLE IF NOT EXISTS LON_tAcctSchDetl (BrID TEXT NOT NULL, PrdID TEXT NOT 
 CREATE TABLE IF NOT EXISTS LON_tAcctSchDetl_H (HistID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, RevID TEXT, RevDate TEXT, EffDate TEXT, PurPose TEXT,
   RevType TEXT, RevLnAmt TEXT, RevDays TEXT, RevMonths TEXT, RevExpDate TEXT, RevIntVariance TEXT, RevIntVarRate TEXT, conEMI TEXT, EMiNew TEXT, EFI TEXT, PrinRepayamt TEXT,
   FirstmonInstAmt TEXT, RestMonInstAmt TEXT, IntRepayType TEXT, IRId TEXT, IRSrc TEXT, Approved TEXT, SendToEdit TEXT, LstModBy TEXT, LstModDt TEXT);
--- Issue 9: loan application, in-principle, risk, letter of credit and receipt number screens.
+-- Loan application, in-principle, risk, letter of credit and receipt number screens.
 -- The receipts of deposit accounts (made by the deposits module), and the changes of their numbers.
 CREATE TABLE IF NOT EXISTS DEP_tDepReceipt (BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE IF NOT EXISTS DEP_tDupCertDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, ReceiptNo TEXT, NewReceiptNo TEXT, Remarks TEXT,

@@ -1,7 +1,8 @@
 Imports Xunit
 
 ''' <summary>
-''' The screens of issue 6, which work on a loan account: a request run by its operation tag, and
+''' The suit, SARFAESI, provision, ERT, AMC, settlement, document and payout screens, which work on
+''' a loan account: a request run by its operation tag, and
 ''' the jobs they handle alike (opening, list items).
 ''' </summary>
 Public MustInherit Class LoanScreenTest

@@ -2,7 +2,7 @@ Imports WELNONOFRW.FRW.TTDeveloper
 Imports WELNONOFRW.FRW.TTXMLMessage
 
 Namespace BL_Loans
-    ''' <summary>The key-field check that the BL classes of issue 9 share.</summary>
+    ''' <summary>The key-field check that the BL classes of the letter of credit and risk screens share.</summary>
     Friend Module KeyFields
         ''' <summary>
         ''' The screen XML back with "-1" when the row of strTable holds every column of strCols;
