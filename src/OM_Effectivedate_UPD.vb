@@ -445,7 +445,7 @@ Public Class OM_Effectivedate_UPD
                         Next
                         objdal.ScrXmlSchema = _ScrXmlSchema
                         str = objthedll.FnDSToXML(ds)
-                        StrLclRet = objdal.FnLneffdt_INS(strunqid, strscreenxml)
+                        StrLclRet = objdal.FnLneffdt_INS(strunqid, str)
                         Dim strsuna() As String = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
                         ' Committing only when both the insert and the queue delete returned "-1"
                         ' keeps the record insert and its removal from the queue in one unit.

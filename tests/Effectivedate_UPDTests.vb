@@ -55,6 +55,13 @@ Public Class Effectivedate_UPDTests
     End Sub
 
     <Fact>
+    Public Sub ApproveWritesThePendingEntryNotTheCheckersRequest()
+        Run("evOprtnTag=NC", Upd("15/03/2026"))
+        Run("evOprtnTag=A;evUsrId=U2")
+        Assert.Equal("15/03/2026", Sql("SELECT DepEffDt FROM LON_tSecDetl"))
+    End Sub
+
+    <Fact>
     Public Sub ViewShowsStoredUpdateOrV002()
         Assert.Equal("V002", Codes(Run("evOprtnTag=V")(1)))
         Approved()
