@@ -422,6 +422,7 @@ Public Class OM_DefaultersLst
                     ' consistent with the writes that follow until commit or rollback.
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.trnSerializable)
                     TxnFlag = True
+                    If strmode = "GC" Then strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                     dsnew = objthedll.FnXMLToDS(strscreenxml, "")
                     XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsnew, StrErrMsg)
                     objbl.ScrXmlSchema = _ScrXmlSchema
@@ -485,6 +486,10 @@ Public Class OM_DefaultersLst
                             If StrLclRet(0) <> "-1" Then
                                 StrChkReq = "0"
                             End If
+                        End If
+                        If strmode = "GC" AndAlso objdraft.FnDeleteDraft(strunqid, strPKID)(0) <> "-1" Then
+                            StrChkReq = "0"
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P027", "validation", objthedll.FNReadResource("P027", strLang, "MSG"), "")
                         End If
                         If StrChkReq = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)

@@ -106,6 +106,13 @@ Public Class DefaultersLstTests
     End Sub
 
     <Fact>
+    Public Sub CreateFromDraftOfNewCustomerDropsTheDraft()
+        Run("evOprtnTag=NF")
+        Run("evOprtnTag=GC", Lst(pk:="1"))
+        Assert.Equal("0|1", Sql("SELECT (SELECT COUNT(*) FROM FRW_tDraft) || '|' || COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesUnapprovedEntryButNotOneWithChangePending()
         Run("evOprtnTag=NC")
         Assert.Equal("P002", Codes(Run("evOprtnTag=D")(1)))
