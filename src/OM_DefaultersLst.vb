@@ -560,7 +560,7 @@ Public Class OM_DefaultersLst
                                     If (dstxn.Tables.Count > 0) Then
                                         dstxn = objthedll.FnXMLToDS(strxml, "")
                                         For intApprov = 0 To dstxn.Tables(0).Rows.Count - 1
-                                            dstxn.Tables(0).Rows(intApprov)("GrdRecStatus") = "U"
+                                            If dstxn.Tables(0).Rows(intApprov)("GrdRecStatus") <> "D" Then dstxn.Tables(0).Rows(intApprov)("GrdRecStatus") = "U"
                                         Next
                                         dsnew.Tables("TBLCONTROL").Rows(0)("GDefaulterLst_GrdXml") = objthedll.FnXMLInAttrFrmt(dstxn)
                                     End If
@@ -606,7 +606,7 @@ Public Class OM_DefaultersLst
                                         End If
                                         dstxn = objthedll.FnXMLToDS(strxml, "")
                                         For intApprov = 0 To dstxn.Tables(0).Rows.Count - 1
-                                            dstxn.Tables(0).Rows(intApprov)("GrdRecStatus") = "U"
+                                            If dstxn.Tables(0).Rows(intApprov)("GrdRecStatus") <> "D" Then dstxn.Tables(0).Rows(intApprov)("GrdRecStatus") = "U"
                                         Next
 
                                         dsnew.Tables("TBLCONTROL").Rows(0)("GDefaulterLst_GrdXml") = objthedll.FnXMLInAttrFrmt(dstxn)

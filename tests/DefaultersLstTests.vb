@@ -90,6 +90,18 @@ Public Class DefaultersLstTests
     End Sub
 
     <Fact>
+    Public Sub ModifyOnApprovalMenuLeavesEntryUntilApproved()
+        Listed()
+        Dim t = Lst(grid:="D|1|A1", remarks:="Cleared")
+        t(3)(3) = t(3)(3).Replace("</NewDataSet>", String.Format(Row, "I", "", "A3").Substring(12))
+        Run("evOprtnTag=MC", t)
+        Const Q As String = "SELECT Remarks || '|' || (SELECT group_concat(AcctID) FROM LON_tDefaultersDetl) FROM LON_tDefaultersList"
+        Assert.Equal("Two EMIs missed|A1", Sql(Q))
+        Run("evOprtnTag=A;evUsrId=U2")
+        Assert.Equal("Cleared|A3", Sql(Q))
+    End Sub
+
+    <Fact>
     Public Sub ViewOfCustomerNotOnListGivesV083()
         Dim r = Run("evOprtnTag=V")
         Assert.Equal("V083", Codes(r(1)))

@@ -41,7 +41,8 @@ Namespace DAL_Loans
         ''' <summary>
         ''' Puts the customer of strXML on the list (or changes his entry) with its Remarks and writes
         ''' the grid's rows. intApp 1 writes it approved and keeps a copy in the history; 0 leaves it
-        ''' waiting for approval (SendToEdit strEditAllow). "-1" with the message of the save.
+        ''' waiting for approval (SendToEdit strEditAllow), and an approved entry as it is (the
+        ''' approval writes the change). "-1" with the message of the save.
         ''' </summary>
         Public Function FnInsDefaultLst(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal strLstModBy As String,
                                         ByVal strEditAllow As String, ByVal intApp As Integer, ByVal AllowOverride As Object, ByVal strMode As String, ByVal strLang As String) As String()
@@ -49,27 +50,29 @@ Namespace DAL_Loans
             Dim row As DataRow = FnFirstRow(ds.Tables("LON_tDefaultersList"))
             Dim cusID As String = FnVal(row, "CusID")
             Dim prms() As Object = {"@c", cusID, "@r", FnVal(row, "Remarks"), "@a", If(intApp = 1, "Y", "N"), "@s", If(intApp = 1, "N", strEditAllow), "@u", strUsrID, "@t", strDtTime}
-            If DataAccess.FnExecute(strUnqID, "UPDATE LON_tDefaultersList SET Remarks = @r, Approved = CASE WHEN Approved = 'Y' THEN 'Y' ELSE @a END, SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE CusID = @c", prms) = 0 Then
+            Dim blnWait As Boolean = intApp = 0 AndAlso FnDefaltAppChk(strUnqID, cusID) = "0"
+            If DataAccess.FnExecute(strUnqID, "UPDATE LON_tDefaultersList SET " & If(blnWait, "", "Remarks = @r, Approved = CASE WHEN Approved = 'Y' THEN 'Y' ELSE @a END, ") &
+                    "SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE CusID = @c", prms) = 0 Then
                 DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tDefaultersList (CusID, Remarks, Approved, SendToEdit, LstModBy, LstModDt) VALUES (@c, @r, @a, @s, @u, @t)", prms)
+            ElseIf blnWait Then
+                Return FnMsgReply("-1", If(strMode = "MC", "P001", "P006"), strLang, "")
             End If
-            Dim grid As String = FnVal(FnFirstRow(ds.Tables("TBLCONTROL")), "GDefaulterLst_GrdXml")
-            For Each dt As DataTable In New StrManip().FnXMLToDS(grid).Tables
-                For Each g As DataRow In dt.Rows
-                    FnWriteDefault(strUnqID, cusID, g)
-                Next
-            Next
+            FnWriteGrid(strUnqID, cusID, ds)
             If intApp = 1 Then FnHist(strUnqID, cusID)
             Return FnMsgReply("-1", If(strMode = "MC", "P001", If(intApp = 1, "P020", "P006")), strLang, "")
         End Function
 
         ''' <summary>
         ''' Writes the customer's entry of strXML: strEditAllow "N" (approved) writes its Remarks and
-        ''' approves it, "R" (rejected) only marks it; intApp 1 keeps a copy in the history. "0" with
-        ''' V023 when he is not on the list.
+        ''' approves it, with the grid's rows when the entry was approved before (a change), "R"
+        ''' (rejected) only marks it; intApp 1 keeps a copy in the history. "0" with V023 when he is
+        ''' not on the list.
         ''' </summary>
         Public Function FnUpdDefaultLst(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal AllowOverride As Object,
                                         ByVal strEditAllow As String, ByVal intApp As Integer, ByVal strMode As String, ByVal strLang As String) As String()
-            Dim row As DataRow = FnFirstRow(FnTables(strXML).Tables("LON_tDefaultersList"))
+            Dim ds As DataSet = FnTables(strXML)
+            Dim row As DataRow = FnFirstRow(ds.Tables("LON_tDefaultersList"))
+            If strEditAllow = "N" AndAlso FnDefaltAppChk(strUnqID, FnVal(row, "CusID")) = "0" Then FnWriteGrid(strUnqID, FnVal(row, "CusID"), ds)
             Dim sets As String = If(strEditAllow = "N", "Remarks = @r, Approved = 'Y', ", "")
             If DataAccess.FnExecute(strUnqID, "UPDATE LON_tDefaultersList SET " & sets & "SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE CusID = @c",
                     "@c", FnVal(row, "CusID"), "@r", FnVal(row, "Remarks"), "@s", strEditAllow, "@u", strUsrID, "@t", strDtTime) = 0 Then Return FnMsgReply("0", "V023", strLang, "Customer")
@@ -93,6 +96,15 @@ Namespace DAL_Loans
             If DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tDefaultersList WHERE CusID = @c", "@c", strCusID) = 0 Then Return FnMsgReply("0", "V023", strLang, "Customer")
             Return New String() {"-1", ""}
         End Function
+
+        ''' <summary>Writes each default of the grid GDefaulterLst_GrdXml of the TBLCONTROL row of ds.</summary>
+        Private Sub FnWriteGrid(ByVal strUnqID As String, ByVal strCusID As String, ByVal ds As DataSet)
+            For Each dt As DataTable In New StrManip().FnXMLToDS(FnVal(FnFirstRow(ds.Tables("TBLCONTROL")), "GDefaulterLst_GrdXml")).Tables
+                For Each g As DataRow In dt.Rows
+                    FnWriteDefault(strUnqID, strCusID, g)
+                Next
+            Next
+        End Sub
 
         ''' <summary>Inserts ("I" or no SlNo, numbered after the customer's last), removes ("D") or changes a default of the grid.</summary>
         Private Sub FnWriteDefault(ByVal strUnqID As String, ByVal strCusID As String, ByVal g As DataRow)
