@@ -474,6 +474,9 @@ Public Class OM_LON_CancelLmt
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
+                    Else
+                        StrErrMsg = StrLclRet(1)
+                        strRetDraft = StrLclRet(0)
                     End If
 
                     If strmode = "GC" Then

@@ -102,4 +102,10 @@ Public Class LON_CancelLmtTests
         Assert.Equal("V404", Codes(r(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
     End Sub
+
+    <Fact>
+    Public Sub ModifyCancellingMoreThanUndrawnIsRefusedWithV404()
+        Dim r = Run("evOprtnTag=MC", Ert("45000"))
+        Assert.Equal("0|V404", r(0) & "|" & Codes(r(1)))
+    End Sub
 End Class
