@@ -230,6 +230,12 @@ Public Class OM_LON_CancelLmt
 
                         End If
 
+                    Else
+                        ' Nothing waits: the stored cancellation, as in view mode.
+                        dssel = objthedll.FnXMLToDS(objdal.Fngetdata(strunqid, strBrID, strPrdID, strAcctID)(1))
+                        dssel.Tables.Add(dsobj.Tables("TBLCONTROLDEF").Copy)
+                        StrRet(0) = "-1"
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dssel, StrErrMsg)
                     End If
                 Case "U"
                     strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")

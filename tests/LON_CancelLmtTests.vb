@@ -49,6 +49,13 @@ Public Class LON_CancelLmtTests
     End Sub
 
     <Fact>
+    Public Sub ModifyFetchOfAccountWithStoredCancellationShowsIt()
+        Approved()
+        Dim r = Run("evOprtnTag=M", Ert(""))
+        Assert.Equal("-1|40000", r(0) & "|" & Field(r(1), "LnCancelAmt"))
+    End Sub
+
+    <Fact>
     Public Sub ApproveLowersSanctionAndKeepsHistory()
         Approved()
         Assert.Equal("60000.0", Sql("SELECT SanctionAmt FROM LON_tInstEnt"))
