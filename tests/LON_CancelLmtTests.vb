@@ -36,9 +36,16 @@ Public Class LON_CancelLmtTests
     End Sub
 
     <Fact>
-    Public Sub NewGivesUndrawnSanctionAndPartPaymentGivesScheduleStart()
+    Public Sub NewGivesUndrawnSanction()
         Assert.Equal("40000", Field(Run("evOprtnTag=N", Ert(""))(1), "LnCancelAmt"))
-        Assert.Equal("01/01/2026", Field(Run("evOprtnTag=N", Ert("", "Part Payment"))(1), "SchBeginDt"))
+    End Sub
+
+    <Fact>
+    Public Sub NewPartPaymentGivesRevisedEMIOverRemainingTenure()
+        Sql("UPDATE LON_tInstEnt SET SchBeginDt = @d", "@d", Date.Today.AddMonths(-12).ToString("dd/MM/yyyy"))
+        Dim r = Run("evOprtnTag=N", Ert("", "Part Payment"))
+        Assert.Equal("40369.05|55000|23|2637.71|" & New Date(Date.Today.Year, Date.Today.Month, 1).AddMonths(1).ToString("dd/MM/yyyy"),
+            String.Join("|", {"SchOsamt", "Osamt", "RTEN", "REMI", "SchBeginDt"}.Select(Function(f) Field(r(1), f))))
     End Sub
 
     <Fact>

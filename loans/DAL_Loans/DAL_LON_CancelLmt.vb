@@ -22,9 +22,29 @@ Namespace DAL_Loans
             Return New String() {If(r(0) = "-1", "-1", "1"), r(1)}
         End Function
 
-        ''' <summary>"-1" with the figures of a part payment from the account, as FnLngetdata, with the schedule's SchBeginDt.</summary>
+        ''' <summary>
+        ''' "-1" with the figures of a part payment from the account, as FnLngetdata, the amount
+        ''' (LnCancelAmt) left blank for the user: SchOsamt the balance that the account's schedule
+        ''' (LnAmt over Tenure months at ROI from SchBeginDt, ClsDAL_RepayCalc) leaves after the
+        ''' installments due by today, REVTENURERYRS the installments left, REVEMI the installment
+        ''' that repays the outstanding (Osamt) over them, SchBeginDt the due date of the next one.
+        ''' </summary>
         Public Function FnLngetprepaydata(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnLngetdata(strUnqID, strBrID, strPrdID, strAcctID)
+            Dim r() As String = FnLngetdata(strUnqID, strBrID, strPrdID, strAcctID)
+            If r(0) <> "-1" Then Return r
+            Dim ds As DataSet = New StrManip().FnXMLToDS(r(1)), row As DataRow = ds.Tables(0).Rows(0)
+            Dim calc As New DALCommon.ClsDAL_RepayCalc, inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+            Dim dtBegin As Date = Date.ParseExact(FnVal(row, "SchBeginDt"), "dd/MM/yyyy", inv)
+            Dim sch() As String = calc.FnRepaymentList("EFI", Val(FnVal(row, "LnAmt")), 0, CInt(Val(FnVal(row, "Tenure"))), 0, Val(FnVal(row, "ROI")), "M", dtBegin.Year, dtBegin.Month)
+            If sch(0) <> "-1" Then Return sch
+            Dim rows As DataRowCollection = New StrManip().FnXMLToDS(sch(2)).Tables(0).Rows
+            Dim k As Integer = rows.Cast(Of DataRow).Count(Function(d) Date.ParseExact(CStr(d("DueDate")), "dd/MM/yyyy", inv) <= Date.Today)
+            row("LnCancelAmt") = ""
+            row("SchOsamt") = If(k = 0, FnVal(row, "LnAmt"), rows(k - 1)("Balance"))
+            row("REVTENURERYRS") = rows.Count - k
+            row("REVEMI") = FnVal(New StrManip().FnXMLToDS(calc.FnCalcRepayments("EFI", Val(FnVal(row, "Osamt")), 0, rows.Count - k, 0, Val(FnVal(row, "ROI")), "M")(1)).Tables(0).Rows(0), "RestRpyMntAmt")
+            row("SchBeginDt") = If(k < rows.Count, rows(k)("DueDate"), "")
+            Return New String() {"-1", New StrManip().FnDSToXML(ds)}
         End Function
 
         ''' <summary>"-1" with the account's stored cancellation, or, when it has none, the figures from the account (FnLngetdata).</summary>
