@@ -90,6 +90,18 @@ Public Class DefaultersLstTests
     End Sub
 
     <Fact>
+    Public Sub ModifyOnApprovalMenuLeavesEntryUntilApproved()
+        Listed()
+        Dim t = Lst(grid:="D|1|A1", remarks:="Cleared")
+        t(3)(3) = t(3)(3).Replace("</NewDataSet>", String.Format(Row, "I", "", "A3").Substring(12))
+        Run("evOprtnTag=MC", t)
+        Const Q As String = "SELECT Remarks || '|' || (SELECT group_concat(AcctID) FROM LON_tDefaultersDetl) FROM LON_tDefaultersList"
+        Assert.Equal("Two EMIs missed|A1", Sql(Q))
+        Run("evOprtnTag=A;evUsrId=U2")
+        Assert.Equal("Cleared|A3", Sql(Q))
+    End Sub
+
+    <Fact>
     Public Sub ViewOfCustomerNotOnListGivesV083()
         Dim r = Run("evOprtnTag=V")
         Assert.Equal("V083", Codes(r(1)))
@@ -103,6 +115,13 @@ Public Class DefaultersLstTests
         Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Lst(pk:="1", remarks:="Draft two"))(1)))
         Assert.Equal("Draft two", Field(Run("evOprtnTag=G", Lst(pk:="1"))(1), "Remarks"))
         Assert.Equal("P006", Codes(Run("evOprtnTag=GC", Lst(pk:="1"))(1)))
+    End Sub
+
+    <Fact>
+    Public Sub CreateFromDraftOfNewCustomerDropsTheDraft()
+        Run("evOprtnTag=NF")
+        Run("evOprtnTag=GC", Lst(pk:="1"))
+        Assert.Equal("0|1", Sql("SELECT (SELECT COUNT(*) FROM FRW_tDraft) || '|' || COUNT(*) FROM FRW_tUnAuth"))
     End Sub
 
     <Fact>

@@ -36,9 +36,16 @@ Public Class LON_CancelLmtTests
     End Sub
 
     <Fact>
-    Public Sub NewGivesUndrawnSanctionAndPartPaymentGivesScheduleStart()
+    Public Sub NewGivesUndrawnSanction()
         Assert.Equal("40000", Field(Run("evOprtnTag=N", Ert(""))(1), "LnCancelAmt"))
-        Assert.Equal("01/01/2026", Field(Run("evOprtnTag=N", Ert("", "Part Payment"))(1), "SchBeginDt"))
+    End Sub
+
+    <Fact>
+    Public Sub NewPartPaymentGivesRevisedEMIOverRemainingTenure()
+        Sql("UPDATE LON_tInstEnt SET SchBeginDt = @d", "@d", Date.Today.AddMonths(-12).ToString("dd/MM/yyyy"))
+        Dim r = Run("evOprtnTag=N", Ert("", "Part Payment"))
+        Assert.Equal("40369.05|55000|23|2637.71|" & New Date(Date.Today.Year, Date.Today.Month, 1).AddMonths(1).ToString("dd/MM/yyyy"),
+            String.Join("|", {"SchOsamt", "Osamt", "RTEN", "REMI", "SchBeginDt"}.Select(Function(f) Field(r(1), f))))
     End Sub
 
     <Fact>
@@ -46,6 +53,13 @@ Public Class LON_CancelLmtTests
         Dim r = Run("evOprtnTag=M", Ert(""))
         Assert.Equal("-1", r(0))
         Assert.Equal("01/01/2026", Field(r(1), "SchBeginDt"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyFetchOfAccountWithStoredCancellationShowsIt()
+        Approved()
+        Dim r = Run("evOprtnTag=M", Ert(""))
+        Assert.Equal("-1|40000", r(0) & "|" & Field(r(1), "LnCancelAmt"))
     End Sub
 
     <Fact>
@@ -108,5 +122,11 @@ Public Class LON_CancelLmtTests
         Dim r = Run("evOprtnTag=NC", Ert("45000"))
         Assert.Equal("V404", Codes(r(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyCancellingMoreThanUndrawnIsRefusedWithV404()
+        Dim r = Run("evOprtnTag=MC", Ert("45000"))
+        Assert.Equal("0|V404", r(0) & "|" & Codes(r(1)))
     End Sub
 End Class
