@@ -193,6 +193,10 @@ Public Class OM_AcctPayOuts
                             'code added for if the user having unauth records ,he retfetches Unauth record or makes a new record for the same primary key fields.
                             objsys.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrID, "N", "N")
                             If dsAcct.Tables.Count > 0 Then
+                                If Not ds.Tables("SAM_tAcctPayOuts").Columns.Contains("DBrID") Then
+                                    ds.Tables("SAM_tAcctPayOuts").Columns.Add("DBrID")
+                                    ds.Tables("SAM_tAcctPayOuts").Columns.Add("DPrdID")
+                                End If
                                 ds.Tables("SAM_tAcctPayOuts").Rows(0).Item("DBrID") = dsAcct.Tables("SAM_tAcctPayOuts").Rows(0).Item("DBrID")
                                 ds.Tables("SAM_tAcctPayOuts").Rows(0).Item("DPrdID") = dsAcct.Tables("SAM_tAcctPayOuts").Rows(0).Item("DPrdID")
                                 ds.Tables("TBLCONTROL").Rows(0).Item("AcctName") = dsAcct.Tables("SAM_tAcctPayOuts").Rows(0).Item("DAcctID")
@@ -277,8 +281,10 @@ Public Class OM_AcctPayOuts
                                 objWELNONOGEN.FnChngEntColValues(ColnEntVar, "evModifiedDate", DsRecstatus.Tables(0).Rows(0).Item("LstModDt"))
                             End If
                             If dsAcct.Tables.Count > 0 Then
+                                If Not dsobj.Tables("SAM_tAcctPayOuts").Columns.Contains("DBrID") Then
                                 dsobj.Tables("SAM_tAcctPayOuts").Columns.Add("DBrID")
                                 dsobj.Tables("SAM_tAcctPayOuts").Columns.Add("DPrdID")
+                                End If
                                 dsobj.Tables("SAM_tAcctPayOuts").Rows(0).Item("DBrID") = dsAcct.Tables("SAM_tAcctPayOuts").Rows(0).Item("DBrID")
                                 dsobj.Tables("SAM_tAcctPayOuts").Rows(0).Item("DPrdID") = dsAcct.Tables("SAM_tAcctPayOuts").Rows(0).Item("DPrdID")
                                 dsobj.Tables("TBLCONTROL").Rows(0).Item("AcctName") = dsAcct.Tables("SAM_tAcctPayOuts").Rows(0).Item("DAcctID")

@@ -50,6 +50,15 @@ Public Class AcctPayOutsTests
     End Sub
 
     <Fact>
+    Public Sub FetchWithNamesWorksWithoutPayoutsAndWhilePending()
+        Assert.Equal("-1", Run("evOprtnTag=N", Pay())(0))
+        Run("evOprtnTag=NC", Pay(names:=False))
+        Dim m = Run("evOprtnTag=M", Pay())
+        Assert.Equal("-1", m(0))
+        Assert.Equal("Savings", Field(m(1), "DPrdID"))
+    End Sub
+
+    <Fact>
     Public Sub NewForUnknownAccountIsRefused()
         Dim xml = Req("", Pay(names:=False)).Replace("<AcctID>A1</AcctID>", "<AcctID>ZZ</AcctID>")
         Dim r As String() = Screen().FnFetchFrmDB(xml)
