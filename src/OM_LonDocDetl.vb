@@ -343,6 +343,7 @@ Public Class OM_LonDocDetl
 
                 Case "NC", "GC"
 
+                    objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     strDetXML = objTDll.FnDSToXML(dsOM)
                     strInsRetVal = New String(2) {}
 
@@ -373,8 +374,8 @@ Public Class OM_LonDocDetl
 
                                 objTxn.FuncCommitTransaction(strUnqID)
                             Else
-                                strFrmDBRetVal(0) = "-1"
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objTDll.FNReadResource("P006", strLang, "MSG"))
+                                strFrmDBRetVal(0) = strLclRet(0)
+                                StrErrMsg = strLclRet(1)
 
                                 objTxn.FuncRollbackTransaction(strUnqID)
                             End If
@@ -386,6 +387,9 @@ Public Class OM_LonDocDetl
                             Return strFrmDBRetVal
                         End If
 
+                    Else
+                        strFrmDBRetVal(0) = strLclRet(0)
+                        StrErrMsg = strLclRet(1)
                     End If
 
                     strFrmDBRetVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)

@@ -52,6 +52,18 @@ Public Class LonDocDetlTests
     End Sub
 
     <Fact>
+    Public Sub CreateOnAccountWithDocumentsOrUnknownAccountFails()
+        Approved()
+        Dim r = Run("evOprtnTag=NC", Docs())
+        Assert.Equal("0", r(0))
+        Assert.Equal("E002", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth WHERE Status = 'P'"))
+        Dim u As String() = Screen().FnSetToDB(Req("evOprtnTag=NC", Docs()).Replace("<AcctID>A1</AcctID>", "<AcctID>ZZ</AcctID>"), False)
+        Assert.Equal("0", u(0))
+        Assert.Equal("V023", Codes(u(1)))
+    End Sub
+
+    <Fact>
     Public Sub MakerCannotApproveOwnDocuments()
         Run("evOprtnTag=NC", Docs())
         Assert.Equal("V040", Codes(Run("evOprtnTag=A", Docs())(1)))
