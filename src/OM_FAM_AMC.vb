@@ -482,6 +482,10 @@ Public Class OM_FAM_AMC
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
+                    Else
+                        If StrLclRet(0) <> "1" Then StrErrMsg = StrLclRet(1)
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                        Return StrLclRet
                     End If
 
                     If strmode = "GC" Then

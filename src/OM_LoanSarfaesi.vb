@@ -501,6 +501,10 @@ Public  Class OM_LoanSarfaesi
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
+                    Else
+                        StrErrMsg = StrLclRet(1)
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                        Return StrLclRet
                     End If
                     If strmode = "GC" Then
                         StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)

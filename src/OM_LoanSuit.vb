@@ -505,6 +505,10 @@ Public Class OM_LoanSuit
                         StrLclRet(1) = StrErrMsg ' Response XML passed to Base Class
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
+                    Else
+                        StrErrMsg = StrLclRet(1)
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                        Return StrLclRet
                     End If
 
                     If strmode = "GC" Then

@@ -80,6 +80,15 @@ Public Class FAM_AMCTests
     End Sub
 
     <Fact>
+    Public Sub ChangeWithoutAmountIsRefused()
+        Approve(Amc())
+        Dim r = Run("evOprtnTag=MC", Amc(amount:=""))
+        Assert.Equal("1", r(0))
+        Assert.Equal("V023", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyWithoutContractGivesV017()
         Assert.Equal("V017", Codes(Run("evOprtnTag=M", Amc())(1)))
     End Sub

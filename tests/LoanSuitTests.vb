@@ -80,6 +80,14 @@ Public Class LoanSuitTests
     End Sub
 
     <Fact>
+    Public Sub ChangeOfUnknownAccountGivesV023()
+        Dim r = Run("evOprtnTag=MC", Suit("ZZ"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("V023", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyWithoutSuitGivesV017()
         Assert.Equal("V017", Codes(Run("evOprtnTag=M", Suit())(1)))
     End Sub
