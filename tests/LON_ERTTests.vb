@@ -54,6 +54,12 @@ Public Class LON_ERTTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalRevisesTheLoanAccount()
+        Approved()
+        Assert.Equal("900|9|60", Sql("SELECT EMI || '|' || ROI || '|' || Tenure FROM LON_tInstEnt WHERE AcctID = 'A1'"))
+    End Sub
+
+    <Fact>
     Public Sub CreateOfExistingRevisionGivesV023()
         Approved()
         Assert.Equal("V023", Codes(Run("evOprtnTag=NC", Ert())(1)))

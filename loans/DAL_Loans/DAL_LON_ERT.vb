@@ -30,5 +30,14 @@ Namespace DAL_Loans
             If row.Table.Columns.Contains("LSTMODBY") Then FnWrite(strUnqID, row, strUsrID, strDtTime)
             Return New String() {"-1", ""}
         End Function
+
+        ''' <summary>Writes the approved revision and applies its EMI, rate and tenure (Tenr) to the loan account (LON_tInstEnt).</summary>
+        Public Overrides Function FnUpdLONAct(ByVal strMnuID As String, ByVal strUnqID As String, ByVal strXML As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal AllowOverride As Object,
+                                              ByVal strNxtStg As String, ByVal intLevel As Integer, ByVal strMode As String, ByVal strLang As String) As String()
+            Dim row As DataRow = New StrManip().FnXMLToDS(strXML).Tables(0).Rows(0)
+            DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET EMI = @e, ROI = @r, Tenure = @t WHERE BrID = @b AND PrdID = @p AND AcctID = @a",
+                "@e", FnVal(row, "EMI"), "@r", FnVal(row, "ROI"), "@t", FnVal(row, "Tenr"), "@b", FnVal(row, "BrID"), "@p", FnVal(row, "PrdID"), "@a", FnVal(row, "AcctID"))
+            Return MyBase.FnUpdLONAct(strMnuID, strUnqID, strXML, strDtTime, strUsrID, AllowOverride, strNxtStg, intLevel, strMode, strLang)
+        End Function
     End Class
 End Namespace
