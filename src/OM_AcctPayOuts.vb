@@ -809,8 +809,8 @@ Public Class OM_AcctPayOuts
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
                     End If
-                ' Reject. The pending record is removed first, then the screen data is written
-                ' through FnInsAcctPayOuts with sedit R, app N and no history. Both steps must
+                ' Reject. The pending record is removed first, then FnInsAcctPayOuts marks the
+                ' stored payouts with sedit R, their values left as they were. Both steps must
                 ' succeed for a commit.
                 Case "R"
                     ''''''''''''''''For the Reject Purpose''''''''''''''''''''''''

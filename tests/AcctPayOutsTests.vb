@@ -110,6 +110,15 @@ Public Class AcctPayOutsTests
     End Sub
 
     <Fact>
+    Public Sub ChangeLeavesStoredPayoutsUntilApprovedAndAfterReject()
+        Approved()
+        Run("evOprtnTag=MC", Pay(pct:="70", st:="U", id:="1"))
+        Assert.Equal("100|Y", Sql("SELECT CreditPercentage || '|' || SendToEdit FROM SAM_tAcctPayOuts"))
+        Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Pay(pct:="70", st:="U", id:="1"))(1)))
+        Assert.Equal("100", Sql("SELECT CreditPercentage FROM SAM_tAcctPayOuts"))
+    End Sub
+
+    <Fact>
     Public Sub ViewAndHistoryShowPayouts()
         Approved()
         Dim v = Run("evOprtnTag=V", Pay(names:=False))

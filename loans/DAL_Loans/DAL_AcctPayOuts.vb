@@ -75,7 +75,10 @@ Namespace DAL_Loans
         ''' <summary>
         ''' Writes the grid of the screen XML: a row of GrdRecStatus "D" is removed, any other is
         ''' written by its PayOutID with Approved strApp and SendToEdit strSendToEdit, stamped with
-        ''' the user and strLogDt. intHist 1 keeps a copy of the account's payouts in the history.
+        ''' the user and strLogDt; an approval (A) of an empty grid removes the account's payouts.
+        ''' A reject (R), and a change (MC) that waits for approval (strSendToEdit "Y"), write only
+        ''' SendToEdit (and the change's stamp): the values wait in the queue. intHist 1 keeps a
+        ''' copy of the account's payouts in the history.
         ''' </summary>
         Public Function FnInsAcctPayOuts(ByVal strUnqID As String, ByVal strScrID As String, ByVal strXML As String, ByVal strLogDt As String, ByVal strUsrID As String, ByVal strApp As String,
                                          ByVal strSendToEdit As String, ByVal intHist As Integer, ByVal AllowOverride As Object, ByVal strMnuID As String, ByVal strLang As String, ByVal strOprtn As String) As String()
@@ -84,6 +87,12 @@ Namespace DAL_Loans
             Dim acct As DataRow = ds.Tables("SAM_tAcctPayOuts").Rows(0)
             Dim k() As Object = {"@b", FnVal(acct, "BrID"), "@p", FnVal(acct, "PrdID"), "@a", FnVal(acct, "AcctID")}
             Dim grid As DataSet = New StrManip().FnXMLToDS(FnVal(ds.Tables("TBLCONTROL").Rows(0), "GrdAcctPayOut_GrdXml"))
+            If strOprtn = "R" OrElse (strOprtn = "MC" AndAlso strSendToEdit = "Y") Then
+                DataAccess.FnExecute(strUnqID, "UPDATE SAM_tAcctPayOuts SET SendToEdit = @s" & If(strOprtn = "R", "", ", LstModBy = @u, LstModDt = @t") & KeyWhr,
+                    k.Concat({"@s", strSendToEdit, "@u", strUsrID, "@t", strLogDt}).ToArray())
+                Return New String() {"-1", ""}
+            End If
+            If strOprtn = "A" AndAlso grid.Tables.Count = 0 Then DataAccess.FnExecute(strUnqID, "DELETE FROM SAM_tAcctPayOuts" & KeyWhr, k)
             For Each row As DataRow In If(grid.Tables.Count = 0, New DataRow() {}, grid.Tables(0).Select())
                 Dim prms() As Object = k.Concat({"@id", FnVal(row, "PayOutID"), "@ty", FnVal(row, "PayOutType"), "@pb", FnVal(row, "PayOutBrID"), "@pp", FnVal(row, "PayOutPrdID"),
                     "@pa", FnVal(row, "PayOutAcctID"), "@cp", FnVal(row, "CreditPercentage"), "@rm", FnVal(row, "Remove"), "@ap", strApp, "@s", strSendToEdit, "@u", strUsrID, "@t", strLogDt}).ToArray()
@@ -95,7 +104,6 @@ Namespace DAL_Loans
                         "PayOutBrID = @pb, PayOutPrdID = @pp, PayOutAcctID = @pa, CreditPercentage = @cp, Remove = @rm, Approved = @ap, SendToEdit = @s, LstModBy = @u, LstModDt = @t", prms)
                 End If
             Next
-            If strOprtn = "R" Then DataAccess.FnExecute(strUnqID, "UPDATE SAM_tAcctPayOuts SET SendToEdit = 'R'" & KeyWhr, k)
             If intHist = 1 Then DataAccess.FnExecute(strUnqID, "INSERT INTO SAM_tAcctPayOuts_H SELECT * FROM SAM_tAcctPayOuts" & KeyWhr, k)
             Return New String() {"-1", ""}
         End Function
