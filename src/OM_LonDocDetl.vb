@@ -401,7 +401,7 @@ Public Class OM_LonDocDetl
                     strDetXML = objTDll.FnDSToXML(dsOM)
                     strApprvRet = objuna.FnApprove(strUnqID, strMnuID, strKeyVal, strOprBrID, strUsrID, strBusDate)
                     If strApprvRet(0) = "1" Then
-                        strLclRet = objDAL.FnApproveAOD(strUnqID, strBrId, strPrdID, strAcctID)
+                        strLclRet = objDAL.FnApproveAOD(strUnqID, strBrId, strPrdID, strAcctID, strApprvRet(1))
                         If strLclRet(0) = "-1" Then
                             strFrmDBRetVal(0) = "-1"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "Error", objTDll.FNReadResource("E001", strLang, "MSG"))

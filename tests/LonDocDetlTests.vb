@@ -86,10 +86,19 @@ Public Class LonDocDetlTests
     Public Sub ChangeWaitsForApproval()
         Approved()
         Assert.Equal("-1", Run("evOprtnTag=MC", Docs(recDt:="2026-12-10"))(0))
-        Assert.Equal("2026-12-10", Sql("SELECT DocRecDt FROM LON_tDocDetails"))
         Assert.Equal("Y", Sql("SELECT SENDTOEDIT FROM LON_tDocDetails"))
         Assert.StartsWith("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Docs())(1)))
+        Assert.Equal("2026-12-10", Sql("SELECT DocRecDt FROM LON_tDocDetails WHERE APPROVE = 'Y'"))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth WHERE Status = 'P'"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeLeavesApprovedDocumentsUntilApprovedAndAfterReject()
+        Approved()
+        Run("evOprtnTag=MC", Docs(recDt:="2026-12-10"))
+        Assert.Equal("2026-12-01|Y", Sql("SELECT DocRecDt || '|' || APPROVE FROM LON_tDocDetails"))
+        Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Docs())(1)))
+        Assert.Equal("2026-12-01|Y", Sql("SELECT DocRecDt || '|' || APPROVE FROM LON_tDocDetails"))
     End Sub
 
     <Fact>

@@ -42,10 +42,9 @@ Namespace DAL_Loans
             Return New String() {"-1", ""}
         End Function
 
-        ''' <summary>Replaces the account's documents with those of the screen's grid, waiting for approval.</summary>
+        ''' <summary>Marks the account's documents waiting for approval (SENDTOEDIT "Y"); the change's grid waits in the queue until the approval writes it.</summary>
         Public Function FnModifyDocDetl(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strXML As String) As String()
-            DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tDocDetails" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
-            FnWriteGrid(strUnqID, strBrID, strPrdID, strAcctID, strXML, "Y")
+            DataAccess.FnExecute(strUnqID, "UPDATE LON_tDocDetails SET SENDTOEDIT = 'Y'" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             Return New String() {"-1", ""}
         End Function
 
@@ -59,8 +58,16 @@ Namespace DAL_Loans
             Next
         End Sub
 
-        ''' <summary>Approves the account's documents waiting for it and keeps a copy in the history: "1", or "-1" when none waits.</summary>
-        Public Function FnApproveAOD(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+        ''' <summary>
+        ''' Approves the account's documents waiting for it and keeps a copy in the history: "1", or
+        ''' "-1" when none waits. Where the pending entry (FnApprove's reply) is given, its grid
+        ''' first replaces the account's documents.
+        ''' </summary>
+        Public Function FnApproveAOD(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, Optional ByVal strPending As String = "") As String()
+            If strPending <> "" Then
+                DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tDocDetails" & KeyWhr, "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
+                FnWriteGrid(strUnqID, strBrID, strPrdID, strAcctID, New StrManip().FnXMLToDS(strPending).Tables(0).Rows(0)(0), "Y")
+            End If
             Dim n As Integer = DataAccess.FnExecute(strUnqID, "UPDATE LON_tDocDetails SET APPROVE = 'Y', REJECT = 'N', SENDTOEDIT = 'N'" & KeyWhr & " AND SENDTOEDIT = 'Y'",
                 "@b", strBrID, "@p", strPrdID, "@a", strAcctID)
             If n = 0 Then Return New String() {"-1", ""}
