@@ -50,6 +50,15 @@ Public Class AcctPayOutsTests
     End Sub
 
     <Fact>
+    Public Sub FetchWithNamesWorksWithoutPayoutsAndWhilePending()
+        Assert.Equal("-1", Run("evOprtnTag=N", Pay())(0))
+        Run("evOprtnTag=NC", Pay(names:=False))
+        Dim m = Run("evOprtnTag=M", Pay())
+        Assert.Equal("-1", m(0))
+        Assert.Equal("Savings", Field(m(1), "DPrdID"))
+    End Sub
+
+    <Fact>
     Public Sub NewForUnknownAccountIsRefused()
         Dim xml = Req("", Pay(names:=False)).Replace("<AcctID>A1</AcctID>", "<AcctID>ZZ</AcctID>")
         Dim r As String() = Screen().FnFetchFrmDB(xml)
@@ -98,6 +107,15 @@ Public Class AcctPayOutsTests
         Assert.Equal("Y", Sql("SELECT SendToEdit FROM SAM_tAcctPayOuts"))
         Run("evOprtnTag=A;evUsrId=U2", Pay())
         Assert.Equal("40", Sql("SELECT CreditPercentage FROM SAM_tAcctPayOuts WHERE PayOutID = '1'"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeLeavesStoredPayoutsUntilApprovedAndAfterReject()
+        Approved()
+        Run("evOprtnTag=MC", Pay(pct:="70", st:="U", id:="1"))
+        Assert.Equal("100|Y", Sql("SELECT CreditPercentage || '|' || SendToEdit FROM SAM_tAcctPayOuts"))
+        Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Pay(pct:="70", st:="U", id:="1"))(1)))
+        Assert.Equal("100", Sql("SELECT CreditPercentage FROM SAM_tAcctPayOuts"))
     End Sub
 
     <Fact>

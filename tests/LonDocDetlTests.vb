@@ -52,6 +52,18 @@ Public Class LonDocDetlTests
     End Sub
 
     <Fact>
+    Public Sub CreateOnAccountWithDocumentsOrUnknownAccountFails()
+        Approved()
+        Dim r = Run("evOprtnTag=NC", Docs())
+        Assert.Equal("0", r(0))
+        Assert.Equal("E002", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth WHERE Status = 'P'"))
+        Dim u As String() = Screen().FnSetToDB(Req("evOprtnTag=NC", Docs()).Replace("<AcctID>A1</AcctID>", "<AcctID>ZZ</AcctID>"), False)
+        Assert.Equal("0", u(0))
+        Assert.Equal("V023", Codes(u(1)))
+    End Sub
+
+    <Fact>
     Public Sub MakerCannotApproveOwnDocuments()
         Run("evOprtnTag=NC", Docs())
         Assert.Equal("V040", Codes(Run("evOprtnTag=A", Docs())(1)))
@@ -74,10 +86,19 @@ Public Class LonDocDetlTests
     Public Sub ChangeWaitsForApproval()
         Approved()
         Assert.Equal("-1", Run("evOprtnTag=MC", Docs(recDt:="2026-12-10"))(0))
-        Assert.Equal("2026-12-10", Sql("SELECT DocRecDt FROM LON_tDocDetails"))
         Assert.Equal("Y", Sql("SELECT SENDTOEDIT FROM LON_tDocDetails"))
         Assert.StartsWith("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Docs())(1)))
+        Assert.Equal("2026-12-10", Sql("SELECT DocRecDt FROM LON_tDocDetails WHERE APPROVE = 'Y'"))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth WHERE Status = 'P'"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeLeavesApprovedDocumentsUntilApprovedAndAfterReject()
+        Approved()
+        Run("evOprtnTag=MC", Docs(recDt:="2026-12-10"))
+        Assert.Equal("2026-12-01|Y", Sql("SELECT DocRecDt || '|' || APPROVE FROM LON_tDocDetails"))
+        Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Docs())(1)))
+        Assert.Equal("2026-12-01|Y", Sql("SELECT DocRecDt || '|' || APPROVE FROM LON_tDocDetails"))
     End Sub
 
     <Fact>
