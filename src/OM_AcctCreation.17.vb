@@ -276,7 +276,7 @@ Partial Public Class OM_AcctCreation
 
                                             objTDSROI = objTDll.FnXMLToDS(strTmpNETROI(1), "")
                                             If objTDSROI.Tables.Count > 0 Then
-                                                ds.Tables("TBLCONTROL").Rows(0)("ROI") = objTDll.FnXMLInAttrFrmt(objTDSROI)
+                                                LONaddlDt.Rows(0)("ROI") = objTDll.FnXMLInAttrFrmt(objTDSROI)
                                             Else
                                                 ds.Tables("TBLCONTROL").Rows(0)("ROI") = "0.00"
                                             End If
@@ -491,7 +491,7 @@ Partial Public Class OM_AcctCreation
                                         If strTmpNETROI(0) = -1 Then
                                             objTDSROI = objTDll.FnXMLToDS(strTmpNETROI(1), "")
                                             If objTDSROI.Tables.Count > 0 Then
-                                                ds.Tables("TBLCONTROL").Rows(0)("ROI") = objTDll.FnXMLInAttrFrmt(objTDSROI)
+                                                LONaddlDt.Rows(0)("ROI") = objTDll.FnXMLInAttrFrmt(objTDSROI)
                                             Else
                                                 ds.Tables("TBLCONTROL").Rows(0)("ROI") = "0.00"
                                             End If

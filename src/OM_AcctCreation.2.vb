@@ -154,8 +154,9 @@ Partial Public Class OM_AcctCreation
                             If strGetLIEN(0) = "-1" Then
                                 dsPurpose = objTDll.FnXMLToDS(strPurpose(1), "")
                                 ' The generated number goes to TBLCONTROL.NewAccountID, and AcctID
-                                ' is left untouched.
+                                ' is left untouched; the opened account becomes OldAcctID.
                                 ds.Tables("TBLCONTROL").Rows(0).Item("NewAccountID") = FuncGenCode(strUnqID, CStr(dsPurpose.Tables(0).Rows(0).Item("AutoGenPurp")), strBrID)
+                                ds.Tables("LON_tInstEnt").Rows(0).Item("OldAcctID") = ds.Tables("LON_tInstEnt").Rows(0).Item("AcctID")
                                 ' JL products pick a task from JLOptionChg. Any value other than
                                 ' "Indi" or "Cons" assigns no task.
                                 If dsPrd.Tables(0).Rows(0)(0) = "JL" Then

@@ -181,6 +181,42 @@ Public Class AcctCreationTests
         Assert.Equal(created, Field(h(1), "SanctionAmt"))
     End Sub
 
+    ''' <summary>A change of the approved demand loan 1 (SanctionAmt 300000) through the menu, as the front end sends it after fetch M.</summary>
+    Private Function Change(ByVal mnu As String) As String()
+        Assert.Equal("-1", Create("LSDL", "11", "M02")(0))
+        Dim doc As New XmlDocument
+        doc.LoadXml(SetTag(Fetch("LSDL", "11", "M", "1", "", mnu)(1), "MC"))
+        doc.SelectSingleNode("//LON_tInstEnt/SanctionAmt").InnerText = "300000"
+        Return Screen().FnSetToDB(doc.OuterXml, False)
+    End Function
+
+    ''' <summary>The checker's answer (A or R, by another user) to the account's latest entry waiting on M01, opened with U.</summary>
+    Private Function Decide(ByVal scr As String, ByVal prd As String, ByVal acctID As String, ByVal tag As String) As String()
+        Dim u = Fetch(scr, prd, "U", acctID, Sql("SELECT MAX(PkID) FROM FRW_tUnAuth WHERE MnuID = 'M01'"), "M01")
+        Return Screen().FnSetToDB(SetTag(u(1), tag), False)
+    End Function
+
+    <Fact>
+    Public Sub ChangeOnApprovalMenuLeavesAccountAsItIsAndRejectKeepsIt()
+        Assert.Equal("-1", Change("M01")(0))
+        Assert.Equal("120000|Y", Sql("SELECT SanctionAmt || '|' || SendToEdit FROM LON_tInstEnt WHERE PrdID = '11' AND AcctID = '1'"))
+        Assert.Equal("-1", Decide("LSDL", "11", "1", "R")(0))
+        Assert.Equal("120000", Sql("SELECT SanctionAmt FROM LON_tInstEnt WHERE PrdID = '11' AND AcctID = '1'"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeKeepsTheAccountsCharges()
+        Assert.Equal("-1", Change("M02")(0))
+        Assert.Equal("1", Sql("SELECT GROUP_CONCAT(ChargeID) FROM LON_tAcctCharges WHERE PrdID = '11' AND AcctID = '1'"))
+    End Sub
+
+    <Fact>
+    Public Sub ApprovalOfChangeStampsAccountWithItsMaker()
+        Assert.Equal("-1", Change("M01")(0))
+        Assert.Equal("-1", Decide("LSDL", "11", "1", "A")(0))
+        Assert.Equal("300000|U1|2026-12-15 10:00:00", Sql("SELECT SanctionAmt || '|' || LstModBy || '|' || LstModDt FROM LON_tInstEnt WHERE PrdID = '11' AND AcctID = '1'"))
+    End Sub
+
     <Theory, MemberData(NameOf(Groups))>
     Public Sub DraftIsSavedOpenedUpdatedAndCreated(ByVal scr As String, ByVal prd As String)
         Dim nf = Screen().FnSetToDB(SetTag(Opened(scr, prd, "M02"), "NF"), False)
@@ -277,6 +313,22 @@ Public Class AcctCreationTests
         Assert.Equal("C", Sql("SELECT AccStatus FROM LON_tInstEnt WHERE AcctID = '1'"))
     End Sub
 
+    <Fact>
+    Public Sub RenewalApprovalClosesTheOpenedAccountAndDemandsIt()
+        Dim n As String = Renewal("LS11", "M01")
+        Assert.Equal("1", Field(n, "OldAcctID"))
+        Assert.Equal("-1", Screen().FnSetToDB(SetTag(n, "NC"), False)(0))
+        Assert.Equal("-1", Decide("LS11", "12", "2", "A")(0))
+        Assert.Equal("1|C|1", Sql("SELECT OldAcctID || '|' || (SELECT AccStatus FROM LON_tInstEnt WHERE AcctID = '1') || '|' || (SELECT AcctID FROM LON_tDemand) FROM LON_tInstEnt WHERE AcctID = '2'"))
+    End Sub
+
+    <Fact>
+    Public Sub GoldLoanItemsCarryTheAccountsFlagsAfterApproval()
+        Create("LSJL", "12", "M01")
+        Assert.Equal("-1", Decide("LSJL", "12", "1", "A")(0))
+        Assert.Equal("Y|N", Sql("SELECT GROUP_CONCAT(DISTINCT APPROVE || '|' || SENDTOEDIT) FROM LON_tJLDetl WHERE AcctID = '1'"))
+    End Sub
+
     <Theory, MemberData(NameOf(Groups))>
     Public Sub InitPageFillsGroupDefaults(ByVal scr As String, ByVal prd As String)
         Sql("INSERT INTO LON_tMnuPrd VALUES ('M02', @p)", "@p", prd)
@@ -306,6 +358,16 @@ Public Class AcctCreationTests
         Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(doc.SelectSingleNode("//DATA").OuterXml)
         Dim r As DataSet = Screen().FnROIForLOD(Nothing, "N", ds)
         Assert.Contains("NETROI=""9.00""", CStr(r.Tables("TBLCONTROL").Rows(0)("ROI")))
+    End Sub
+
+    <Fact>
+    Public Sub ViewOfLoanAgainstDepositShowsItsRate()
+        Assert.Equal("-1", Create("LSLOD", "13", "M02")(0))
+        Dim v = Fetch("LSLOD", "13", "V", "1")
+        Assert.True(v(0) = "-1", "V: " & Codes(v(1)))
+        Dim doc As New XmlDocument
+        doc.LoadXml(v(1))
+        Assert.Contains("NETROI=""9.00""", doc.SelectSingleNode("//TBLCONTROL/ROI").InnerText)
     End Sub
 
     <Fact>

@@ -1,4 +1,5 @@
 Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONOFRW.FRW.TTUnAuthorized
 Imports WELNONOFRW.FRW.TTDeveloper
 Imports WELNONOFRW.FRW.TTXMLMessage
 
@@ -238,7 +239,6 @@ Namespace DAL_Loans
                 Return New String() {"0", FnMsgReply("0", "E002", "", acct)(1), acct}
             End If
             Dim extra As New Dictionary(Of String, String) From {{"AcctID", acct}, {"Approved", FnVal(row, "APPROVE")}, {"LstModBy", FnVal(row, "CRTDBY")}, {"LstModDt", FnVal(row, "CRTDDT")}}
-            If FnVal(row, "AcctID") <> acct Then extra("OldAcctID") = FnVal(row, "AcctID")
             FnInsRow(strUnqID, "LON_tInstEnt", row, extra)
             FnChildren(strUnqID, env, ds, b, p, acct)
             FnHistCopy(strUnqID, "LON_tInstEnt", AcctKey, "@b", b, "@p", p, "@a", acct)
@@ -254,7 +254,7 @@ Namespace DAL_Loans
         ''' <summary>Writes the account's charges, gold-loan items (on a gold-loan screen) and deposit lien (on a loan against deposit screen) from the screen data, replacing what was on file.</summary>
         Private Sub FnChildren(ByVal strUnqID As String, ByVal env() As Collection, ByVal ds As DataSet, ByVal b As String, ByVal p As String, ByVal a As String)
             Dim keys As New Dictionary(Of String, String) From {{"BrID", b}, {"PrdID", p}, {"AcctID", a}}
-            If ds.Tables.Contains("LON_tAcctCharges") Then
+            If ds.Tables.Contains("LON_tAcctCharges") AndAlso ds.Tables("LON_tAcctCharges").Columns.Contains("ChargeID") Then
                 DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tAcctCharges WHERE " & AcctKey, "@b", b, "@p", p, "@a", a)
                 For Each r As DataRow In ds.Tables("LON_tAcctCharges").Rows
                     For Each id As String In FnVal(r, "ChargeID").Split("|"c).Where(Function(x) x <> "")
@@ -268,8 +268,9 @@ Namespace DAL_Loans
                 Dim items As DataSet = New StrManip().FnXMLToDS(FnVal(ctl, "JLDetlGrid_GrdXml"))
                 If items.Tables.Contains("ITEMDET") Then
                     DataAccess.FnExecute(strUnqID, "DELETE FROM LON_tJLDetl WHERE " & AcctKey, "@b", b, "@p", p, "@a", a)
+                    Dim acct As DataRow = DataAccess.FnGetDataSet(strUnqID, "Table", "SELECT Approved AS APPROVE, SendToEdit AS SENDTOEDIT FROM LON_tInstEnt WHERE " & AcctKey, "@b", b, "@p", p, "@a", a).Tables(0).Rows(0)
                     For Each r As DataRow In items.Tables("ITEMDET").Rows
-                        FnInsRow(strUnqID, "LON_tJLDetl", r, keys)
+                        FnInsRow(strUnqID, "LON_tJLDetl", r, New Dictionary(Of String, String)(keys) From {{"APPROVE", FnVal(acct, "APPROVE")}, {"SENDTOEDIT", FnVal(acct, "SENDTOEDIT")}})
                     Next
                 End If
             End If
@@ -286,10 +287,11 @@ Namespace DAL_Loans
 
         ''' <summary>
         ''' Writes a change to an account from the screen XML. An approval (evOprtnTag A), or a
-        ''' change with SENDTOEDIT "N" (or none given), writes the values and approves the account;
-        ''' a change queued for approval (SENDTOEDIT "Y") or a rejection (R) writes only the flag
-        ''' ("Y" or "R") and the stamp. The account is TBLCONTROL.NewAccountID where the screen
-        ''' carries one. "0" with V023 when the account is not on file.
+        ''' change through a menu that writes at once, writes the values and approves the account;
+        ''' a change through a menu that needs approval or a rejection (R) writes only the flag
+        ''' ("Y" or "R") and the stamp (the approval's maker, else the creator or modifier). The
+        ''' account is TBLCONTROL.NewAccountID where the screen carries one. "0" with V023 when the
+        ''' account is not on file.
         ''' </summary>
         Public Function FnLONUpdAcctMst(ByVal strUnqID As String, ByVal strXML As String, ByVal AllowOverride As Object, Optional ByVal strLienKey As String = "") As String()
             Dim objMsg As New clsXMLMessage
@@ -301,13 +303,13 @@ Namespace DAL_Loans
                 Return New String() {"0", FnMsgReply("0", "V023", "", "Record")(1), a}
             End If
             Dim oprtn As String = New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(env, "evOprtnTag")
-            Dim flag As String = If(oprtn = "A", "N", If(oprtn = "R", "R", FnVal(row, "SENDTOEDIT")))
-            Dim by As String = If(FnVal(row, "LSTAPPRVDBY") <> "", FnVal(row, "LSTAPPRVDBY"), FnVal(row, "CRTDBY"))
-            Dim dt As String = If(FnVal(row, "LSTAPPRVDDT") <> "", FnVal(row, "LSTAPPRVDDT"), FnVal(row, "CRTDDT"))
+            Dim flag As String = If(oprtn = "A", "N", If(oprtn = "R", "R", If(New TTUnAuthorized().FnChkApprv(strUnqID, New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(env, "evMnuId"))(0) = "0", "N", "Y")))
+            Dim by As String = {"MkrID", "LSTAPPRVDBY", "CRTDBY", "LSTMODBY"}.Select(Function(c) FnVal(row, c)).FirstOrDefault(Function(v) v <> "", "")
+            Dim dt As String = {"MkrDt", "LSTAPPRVDDT", "CRTDDT", "LSTMODDT"}.Select(Function(c) FnVal(row, c)).FirstOrDefault(Function(v) v <> "", "")
             If flag = "Y" OrElse flag = "R" Then
                 DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE " & AcctKey, "@s", flag, "@u", by, "@t", dt, "@b", b, "@p", p, "@a", a)
             Else
-                ' A renewal keeps the account it renewed, which the screen does not carry back.
+                ' A renewal keeps the account it renewed where the screen data does not carry it.
                 Dim old As String = If(FnVal(row, "OldAcctID") <> "", FnVal(row, "OldAcctID"),
                     If(DataAccess.FnScalar(strUnqID, "SELECT OldAcctID FROM LON_tInstEnt WHERE " & AcctKey, "@b", b, "@p", p, "@a", a), ""))
                 FnUpdRow(strUnqID, "LON_tInstEnt", row, New Dictionary(Of String, String) From {{"Approved", "Y"}, {"SendToEdit", "N"}, {"LstModBy", by}, {"LstModDt", dt}, {"OldAcctID", old}, {"AcctID", a}},
@@ -396,10 +398,10 @@ Namespace DAL_Loans
             Return New String() {"-1", ""}
         End Function
 
-        ''' <summary>Raises the demand that closes the renewed gold loan: its sanctioned amount, due on the business date (LON_tDemand).</summary>
+        ''' <summary>Raises the demand that closes the renewed gold loan (the OldAcctID of the account given, as FnGetOldAcctID finds it): its sanctioned amount, due on the business date (LON_tDemand).</summary>
         Public Function FnLON_sDemandJLRenewal(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strOldAcctID As String, ByVal strBusnDt As String, ByVal dblSancAmt As Double) As String()
             DataAccess.FnExecute(strUnqID, "INSERT INTO LON_tDemand (BrID, PrdID, AcctID, DemandDt, DemandAmt, Purpose) VALUES (@b, @p, @a, @d, @s, 'RENEWAL')",
-                "@b", strBrID, "@p", strPrdID, "@a", strOldAcctID, "@d", FnDateIso(strBusnDt), "@s", dblSancAmt)
+                "@b", strBrID, "@p", strPrdID, "@a", FnGetOldAcctID(strUnqID, strBrID, strPrdID, strOldAcctID), "@d", FnDateIso(strBusnDt), "@s", dblSancAmt)
             Return New String() {"-1", ""}
         End Function
     End Class
