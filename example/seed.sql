@@ -38,7 +38,7 @@ INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('P2', 'Salary loan');
 INSERT OR IGNORE INTO LON_tSecDetl (BrID, PrdID, AcctID, SecID, PropId, RezVal, DepEffDt, DepAmt, PerdMnth, MatDt, ROI, IntFreq, MatAmt)
   VALUES ('001', 'P1', 'A1', 'S1', 'PR1', '90000', '01/01/2026', '100000', '12', '01/01/2027', '7', 'Q', '107000');
 -- Issue 10: a customer with an address, a deposit, and the products of the account creation screen
--- (11 demand loan on menu M02, 12 gold loan, 13 loan against deposit, 14 cash credit).
+-- (11 demand loan on its menus M11 and M12, 12 gold loan, 13 loan against deposit, 14 cash credit).
 INSERT OR IGNORE INTO CUS_tCusMst (CusID, AccountName) VALUES ('C10', 'Asha Rao');
 INSERT OR IGNORE INTO CUS_tCusDetl VALUES ('C10', '001', 'Asha Rao', 'Mrs', 'Ravi Rao', 'M1', '01/01/1980', 'N', 'A');
 INSERT OR IGNORE INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL, APPROVE) VALUES ('CUS', 'C10', '', 'P', '12 Main Road', 'Y');
@@ -46,7 +46,7 @@ INSERT OR IGNORE INTO DEP_tDepAcctMst (BrID, PrdID, AcctID, CusID, AccountName, 
 INSERT OR IGNORE INTO LON_tPrdMst (PrdID, PrdDesc) VALUES ('11', 'Demand loan'), ('12', 'Gold loan'), ('13', 'Loan against deposit'), ('14', 'Cash credit');
 INSERT OR IGNORE INTO LON_tPrdParam VALUES ('11', 'LNDL', 'Y', '0', '12', '0', 'N', '0', '0', 'Y', 2), ('12', 'LNJL', 'N', '0', '6', '0', 'N', '0', '0', 'N', 2),
   ('13', 'LNLOD', 'N', '0', '0', '0', 'Y', '2', '90', 'N', 0), ('14', 'LNCC', 'Y', '0', '12', '0', 'N', '0', '0', 'N', 0);
-INSERT OR IGNORE INTO LON_tMnuPrd VALUES ('M02', '11'), ('M01', '11');
+INSERT OR IGNORE INTO LON_tMnuPrd VALUES ('M12', '11'), ('M11', '11');
 INSERT OR IGNORE INTO LON_tPrdCharge VALUES ('11', '1', 1, 100), ('12', '1', 0.5, 50), ('14', '1', 1, 100);
 INSERT OR IGNORE INTO LON_tIntSlab VALUES ('11', '2026-01-01', 0, 10000000, 0, 120, 11), ('12', '2026-01-01', 0, 10000000, 0, 120, 9), ('14', '2026-01-01', 0, 10000000, 0, 120, 12);
 INSERT OR IGNORE INTO LON_tJLRate (PrdID, BusnsDt, JLMrktRate, IgnoreRate, Approved) VALUES ('12', '01/01/2026', '5000', '5', 'Y');
