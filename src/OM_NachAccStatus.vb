@@ -191,8 +191,7 @@ Public Class OM_NachAccStatus
                                     objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", dslastmodinfo.Tables(0).Rows(0)("LstModBy"))
                                     objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", dslastmodinfo.Tables(0).Rows(0)("LstModDt"))
                                 End If
-                                ' The status returned here is the one FnFetchFrmUnAuth gave, not
-                                ' "-1".
+                                ' The status returned here is the one FnFetchFrmUnAuth gave, "-1".
                                 Return strFetchStr
                             End If
                         Else

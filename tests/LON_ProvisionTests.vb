@@ -73,6 +73,15 @@ Public Class LON_ProvisionTests
     End Sub
 
     <Fact>
+    Public Sub ModifyWhileChangeWaitsAnswersSuccess()
+        Approve(Psir())
+        Run("evOprtnTag=MC", Psir(rezVal:="450000"))
+        Dim r = Run("evOprtnTag=M", Psir(rezVal:=""))
+        Assert.Equal("-1", r(0))
+        Assert.Equal("450000", Field(r(1), "RezVal"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyWithoutInspectionGivesV017()
         Assert.Equal("V017", Codes(Run("evOprtnTag=M", Psir())(1)))
     End Sub

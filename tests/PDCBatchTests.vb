@@ -113,6 +113,15 @@ Public MustInherit Class PDCBatchJobs
     End Sub
 
     <Fact>
+    Public Sub SecondPresentationRevisesTheWaitingEntry()
+        Cheques()
+        Dim g = Grid()
+        Run("evOprtnTag=MC", Batch(g))
+        Run("evOprtnTag=MC", Batch(g))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM FRW_tUnAuth WHERE Status = 'P'"))
+    End Sub
+
+    <Fact>
     Public Sub ChequeChosenTwiceIsRefused()
         Cheques()
         Dim g = Grid().Replace("<ITEMDET BRDID=""2""", "<ITEMDET BRDID=""1"" BRID_BRS_tInstrAcctLink=""001"" BrID=""001"" PrdID=""HL"" AcctID=""77"" ChequeNo=""100001"" Chequesubmission=""Yes"" /><ITEMDET BRDID=""2""")

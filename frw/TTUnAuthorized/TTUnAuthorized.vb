@@ -31,14 +31,14 @@ Namespace WELNONOFRW.FRW.TTUnAuthorized
         End Function
 
         ''' <summary>
-        ''' The record's pending entry: "0" none, "6" one made in another branch, else "1" with a
+        ''' The record's pending entry: "0" none, "6" one made in another branch, else "-1" with a
         ''' row whose first cell is the screen XML.
         ''' </summary>
         Public Function FnFetchFrmUnAuth(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strScrMVal As String, ByVal strBrID As String) As String()
             Dim ds As DataSet = FnPending(strUnqID, strMnuID, strScrMVal)
             If ds.Tables(0).Rows.Count = 0 Then Return FnReply("0")
             If Convert.ToString(ds.Tables(0).Rows(0)("BrID")) <> strBrID Then Return FnReply("6")
-            Return FnReply("1", ds)
+            Return FnReply("-1", ds)
         End Function
 
         ''' <summary>Queues a pending entry; "-1" with its key.</summary>
