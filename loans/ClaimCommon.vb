@@ -98,12 +98,16 @@ Friend Module ClaimCommon
         doc.LoadXml(strXML)
         Dim dt As DataTable = FnRequestClaims(strUnqID, doc, If(strUsrID = "ErrorExport", "E", "P"))
         If dt.Rows.Count = 0 Then Return FnMsgReply("0", "V023", If(doc.SelectSingleNode("//ENVVAR/evUsrBrwLang")?.InnerText, ""), "Claim")
-        Dim sb As New StringBuilder("ClaimID,BrID,PrdID,AcctID,TxnType,TxnDt,Payee,Amount" & vbCrLf)
-        For Each r As DataRow In dt.Rows
-            sb.AppendLine(String.Join(",", {"ClaimID", "BrID", "PrdID", "AcctID", "TxnType", "TxnDt", "Payee", "Amount"}.Select(Function(c) FnCsv(FnVal(r, c)))))
-        Next
-        If strUsrID = "CalcExport" Then sb = New StringBuilder("Claims,Amount" & vbCrLf & dt.Rows.Count & "," &
-            dt.Rows.Cast(Of DataRow).Sum(Function(r) Decimal.Parse(FnVal(r, "Amount"), Globalization.CultureInfo.InvariantCulture)).ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf)
+        Dim sb As StringBuilder
+        If strUsrID = "CalcExport" Then
+            sb = New StringBuilder("Claims,Amount" & vbCrLf & dt.Rows.Count & "," &
+                dt.Rows.Cast(Of DataRow).Sum(Function(r) Decimal.Parse(FnVal(r, "Amount"), Globalization.CultureInfo.InvariantCulture)).ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf)
+        Else
+            sb = New StringBuilder("ClaimID,BrID,PrdID,AcctID,TxnType,TxnDt,Payee,Amount" & vbCrLf)
+            For Each r As DataRow In dt.Rows
+                sb.AppendLine(String.Join(",", {"ClaimID", "BrID", "PrdID", "AcctID", "TxnType", "TxnDt", "Payee", "Amount"}.Select(Function(c) FnCsv(FnVal(r, c)))))
+            Next
+        End If
         Dim strFile As String = Path.Combine(Path.GetTempPath(), String.Format("{0}_{1}_{2:yyyyMMddHHmmssfff}.csv", If(String.IsNullOrEmpty(strKind), "Claims", strKind), strUsrID, DateTime.Now))
         File.WriteAllText(strFile, sb.ToString())
         If strUsrID <> "ErrorExport" AndAlso strUsrID <> "CalcExport" Then FnMarkExported(strUnqID, dt, strFile, strUsrID, strDtTime)
