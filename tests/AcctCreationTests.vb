@@ -182,11 +182,12 @@ Public Class AcctCreationTests
     End Sub
 
     ''' <summary>A change of the approved demand loan 1 (SanctionAmt 300000) through the menu, as the front end sends it after fetch M.</summary>
-    Private Function Change(ByVal mnu As String) As String()
+    Private Function Change(ByVal mnu As String, Optional ByVal at As String = "2026-12-15 10:00:00") As String()
         Assert.Equal("-1", Create("LSDL", "11", "M02")(0))
         Dim doc As New XmlDocument
         doc.LoadXml(SetTag(Fetch("LSDL", "11", "M", "1", "", mnu)(1), "MC"))
         doc.SelectSingleNode("//LON_tInstEnt/SanctionAmt").InnerText = "300000"
+        doc.SelectSingleNode("//evDateTime").InnerText = at
         Return Screen().FnSetToDB(doc.OuterXml, False)
     End Function
 
@@ -202,6 +203,14 @@ Public Class AcctCreationTests
         Assert.Equal("120000|Y", Sql("SELECT SanctionAmt || '|' || SendToEdit FROM LON_tInstEnt WHERE PrdID = '11' AND AcctID = '1'"))
         Assert.Equal("-1", Decide("LSDL", "11", "1", "R")(0))
         Assert.Equal("120000", Sql("SELECT SanctionAmt FROM LON_tInstEnt WHERE PrdID = '11' AND AcctID = '1'"))
+    End Sub
+
+    <Theory>
+    <InlineData("M01")>
+    <InlineData("M02")>
+    Public Sub ChangeIsStampedWithItsOwnTimeNotTheAccountsApproval(ByVal mnu As String)
+        Assert.Equal("-1", Change(mnu, "2026-12-16 13:00:00")(0))
+        Assert.Equal("U1|2026-12-16 13:00:00", Sql("SELECT LstModBy || '|' || LstModDt FROM LON_tInstEnt WHERE PrdID = '11' AND AcctID = '1'"))
     End Sub
 
     <Fact>

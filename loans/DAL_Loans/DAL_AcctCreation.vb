@@ -289,7 +289,8 @@ Namespace DAL_Loans
         ''' Writes a change to an account from the screen XML. An approval (evOprtnTag A), or a
         ''' change through a menu that writes at once, writes the values and approves the account;
         ''' a change through a menu that needs approval or a rejection (R) writes only the flag
-        ''' ("Y" or "R") and the stamp (the approval's maker, else the creator or modifier). The
+        ''' ("Y" or "R") and the stamp (a change its own modifier, else the approval's maker, the
+        ''' creator or modifier). The
         ''' account is TBLCONTROL.NewAccountID where the screen carries one. "0" with V023 when the
         ''' account is not on file.
         ''' </summary>
@@ -304,8 +305,8 @@ Namespace DAL_Loans
             End If
             Dim oprtn As String = New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(env, "evOprtnTag")
             Dim flag As String = If(oprtn = "A", "N", If(oprtn = "R", "R", If(New TTUnAuthorized().FnChkApprv(strUnqID, New WELNONO.WELNONOGEN.clsWELNONOGEN().FnRtnEntColValue(env, "evMnuId"))(0) = "0", "N", "Y")))
-            Dim by As String = {"MkrID", "LSTAPPRVDBY", "CRTDBY", "LSTMODBY"}.Select(Function(c) FnVal(row, c)).FirstOrDefault(Function(v) v <> "", "")
-            Dim dt As String = {"MkrDt", "LSTAPPRVDDT", "CRTDDT", "LSTMODDT"}.Select(Function(c) FnVal(row, c)).FirstOrDefault(Function(v) v <> "", "")
+            Dim by As String = If(oprtn = "MC", {"LSTMODBY", "MkrID", "LSTAPPRVDBY", "CRTDBY"}, {"MkrID", "LSTAPPRVDBY", "CRTDBY", "LSTMODBY"}).Select(Function(c) FnVal(row, c)).FirstOrDefault(Function(v) v <> "", "")
+            Dim dt As String = If(oprtn = "MC", {"LSTMODDT", "MkrDt", "LSTAPPRVDDT", "CRTDDT"}, {"MkrDt", "LSTAPPRVDDT", "CRTDDT", "LSTMODDT"}).Select(Function(c) FnVal(row, c)).FirstOrDefault(Function(v) v <> "", "")
             If flag = "Y" OrElse flag = "R" Then
                 DataAccess.FnExecute(strUnqID, "UPDATE LON_tInstEnt SET SendToEdit = @s, LstModBy = @u, LstModDt = @t WHERE " & AcctKey, "@s", flag, "@u", by, "@t", dt, "@b", b, "@p", p, "@a", a)
             Else
