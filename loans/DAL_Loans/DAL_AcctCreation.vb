@@ -290,9 +290,8 @@ Namespace DAL_Loans
         ''' change through a menu that writes at once, writes the values and approves the account;
         ''' a change through a menu that needs approval or a rejection (R) writes only the flag
         ''' ("Y" or "R") and the stamp (a change its own modifier, else the approval's maker, the
-        ''' creator or modifier). The
-        ''' account is TBLCONTROL.NewAccountID where the screen carries one. "0" with V023 when the
-        ''' account is not on file.
+        ''' creator or modifier). The account is TBLCONTROL.NewAccountID where the screen carries
+        ''' one. "0" with V023 when the account is not on file.
         ''' </summary>
         Public Function FnLONUpdAcctMst(ByVal strUnqID As String, ByVal strXML As String, ByVal AllowOverride As Object, Optional ByVal strLienKey As String = "") As String()
             Dim objMsg As New clsXMLMessage
