@@ -85,6 +85,8 @@ Partial Public Class OM_AcctCreation
                             strErrMsg = retArr(1)
                             retArr(0) = "0"
                         End If
+                    Else
+                        strErrMsg = retArr(1)
                     End If
                 Else
                     ' When record validation fails, deletion may still go ahead, but only if
@@ -103,6 +105,8 @@ Partial Public Class OM_AcctCreation
                                 strErrMsg = retArr(1)
                                 retArr(0) = "0"
                             End If
+                        Else
+                            strErrMsg = retArr(1)
                         End If
                     Else
                         strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V099", "Validation", objTDll.FNReadResource("V099", strlang, "MSG"), "")
@@ -178,6 +182,8 @@ Partial Public Class OM_AcctCreation
                                 strErrMsg = retArr(1)
                                 retArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                             End If
+                        Else
+                            strErrMsg = retArr(1)
                         End If
                     End If
                 Else
@@ -192,8 +198,8 @@ Partial Public Class OM_AcctCreation
                             strErrMsg = retArr(1)
                             retArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                         End If
+                    Else
                         strErrMsg = retArr(1)
-                        retArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                     End If
                 End If
 
@@ -255,6 +261,8 @@ Partial Public Class OM_AcctCreation
                                 strErrMsg = retArr(1)
                                 retArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                             End If
+                        Else
+                            strErrMsg = retArr(1)
                         End If
                     End If
                 Else
@@ -269,8 +277,8 @@ Partial Public Class OM_AcctCreation
                             strErrMsg = retArr(1)
                             retArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                         End If
+                    Else
                         strErrMsg = retArr(1)
-                        retArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                     End If
                 End If
 
@@ -288,6 +296,7 @@ Partial Public Class OM_AcctCreation
             ' The message XML is rebuilt from ds for every outcome, including a GroupID that
             ' matches no branch.
             retArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
+            FinalArr(0) = retArr(0)
             FinalArr(1) = retArr(1)
             Return FinalArr
 
