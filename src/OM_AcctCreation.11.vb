@@ -855,7 +855,7 @@ Partial Public Class OM_AcctCreation
                             If strRightMsg(0) = "-1" Then
                                 ' to display message if account is under delete mode
                                 If strRightMsg(1) <> "1" And strRightMsg(1) <> "2" And strRightMsg(1) <> "3" Then
-                                    If strRightMsg(0) <> "" Then
+                                    If strRightMsg(1) <> "" Then
                                         dsDep = New DataSet
                                         dsDep = objTDll.FnXMLToDS(strRightMsg(1), "")
                                         'To show the first cusid based on deplien CusiD
