@@ -167,7 +167,7 @@ Partial Public Class OM_AcctCreation
                         ' New and modified accounts look the rate up from product, sanction date,
                         ' tenure, amount and the stored variance fields. The view path uses
                         ' FnGetAcctROI instead.
-                        arrRepayParam = ObjIntParam.FnGetROI(strUnqID, strPrdID, AcctDateTime, "0", intMonths, intYears, ldblSancAmt, dsRepayment.Tables(0).Rows(0).Item("IntVariance"), dsRepayment.Tables(0).Rows(0).Item("IntVarRate"), dsRepayment.Tables(0).Rows(0).Item("SplRateID"))
+                        arrRepayParam = ObjIntParam.FnGetROI(strUnqID, strPrdID, AcctDateTime, "0", intMonths, dsRepayment.Tables(0).Rows(0).Item("TenureDays"), ldblSancAmt, dsRepayment.Tables(0).Rows(0).Item("IntVariance"), dsRepayment.Tables(0).Rows(0).Item("IntVarRate"), dsRepayment.Tables(0).Rows(0).Item("SplRateID"))
                         ' arrRepayParam(0) is text compared with the number -1, so VB converts it
                         ' to Double. Non-numeric text there throws InvalidCastException.
                         If arrRepayParam(0) = -1 Then
@@ -205,6 +205,7 @@ Partial Public Class OM_AcctCreation
                             tblADDRESS.TableName = "SAM_tAddDetl"
                             tblcontrol.Rows(0).Item("AddressHdn") = objTDll.FnXMLInAttrFrmt(dsTemp2)
                         End If
+                        strArrFDAcctNo(0) = "-1"
 
 
                         ' Every table added here is a copy or was built new. A DataTable still
@@ -234,8 +235,7 @@ Partial Public Class OM_AcctCreation
                             ds.Tables("LON_tInstEnt").Rows(0).Item("LnAmt") = 0
 
                         End If
-                        ' Read back from the rebuilt set. TenureDays is taken only here; the ROI
-                        ' lookup above used years and months alone.
+                        ' Read back from the rebuilt set.
                         ldblSancAmt = ds.Tables("LON_tInstEnt").Rows(0).Item("SanctionAmt")
                         intYears = ds.Tables("LON_tInstEnt").Rows(0).Item("TenureYears")
                         intMonths = ds.Tables("LON_tInstEnt").Rows(0).Item("TenureMonths")
@@ -413,6 +413,7 @@ Partial Public Class OM_AcctCreation
                         tblADDRESS.TableName = "SAM_tAddDetl"
                         tblcontrol.Rows(0).Item("AddressHdn") = objTDll.FnXMLInAttrFrmt(dsTemp2)
                     End If
+                    strArrFDAcctNo(0) = "-1"
 
 
                     ds = New DataSet
@@ -491,7 +492,7 @@ Partial Public Class OM_AcctCreation
 
             End If
             ' By this point a successful load has overwritten strArrFDAcctNo with the address
-            ' fetch result. The returned flag then follows the address call's status, not the
+            ' fetch result, then reset its flag to "-1", so the returned flag follows the
             ' account read.
             If strArrFDAcctNo(0) = "-1" Then
                 strArrForAccParam(0) = "-1"
