@@ -172,7 +172,7 @@ Partial Public Class OM_AcctCreation
                         strAccparam = objparam.FnGetHisAcctIntParam(strUnqID, strBrID, strPrdID, dsGetLink.Tables(0).Rows(0).Item("LnkID"), strAcctID)
                         DTTBLCONTROL.TableName = "TBLCONTROL"
                         DTTBLCONTROL.Rows(0).Item("IntParam") = strAccparam(1)
-                        strROIParam = ObjIntParam.FnGetROI(strUnqID, strPrdID, strSanDt, "0", intTenMo, intTenYrs, intSanAmt, dsdet.Tables(0).Rows(0).Item("IntVariance"), dsdet.Tables(0).Rows(0).Item("IntVarRate"), dsdet.Tables(0).Rows(0).Item("SplRateID"))
+                        strROIParam = ObjIntParam.FnGetROI(strUnqID, strPrdID, strSanDt, "0", intTenMo, dsdet.Tables(0).Rows(0).Item("TenureDays"), intSanAmt, dsdet.Tables(0).Rows(0).Item("IntVariance"), dsdet.Tables(0).Rows(0).Item("IntVarRate"), dsdet.Tables(0).Rows(0).Item("SplRateID"))
                         If CType(strROIParam(0), Double) = -1 Then
                             dsScheme = objTDll.FnXMLToDS(strROIParam(1), "")
                             If dsScheme.Tables.Count > 0 Then
@@ -189,7 +189,7 @@ Partial Public Class OM_AcctCreation
                         ' is kept.
                         If strGetAddDtl(0) = "-1" Then
                             dsdet = New DataSet
-                            dsdet = objTDll.FnXMLToDS(strMsgArr(1), "")
+                            dsdet = objTDll.FnXMLToDS(strGetAddDtl(1), "")
 
                             dtSAM_tAddDetl = New DataTable
                             dtSAM_tAddDetl.Columns.Add("ADDRESS", Type.GetType("System.String"))
@@ -286,9 +286,8 @@ Partial Public Class OM_AcctCreation
                                 ds.Tables("TBLCONTROL").Rows(0).Item("InstallmentAmount") = "0.00"
                             End If
                         Else
-                            strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V017", "Validation", objTDll.FNReadResource("V017", strlang, "MSG"), "")
-                            strFnChkRtnDS(0) = "0"
-                            strFnChkRtnDS(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
+                            strMsgArr(0) = "0"
+                            strMsgArr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                         End If
 
                         ' On success the payload is replaced by the rebuilt data set, including
