@@ -229,6 +229,7 @@ Partial Public Class OM_AcctCreation
                     Else
                         rParams = objparam.FnInsActIntParam(strUnqID, strBrID, strPrdID, strparam, strXml, strAcctID, "N")
                     End If
+                    If rParams(0) <> "-1" Then strErrMsg = rParams(1)
 
                 End If
                 ' The draft is deleted only for GC and only after every save before it
@@ -252,8 +253,9 @@ Partial Public Class OM_AcctCreation
                 strValue = ds.Tables("LON_tAcctCharges").Rows(0).Item("ChargeID")
                 strArrValue = Split(strValue, "|")
                 With dtAcctCharges.Columns
-                    ' In modify mode the charge rows carry only the modification stamps;
-                    ' ChargeID is not copied into them.
+                    ' In modify mode the charge rows carry the ChargeID and the modification
+                    ' stamps.
+                    .Add("ChargeID", System.Type.GetType("System.String"))
                     .Add("LSTMODDT", System.Type.GetType("System.String"))
                     .Add("LSTMODBY", System.Type.GetType("System.String"))
                 End With
@@ -262,6 +264,7 @@ Partial Public Class OM_AcctCreation
                     dr = dtAcctCharges.NewRow
                     dtAcctCharges.Rows.Add(dr)
                     With dtAcctCharges.Rows(j)
+                        .Item("ChargeID") = strArrValue(j)
                         If rParam(0) = "0" Then
                             .Item("LSTMODDT") = strLogDt
                             .Item("LSTMODBY") = "Auto"
@@ -317,6 +320,8 @@ Partial Public Class OM_AcctCreation
                         ' The accumulated messages replace the interest-update text so that
                         ' earlier messages, such as P010, are not lost.
                         rParams(1) = strErrMsg
+                    Else
+                        strErrMsg = rParams(1)
                     End If
 
                 End If
