@@ -187,9 +187,10 @@ Partial Public Class OM_AcctCreation
                             strActIntPar = objTDll.FnDSToXML(dsActIntParam)
                             arrUnAuth = objparam.FnUpdActIntParam(strUnqID, strBrID, strPrdID, strINTPAR, strActIntPar, strAcctID, strOPRTN, "Y")
 
-                            ' When there is no account-level address, the result of the interest
-                            ' update decides the check below.
-                            If dsRes.Tables("LON_tInstEnt").Rows(0)("AcctLevelAdd") = "Y" Then
+                            ' The address is saved only after the interest update succeeded. When
+                            ' it is not saved, the result of the interest update decides the check
+                            ' below.
+                            If arrUnAuth(0) = "-1" AndAlso dsRes.Tables("LON_tInstEnt").Rows(0)("AcctLevelAdd") = "Y" Then
                                 FnAssignAddsToDS(dsAddress, "LON", strScrMVal, 1, strHdnAddress, strLogDt, strUID, strOPRTN, "")
                                 For i = 1 To dsTemp.Tables(0).Columns.Count - 1
                                     FnAssignToDS(dsAddress, dsTemp.Tables(0).Columns(i).ToString(), dsTemp.Tables(0).Rows(0)(i))
