@@ -199,7 +199,7 @@ Partial Public Class OM_AcctCreation
                             drow = dtSysCtrl1.NewRow()
                             dtSysCtrl1.Rows.Add(drow)
 
-                            dtAcctDep1 = dsEntry.Tables(3).Copy()
+                            dtAcctDep1 = dsEntry.Tables(If(dsEntry.Tables.Contains("Table3"), 3, 2)).Copy()
 
 
                             dtAcctDep1.Columns.Add("DepInterestRate", Type.GetType("System.String"))
@@ -303,28 +303,28 @@ Partial Public Class OM_AcctCreation
                                     If (strErrRoi(0) = -1) Then
                                         dstmp1 = objTDll.FnXMLToDS(strErrRoi(1), "")
                                         If dstmp1.Tables.Count > 0 Then
-                                            ds.Tables("TBLCONTROL").Rows(0).Item("ROI") = objTDll.FnXMLInAttrFrmt(dstmp1)
+                                            dtSysCtrl1.Rows(0).Item("ROI") = objTDll.FnXMLInAttrFrmt(dstmp1)
                                         Else
-                                            ds.Tables("TBLCONTROL").Rows(0).Item("ROI") = "0.00"
+                                            dtSysCtrl1.Rows(0).Item("ROI") = "0.00"
                                         End If
                                     Else
-                                        ds.Tables("TBLCONTROL").Rows(0).Item("ROI") = "0.00"
+                                        dtSysCtrl1.Rows(0).Item("ROI") = "0.00"
                                     End If
                                 Else
-                                    ds.Tables("TBLCONTROL").Rows(0).Item("ROI") = "0.00"
+                                    dtSysCtrl1.Rows(0).Item("ROI") = "0.00"
                                 End If
                             Else
-                                ds.Tables("TBLCONTROL").Rows(0).Item("ROI") = "0.00"
+                                dtSysCtrl1.Rows(0).Item("ROI") = "0.00"
                             End If
                         Else
-                            ds.Tables("TBLCONTROL").Rows(0).Item("ROI") = "0.00"
+                            dtSysCtrl1.Rows(0).Item("ROI") = "0.00"
                         End If
                         ' Address columns are added only when the address lookup returns "-1".
                         ' Otherwise the request's SAM_tAddDetl copy is sent unchanged.
                         If StrardsLnkID(0) = "-1" Then
 
                             dsEntry = New DataSet
-                            dsEntry = objTDll.FnXMLToDS(strOutput(1), "")
+                            dsEntry = objTDll.FnXMLToDS(StrardsLnkID(1), "")
 
                             dtAddDetlDep = New DataTable()
                             dtAddDetlDep.Columns.Add("ADDRESS", Type.GetType("System.String"))
