@@ -259,7 +259,7 @@ Partial Public Class OM_AcctCreation
 
                             ' The parameter call overwrote arrStr(1), so the messages gathered
                             ' so far are put back.
-                            If arrStr(0) = "-1" Then arrStr(1) = strErrMsg
+                            If arrStr(0) = "-1" Then arrStr(1) = strErrMsg Else strErrMsg = arrStr(1)
                         End If
                     End If
                     'Delete Temporary Draft
@@ -289,9 +289,10 @@ Partial Public Class OM_AcctCreation
                     strChargeID = ds.Tables("LON_tAcctCharges").Rows(0)("ChargeID")
                     arrstrChargeID = Split(strChargeID, "|")
 
-                    ' In modify mode the charge rows carry only the modification audit
-                    ' columns, one row per charge ID.
+                    ' In modify mode the charge rows carry the charge ID and the
+                    ' modification audit columns, one row per charge ID.
                     With dtROIdetl.Columns
+                        .Add("ChargeID", Type.GetType("System.String"))
                         .Add("LSTMODDT", Type.GetType("System.String"))
                         .Add("LSTMODBY", Type.GetType("System.String"))
                     End With
@@ -300,6 +301,7 @@ Partial Public Class OM_AcctCreation
                         drRow = dtROIdetl.NewRow()
                         dtROIdetl.Rows.Add(drRow)
                         With dtROIdetl.Rows(rowcount)
+                            .Item("ChargeID") = arrstrChargeID(rowcount)
                             If strAppr(0) = "0" Then
                                 .Item("LSTMODDT") = strLogDt
                                 .Item("LSTMODBY") = "Auto"
@@ -343,7 +345,7 @@ Partial Public Class OM_AcctCreation
                         ' parameters.
                         arrStr = objparam.FnUpdActIntParam(strUnqID, strBrID, strPrdID, _
                                                            strparam, strIntParamapply, strDate, "M", "N")
-                        If arrStr(0) = "-1" Then arrStr(1) = strErrMsg
+                        If arrStr(0) = "-1" Then arrStr(1) = strErrMsg Else strErrMsg = arrStr(1)
                     End If 'Modify for param
             End Select
             If arrStr(0) = "-1" Then
