@@ -605,7 +605,7 @@ Partial Public Class OM_AcctCreation
 
                         End If
                     ElseIf strOPRTN = "H" Or strOPRTN = "V" Then
-                        ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOprBrID, strOPRTN, "Y", "N")
+                        ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                         strLclRet = objDAL.FnFetchRecStatus(strUnqID, CStr(ds.Tables("LON_tInstEnt").Rows(0).Item("BrID")), CStr(ds.Tables("LON_tInstEnt").Rows(0).Item("PrdID")), CStr(ds.Tables("LON_tInstEnt").Rows(0).Item("AcctID")))
                         If strLclRet(0) = "1" Then
                             dsAppr = objTDll.FnXMLToDS(strLclRet(1), "")
@@ -1286,7 +1286,7 @@ Partial Public Class OM_AcctCreation
 
                     End If
                 ElseIf strOPRTN = "H" Or strOPRTN = "V" Then
-                    ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOprBrID, strOPRTN, "Y", "N")
+                    ObjWELNONO.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, strOprBrID, "Y", "N")
                     strLclRet = objDAL.FnFetchRecStatus(strUnqID, CStr(ds.Tables("LON_tInstEnt").Rows(0).Item("BrID")), CStr(ds.Tables("LON_tInstEnt").Rows(0).Item("PrdID")), CStr(ds.Tables("LON_tInstEnt").Rows(0).Item("AcctID")))
                     If strLclRet(0) = "1" Then
                         dsAppr = objTDll.FnXMLToDS(strLclRet(1), "")
