@@ -132,10 +132,11 @@ Partial Public Class OM_AcctCreation
                         strSndr = objDAL.FnInsIntRateDetl(strUnqID, strBrID, strPrdID, strAcctID, strNxtDueDt, dTotROI, nTtlROI, strBusnDt, strUID)
                     End If
 
-                    ' If no address is saved, the check below tests whatever the rate steps
-                    ' returned last. The pending entry is deleted only when the last step
-                    ' before that check returned "-1".
-                    If dsAcct.Tables("LON_tInstEnt").Rows(0).Item("AcctLevelAdd") = "Y" Then
+                    ' The address is saved only after the rate steps succeeded. If no address
+                    ' is saved, the check below tests whatever the rate steps returned last.
+                    ' The pending entry is deleted only when the last step before that check
+                    ' returned "-1".
+                    If strSndr(0) = "-1" AndAlso dsAcct.Tables("LON_tInstEnt").Rows(0).Item("AcctLevelAdd") = "Y" Then
                         FnAssignAddsToDS(dsTmp, "LON", strScrMVal, 1, strOprBrID, strLogDt, strUID, strOPRTN)
                         For i = 1 To dsTmp.Tables(0).Columns.Count - 1
                             FnAssignToDS(dsTmp, dsTmp.Tables(0).Columns(i).ToString, dsTmp.Tables(0).Rows(0).Item(i))
