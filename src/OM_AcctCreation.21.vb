@@ -241,10 +241,10 @@ Partial Public Class OM_AcctCreation
     End Function
     ''' <summary>
     ''' Returns the named field from row 0 of the first table whose name equals TableName. A
-    ''' value that is empty or only spaces comes back as the string "Null", not as Nothing: "  "
-    ''' gives "Null", while " 12" gives " 12" unchanged. When no table has that name, the loop
-    ''' ends without a Return and the result is Nothing. A matching table with no rows throws on
-    ''' Rows(0). Values that are not strings are converted to String on return.
+    ''' value that is a database null, empty or only spaces comes back as the string "Null", not
+    ''' as Nothing: "  " gives "Null", while " 12" gives " 12" unchanged. When no table has that
+    ''' name, the loop ends without a Return and the result is Nothing. A matching table with no
+    ''' rows throws on Rows(0). Values that are not strings are converted to String on return.
     ''' </summary>
     Public Function FnGetFldValues(ByVal Ds As DataSet, ByVal TableName As String, ByVal FieldName As String) As String
         Dim FieldValue As Object
@@ -254,7 +254,7 @@ Partial Public Class OM_AcctCreation
             For i As Integer = DsCount To Count - 1
                 If Ds.Tables(i).TableName = TableName Then
                     FieldValue = Ds.Tables(i).Rows(0).Item(FieldName)
-                    If Len(Trim(FieldValue)) = 0 Then
+                    If IsDBNull(FieldValue) OrElse Len(Trim(FieldValue)) = 0 Then
                         FieldValue = "Null"
                     End If
                     Return FieldValue
