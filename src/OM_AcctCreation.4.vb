@@ -128,7 +128,7 @@ Partial Public Class OM_AcctCreation
                         strOPRMSG(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds_Fetch, strErrMsg)
                     ElseIf strOPRMSG(0) = "6" Then
                         strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P009", "Process", objTDll.FNReadResource("P009", strlang, "MSG"), "")
-                        strRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
+                        strOPRMSG(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                     Else
                         ' The stored account is read only when no pending change exists. The same
                         ' XML fills ds_Filtr, which is kept for AcctLevelAdd and CusID, and dsDtl,
@@ -278,7 +278,7 @@ Partial Public Class OM_AcctCreation
 
                             ' The rate is looked up by product, tenure, amount and the loaded
                             ' variance fields, not from the account's stored rate.
-                            strLibror = ObjIntParam.FnGetROI(strUnqID, strPrdID, strSancDate, "0", intTenureMonths, intTenureYears, dblSanctionedAmt, dsDtl.Tables(0).Rows(0).Item("IntVariance"), dsDtl.Tables(0).Rows(0).Item("IntVarRate"), dsDtl.Tables(0).Rows(0).Item("SplRateID"))
+                            strLibror = ObjIntParam.FnGetROI(strUnqID, strPrdID, strSancDate, "0", intTenureMonths, dsDtl.Tables(0).Rows(0).Item("TenureDays"), dblSanctionedAmt, dsDtl.Tables(0).Rows(0).Item("IntVariance"), dsDtl.Tables(0).Rows(0).Item("IntVarRate"), dsDtl.Tables(0).Rows(0).Item("SplRateID"))
 
                             ' strLibror(0) is a string, and comparing it with the number -1
                             ' converts it to a number. A status that is not numeric text throws
@@ -369,7 +369,7 @@ Partial Public Class OM_AcctCreation
 
                     ElseIf strOPRMSG(0) = "6" Then
                         strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P009", "Process", objTDll.FNReadResource("P009", strlang, "MSG"), "")
-                        strRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
+                        strOPRMSG(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
 
                     Else
                         strOPRMSG = DAL_AcctCreation.FnLONSelAcctMst(strUnqID, strOPRTN, strScrID, strBrID, strPrdID, strAcctID, "", Nothing)
@@ -487,7 +487,7 @@ Partial Public Class OM_AcctCreation
 
                             dt_Control.Rows(0)("IntParam") = strAccparam(1)
                             dt_Control.Rows(0)("AppraiserFee") = FnAppraiserFeeCalc(strUnqID, strPrdID, "1", dblSanctionedAmt)
-                            strLibror = ObjIntParam.FnGetROI(strUnqID, strPrdID, strSancDate, "0", intTenureMonths, intTenureYears, dblSanctionedAmt, dsDtl.Tables(0).Rows(0).Item("IntVariance"), dsDtl.Tables(0).Rows(0).Item("IntVarRate"), dsDtl.Tables(0).Rows(0).Item("SplRateID"))
+                            strLibror = ObjIntParam.FnGetROI(strUnqID, strPrdID, strSancDate, "0", intTenureMonths, dsDtl.Tables(0).Rows(0).Item("TenureDays"), dblSanctionedAmt, dsDtl.Tables(0).Rows(0).Item("IntVariance"), dsDtl.Tables(0).Rows(0).Item("IntVarRate"), dsDtl.Tables(0).Rows(0).Item("SplRateID"))
 
                             If strLibror(0) = -1 Then
                                 dsAppr = objTDll.FnXMLToDS(strLibror(1), "")
@@ -721,7 +721,7 @@ Partial Public Class OM_AcctCreation
                     strOPRMSG(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds_Fetch, strErrMsg)
                 ElseIf strOPRMSG(0) = "6" Then
                     strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P009", "Process", objTDll.FNReadResource("P009", strlang, "MSG"), "")
-                    strRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
+                    strOPRMSG(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                 Else
                     ' Unlike the LS path, a failed load here gets a V002 validation message.
                     strOPRMSG = DAL_AcctCreation.FnLONSelAcctMst(strUnqID, strOPRTN, strScrID, strBrID, strPrdID, strAcctID, "", Nothing)
@@ -822,7 +822,7 @@ Partial Public Class OM_AcctCreation
 
                         dt_Control.Rows(0)("IntParam") = strAccparam(1)
                         dt_Control.Rows(0)("AppraiserFee") = FnAppraiserFeeCalc(strUnqID, strPrdID, "1", dblSanctionedAmt)
-                        strLibror = ObjIntParam.FnGetROI(strUnqID, strPrdID, strSancDate, "0", intTenureMonths, intTenureYears, dblSanctionedAmt, dsDtl.Tables(0).Rows(0).Item("IntVariance"), dsDtl.Tables(0).Rows(0).Item("IntVarRate"), dsDtl.Tables(0).Rows(0).Item("SplRateID"))
+                        strLibror = ObjIntParam.FnGetROI(strUnqID, strPrdID, strSancDate, "0", intTenureMonths, dsDtl.Tables(0).Rows(0).Item("TenureDays"), dblSanctionedAmt, dsDtl.Tables(0).Rows(0).Item("IntVariance"), dsDtl.Tables(0).Rows(0).Item("IntVarRate"), dsDtl.Tables(0).Rows(0).Item("SplRateID"))
 
                         If strLibror(0) = -1 Then
                             dsAppr = objTDll.FnXMLToDS(strLibror(1), "")
