@@ -246,7 +246,7 @@ Partial Public Class OM_AcctCreation
                         dtControlDetl.Rows(0)("IntParam") = strAccparam(1)
 
                         'ROI Calculation
-                        ROI = ObjIntParam.FnGetROI(strUnqID, strPrdID, ds.Tables("LON_tInstEnt").Rows(0)("SanctionDt"), "0", Tnure, cc, snction, dsSelAcct.Tables(0).Rows(0)("IntVariance"), dsSelAcct.Tables(0).Rows(0)("IntVarRate"), dsSelAcct.Tables(0).Rows(0)("SplRateID"))
+                        ROI = ObjIntParam.FnGetROI(strUnqID, strPrdID, ds.Tables("LON_tInstEnt").Rows(0)("SanctionDt"), "0", Tnure, dsSelAcct.Tables(0).Rows(0)("TenureDays"), snction, dsSelAcct.Tables(0).Rows(0)("IntVariance"), dsSelAcct.Tables(0).Rows(0)("IntVarRate"), dsSelAcct.Tables(0).Rows(0)("SplRateID"))
 
                         ' The status text is compared as a number, so it must be numeric text or
                         ' the comparison throws.
@@ -327,6 +327,7 @@ Partial Public Class OM_AcctCreation
 #End Region
 
     Public Function FnSetToDB(ByVal strXml As String, ByVal AllowOverride As Boolean) As String()
+        Dim blnPrtConnOpen As Boolean = False
         Try
             Dim ConfirmRtnAry(2) As String
             Dim arrBrValidation(3) As String
@@ -375,6 +376,7 @@ Partial Public Class OM_AcctCreation
                         strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "P023", "PROCESS", strMsgCode, "")
                         AryControlDef(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                         strErrTag = "P003"
+                        objTxn.FuncCloseConnection(strUnqID)
                         Return AryControlDef
                     End If
 
@@ -402,6 +404,7 @@ Partial Public Class OM_AcctCreation
                     ConStr = objBbkConfig.GetCnStr
                     'Call to Create Txn Connection
                     objTxn.FuncCreateConnection(strUnqID, ConStr)
+                    blnPrtConnOpen = True
 
                     'Validation of ReportName
                     Dim FnValRtnDS(2) As String
@@ -449,6 +452,7 @@ Partial Public Class OM_AcctCreation
 
                             'Call Close Connection
                             objTxn.FuncCloseConnection(strUnqID)
+                            blnPrtConnOpen = False
 
                             rptFileName = objViewReport.ViewReport(strUnqID, StrRptCode, strUID, strParamName, Nothing, Nothing)
                             RtnDS(0) = "-1"
@@ -471,6 +475,10 @@ Partial Public Class OM_AcctCreation
             End Select
         Catch ex As Exception
             Throw
+        Finally
+            If blnPrtConnOpen Then
+                objTxn.FuncCloseConnection(strUnqID)
+            End If
         End Try
     End Function
 
