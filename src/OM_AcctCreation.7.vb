@@ -254,10 +254,10 @@ Partial Public Class OM_AcctCreation
                         ' start and the end of the range.
                         dsODAMT = objTDll.FnXMLToDS(ObjApprptn.FnGetODAmt(strUnqID, dsTemp.Tables("LON_tInstEnt").Rows(0)("AcctID"), dsTemp.Tables("LON_tInstEnt").Rows(0)("PrdID"), dsTemp.Tables("LON_tInstEnt").Rows(0)("BrID"), "0", "65", strBusnDt, strBusnDt, "Collection", ""), "")
                         Dim iCount As Integer
-                        ' iCount is the last row index, so rows are scanned only when ApprRec has
-                        ' two or more. A single row never blocks the create.
+                        ' iCount is the last row index, so rows are scanned whenever ApprRec has
+                        ' at least one.
                         iCount = dsODAMT.Tables("ApprRec").Rows.Count - 1
-                        If iCount > 0 Then
+                        If iCount >= 0 Then
 
 
                             For intCount = 0 To iCount
@@ -291,8 +291,8 @@ Partial Public Class OM_AcctCreation
                                 dt = ds.Tables("TBLCONTROL").Copy
                                 dsparam.Tables.Add(dt)
                                 strparam = dsparam.Tables("TBLCONTROL").Rows(0)("IntParam")
-                                ' With no IntParam XML nothing below in this block runs, so
-                                ' ArrChk(0) is not set to success here.
+                                ' With no IntParam XML the interest parameter steps are skipped
+                                ' and the insert status carries on to the address save.
                                 If strparam <> "" Then
                                     dsparam = objTDll.FnXMLToDS(strparam, "")
                                     If ArrApprvRetVal(0) = "0" Then
@@ -344,6 +344,7 @@ Partial Public Class OM_AcctCreation
                                     Else
                                         ArrRetVal = objparam.FnInsActIntParam(strUnqID, strBrID, strPrdID, strparam, strIntParam, StrAcctID, "N")
                                     End If
+                                End If
 
                                     If ArrRetVal(0) = "-1" Then
                                         If dsTemp.Tables("LON_tInstEnt").Rows(0)("AcctLevelAdd") = "Y" Then
@@ -396,7 +397,6 @@ Partial Public Class OM_AcctCreation
                                         ArrChk(0) = "0"
                                     End If
                                     ArrChk(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
-                                End If
                             Else
                                 strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V071", "Validation", objTDll.FNReadResource("V071", strlang, "MSG"), "")
                                 ArrChk(1) = strErrMsg
@@ -445,9 +445,9 @@ Partial Public Class OM_AcctCreation
                         Next
                         For i = 0 To dsINSTJLDetl.Tables("ITEMDET").Rows.Count - 1
                             ' New items are numbered after the highest existing one, e.g. 1, 2,
-                            ' blank, blank becomes 1, 2, 3, 4. When no existing SeqNo exceeds 1,
-                            ' they stay 0.
-                            If iMaxSeq > 1 And dsINSTJLDetl.Tables("ITEMDET").Rows(i).Item("SeqNo") = "0" Then
+                            ' blank, blank becomes 1, 2, 3, 4. With a single existing item they
+                            ' start at 2.
+                            If iMaxSeq >= 1 And dsINSTJLDetl.Tables("ITEMDET").Rows(i).Item("SeqNo") = "0" Then
                                 dsINSTJLDetl.Tables("ITEMDET").Rows(i).Item("SeqNo") = iMaxSeq + 1
                                 iMaxSeq = iMaxSeq + 1
                             End If
@@ -476,8 +476,9 @@ Partial Public Class OM_AcctCreation
                     Dim strcharge() As String
                     strcharge = Split(strchrgID, "|")
 
-                    ' On modification the rebuilt charge rows carry only the modification stamps,
-                    ' one row per pipe-separated charge ID.
+                    ' On modification the rebuilt charge rows carry the charge ID and the
+                    ' modification stamps, one row per pipe-separated charge ID.
+                    dtNewAcctCharges.Columns.Add("ChargeID", Type.GetType("System.String"))
                     dtNewAcctCharges.Columns.Add("LSTMODDT", Type.GetType("System.String"))
                     dtNewAcctCharges.Columns.Add("LSTMODBY", Type.GetType("System.String"))
 
@@ -485,6 +486,7 @@ Partial Public Class OM_AcctCreation
                         dtrOMFin = dtNewAcctCharges.NewRow
                         dtNewAcctCharges.Rows.Add(dtrOMFin)
                         With dtNewAcctCharges.Rows(intCount)
+                            .Item("ChargeID") = strcharge(intCount)
                             If ArrApprvRetVal(0) = "0" Then
                                 .Item("LSTMODDT") = strLogDt
                                 .Item("LSTMODBY") = "Auto"
@@ -815,7 +817,7 @@ Partial Public Class OM_AcctCreation
                             End If
                         Next
                         For i = 0 To dsINSTJLDetl.Tables("ITEMDET").Rows.Count - 1
-                            If iMaxSeq > 1 And dsINSTJLDetl.Tables("ITEMDET").Rows(i).Item("SeqNo") = "0" Then
+                            If iMaxSeq >= 1 And dsINSTJLDetl.Tables("ITEMDET").Rows(i).Item("SeqNo") = "0" Then
                                 dsINSTJLDetl.Tables("ITEMDET").Rows(i).Item("SeqNo") = iMaxSeq + 1
                                 iMaxSeq = iMaxSeq + 1
                             End If
@@ -843,6 +845,7 @@ Partial Public Class OM_AcctCreation
                     Dim strcharge() As String
                     strcharge = Split(strchrgID, "|")
 
+                    dtNewAcctCharges.Columns.Add("ChargeID", Type.GetType("System.String"))
                     dtNewAcctCharges.Columns.Add("LSTMODDT", Type.GetType("System.String"))
                     dtNewAcctCharges.Columns.Add("LSTMODBY", Type.GetType("System.String"))
 
@@ -850,6 +853,7 @@ Partial Public Class OM_AcctCreation
                         dtrOMFin = dtNewAcctCharges.NewRow
                         dtNewAcctCharges.Rows.Add(dtrOMFin)
                         With dtNewAcctCharges.Rows(intCount)
+                            .Item("ChargeID") = strcharge(intCount)
                             If ArrApprvRetVal(0) = "0" Then
                                 .Item("LSTMODDT") = strLogDt
                                 .Item("LSTMODBY") = "Auto"
