@@ -34,8 +34,6 @@ Partial Public Class OM_AcctCreation
                     If strLclRet(0) = "0" Then
                         dsChildAmt = objTDll.FnXMLToDS(strLclRet(1))
                         For i = 0 To dsChildAmt.Tables(0).Rows.Count - 1
-                            ' This is set only inside the loop, so it stays unchanged when the
-                            ' check returns no rows.
                             strLclRet0 = strLclRet(0)
                             strerrmsg1 = objTDll.FNReadResource(dsChildAmt.Tables(0).Rows(i).Item("ERRORNO"), strlang, "MSG")
                             strret1 = clsXMLMessage.FnAssgnMsgParam(dsChildAmt.Tables(0).Rows(i).Item("VALUE"), strerrmsg1)
@@ -50,6 +48,8 @@ Partial Public Class OM_AcctCreation
                 Case "LOD"
                     strLclRet = FnLODApprove(strUnqID, strXml, AllowOverride)
             End Select
+            strLclRet0 = strLclRet(0)
+            Return strLclRet
         Catch ex As Exception
             Throw
         Finally
@@ -276,9 +276,11 @@ Partial Public Class OM_AcctCreation
                             dblGrossRate = objTDll.FnXMLToDS(ds.Tables("TBLCONTROL").Rows(0).Item("ROI")).Tables(0).Rows(0).Item("GrossROI")
                             dblnetRate = objTDll.FnXMLToDS(ds.Tables("TBLCONTROL").Rows(0).Item("ROI")).Tables(0).Rows(0).Item("NETROI")
                             strLclRet = objDAL.FnInsIntRateDetl(strUnqID, strBrID, strPrdID, strAcctID, strENWDRate, dblGrossRate, dblnetRate, strLogDt, strUID)
-                            ' This overwrites the FnInsIntRateDetl result, so only the cash
-                            ' posting result carries forward.
-                            strLclRet = ObjAutoRen.FnJLCashPosting(strUnqID, strUID, strBackDated, strBrID, strXml, AllowOverride)
+                            ' Cash posting runs only when FnInsIntRateDetl returns -1, and its
+                            ' result then carries forward.
+                            If strLclRet(0) = "-1" Then
+                                strLclRet = ObjAutoRen.FnJLCashPosting(strUnqID, strUID, strBackDated, strBrID, strXml, AllowOverride)
+                            End If
 
                         Else
                             strLclRet = objparam.FnINSRateDetl(strUnqID, XMLstr, strBrID, strPrdID, strAcctID, strCandidate, strSplRateID, strENWDRate, strIRReasonCode, strRateType, strSanctionDt, "0", i, a, dblAdjAmt, strLogDt, strUID)
@@ -286,7 +288,7 @@ Partial Public Class OM_AcctCreation
                     End If
 
 
-                    If dsModified.Tables("LON_tInstEnt").Rows(0).Item("AcctLevelAdd") = "Y" Then
+                    If strLclRet(0) = "-1" AndAlso dsModified.Tables("LON_tInstEnt").Rows(0).Item("AcctLevelAdd") = "Y" Then
                         FnAssignAddsToDS(dsDraftAdd, "LON", strScrMVal, 1, strAddressHdn, strLogDt, strUID, strOPRTN)
                         ' a is reused as the loop counter here, so it no longer holds TenureDays
                         ' after this point.
@@ -298,7 +300,8 @@ Partial Public Class OM_AcctCreation
 
 
                     ' Only the last result written to strLclRet is tested here: the address save
-                    ' when AcctLevelAdd is Y, otherwise the latest interest or posting step.
+                    ' when AcctLevelAdd is Y and the earlier steps returned -1, otherwise the
+                    ' latest interest or posting step.
                     If strLclRet(0) = "-1" Then
 
                         ' The pending item is deleted only after the account, interest and address
