@@ -82,6 +82,7 @@ Partial Public Class OM_AcctCreation
 
     Public Function FnInitPage(ByVal strXml As String, Optional ByVal AllowOverRide As Boolean = False) As String()
 
+        Dim blnConnOpen As Boolean = False
         Try
 
             ' These schemas tell FuncGetXMLString which tables to build in ds from the incoming
@@ -110,6 +111,7 @@ Partial Public Class OM_AcctCreation
             ' The connection has to exist before FnFetchGroupID and the later lookups, because
             ' they all run on the key opened here.
             objTxn.FuncCreateConnection(strUnqID, strConn)
+            blnConnOpen = True
             strGroupID = objDAL.FnFetchGroupID(strUnqID, strScrID)
             dsGroupID = objTDll.FnXMLToDS(strGroupID(1))
             ' The group code is always taken from the first column of the first row. Only CCR
@@ -167,13 +169,15 @@ Partial Public Class OM_AcctCreation
             ' On success element 0 is "-1" and element 1 holds the filled screen XML.
             strRet(0) = "-1"
             strRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
-            objTxn.FuncCloseConnection(strUnqID)
             Return strRet
 
         Catch ex As Exception
             ' Throw without a variable rethrows with the original stack trace intact.
             Throw
         Finally
+            If blnConnOpen Then
+                objTxn.FuncCloseConnection(strUnqID)
+            End If
             dsGroupID = Nothing
         End Try
 
