@@ -175,7 +175,7 @@ Public Class OM_AcctPayOuts
                     If (StrRet(0) = "6") Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", strlang, "MSG"), "")
                         FnTaskGroup(dsobj, "BTNGrdValdn", "y", "n", "y", "y", , "TXTPayOutType", True)
-                        StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
+                        StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     ElseIf (StrRet(0) <> "0") Then
                         dsun = objthedll.FnXMLToDS(StrRet(1), "")
                         ds = objthedll.FnXMLToDS(dsun.Tables(0).Rows(0).Item(0), "")
@@ -394,8 +394,8 @@ Public Class OM_AcctPayOuts
     End Function
     ''' <summary>
     ''' Persists the screen according to strOPRTN: MC, NC and GC confirm, A authorises, NF and GF
-    ''' save drafts, R rejects. StrRet(0) starts as "-1". The outcome is mostly carried in the
-    ''' message XML in StrRet(1).
+    ''' save drafts, R rejects. StrRet(0) starts as "-1" and becomes "0" when the work is rolled
+    ''' back. The messages are carried in the XML in StrRet(1).
     ''' </summary>
     Public Function FnSetToDB(ByVal XMLStr As String, ByVal AllowOverride As String) As String()
         Try
@@ -582,7 +582,7 @@ Public Class OM_AcctPayOuts
                                             dsmodun.Tables("ITEMDET").Rows(0).Item(j) = dsmod.Tables("ITEMDET").Rows(i).Item(j)
                                         End If
                                     Next
-                                    If dsmodun.Tables("ITEMDET").Rows.Count > 0 Then
+                                    If dsmodun.Tables("ITEMDET").Rows.Count > 0 And dsmod.Tables("ITEMDET").Rows(i).Item("GrdRecStatus") = "NI" Then
                                         StringXml = StringXml + objthedll.FnXMLInAttrFrmt(dsmodun)
                                     End If
 
@@ -639,6 +639,8 @@ Public Class OM_AcctPayOuts
 
                                     objDATxn.FuncRollbackTransaction(strUnqID)
                                     TxnFlag = False
+                                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang, "MSG"), "")
+                                    StrRet(0) = "0"
                                 End If
                             End If
                         End If
@@ -660,12 +662,16 @@ Public Class OM_AcctPayOuts
                         End If
                     Else
                         'code added for if the grid is empty and as a Masters team that they don't want to show as errors, they have given to show as grid values should be vanished.
+                        strpayout = ds.Tables("TBLCONTROL").Rows(0).Item("GrdAcctPayOut_GrdXml")
+                        dspayout = objthedll.FnXMLToDS(strpayout, "")
+                        strpayout = objthedll.FnXMLInEltFrmt(dspayout)
+                        dspayout = objthedll.FnXMLToDS(strpayout, "")
                         If dspayout.Tables.Count > 0 Then
                             If dspayout.Tables(0).Rows.Count > 0 Then
-                                dspayout.Tables("ITEMDET").Columns.Remove("BrID")
-                                dspayout.Tables("ITEMDET").Columns.Remove("PrdID")
-                                dspayout.Tables("ITEMDET").Columns.Remove("AcctID")
-                                dspayout.Tables("ITEMDET").Columns.Remove("Remove")
+                                If dspayout.Tables("ITEMDET").Columns.Contains("BrID") Then dspayout.Tables("ITEMDET").Columns.Remove("BrID")
+                                If dspayout.Tables("ITEMDET").Columns.Contains("PrdID") Then dspayout.Tables("ITEMDET").Columns.Remove("PrdID")
+                                If dspayout.Tables("ITEMDET").Columns.Contains("AcctID") Then dspayout.Tables("ITEMDET").Columns.Remove("AcctID")
+                                If dspayout.Tables("ITEMDET").Columns.Contains("Remove") Then dspayout.Tables("ITEMDET").Columns.Remove("Remove")
                                 For i = 0 To dspayout.Tables("ITEMDET").Rows.Count - 1
                                     If dspayout.Tables("ITEMDET").Rows(i).Item("GrdRecStatus") = "NI" Or dspayout.Tables("ITEMDET").Rows(i).Item("GrdRecStatus") <> "U" Then
                                         dspayout.Tables("ITEMDET").Rows(i).Item("PayOutID") = ""
@@ -733,19 +739,20 @@ Public Class OM_AcctPayOuts
                         strXML = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
                         StrLclRet = objDAL.FnInsAcctPayOuts(strUnqID, strScrID, strXML, strLogDt, strUsrID, app, sedit, inthist, AllowOverride, strMnuID, strlang, strOPRTN)
                         retvalun = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
-                        If retvalun(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
                             msgid = "P003"
                         Else
                             msgid = "E001"
                         End If
                         ' Commit only when the insert and the removal of the pending record both
-                        ' succeeded. The message code reflects only the removal.
+                        ' succeeded. The message code reflects both steps.
                         If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
                     Else
                         If strchkapp(0) = "2" Then
@@ -757,6 +764,7 @@ Public Class OM_AcctPayOuts
                         ElseIf strchkapp(0) = "5" Then
                             msgid = "P008"
                         End If
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, msgid, "PROCESS", objthedll.FNReadResource(msgid, strlang, "MSG"), "")
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
@@ -863,6 +871,7 @@ Public Class OM_AcctPayOuts
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             ' The reply always echoes the inbound screen data (dsobj) with the collected messages,
@@ -990,6 +999,7 @@ Public Class OM_AcctPayOuts
                         ' in both.
                         strUnqID = strUsrID & strScrID & strunqdt
                         strlang = dsTemp1.Tables(0).Rows(0).Item("evUsrBrwLang")
+                        strConn = objBConfg.GetCnStr
                         objDATxn.FuncCreateConnection(strUnqID, strConn)
                         TxnFlag = True
                         objDAL.ScrXmlCaption = _ScrXmlCaption
@@ -1028,6 +1038,7 @@ Public Class OM_AcctPayOuts
 
                         Dim PayOutType As Object = dstemp.Tables("SAM_tAcctPayOuts").Rows(0).Item("PayOutType")
                         Dim dspayout As New DataSet
+                        strConn = objBConfg.GetCnStr
                         objDATxn.FuncCreateConnection(strUnqID, strConn)
                         TxnFlag = True
                         strtemp = objDAL.FnGetPayoutType(strUnqID, PayOutType)
@@ -1212,6 +1223,7 @@ Public Class OM_AcctPayOuts
 
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
