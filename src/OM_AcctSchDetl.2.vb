@@ -246,10 +246,10 @@ Partial Public Class OM_AcctSchDetl
                             Dim newdsrev As New DataSet
 
                             ' The rate lookup uses the loan values copied into LON_tInstEnt
-                            ' just above, so it must stay after those copies. SplRateID is
-                            ' read from the fetched row outside the row count check, so an
-                            ' empty fetch result throws here.
-                            strrev = ObjIntParam.FnGetROI(strUnqID, strPrdID, dsobj.Tables("LON_tInstEnt").Rows(0)("OpeningDt"), "0", dsobj.Tables("LON_tInstEnt").Rows(0)("TenureMonths"), dsobj.Tables("LON_tInstEnt").Rows(0)("TenureDays"), dsobj.Tables("LON_tInstEnt").Rows(0)("LnAmt"), dsobj.Tables("LON_tInstEnt").Rows(0)("IntVariance"), dsobj.Tables("LON_tInstEnt").Rows(0)("IntVarRate"), dsrev.Tables(0).Rows(0)("SplRateID"))
+                            ' just above, so it must stay after those copies. The special
+                            ' rate is read from the control row, which the fetched SplRateID
+                            ' fills when the fetch returns a row.
+                            strrev = ObjIntParam.FnGetROI(strUnqID, strPrdID, dsobj.Tables("LON_tInstEnt").Rows(0)("OpeningDt"), "0", dsobj.Tables("LON_tInstEnt").Rows(0)("TenureMonths"), dsobj.Tables("LON_tInstEnt").Rows(0)("TenureDays"), dsobj.Tables("LON_tInstEnt").Rows(0)("LnAmt"), dsobj.Tables("LON_tInstEnt").Rows(0)("IntVariance"), dsobj.Tables("LON_tInstEnt").Rows(0)("IntVarRate"), dsobj.Tables("TBLCONTROL").Rows(0)("SplRate"))
                             ' ROI always ends up as an XML string. The placeholder
                             ' "<NewDataSet/>" parses to a DataSet with no tables, which later
                             ' code reads as a zero rate.
@@ -619,10 +619,10 @@ Partial Public Class OM_AcctSchDetl
                                         ds.Tables("LON_tAcctBaln").Rows(0)("TotOs") = dsrev.Tables(0).Rows(0)("TotOs")
 
                                         'ADDED AND CHANGED FOR IN EMISDT AND ADVCOLLN STARTS AND ENDS IN SILP
-                                        dsobj.Tables("TBLCONTROL").Rows(0)("AdvColln") = dsrev.Tables(0).Rows(0)("AdvColln")
-                                        dsobj.Tables("LON_tAcctBaln").Rows(0)("TotPrinDueFrm") = dsrev.Tables(0).Rows(0)("TotPrinDueFrm")
+                                        ds.Tables("TBLCONTROL").Rows(0)("AdvColln") = dsrev.Tables(0).Rows(0)("AdvColln")
+                                        ds.Tables("LON_tAcctBaln").Rows(0)("TotPrinDueFrm") = dsrev.Tables(0).Rows(0)("TotPrinDueFrm")
 
-                                        dsobj.Tables("TBLCONTROL").Rows(0)("Emidt") = dsrev.Tables(0).Rows(0)("EMIStDt")
+                                        ds.Tables("TBLCONTROL").Rows(0)("Emidt") = dsrev.Tables(0).Rows(0)("EMIStDt")
                                         'ADDED AND CHANGED FOR IN EMISDT AND ADVCOLLN ENDS IN SILP
 
                                         Dim dsroi As New Data.DataSet
@@ -1010,10 +1010,10 @@ Partial Public Class OM_AcctSchDetl
                                 ds.Tables("LON_tAcctBaln").Rows(0)("TotOs") = dsrev.Tables(0).Rows(0)("TotOs")
 
                                 'ADDED AND CHANGED FOR IN EMIDT AND ADVCOLLN STARTS AND ENDS IN SILP
-                                dsobj.Tables("TBLCONTROL").Rows(0)("AdvColln") = dsrev.Tables(0).Rows(0)("AdvColln")
-                                dsobj.Tables("LON_tAcctBaln").Rows(0)("TotPrinDueFrm") = dsrev.Tables(0).Rows(0)("TotPrinDueFrm")
+                                ds.Tables("TBLCONTROL").Rows(0)("AdvColln") = dsrev.Tables(0).Rows(0)("AdvColln")
+                                ds.Tables("LON_tAcctBaln").Rows(0)("TotPrinDueFrm") = dsrev.Tables(0).Rows(0)("TotPrinDueFrm")
 
-                                dsobj.Tables("TBLCONTROL").Rows(0)("Emidt") = dsrev.Tables(0).Rows(0)("EMIStDt")
+                                ds.Tables("TBLCONTROL").Rows(0)("Emidt") = dsrev.Tables(0).Rows(0)("EMIStDt")
                                 'ADDED AND CHANGED FOR IN EMIDT AND ADVCOLLN ENDS IN SILP
 
 
