@@ -117,6 +117,13 @@ Partial Public Class OM_AcctSchDetl
                                         strretval = "0"
                                     Else
                                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", "en-US", "MSG"), "")
+                                        If strOPRTN = "GC" Then
+                                            StrLclRet = objDraft.FnDeleteDraft(strUnqID, strpkid)
+                                            If StrLclRet(0) <> "-1" Then
+                                                strretval = "0"
+                                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P027", "ERROR", objthedll.FNReadResource("P027", strlang, "MSG"), "")
+                                            End If
+                                        End If
                                     End If
                                 Else
                                     app = "N"
@@ -160,8 +167,8 @@ Partial Public Class OM_AcctSchDetl
                                             End If
                                         End If
 
-                                        ' The draft that a GC save came from is deleted only on
-                                        ' this pending path, inside the same transaction.
+                                        ' The draft that a GC save came from is deleted on both
+                                        ' paths, inside the same transaction.
                                         If strOPRTN = "GC" Then
                                             StrLclRet = objDraft.FnDeleteDraft(strUnqID, strpkid)
                                             If StrLclRet(0) <> "-1" Then
@@ -235,22 +242,22 @@ Partial Public Class OM_AcctSchDetl
                         End If
                         ' A blank amount is stored as "0.00". Any other text goes through CDbl,
                         ' which throws on non-numeric input.
-                        If ds.Tables("TBLCONTROL").Rows(0)("EFI") = "" Or IsDBNull(ds.Tables("TBLCONTROL").Rows(0)("EFI")) Then
+                        If IsDBNull(ds.Tables("TBLCONTROL").Rows(0)("EFI")) OrElse ds.Tables("TBLCONTROL").Rows(0)("EFI") = "" Then
                             ds.Tables("LON_tAcctSchDetl").Rows(0)("EFI") = "0.00"
                         Else
                             ds.Tables("LON_tAcctSchDetl").Rows(0)("EFI") = CDbl(ds.Tables("TBLCONTROL").Rows(0)("EFI"))
                         End If
-                        If ds.Tables("TBLCONTROL").Rows(0)("PrinRepayamt") = "" Or IsDBNull(ds.Tables("TBLCONTROL").Rows(0)("PrinRepayamt")) Then
+                        If IsDBNull(ds.Tables("TBLCONTROL").Rows(0)("PrinRepayamt")) OrElse ds.Tables("TBLCONTROL").Rows(0)("PrinRepayamt") = "" Then
                             ds.Tables("LON_tAcctSchDetl").Rows(0)("PrinRepayamt") = "0.00"
                         Else
                             ds.Tables("LON_tAcctSchDetl").Rows(0)("PrinRepayamt") = CDbl(ds.Tables("TBLCONTROL").Rows(0)("PrinRepayamt"))
                         End If
-                        If ds.Tables("TBLCONTROL").Rows(0)("FirstmonInstAmt") = "" Or IsDBNull(ds.Tables("TBLCONTROL").Rows(0)("FirstmonInstAmt")) Then
+                        If IsDBNull(ds.Tables("TBLCONTROL").Rows(0)("FirstmonInstAmt")) OrElse ds.Tables("TBLCONTROL").Rows(0)("FirstmonInstAmt") = "" Then
                             ds.Tables("LON_tAcctSchDetl").Rows(0)("FirstmonInstAmt") = "0.00"
                         Else
                             ds.Tables("LON_tAcctSchDetl").Rows(0)("FirstmonInstAmt") = CDbl(ds.Tables("TBLCONTROL").Rows(0)("FirstmonInstAmt"))
                         End If
-                        If ds.Tables("TBLCONTROL").Rows(0)("RestMonInstAmt") = "" Or IsDBNull(ds.Tables("TBLCONTROL").Rows(0)("RestMonInstAmt")) Then
+                        If IsDBNull(ds.Tables("TBLCONTROL").Rows(0)("RestMonInstAmt")) OrElse ds.Tables("TBLCONTROL").Rows(0)("RestMonInstAmt") = "" Then
                             ds.Tables("LON_tAcctSchDetl").Rows(0)("RestMonInstAmt") = "0.00"
                         Else
                             ds.Tables("LON_tAcctSchDetl").Rows(0)("RestMonInstAmt") = CDbl(ds.Tables("TBLCONTROL").Rows(0)("RestMonInstAmt"))
@@ -342,6 +349,7 @@ Partial Public Class OM_AcctSchDetl
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrRet(0) = "0"
                             If StrLclRet(1) <> "" Then ' show the error message also for a deadlocked transaction
                                 StrRet(0) = StrLclRet(0)
                                 StrErrMsg = StrLclRet(1)
@@ -478,14 +486,13 @@ Partial Public Class OM_AcctSchDetl
                                         Dim Tenure As Integer
                                         Tenure = CInt(ds.Tables(2).Rows(0)(2))
 
-                                        ' This is integer division of the rounded loan amount by
-                                        ' the tenure. For example, 120000 over 36 months gives
-                                        ' 3333 and the remainder is dropped, so Math.Round has
-                                        ' nothing left to round. A tenure of 0 throws
+                                        ' The rounded loan amount is divided by the tenure and
+                                        ' the result is rounded to the nearest unit. For example,
+                                        ' 120000 over 36 months gives 3333. A tenure of 0 throws
                                         ' DivideByZeroException, and Finally then rolls the
                                         ' approval back.
-                                        ds.Tables("LON_tAcctSchDetl").Rows(0)("EFI") = System.Math.Round((CLng(LnAmt) \ Tenure), 0)
-                                        ds.Tables("LON_tAcctSchDetl").Rows(0)("PrinRepayamt") = System.Math.Round((CLng(LnAmt) \ Tenure), 0)
+                                        ds.Tables("LON_tAcctSchDetl").Rows(0)("EFI") = System.Math.Round((CLng(LnAmt) / CDec(Tenure)), 0)
+                                        ds.Tables("LON_tAcctSchDetl").Rows(0)("PrinRepayamt") = System.Math.Round((CLng(LnAmt) / CDec(Tenure)), 0)
                                     End If
 
                                 End If
@@ -614,11 +621,12 @@ Partial Public Class OM_AcctSchDetl
                         ElseIf strchkapp(0) = "5" Then
                             msgid = "P008"
                         End If
+                        StrRet(0) = "0"
                     End If
 
                     ' StrLclRet(0) and retvalun(0) both start at "-1". When FnApprove returns "2"
-                    ' to "5", nothing else runs, so the transaction commits and only the mapped
-                    ' message is added.
+                    ' to "5", nothing else runs, so the transaction commits, only the mapped
+                    ' message is added and the status is "0".
                     If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strUnqID)
                         TxnFlag = False
@@ -714,6 +722,7 @@ Partial Public Class OM_AcctSchDetl
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(0) = "0"
+                        StrRet(0) = "0"
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
