@@ -250,10 +250,10 @@ Partial Public Class OM_AcctSchDetl
                 ' dtRevDate is the business date, not RevDate, so FngetRephTerm below gets the
                 ' term as of that date.
                 dtRevDate = Date.ParseExact(DirectCast(ds.Tables("TblControl").Rows(0).Item("BusnsDate"), String), "dd-MM-yyyy", System.Globalization.CultureInfo.CurrentCulture)
-                ' RevDate must hold a dd-MM-yyyy date, because this branch has no business-date
-                ' fallback. The ROI button writes the business date into a blank RevDate, so
-                ' running it first fills this field.
-                strNextInstDt = Date.ParseExact(DirectCast(ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevDate"), String), "dd-MM-yyyy", System.Globalization.CultureInfo.CurrentCulture)
+                ' A blank RevDate falls back to the business date here, as at the top, and then
+                ' ends in the repayment-date validation below. The ROI button writes the business
+                ' date into a blank RevDate, so running it first fills this field.
+                strNextInstDt = StrRevDate
                 numTenureMths = ds.Tables("LON_tInstEnt").Rows(0).Item("TenureMonths")
                 dsresult = New DataSet
                 ' The first row of the IntParam XML supplies IntRepayType, which decides how the
@@ -747,6 +747,7 @@ Partial Public Class OM_AcctSchDetl
                     Else
                         StrRepvAmt = CInt(ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevLnAmt"))
                     End If
+                    RepayDt = ds.Tables("LON_tAcctSchDetl").Rows(0).Item("RevDate")
 
                 End If
 
@@ -774,7 +775,7 @@ Partial Public Class OM_AcctSchDetl
                 StrIntRepayType = ObjIntParam.FnGetFldValue(DirectCast(ds.Tables("TBLCONTROL").Rows(0).Item("IntParam"), String), "IntRepayFreq")
                 StrIntFreq = ObjIntParam.FnGetFldValue(DirectCast(ds.Tables("TBLCONTROL").Rows(0).Item("IntParam"), String), "IntRepayType")
 
-                ' RepayDt is never assigned on the EMIChange path. Nothing compares equal to "" in
+                ' RepayDt is never assigned on the EFI EMIChange path. Nothing compares equal to "" in
                 ' Visual Basic, so that purpose always ends in the EMIChange branch at the bottom
                 ' without calling FnCalcRepayments.
                 If Not RepayDt = "" Then
