@@ -154,6 +154,9 @@ Public Class OM_AcctSplSett
 
                         If dsDESC.Tables.Count > 0 Then
                             If dsDESC.Tables(0).Rows.Count > 0 Then
+                                If Not ds.Tables(strTblName).Columns.Contains("DBrID") Then ds.Tables(strTblName).Columns.Add("DBrID")
+                                If Not ds.Tables(strTblName).Columns.Contains("DPrdID") Then ds.Tables(strTblName).Columns.Add("DPrdID")
+                                If Not ds.Tables(strTblName).Columns.Contains("DAcctID") Then ds.Tables(strTblName).Columns.Add("DAcctID")
                                 ds.Tables(strTblName).Rows(0).Item("DBrID") = dsDESC.Tables(strTblName).Rows(0).Item("BrName")
                                 ds.Tables(strTblName).Rows(0).Item("DPrdID") = dsDESC.Tables(strTblName).Rows(0).Item("PrdDesc")
                                 ds.Tables(strTblName).Rows(0).Item("DAcctID") = dsDESC.Tables(strTblName).Rows(0).Item("AccountName")
@@ -170,11 +173,11 @@ Public Class OM_AcctSplSett
                             
                             If dsDESC.Tables.Count > 0 Then
                                 If dsDESC.Tables(0).Rows.Count > 0 Then
-                                    ' Columns.Add throws DuplicateNameException if the stored XML
-                                    ' already has these columns.
-                                    ds.Tables(strTblName).Columns.Add("DBrID")
-                                    ds.Tables(strTblName).Columns.Add("DPrdID")
-                                    ds.Tables(strTblName).Columns.Add("DAcctID")
+                                    ' Columns.Add is skipped for any of these columns the stored
+                                    ' XML already has.
+                                    If Not ds.Tables(strTblName).Columns.Contains("DBrID") Then ds.Tables(strTblName).Columns.Add("DBrID")
+                                    If Not ds.Tables(strTblName).Columns.Contains("DPrdID") Then ds.Tables(strTblName).Columns.Add("DPrdID")
+                                    If Not ds.Tables(strTblName).Columns.Contains("DAcctID") Then ds.Tables(strTblName).Columns.Add("DAcctID")
                                     ds.Tables(strTblName).Rows(0).Item("DBrID") = dsDESC.Tables(strTblName).Rows(0).Item("BrName")
                                     ds.Tables(strTblName).Rows(0).Item("DPrdID") = dsDESC.Tables(strTblName).Rows(0).Item("PrdDesc")
                                     ds.Tables(strTblName).Rows(0).Item("DAcctID") = dsDESC.Tables(strTblName).Rows(0).Item("AccountName")
@@ -269,7 +272,7 @@ Public Class OM_AcctSplSett
                         dssel.Tables.Add(dt)
                         Call FnTaskGroup(dssel, "btnAddToGRDGrdAcctSplDetl", "y", "n", "n", "y", "n")
                     
-                        objsys.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, "Y", "N", "N")
+                        objsys.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrID, "Y", "N")
                         StrDescRet = objDAL.FnGetDescFld(strUnqID, SBrID, SPrdID, SAcctID)
                         If StrDescRet(0) = "-1" Then
                             dsDESC = objthedll.FnXMLToDS(StrDescRet(1))
@@ -302,7 +305,7 @@ Public Class OM_AcctSplSett
                     dshis = objthedll.FnXMLToDS(strhis(1))
                     dt = dsobj.Tables("TBLCONTROLDEF").Copy
                     dshis.Tables.Add(dt)
-                    objsys.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, "Y", "N", "N")
+                    objsys.FnReturnRecStatusEnt(strUnqID, strlang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, StrOprBrID, "Y", "N")
                     StrDescRet = objDAL.FnGetDescFld(strUnqID, SBrID, SPrdID, SAcctID)
                     If StrDescRet(0) = "-1" Then
                         dsDESC = objthedll.FnXMLToDS(StrDescRet(1))
@@ -539,6 +542,8 @@ Public Class OM_AcctSplSett
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
                         Else
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang, "MSG"))
+                            StrRet(0) = "0"
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
                         End If
@@ -610,12 +615,15 @@ Public Class OM_AcctSplSett
                             Else
                                 msgid = "E001"
                             End If
+                        Else
+                            msgid = "E001"
                         End If
                         If StrLclRet(0) = "-1" Then
                             objDAL.FnUPDPendTxn(strUnqID, dsobj.Tables("LON_tInstEnt").Rows(0).Item("BrID"), dsobj.Tables("LON_tInstEnt").Rows(0).Item("PrdID"), dsobj.Tables("LON_tInstEnt").Rows(0).Item("AcctID"), "0")
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
                         Else
+                            StrRet(0) = "0"
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
                         End If
@@ -628,6 +636,7 @@ Public Class OM_AcctSplSett
                     ElseIf strchkapp(0) = "5" Then
                         msgid = "P008"
                     End If
+                    If strchkapp(0) <> "1" Then StrRet(0) = "0"
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, msgid, "PROCESS", objthedll.FNReadResource(msgid, strlang, "MSG"))
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
 
@@ -704,6 +713,7 @@ Public Class OM_AcctSplSett
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(0) = "0"
+                        StrRet(0) = "0"
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
@@ -938,6 +948,7 @@ Public Class OM_AcctSplSett
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = "0"
 
                     End If
 
