@@ -114,6 +114,7 @@ Public Class OM_ChgAccStatus
                         If arrstr(0) = "6" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objTheDll.FNReadResource("P009", "en-US", "MSG"), "")
                             arrstr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsnew, StrErrMsg)
+                            Return arrstr
                         ElseIf arrstr(0) <> "0" Then
                             dsunauth = objTheDll.FnXMLToDS(arrstr(1), "")
                             dsnew = objTheDll.FnXMLToDS(dsunauth.Tables(0).Rows(0)(0), "")
@@ -363,6 +364,7 @@ Public Class OM_ChgAccStatus
                         End If
                     Else
                         StrErrMsg = arrstring(1)
+                        strappstatus = "0"
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     StrLclRet(0) = strappstatus
@@ -379,6 +381,7 @@ Public Class OM_ChgAccStatus
                     TxnFlag = True
                     Dim aprvstaus As String()
                     aprvstaus = objuna.FnApprove(strUnqID, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
+                    StrLclRet = New String(2) {"0", "", ""}
                     If aprvstaus(0) = "1" Then
                         lonGRp = objTheDll.FnXMLToDS(aprvstaus(1), "")
                         dsobjtxn = objTheDll.FnXMLToDS(lonGRp.Tables(0).Rows(0)(0), "")
@@ -525,6 +528,7 @@ Public Class OM_ChgAccStatus
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = StrLclRet(0)
                     End If
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
