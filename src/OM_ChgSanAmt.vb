@@ -406,6 +406,7 @@ Public Class OM_ChgSanAmt
                         ' No write has happened on this path, but the transaction is still open.
                         ' blnBgnTran stays True, so Finally rolls it back.
                         StrRet(0) = "0"
+                        strOpResult = "0"
                         strErrMsg = StrRet(1)
                     End If
                     StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsparams, strErrMsg)
@@ -446,6 +447,7 @@ Public Class OM_ChgSanAmt
                             strRStatus = "P003"
                         End If
                     Else
+                        StrLclRet = New String(2) {"0", "", ""}
                         If StrFetAuthApp(0) = "2" Then
                             strRStatus = "P014"
                         ElseIf StrFetAuthApp(0) = "3" Then
