@@ -241,17 +241,17 @@ Public Class OM_CollDetl
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", strlang, "MSG"))
 
                         '-- FOR BASE DATE
-                        ds.Tables("TBLCONTROL").Rows(0)("BusnsDate") = dscoln.Tables(0).Rows(0)("evBusnsDt")
+                        dsobj.Tables("TBLCONTROL").Rows(0)("BusnsDate") = dscoln.Tables(0).Rows(0)("evBusnsDt")
 
                         '-- For Show Desc
                         If dsdesc.Tables.Count > 0 Then
-                            ds.Tables("LON_tCollatAcctLink").Rows(0)("DBrID") = dsdesc.Tables("LON_tCollatAcctLink").Rows(0)("DBrID")
-                            ds.Tables("LON_tCollatAcctLink").Rows(0)("DPrdID") = dsdesc.Tables("LON_tCollatAcctLink").Rows(0)("DPrdID")
-                            ds.Tables("LON_tCollatAcctLink").Rows(0)("DAcctID") = dsdesc.Tables("LON_tCollatAcctLink").Rows(0)("DAcctID")
+                            dsobj.Tables("LON_tCollatAcctLink").Rows(0)("DBrID") = dsdesc.Tables("LON_tCollatAcctLink").Rows(0)("DBrID")
+                            dsobj.Tables("LON_tCollatAcctLink").Rows(0)("DPrdID") = dsdesc.Tables("LON_tCollatAcctLink").Rows(0)("DPrdID")
+                            dsobj.Tables("LON_tCollatAcctLink").Rows(0)("DAcctID") = dsdesc.Tables("LON_tCollatAcctLink").Rows(0)("DAcctID")
 
                         End If
 
-                        StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
+                        StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         Return StrRet
                     ElseIf StrRet(0) <> "0" Then
                         dsun = objthedll.FnXMLToDS(StrRet(1))
@@ -444,7 +444,7 @@ Public Class OM_CollDetl
                         Return StrRet
                     Else
                         StrErrMsg = strsel(1)
-                        StrRet(1) = "0"
+                        StrRet(0) = "0"
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         Return StrRet
                     End If
@@ -712,7 +712,9 @@ Public Class OM_CollDetl
                                 dcolnew = dcolslink
                                 dcolnew.Add("SeqNo", Type.GetType("System.String"))
                                 dcolnew = Nothing
-                                dsCollDoc.Tables("ITEMDET").Rows(0).Item("SeqNo") = " "
+                                For j = 0 To dsCollDoc.Tables("ITEMDET").Rows.Count - 1
+                                    dsCollDoc.Tables("ITEMDET").Rows(j).Item("SeqNo") = " "
+                                Next
 
                             End If
 
@@ -1042,6 +1044,7 @@ Public Class OM_CollDetl
                                         Next
                                         If dsdoctest.Tables("ITEMDET").Rows.Count > 0 Then
                                             str = str + objthedll.FnXMLInAttrFrmt(dsdoctest)
+                                            dsdoctest.Tables("ITEMDET").Rows.Clear()
                                         End If
                                     Next
                                     str = Replace(str, "<NewDataSet>", "")
@@ -1057,6 +1060,7 @@ Public Class OM_CollDetl
                                     dsmod = New DataSet
                                     dsmod.Tables.Add(dt)
                                     dsmod.DataSetName = "DETAIL"
+                                    dsmodun = New DataSet
                                     dsmodun.Tables.Add("ITEMDET")
                                     strdet = ""
 
@@ -1077,6 +1081,7 @@ Public Class OM_CollDetl
                                         Next
                                         If dsmodun.Tables("ITEMDET").Rows.Count > 0 Then
                                             strdet = strdet + objthedll.FnXMLInAttrFrmt(dsmodun)
+                                            dsmodun.Tables("ITEMDET").Rows.Clear()
                                         End If
                                     Next
                                     strdet = Replace(strdet, "<NewDataSet>", "")
@@ -1157,6 +1162,7 @@ Public Class OM_CollDetl
                                 objDATxn.FuncRollbackTransaction(strUnqID)
                                 TxnFlag = False
                                 StrRet(0) = "0"
+                                StrLclRet(0) = "0"
                             End If
 
                         Else
@@ -1171,7 +1177,7 @@ Public Class OM_CollDetl
                     End If
 
                     StrLclRet(0) = "0"
-                    StrErrMsg = StrLclRet(1)
+                    StrLclRet(1) = StrErrMsg
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
                     Return StrLclRet
 
@@ -1188,12 +1194,13 @@ Public Class OM_CollDetl
                     TxnFlag = True
                     ' A "1" means the pending copy can be approved, and slot 1 holds its row. The
                     ' first column of that row is the stored screen XML. The codes "2" to "5" map
-                    ' only to the messages P014, P007, V040 and P008, and nothing is written for
-                    ' them.
+                    ' to the messages P014, P007, V040 and P008 with status "0", and nothing is
+                    ' written for them.
                     strchkapp = objuna.FnApprove(strUnqID, strMnuID, strScrMVal, StrOprBrID, strUsrID, strLogDate)
                     If strchkapp(0) = "1" Then
                         dsOM = objthedll.FnXMLToDS(strchkapp(1))
                         ds1 = objthedll.FnXMLToDS(dsOM.Tables(0).Rows(0).Item(0))
+                        dschkapp = New DataSet
                         dschkapp.Tables.Add("Approve")
                         dr = dschkapp.Tables("Approve").NewRow
                         dschkapp.Tables("Approve").Rows.Add(dr)
@@ -1250,7 +1257,7 @@ Public Class OM_CollDetl
                         ' back.
                         StrLclRet = objDAL.FnUPDCollatDetl(strUnqID, strScrID, strXML, strLogDt, strUsrID, app, sedit, inthist, AllowOverride, strMnuID, strOPRTN, strlang)
                         retvalun = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
-                        If retvalun(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
                             msgid = "P003"
 
                         Else
@@ -1262,6 +1269,7 @@ Public Class OM_CollDetl
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
 
                     ElseIf strchkapp(0) = "2" Then
@@ -1273,6 +1281,7 @@ Public Class OM_CollDetl
                     ElseIf strchkapp(0) = "5" Then
                         msgid = "P008"
                     End If
+                    If strchkapp(0) <> "1" Then StrRet(0) = "0"
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, msgid, "PROCESS", objthedll.FNReadResource(msgid, strlang, "MSG"))
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
 
@@ -1375,6 +1384,7 @@ Public Class OM_CollDetl
 
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(0) = "0"
+                        StrRet(0) = "0"
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
@@ -1478,6 +1488,7 @@ Public Class OM_CollDetl
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
