@@ -215,7 +215,7 @@ Public Class OM_DemandCharges
                         ArrStr = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
                         If ArrStr(0) = "6" Then
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objthedll.FNReadResource("P009"), "")
-                            ArrStr(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsaud, StrErrMsg)
+                            ArrStr(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         ElseIf Not ArrStr(0) = "0" Then
                             dsDraftRtv = objthedll.FnXMLToDS(ArrStr(1))
                             ' Pending and draft rows keep the whole screen XML in their first
@@ -394,6 +394,9 @@ Public Class OM_DemandCharges
                         ArrStr(0) = -1
                         Return ArrStr
                     Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019"), "")
+                        ArrStr(0) = "1"
+                        ArrStr(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return ArrStr
 
                     End If
@@ -553,15 +556,11 @@ Public Class OM_DemandCharges
                             StrLclRet = objdal.FnINSDmdChrg(strunqid, strMnuID, XMLStr, strDtTime, strUsrID, strApprove, strAuthFlag, strEligble, AllowOverride, strmode, strLang)
                             If StrLclRet(0) = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang), "")
                         End If
-                        If Not StrRet(0) = "-1" Then strSts = "0"
+                        If Not StrLclRet(0) = "-1" Then strSts = "0"
 
                         If strSts = "-1" Then
-                            objDATxn.FuncCommitTransaction(strunqid)
-                            TxnFlag = False
                             StrRet(0) = "-1"
                         Else
-                            objDATxn.FuncRollbackTransaction(strunqid)
-                            TxnFlag = False
                             StrRet(0) = "0"
                         End If
                     Else
@@ -622,6 +621,7 @@ Public Class OM_DemandCharges
                                     ' A pending row already exists, so it is overwritten with the
                                     ' new screen XML instead of a second one being inserted.
                                     StrLclRet = objdal.FnINSDmdChrg(strunqid, strMnuID, strxml, strDtTime, strUsrID, strApprove, strAuthFlag, strEligble, AllowOverride, strmode, strLang)
+                                    If Not StrLclRet(0) = "-1" Then strSts = "0"
                                     Dim intCnt As Integer
                                     For intCnt = 0 To ds.Tables(0).Rows.Count - 1
                                         ds.Tables(0).Rows(intCnt)("GrdRecStatus") = "U"
@@ -642,9 +642,9 @@ Public Class OM_DemandCharges
                         End If
                     End If
 
-                    ' A draft-origin save also deletes its draft in the same transaction, so a
-                    ' failed delete rolls back the save itself.
-                    If strmode = "GC" Then
+                    ' A draft-origin save that succeeded also deletes its draft in the same
+                    ' transaction, so a failed delete rolls back the save itself.
+                    If strmode = "GC" And strSts = "-1" And StrLclRet(0) = "-1" Then
                         StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
                         If Not StrLclRet(0) = "-1" Then
                             strSts = "0"
@@ -658,6 +658,7 @@ Public Class OM_DemandCharges
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrLclRet(0) = "0"
                     End If
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
@@ -703,6 +704,7 @@ Public Class OM_DemandCharges
                         If StrLclRet(0) = "-1" Then StrLclRet = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
                         If StrLclRet(0) = "-1" Then ErrCode = "P003" Else ErrCode = "E014"
                     Else
+                        StrLclRet(0) = "0"
                         If resultarr(0) = "2" Then
                             ' A "2" result counts as success, so the transaction commits with P014
                             ' as the message.
@@ -836,10 +838,12 @@ Public Class OM_DemandCharges
 
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            If (strmode = "A" Or strmode = "R") AndAlso Not StrLclRet(0) = "-1" Then StrRet(0) = "0"
             StrRet(1) = StrLclRet(1)
             Return StrRet
 
         Catch ex As Exception
+            Throw
         Finally
             ' Rolls back only when a transaction is still open, meaning an exception came between
             ' begin and commit or rollback. The connection is always closed.
@@ -1160,6 +1164,7 @@ Public Class OM_DemandCharges
 
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            If strmode = "D" AndAlso Not StrLclRet(0) = "-1" Then StrRet(0) = "0"
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
