@@ -149,13 +149,13 @@ Public Class OM_GuarDetl
 
                             dsnew.Tables("Lon_tguaracctlink").Columns("AccountName").ColumnName = "DAcctID"
                             If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DBrID")) Then
-                                ds.Tables("Lon_tguaracctlink").Columns.Add("DBrID")
+                                dsobj.Tables("Lon_tguaracctlink").Columns.Add("DBrID")
                             End If
                             If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DPrdID")) Then
-                                ds.Tables("Lon_tguaracctlink").Columns.Add("DPrdID")
+                                dsobj.Tables("Lon_tguaracctlink").Columns.Add("DPrdID")
                             End If
                             If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DAcctID")) Then
-                                ds.Tables("Lon_tguaracctlink").Columns.Add("DAcctID")
+                                dsobj.Tables("Lon_tguaracctlink").Columns.Add("DAcctID")
                             End If
 
                             dsobj.Tables("Lon_tguaracctlink").Rows(0).Item("DBrID") = dsnew.Tables("Lon_tguaracctlink").Rows(0).Item("DBrID")
@@ -291,13 +291,13 @@ Public Class OM_GuarDetl
 
                                     dsnew.Tables("Lon_tguaracctlink").Columns("AccountName").ColumnName = "DAcctID"
                                     If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DBrID")) Then
-                                        ds.Tables("Lon_tguaracctlink").Columns.Add("DBrID")
+                                        dsobj.Tables("Lon_tguaracctlink").Columns.Add("DBrID")
                                     End If
                                     If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DPrdID")) Then
-                                        ds.Tables("Lon_tguaracctlink").Columns.Add("DPrdID")
+                                        dsobj.Tables("Lon_tguaracctlink").Columns.Add("DPrdID")
                                     End If
                                     If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DAcctID")) Then
-                                        ds.Tables("Lon_tguaracctlink").Columns.Add("DAcctID")
+                                        dsobj.Tables("Lon_tguaracctlink").Columns.Add("DAcctID")
                                     End If
 
                                     dsobj.Tables("Lon_tguaracctlink").Rows(0).Item("DBrID") = dsnew.Tables("Lon_tguaracctlink").Rows(0).Item("DBrID")
@@ -476,13 +476,13 @@ Public Class OM_GuarDetl
 
                                 dsnew.Tables("Lon_tguaracctlink").Columns("AccountName").ColumnName = "DAcctID"
                                 If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DBrID")) Then
-                                    ds.Tables("Lon_tguaracctlink").Columns.Add("DBrID")
+                                    dsobj.Tables("Lon_tguaracctlink").Columns.Add("DBrID")
                                 End If
                                 If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DPrdID")) Then
-                                    ds.Tables("Lon_tguaracctlink").Columns.Add("DPrdID")
+                                    dsobj.Tables("Lon_tguaracctlink").Columns.Add("DPrdID")
                                 End If
                                 If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DAcctID")) Then
-                                    ds.Tables("Lon_tguaracctlink").Columns.Add("DAcctID")
+                                    dsobj.Tables("Lon_tguaracctlink").Columns.Add("DAcctID")
                                 End If
 
                                 dsobj.Tables("Lon_tguaracctlink").Rows(0).Item("DBrID") = dsnew.Tables("Lon_tguaracctlink").Rows(0).Item("DBrID")
@@ -585,13 +585,13 @@ Public Class OM_GuarDetl
 
                                 dsnew.Tables("Lon_tguaracctlink").Columns("AccountName").ColumnName = "DAcctID"
                                 If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DBrID")) Then
-                                    ds.Tables("Lon_tguaracctlink").Columns.Add("DBrID")
+                                    dsobj.Tables("Lon_tguaracctlink").Columns.Add("DBrID")
                                 End If
                                 If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DPrdID")) Then
-                                    ds.Tables("Lon_tguaracctlink").Columns.Add("DPrdID")
+                                    dsobj.Tables("Lon_tguaracctlink").Columns.Add("DPrdID")
                                 End If
                                 If Not (dsobj.Tables("Lon_tguaracctlink").Columns.Contains("DAcctID")) Then
-                                    ds.Tables("Lon_tguaracctlink").Columns.Add("DAcctID")
+                                    dsobj.Tables("Lon_tguaracctlink").Columns.Add("DAcctID")
                                 End If
 
                                 dsobj.Tables("Lon_tguaracctlink").Rows(0).Item("DBrID") = dsnew.Tables("Lon_tguaracctlink").Rows(0).Item("DBrID")
@@ -704,7 +704,9 @@ Public Class OM_GuarDetl
                         Dim strrXML As String
                         strrXML = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         StrLclRet = objdal.FnInsGurLnk(strUnqID, strMnuID, strrXML, strDtTime, strUsrID, strApproved, strSLCndt, intSrlNo, AllowOverride, strOPRTN, strLang)
-                        StrLclRet = objdal.FnInsertGurDet(strUnqID, strMnuID, strrXML, strDtTime, strUsrID, strApproved, strSLCndt, intSrlNo, AllowOverride, strOPRTN, strLang)
+                        If StrLclRet(0) = "-1" Then
+                            StrLclRet = objdal.FnInsertGurDet(strUnqID, strMnuID, strrXML, strDtTime, strUsrID, strApproved, strSLCndt, intSrlNo, AllowOverride, strOPRTN, strLang)
+                        End If
                         If StrLclRet(0) = "-1" Then
                             StrErrMsg = StrLclRet(1)
                         End If
@@ -790,6 +792,7 @@ Public Class OM_GuarDetl
                             TxnFlag = False
 
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
 
                         End If
 
@@ -839,7 +842,7 @@ Public Class OM_GuarDetl
                                     strm = objdal.FnInsertGurDet(strUnqID, strMnuID, StringXml, strDtTime, strUsrID, strApproved, strSLCndt, intSrlNo, AllowOverride, strOPRTN, strLang)
 
 
-                                    If StrLclRet(0) <> "-1" Then
+                                    If StrLclRet(0) <> "-1" Or strm(0) <> "-1" Then
                                         strresult = "0"
                                     End If
                                     Dim i As Integer
@@ -893,6 +896,9 @@ Public Class OM_GuarDetl
 
                                     StrLclRet = objdal.FnInsGurLnk(strUnqID, strMnuID, StringXml, strDtTime, strUsrID, strApproved, strSLCndt, intSrlNo, AllowOverride, strOPRTN, strLang)
                                     strm = objdal.FnInsertGurDet(strUnqID, strMnuID, StringXml, strDtTime, strUsrID, strApproved, strSLCndt, intSrlNo, AllowOverride, strOPRTN, strLang)
+                                    If StrLclRet(0) <> "-1" Or strm(0) <> "-1" Then
+                                        strresult = "0"
+                                    End If
                                     Dim j As Integer
                                     For j = 0 To dsGrid.Tables(0).Rows.Count - 1
                                         If dsGrid.Tables(0).Rows(j).Item("GuaridExists") = "N" Then
@@ -933,6 +939,7 @@ Public Class OM_GuarDetl
                                 ' STEP 5.2.4 : IF RESULT IS "0" THEN ROLLBACK THE ACTION IN DB THEN SEND THE STRRET AS "0"
 
                                 objDATxn.FuncRollbackTransaction(strUnqID)
+                                StrLclRet(0) = "0"
 
                                 TxnFlag = False
 
@@ -943,7 +950,7 @@ Public Class OM_GuarDetl
                         End If
                     End If
                     ''Delete draft 
-                    If strOPRTN = "GC" Then
+                    If strOPRTN = "GC" And StrLclRet(0) = "-1" Then
                         StrLclRet = objDraft.FnDeleteDraft(strUnqID, strPkid)
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
@@ -1074,9 +1081,10 @@ Public Class OM_GuarDetl
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
 
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And strstr(0) = "-1" Then
                             ErrNo = "P003"
                         Else
                             ErrNo = "E014"
@@ -1087,11 +1095,14 @@ Public Class OM_GuarDetl
                         StrLclRet(0) = "-1"
                     ElseIf ArrUnath(0) = "3" Then
                         ErrNo = "P009"
+                        StrRet(0) = "0"
 
                     ElseIf ArrUnath(0) = "4" Then
                         ErrNo = "P010"
+                        StrRet(0) = "0"
                     ElseIf ArrUnath(0) = "5" Then
                         ErrNo = "P007"
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, ErrNo, "Process", objTheDll.FNReadResource(ErrNo, "en-US", "MSG"), "")
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsAppr, StrErrMsg)
@@ -1105,8 +1116,12 @@ Public Class OM_GuarDetl
                     TxnFlag = True
                     StringXml = objTheDll.FnDSToXML(dsobj)
                     StrLclRet = objuna.FnReject(strUnqID, strMnuID, strScrMVal, strOprBrID)
-                    StrLclRet = objdal.FnUpdGurDetl(strMnuID, strUnqID, StringXml, strDtTime, strUsrID, strOPerTg, intSrlNo, strOPRTN, strLang)
-                    StrLclRet = objdal.FnUpdGurLnk(strMnuID, strUnqID, StringXml, strDtTime, strUsrID, strOPerTg, intSrlNo, strOPRTN, strLang)
+                    If StrLclRet(0) = "-1" Then
+                        StrLclRet = objdal.FnUpdGurDetl(strMnuID, strUnqID, StringXml, strDtTime, strUsrID, strOPerTg, intSrlNo, strOPRTN, strLang)
+                    End If
+                    If StrLclRet(0) = "-1" Then
+                        StrLclRet = objdal.FnUpdGurLnk(strMnuID, strUnqID, StringXml, strDtTime, strUsrID, strOPerTg, intSrlNo, strOPRTN, strLang)
+                    End If
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "Process", objTheDll.FNReadResource("P004", "en-US", "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -1121,6 +1136,8 @@ Public Class OM_GuarDetl
                             TxnFlag = False
                         End If
 
+                    Else
+                        StrRet(0) = "0"
                     End If
 
 
@@ -1131,6 +1148,7 @@ Public Class OM_GuarDetl
             Return StrRet
 
         Catch ex As Exception
+            Throw
         Finally
 
             If TxnFlag Then objDATxn.FuncRollbackTransaction(strUnqID)
@@ -1463,6 +1481,7 @@ Public Class OM_GuarDetl
 
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
