@@ -249,7 +249,7 @@ Public Class OM_InsMst
                         strcaption1 = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strcaption1)
                         StrLclRet(0) = "1"
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrLclRet
                     End If
                     strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
@@ -357,13 +357,15 @@ Public Class OM_InsMst
                             FnAssignToDS(dsScreen, "LSTAPPRVDDT", strDtTime)
                             strDAppRecSts = "Y"
                             strDApprovStatus = "N"
-                            strexno = objxmlmsg.FuncSetXMLString(colnEntVar, dsScreen, StrErrMsg)
+                            strexno = objthedll.FnDSToXML(dsScreen)
 
-                            StrLclRet = objdal.FnInsertInspecMst(strunqid, strMnuID, strscreenxml, strDtTime, strUsrID, strDAppRecSts, strDApprovStatus, 1, AllowOverride, strmode, strLang)
+                            StrLclRet = objdal.FnInsertInspecMst(strunqid, strMnuID, strexno, strDtTime, strUsrID, strDAppRecSts, strDApprovStatus, 1, AllowOverride, strmode, strLang)
 
                             If StrLclRet(0) = "-1" Then
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"))
                                 StrRet(0) = "-1"
+                            Else
+                                strResult = "0"
                             End If
                         Else
                             TxnFlag = True
@@ -374,6 +376,8 @@ Public Class OM_InsMst
                             If StrLclRet(0) = "-1" Then
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                                 StrRet(0) = "-1"
+                            Else
+                                strResult = "0"
                             End If
                             If _ParentMnuId <> "" Then
                                 StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, _ParentMnuId, strScrMVal, stropbrid)
@@ -413,6 +417,7 @@ Public Class OM_InsMst
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                             TxnFlag = False
                         End If
                     ElseIf StrLclRet(0) = "0" Then
@@ -477,21 +482,24 @@ Public Class OM_InsMst
                         If strResult = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"))
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                     ElseIf StrCheck(0) = "0" Then
                         StrErrMsg = StrCheck(1)
                         StrLclRet(0) = "1"
+                        StrRet(0) = "1"
                     Else
                         StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, strTblName, "InsCode")
                         strerrmsg1 = objthedll.FNReadResource("V002", strLang, "MSG")
                         strcaption1 = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strcaption1)
                         StrLclRet(0) = "1"
+                        StrRet(0) = "1"
                     End If
                 Case "A"
                     Dim strApStatus As String
@@ -524,8 +532,9 @@ Public Class OM_InsMst
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And strunauth1(0) = "-1" Then
                             strStr = "P003"
                         Else
                             strStr = "E014"
@@ -611,10 +620,11 @@ Public Class OM_InsMst
                     ds = objthedll.FnXMLToDS(strscreenxml)
                     objdal.ScrXmlSchema = _ScrXmlSchema
                     strexno = objthedll.FnDSToXML(ds)
-                    objdal.FnUpdInspecMst(strMnuID, strunqid, strexno, strDtTime, strUsrID, AllowOverride, strAuthStatus, intNo, strmode, strLang)
+                    Dim StrUpdRet() As String
+                    StrUpdRet = objdal.FnUpdInspecMst(strMnuID, strunqid, strexno, strDtTime, strUsrID, AllowOverride, strAuthStatus, intNo, strmode, strLang)
 
 
-                    If StrLclRet(0) = "-1" Then
+                    If StrLclRet(0) = "-1" AndAlso StrUpdRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -628,6 +638,9 @@ Public Class OM_InsMst
 
                             TxnFlag = False
                         End If
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        StrRet(0) = "0"
                     End If
 
             End Select
@@ -636,7 +649,7 @@ Public Class OM_InsMst
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
-
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
