@@ -622,11 +622,12 @@ Private objsys As New DAL_WELNONO.clsWELNONO
                         If strretval = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang), "")
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
+                            StrRet(0) = "0"
                             TxnFlag = False
                         End If
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang), "")
 
                         StrLclRet(1) = StrErrMsg
                     Else
@@ -669,7 +670,7 @@ Private objsys As New DAL_WELNONO.clsWELNONO
                         StrLclRet = objDAL.FnUPDIntMst(strScrID, strUnqID, StringXml, strLogDt, strUsrID, AllowOverride, sedit, inthist, strMnuID, strOPRTN, strlang, strchkapp(0))
 
                         retvalun = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
                             msgid = "P003"
                         Else
                             msgid = "E001"
@@ -681,9 +682,11 @@ Private objsys As New DAL_WELNONO.clsWELNONO
                             TxnFlag = False
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
+                            StrRet(0) = "0"
                             TxnFlag = False
                         End If
                     Else
+                        StrRet(0) = "0"
                         If strchkapp(0) = "2" Then
 
                             msgid = "P014"
@@ -782,6 +785,10 @@ Private objsys As New DAL_WELNONO.clsWELNONO
 
                         End If
 
+                    End If
+                    If TxnFlag Then
+                        StrRet(0) = "0"
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang), "")
                     End If
 
 
