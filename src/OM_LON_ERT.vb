@@ -171,7 +171,7 @@ Public Class OM_LON_ERT
                             ' then carries the request's control table, including HDU_PK_ID.
                             dtfet = dsobj.Tables("TBLCONTROLDEF").Copy()
                             dsfet.Tables.Add(dtfet)
-                            objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, "Y", "N", "N")
+                            objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, stropbrid, "N", "N")
                             StrRetFet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsfet, StrErrMsg)
                             StrRetFet(0) = "-1"
                             Return StrRetFet
@@ -218,7 +218,7 @@ Public Class OM_LON_ERT
                         dssel = objthedll.FnXMLToDS(StrRetFetData(1), "")
                         dtdata2 = dsobj.Tables("TBLCONTROLDEF").Copy()
                         dssel.Tables.Add(dtdata2)
-                        objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, "Y", "N", "N")
+                        objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, stropbrid, "Y", "N")
                         StrRetFet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dssel, StrErrMsg)
                         StrRetFet(0) = CStr(-1)
                         Return StrRetFet
@@ -274,8 +274,8 @@ Public Class OM_LON_ERT
 #Region "Setting Information to DataBase"
     ''' <summary>
     ''' Saves according to evOprtnTag, with each write inside a ReadCommitted transaction on the
-    ''' connection keyed by strunqid. An exception is caught without being rethrown, so after
-    ''' Finally runs the caller gets Nothing instead of an array.
+    ''' connection keyed by strunqid. An exception is rethrown to the caller after Finally
+    ''' runs.
     ''' </summary>
     Public Function FnSetToDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Dim strResult As String = "-1"
@@ -332,11 +332,12 @@ Public Class OM_LON_ERT
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
+                        If StrLclRet(0) <> "-1" Then strResult = "0"
+                        If strResult = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
 
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = strResult
 
                         ' A GC save promotes a draft. The draft row is deleted in the same
                         ' transaction as the pending insert, so if the delete fails the whole
@@ -354,6 +355,7 @@ Public Class OM_LON_ERT
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "1" Then
                         StrMsgParam = "Record"
@@ -482,11 +484,12 @@ Public Class OM_LON_ERT
                         If strResult = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
 
                     ElseIf StrRetValidate(0) = "-1" Then
@@ -495,9 +498,11 @@ Public Class OM_LON_ERT
                         strxml = clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strxml, "")
                         StrLclRet(0) = "1"
+                        StrRet(0) = "1"
                     Else
                         StrErrMsg = StrRetValidate(1)
                         StrLclRet(1) = StrErrMsg
+                        StrRet(0) = "1"
                     End If
                     Exit Select
                 Case "A"
@@ -538,7 +543,7 @@ Public Class OM_LON_ERT
 
                         ' The loan account update and the deletion of the pending record share one
                         ' transaction, and both must return -1 to commit. P003 or E014 reflects
-                        ' only the account update.
+                        ' whether both succeeded and were committed.
                         StrLclRet = objdal.FnUpdLONAct(strMnuID, strunqid, strxml, strDtTime, strUsrID, AllowOverride, nxtstg, ChngCrd, strmode, strLang)
 
                         StrUnAuthDs = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
@@ -549,8 +554,9 @@ Public Class OM_LON_ERT
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And StrUnAuthDs(0) = "-1" Then
                             strAppStatus = "P003"
                         Else
                             strAppStatus = "E014"
@@ -635,7 +641,7 @@ Public Class OM_LON_ERT
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
                     strxml = objthedll.FnDSToXML(ds)
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    ' On a failed FnReject nothing further runs. TxnFlag stays True and Finally
+                    ' A failed FnReject gives E001 and status 0. TxnFlag stays True and Finally
                     ' rolls back.
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
@@ -652,17 +658,22 @@ Public Class OM_LON_ERT
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                        StrRet(0) = "0"
                     End If
                     Exit Select
             End Select
             ' Every mode except NC and GC, which return earlier, ends here. The reply is rebuilt
             ' from dsobj and StrErrMsg, replacing whatever XML the branch stored. The status is
             ' StrRet(0): NF and GF set it from the draft call, while A, R and the MC paths that
-            ' reach this line return the -1 set on entry.
+            ' reach this line keep the -1 set on entry unless they failed validation, rolled back or
+            ' FnReject failed.
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             ' A branch that leaves TxnFlag True is rolled back here before the connection closes.
             ' That covers an early Return, an exception, a failed FnReject and an FnApprove status
@@ -726,8 +737,9 @@ Public Class OM_LON_ERT
             Return StrRetDelete
 
         Catch ex As Exception
+            Throw
         Finally
-            If TxnFlag = False Then
+            If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)
