@@ -491,14 +491,16 @@ Public Class OM_LON_Insurance
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        If StrLclRet(0) = "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
+                            StrLclRet(1) = StrErrMsg
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                            StrLclRet(0) = "-1"
+                        End If
                         ' For GC the draft identified by strPKID is deleted in the same
                         ' transaction as the queue insert. If the delete fails, the rollback also
                         ' undoes the insert.
-                        If strmode = "GC" Then
+                        If strmode = "GC" And StrLclRet(0) = "-1" Then
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
                             If Not StrLclRet(0) = "-1" Then
                                 strupdretrn = "0"
@@ -556,10 +558,25 @@ Public Class OM_LON_Insurance
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        If StrLclRet(0) = "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
+                            StrLclRet(1) = StrErrMsg
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                            StrLclRet(0) = "-1"
+                        Else
+                            strupdretrn = "0"
+                        End If
+                    Else
+                        If StrLclRet(0) = "1" Then
+                            StrMsgParam = "Record"
+                            strerrmsg1 = objthedll.FNReadResource("V023", strLang, "MSG")
+                            strres = FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V023", "VALIDATION", strres, "")
+                        Else
+                            StrErrMsg = StrLclRet(1)
+                        End If
+                        strupdretrn = "1"
+                        StrRet(0) = "1"
                     End If
                     If strmode = "GC" Then
                         StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
@@ -571,7 +588,7 @@ Public Class OM_LON_Insurance
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
                         StrRet(0) = "-1"
-                    Else
+                    ElseIf strupdretrn = "0" Then
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                         StrRet(0) = "0"
@@ -618,10 +635,11 @@ Public Class OM_LON_Insurance
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        ' The message reports the outcome of the update, even when the queue
-                        ' removal failed and the transaction was rolled back.
-                        If StrLclRet(0) = "-1" Then
+                        ' The message reports whether both the update and the queue removal
+                        ' succeeded and were committed.
+                        If StrLclRet(0) = "-1" And strunauthreq(0) = "-1" Then
                             strerrcode = "P003"
                         Else
                             strerrcode = "E014"
@@ -698,8 +716,8 @@ Public Class OM_LON_Insurance
                     ds = objthedll.FnXMLToDS(strscreenxml)
                     strxml = objthedll.FnDSToXML(ds)
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    ' If FnReject does not return "-1", the transaction is left for the Finally
-                    ' block to roll back.
+                    ' If FnReject does not return "-1", the reply carries E001 and status 0, and the
+                    ' transaction is left for the Finally block to roll back.
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -713,6 +731,9 @@ Public Class OM_LON_Insurance
                             TxnFlag = False
                         End If
 
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                        StrRet(0) = "0"
                     End If
             End Select
             ' Every mode that reaches here replies with the input dataset dsobj plus the messages
@@ -721,6 +742,7 @@ Public Class OM_LON_Insurance
             StrRet(1) = StrLclRet(1)
             FnSetToDB = StrRet
         Catch ex As Exception
+            Throw
         Finally
             ' TxnFlag is still True only when an exception or an unfinished branch left a
             ' transaction open. In that case the work is rolled back before the connection closes.
@@ -774,6 +796,7 @@ Public Class OM_LON_Insurance
             strArr(1) = StrLclRet(1)
             FnDeleteFrmDB = strArr
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
