@@ -267,7 +267,7 @@ Public Class OM_LON_SecValue
                     ' control table would throw. The copy travels with the result instead.
                     dt3 = dsobj.Tables("TBLCONTROLDEF").Copy
                     dssel.Tables.Add(dt3)
-                    objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, "Y", "N", "N")
+                    objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, stropbrid, "Y", "N")
                     StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dssel, StrErrMsg)
                     StrRet(0) = -1
 
@@ -325,15 +325,14 @@ Public Class OM_LON_SecValue
     End Function
     ''' <summary>
     ''' Dispatches on the operation tag. NC and GC submit to the unauthorised store, MC submits a
-    ''' modification, A approves, NF and GF save a draft, and R rejects. Any exception is caught
-    ''' without a rethrow, so the caller gets Nothing. The Finally block rolls back whenever TxnFlag
-    ''' is still True.
+    ''' modification, A approves, NF and GF save a draft, and R rejects. Any exception is rethrown
+    ''' to the caller. The Finally block rolls back whenever TxnFlag is still True.
     ''' </summary>
     Public Function FnSetToDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         Try
             Dim dsTemp As New DataSet
             ' This local hides the field of the same name. It stays "-1" unless a draft delete
-            ' fails.
+            ' or the MC queue insert fails.
             Dim strdraft As String = "-1"
             StrRet(0) = "-1"
 
@@ -487,7 +486,7 @@ Public Class OM_LON_SecValue
 
                             Dim udate, asondate, fdisb, lastupdate As Date
                             ' Updateon and Asondate must parse as dates. A parse failure throws,
-                            ' which ends FnSetToDB through its Catch with Nothing returned.
+                            ' which FnSetToDB rethrows to the caller.
                             udate = Convert.ToDateTime(dsobj.Tables("SAM_tERT").Rows(0).Item("Updateon"))
                             asondate = Convert.ToDateTime(dsobj.Tables("SAM_tERT").Rows(0).Item("Asondate"))
                             ' "1900-01-01" marks a date that has not been set. When it appears,
@@ -562,21 +561,25 @@ Public Class OM_LON_SecValue
                         ' The record waits here for a checker. Only the approve case later writes
                         ' it to the account tables.
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
-                        StrLclRet(1) = StrErrMsg
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        If StrLclRet(0) = "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                            StrLclRet(1) = StrErrMsg
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                            StrLclRet(0) = "-1"
+                        Else
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        End If
                         ' Submitting from a draft deletes that draft inside the same transaction
                         ' as the unauthorised insert. If the delete fails, the rollback below also
                         ' undoes the insert.
-                        If strmode = "GC" Then
+                        If strmode = "GC" And StrLclRet(0) = "-1" Then
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
                             If StrLclRet(0) <> "-1" Then
                                 strdraft = "0"
                             End If
                         End If
-                        ' StrLclRet(0) differs from "-1" here only when the draft delete failed.
-                        ' In that case the whole submission rolls back.
+                        ' StrLclRet(0) differs from "-1" here only when the insert or the draft
+                        ' delete failed. In that case the whole submission rolls back.
                         If StrLclRet(0) = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
@@ -628,7 +631,8 @@ Public Class OM_LON_SecValue
                         '' 2.Check for any pending Authorisationin unauthorized state
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If StrLclRet(0) <> "-1" Then strdraft = "0"
+                        If strdraft = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
@@ -639,7 +643,15 @@ Public Class OM_LON_SecValue
                             strdraft = "0"
                         End If
                     End If
-                    If strdraft = "-1" Then
+                    If StrLclRet(0) = "1" Then
+                        StrMsgParam = "Record"
+                        strerrmsg1 = objthedll.FNReadResource("V023", strLang, "MSG")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V023", "VALIDATION", WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1))
+                        StrRet(0) = "1"
+                    ElseIf StrLclRet(0) <> "-1" Then
+                        StrErrMsg = StrLclRet(1)
+                        StrRet(0) = "1"
+                    ElseIf strdraft = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
                         StrRet(0) = "-1"
@@ -698,10 +710,10 @@ Public Class OM_LON_SecValue
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        ' The message reflects only the live update. A failed pending-entry delete
-                        ' still rolls back but reports P003.
-                        If StrLclRet(0) = "-1" Then
+                        ' The message reflects both the live update and the pending-entry delete.
+                        If StrLclRet(0) = "-1" And StrDelRet(0) = "-1" Then
                             strMsgCode = "P003"
                         Else
                             strMsgCode = "E014"
@@ -811,6 +823,9 @@ Public Class OM_LON_SecValue
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        StrRet(0) = "0"
                     End If
 
             End Select
@@ -823,6 +838,7 @@ Public Class OM_LON_SecValue
 
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
 #Region "finally"
             ' TxnFlag is True only between a begin and its commit or rollback. A transaction still
@@ -879,8 +895,9 @@ Public Class OM_LON_SecValue
 
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
-            If TxnFlag = False Then
+            If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)
