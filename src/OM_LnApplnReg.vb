@@ -506,10 +506,11 @@ Public Class OM_LnApplnReg
                         If ds.Tables(0).Rows(0).Item("LANo") <> lano Then
                             ds.Tables(0).Rows(0).Item("LANo") = lano
                             StringXml = objthedll.FnDSToXML(ds)
-                            ' When the reserved number differs, strScrMVal is reset to the bare
-                            ' LANo instead of the BrID|PrdID|LANo form, so the queue entries
+                            ' When the reserved number differs, strScrMVal is rebuilt in the
+                            ' BrID|PrdID|LANo form with the reserved LANo, so the queue entries
                             ' written below are keyed by that value.
-                            strScrMVal = CStr(ds.Tables(strTblName).Rows(0).Item("LANo"))
+                            strScrMVal = CStr(ds.Tables(strTblName).Rows(0).Item("BrID") + "|" _
+                                     + ds.Tables(strTblName).Rows(0).Item("PrdID") + "|" + ds.Tables(strTblName).Rows(0).Item("LANo"))
                             StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, strTblName, "LANo")
                             StrMsgParam = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam((StrMsgParam & "|" & StrMsgParam), objthedll.FNReadResource("P010", strlang, "MSG"))
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", StrMsgParam + " " + lano)
@@ -564,6 +565,7 @@ Public Class OM_LnApplnReg
                             dsobj.Tables("SAM_tAddDetl").Rows(0).Item("ADDRESS") = stradd
                             Dim dssend As New DataSet
                             dssend = dsobj.Copy
+                            dssend.Tables(strTblName).Rows(0).Item("LANo") = lano
                             dssend.Tables("SAM_tAddDetl").Rows(0).Item("ADDRESS") = dssend.Tables("SAM_tAddDetl").Rows(0).Item("ADDRESS")
                             StringXml = objthedll.FnDSToXML(dssend)
                             ' For a screen with a parent menu, the parent's pending entry is
@@ -692,30 +694,32 @@ Public Class OM_LnApplnReg
                             End If
                             lano = CStr(dsobj.Tables(strTblName).Rows(0).Item("LANo"))
                             straddxml = dsobj.Tables("SAM_tAddDetl").Rows(0).Item(0)
-                            ds = objthedll.FnXMLToDS(straddxml)
-                            straddxml = objthedll.FnXMLInEltFrmt(ds)
-                            ds = objthedll.FnXMLToDS(straddxml)
-                            dsadd.Tables.Add("ITEMDET")
-                            dradd = dsadd.Tables("ITEMDET").NewRow()
-                            dsadd.Tables("ITEMDET").Rows.Add(dradd)
-                            stradd = ""
-                            For count = 0 To ds.Tables(0).Rows.Count - 1
-                                For j = 0 To ds.Tables(0).Columns.Count - 1
-                                    If count = 0 Then
-                                        dsadd.Tables("ITEMDET").Columns.Add(ds.Tables(0).Columns(j).ColumnName)
-                                    End If
-                                    dsadd.Tables("ITEMDET").Rows(0).Item(j) = ds.Tables(0).Rows(count).Item(j)
+                            If Not straddxml = "" Then
+                                ds = objthedll.FnXMLToDS(straddxml)
+                                straddxml = objthedll.FnXMLInEltFrmt(ds)
+                                ds = objthedll.FnXMLToDS(straddxml)
+                                dsadd.Tables.Add("ITEMDET")
+                                dradd = dsadd.Tables("ITEMDET").NewRow()
+                                dsadd.Tables("ITEMDET").Rows.Add(dradd)
+                                stradd = ""
+                                For count = 0 To ds.Tables(0).Rows.Count - 1
+                                    For j = 0 To ds.Tables(0).Columns.Count - 1
+                                        If count = 0 Then
+                                            dsadd.Tables("ITEMDET").Columns.Add(ds.Tables(0).Columns(j).ColumnName)
+                                        End If
+                                        dsadd.Tables("ITEMDET").Rows(0).Item(j) = ds.Tables(0).Rows(count).Item(j)
+                                    Next
+                                    straddxml = objthedll.FnXMLInAttrFrmt(dsadd)
+                                    StringXml = FnAssignAddsToDS("LNAPP", lano, "1", straddxml, strLogDate, strUsrID, strOPRTN)
+                                    stradd = stradd & StringXml
                                 Next
-                                straddxml = objthedll.FnXMLInAttrFrmt(dsadd)
-                                StringXml = FnAssignAddsToDS("LNAPP", lano, "1", straddxml, strLogDate, strUsrID, strOPRTN)
-                                stradd = stradd & StringXml
-                            Next
-                            stradd = Replace(stradd, "<NewDataSet>", "")
-                            stradd = Replace(stradd, "</NewDataSet>", "")
-                            stradd = "<NewDataSet>" & stradd & "</NewDataSet>"
-                            StrRet = objadd.FuncSetToDB(strUnqID, stradd, "Y")
-                            If Not StrRet(0) = "-1" Then
-                                strretval = "0"
+                                stradd = Replace(stradd, "<NewDataSet>", "")
+                                stradd = Replace(stradd, "</NewDataSet>", "")
+                                stradd = "<NewDataSet>" & stradd & "</NewDataSet>"
+                                StrRet = objadd.FuncSetToDB(strUnqID, stradd, "Y")
+                                If Not StrRet(0) = "-1" Then
+                                    strretval = "0"
+                                End If
                             End If
                         Else
                             retval = objuna.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
@@ -774,6 +778,7 @@ Public Class OM_LnApplnReg
                                 dsadd.Tables("ITEMDET").Rows.Add(dradd)
                                 stradd = ""
                                 For count = 0 To ds.Tables(0).Rows.Count - 1
+                                    dsadd.Tables("ITEMDET").Rows.Clear()
                                     For j = 0 To ds.Tables(0).Columns.Count - 1
                                         If count = 0 Then
                                             dsadd.Tables("ITEMDET").Columns.Add(ds.Tables(0).Columns(j).ColumnName)
@@ -822,6 +827,7 @@ Public Class OM_LnApplnReg
                                     lano = CStr(dsobj.Tables(strTblName).Rows(0).Item("LANo"))
                                     stradd = ""
                                     For count = 0 To ds.Tables(0).Rows.Count - 1
+                                        dsadd.Tables("ITEMDET").Rows.Clear()
                                         For j = 0 To ds.Tables(0).Columns.Count - 1
                                             If count = 0 Then
                                                 dsadd.Tables("ITEMDET").Columns.Add(ds.Tables(0).Columns(j).ColumnName)
@@ -865,12 +871,12 @@ Public Class OM_LnApplnReg
                         If strretval = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"))
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
                         End If
 
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                     Else
                         StrErrMsg = resbol(1)
@@ -898,10 +904,13 @@ Public Class OM_LnApplnReg
                         objDAL.ScrXmlSchema = _ScrXmlSchema
                         StringXml = objthedll.FnDSToXML(ds)
                         StrLclRet = objDAL.FnUPDLnApplnReg(strScrID, strUnqID, StringXml, strLogDt, strUsrID, AllowOverride, sedit, inthist, strMnuID, strOPRTN, strlang, strchkapp(0))
+                        If Not StrLclRet(0) = "-1" Then
+                            strretval = "0"
+                        End If
                         retvalun = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
-                        ' P003 when the queue entry is removed, E001 otherwise. A failed removal
-                        ' also makes the check below roll back.
-                        If retvalun(0) = "-1" Then
+                        ' P003 when the record is updated and the queue entry removed, E001
+                        ' otherwise. Either failure also makes the check below roll back.
+                        If retvalun(0) = "-1" And strretval = "-1" Then
                             msgid = "P003"
                         Else
                             msgid = "E001"
@@ -938,9 +947,9 @@ Public Class OM_LnApplnReg
                             StrLclRet = objadd.FuncSetToDB(strUnqID, stradd, "Y", "A")
                         End If
                         ' StrLclRet holds the address save result when addresses exist, and
-                        ' otherwise the record update result. The commit also needs the queue
-                        ' entry to have been deleted.
-                        If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
+                        ' otherwise the record update result. The commit also needs the record
+                        ' update to have succeeded and the queue entry to have been deleted.
+                        If StrLclRet(0) = "-1" And retvalun(0) = "-1" And strretval = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
                         Else
@@ -1054,12 +1063,16 @@ Public Class OM_LnApplnReg
                         TxnFlag = False
                     End If
             End Select
-            ' The status handed back is StrLclRet(0) from whichever call ran last in the case. It
-            ' overrides any StrRet(0) set inside the case. StrRet(1) is always rebuilt from dsobj
-            ' and the accumulated StrErrMsg.
+            ' The status handed back is StrLclRet(0) from whichever call ran last in the case, or
+            ' "0" when strretval marks a failed step. It overrides any StrRet(0) set inside the
+            ' case. StrRet(1) is always rebuilt from dsobj and the accumulated StrErrMsg.
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
-            StrRet(0) = StrLclRet(0)
+            If strretval = "-1" Then
+                StrRet(0) = StrLclRet(0)
+            Else
+                StrRet(0) = "0"
+            End If
             Return StrRet
         Catch ex As Exception
             Throw
@@ -1310,10 +1323,11 @@ Public Class OM_LnApplnReg
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
                     End If
+                    StrRet(0) = StrLclRet(0)
 
             End Select
-            ' StrRet(0) keeps the "-1" set on entry; the outcome of the delete is carried only in
-            ' the message XML.
+            ' For "D", StrRet(0) takes the delete status; for any other operation it keeps the
+            ' "-1" set on entry.
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
             Return StrRet
