@@ -282,11 +282,13 @@ Public Class OM_LoanMort
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID) 'strRet(1) Contains Either Authorised/UnAuthorised info
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
-                        If strmode = "GC" Then 'If Loan is done for a generated Customer
+                        If StrLclRet(0) = "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
+                            StrLclRet(1) = StrErrMsg
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                            StrLclRet(0) = "-1"
+                        End If
+                        If strmode = "GC" And StrLclRet(0) = "-1" Then 'If Loan is done for a generated Customer
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
                             If StrLclRet(0) <> "-1" Then
                                 strdeldraft = "0"
@@ -336,10 +338,17 @@ Public Class OM_LoanMort
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        If StrLclRet(0) = "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
+                            StrLclRet(1) = StrErrMsg
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                            StrLclRet(0) = "-1"
+                        Else
+                            strdeldraft = "0"
+                        End If
+                    Else
+                        StrErrMsg = StrLclRet(1)
+                        strdeldraft = "1"
                     End If
                     If strmode = "GC" Then
                         StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
@@ -352,6 +361,8 @@ Public Class OM_LoanMort
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
                         StrRet(0) = "-1"
+                    ElseIf strdeldraft = "1" Then
+                        StrRet(0) = "1"
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
@@ -394,8 +405,9 @@ Public Class OM_LoanMort
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If StrRet(0) = "-1" Then
                             strMsgCd = "P003"
                         Else
                             strMsgCd = "E014"
@@ -497,6 +509,7 @@ Public Class OM_LoanMort
             FnSetToDB = StrRet
             Exit Function
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag Then objDATxn.FuncRollbackTransaction(strunqid)
             objDATxn.FuncCloseConnection(strunqid)
@@ -543,6 +556,7 @@ Public Class OM_LoanMort
 
 
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag Then objDATxn.FuncRollbackTransaction(strunqid)
             objDATxn.FuncCloseConnection(strunqid)
