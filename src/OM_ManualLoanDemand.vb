@@ -147,13 +147,13 @@ Public Class OM_ManualLoanDemand
                                         DSXML.Tables("LON_tDemandHdr").Columns("PrdDesc").ColumnName = "DPrdID"
                                         DSXML.Tables("LON_tDemandHdr").Columns("AccountName").ColumnName = "DAcctID"
                                         If Not dsobj.Tables("LON_tDemandHdr").Columns.Contains("DBrID") Then
-                                            objds.Tables("LON_tDemandHdr").Columns.Add("DBrID")
+                                            dsobj.Tables("LON_tDemandHdr").Columns.Add("DBrID")
                                         End If
                                         If Not dsobj.Tables("LON_tDemandHdr").Columns.Contains("DPrdID") Then
-                                            objds.Tables("LON_tDemandHdr").Columns.Add("DPrdID")
+                                            dsobj.Tables("LON_tDemandHdr").Columns.Add("DPrdID")
                                         End If
                                         If Not dsobj.Tables("LON_tDemandHdr").Columns.Contains("DAcctID") Then
-                                            objds.Tables("LON_tDemandHdr").Columns.Add("DAcctID")
+                                            dsobj.Tables("LON_tDemandHdr").Columns.Add("DAcctID")
                                         End If
 
                                         dsobj.Tables("LON_tDemandHdr").Rows(0).Item("DBrID") = DSXML.Tables("LON_tDemandHdr").Rows(0).Item("DBrID")
@@ -294,8 +294,8 @@ Public Class OM_ManualLoanDemand
 
                     StrSelRet = objbl.FnRecValdtn(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg))
                     If StrSelRet(0) <> "1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "Validation", objthedll.FNReadResource("V017", strLang, "MSG"), "")
                         StrErrMsg = StrSelRet(1)
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "Validation", objthedll.FNReadResource("V017", strLang, "MSG"), "")
                         StrSelRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrSelRet(0) = "1"
                         Return StrSelRet
@@ -335,13 +335,13 @@ Public Class OM_ManualLoanDemand
                                 DSXML.Tables("LON_tDemandHdr").Columns("PrdDesc").ColumnName = "DPrdID"
                                 DSXML.Tables("LON_tDemandHdr").Columns("AccountName").ColumnName = "DAcctID"
                                 If Not dsobj.Tables("LON_tDemandHdr").Columns.Contains("DBrID") Then
-                                    objds.Tables("LON_tDemandHdr").Columns.Add("DBrID")
+                                    dsobj.Tables("LON_tDemandHdr").Columns.Add("DBrID")
                                 End If
                                 If Not dsobj.Tables("LON_tDemandHdr").Columns.Contains("DPrdID") Then
-                                    objds.Tables("LON_tDemandHdr").Columns.Add("DPrdID")
+                                    dsobj.Tables("LON_tDemandHdr").Columns.Add("DPrdID")
                                 End If
                                 If Not dsobj.Tables("LON_tDemandHdr").Columns.Contains("DAcctID") Then
-                                    objds.Tables("LON_tDemandHdr").Columns.Add("DAcctID")
+                                    dsobj.Tables("LON_tDemandHdr").Columns.Add("DAcctID")
                                 End If
 
                                 dsobj.Tables("LON_tDemandHdr").Rows(0).Item("DBrID") = DSXML.Tables("LON_tDemandHdr").Rows(0).Item("DBrID")
@@ -402,13 +402,13 @@ Public Class OM_ManualLoanDemand
                                 DSXML.Tables("LON_tDemandHdr").Columns("PrdDesc").ColumnName = "DPrdID"
                                 DSXML.Tables("LON_tDemandHdr").Columns("AccountName").ColumnName = "DAcctID"
                                 If Not dsobj.Tables("LON_tDemandHdr").Columns.Contains("DBrID") Then
-                                    objds.Tables("LON_tDemandHdr").Columns.Add("DBrID")
+                                    dsobj.Tables("LON_tDemandHdr").Columns.Add("DBrID")
                                 End If
                                 If Not dsobj.Tables("LON_tDemandHdr").Columns.Contains("DPrdID") Then
-                                    objds.Tables("LON_tDemandHdr").Columns.Add("DPrdID")
+                                    dsobj.Tables("LON_tDemandHdr").Columns.Add("DPrdID")
                                 End If
                                 If Not dsobj.Tables("LON_tDemandHdr").Columns.Contains("DAcctID") Then
-                                    objds.Tables("LON_tDemandHdr").Columns.Add("DAcctID")
+                                    dsobj.Tables("LON_tDemandHdr").Columns.Add("DAcctID")
                                 End If
 
                                 dsobj.Tables("LON_tDemandHdr").Rows(0).Item("DBrID") = DSXML.Tables("LON_tDemandHdr").Rows(0).Item("DBrID")
@@ -607,7 +607,7 @@ Public Class OM_ManualLoanDemand
                         If strUnAuthCnt(0) <> 0 Then
                             StrUnAuthRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrID, "", strUsrID, strDtTime, strRstXML)
 
-                            If StrLclRet(0) <> "-1" Then
+                            If StrUnAuthRet(0) <> "-1" Then
                                 TranMode = "0"
                             End If
                         End If
@@ -625,6 +625,7 @@ Public Class OM_ManualLoanDemand
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "1" Then
 
@@ -672,6 +673,9 @@ Public Class OM_ManualLoanDemand
                             Else
 
                                 StrLclRet = objdal.FnINSDmdDet(strunqid, strMnuID, strxml, strDtTime, strUsrID, "N", "Y", updflag, AllowOverride, strmode, strLang)
+                                If StrLclRet(0) <> "-1" Then
+                                    TranMode = "0"
+                                End If
                                 For icnt = 0 To grdDs.Tables(0).Rows.Count - 1
                                     grdDs.Tables(0).Rows(icnt).Item("GrdRecStatus") = "U"
                                 Next
@@ -687,7 +691,7 @@ Public Class OM_ManualLoanDemand
                         End If
 
 
-                        If strmode = "MC" Then
+                        If strmode = "MC" And TranMode = "-1" Then
 
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                         End If
@@ -698,12 +702,13 @@ Public Class OM_ManualLoanDemand
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrLclRet(0) = "0"
                         End If
                     Else
                         StrErrMsg = StrLclRet(1)
 
                     End If
-                    If strmode = "GC" Then
+                    If strmode = "GC" And TranMode = "-1" And StrLclRet(0) = "-1" Then
                         ' The draft loaded in mode G is deleted by the HDU_PK_ID read from the
                         ' request.
                         StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
@@ -756,9 +761,10 @@ Public Class OM_ManualLoanDemand
 
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
 
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And StrUnAuthRet(0) = "-1" Then
                             strAppRejID = "P003"
                         Else
                             strAppRejID = "E014"
@@ -880,6 +886,8 @@ Public Class OM_ManualLoanDemand
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        StrRet(0) = "0"
                     End If
 
             End Select
@@ -891,6 +899,7 @@ Public Class OM_ManualLoanDemand
             Return StrRet
 
         Catch ex As Exception
+            Throw
         Finally
             ' Any path that leaves the transaction open, including an exception, is rolled back
             ' here before the connection closes.
@@ -1085,7 +1094,7 @@ Public Class OM_ManualLoanDemand
                 Else
 
 
-                    strmsgparam = clsXMLMessage.FnReadCaption(ScrXmlCaption, strTblName, "ChargeID")
+                    strmsgparam = clsXMLMessage.FnReadCaption(ScrXmlCaption, "LON_tDemandDet", "ChargeID")
                     strerrmsg1 = objthedll.FNReadResource("VO25", strLang, "MSG")
                     resXML = clsXMLMessage.FnAssgnMsgParam(strmsgparam, strerrmsg1)
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "VO25", "Validation", resXML, "")
@@ -1309,6 +1318,7 @@ Public Class OM_ManualLoanDemand
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
+                    StrRet(0) = StrLclRet(0)
 
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
