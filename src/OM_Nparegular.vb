@@ -80,6 +80,7 @@ Public Class OM_Nparegular
                         If dummy1(0) = "6" Then
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objTheDll.FNReadResource("P009", "en-US", "MSG"), "")
                             dummy1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsmod, StrErrMsg)
+                            Return dummy1
                         ElseIf dummy1(0) <> "0" Then
                             dsdraftm = objTheDll.FnXMLToDS(dummy1(1), "")
                             dsmod = objTheDll.FnXMLToDS(dsdraftm.Tables(0).Rows(0).Item(0), "")
@@ -95,8 +96,13 @@ Public Class OM_Nparegular
                                     objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", DsRecStat.Tables(0).Rows(0)("LstModBy"))
                                     objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedDate", DsRecStat.Tables(0).Rows(0)("LstModDt"))
                                 End If
+                                dummy1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsmod, StrErrMsg)
+                                dummy1(0) = "-1"
                                 Return dummy1
                             End If
+                            dummy1(0) = "1"
+                            dummy1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
+                            Return dummy1
                         Else
                             ' "0" means nothing is pending, so the live record is fetched.
                             ' FnGetData returns "1" on success, whereas FnGetDesc returns "-1".
@@ -137,6 +143,7 @@ Public Class OM_Nparegular
                         End If
                     Else
                         StrErrMsg = StrLclRet(1)
+                        dummy1(0) = "1"
                         dummy1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsmod, StrErrMsg)
                         Return dummy1
                     End If
@@ -374,6 +381,7 @@ Public Class OM_Nparegular
                         End If
                     Else
                         StrErrMsg = StrLocRec(1)
+                        res = "0"
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     StrLclRet(0) = res
@@ -393,6 +401,8 @@ Public Class OM_Nparegular
                     TxnFlag = True
                     ' FnApprove reports its outcome as a code. "1" returns the pending entry, and
                     ' "2" to "5" each map to the message ID chosen below.
+                    StrLclRet(0) = "0"
+                    StrLclRet(1) = ""
                     dummy1 = objuna.FnApprove(strUnqID, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
 
                     If dummy1(0) = "1" Then
@@ -588,6 +598,7 @@ Public Class OM_Nparegular
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = StrLclRet(0)
                     End If
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
