@@ -352,9 +352,9 @@ Public Class OM_PDCBatch
             Dim SrFlUnsecAcctID, UnsecflAcctID As String
             Dim Paymentdate, EndDT, tomorow As String
             strflag = "-1"
-            ' StrRet is a field preset to "-1", and NF and GF overwrite it. MC, A and R never
-            ' set StrRet(0), so when they reach the final Return the reply code is this preset
-            ' and their result shows only in the messages of StrRet(1).
+            ' StrRet is a field preset to "-1", and NF and GF overwrite it. A and R set
+            ' StrRet(0) to "0" when they fail; otherwise, when MC, A and R reach the final
+            ' Return, the reply code is this preset.
             StrRet(0) = "-1"
             FnAssgnEvToStr(XMLStr, colnEntVar, dsobj)
             objDATxn.FuncCreateConnection(strunqid, strconn)
@@ -583,6 +583,14 @@ Public Class OM_PDCBatch
                         Else
                             StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, "", strscreenxml, strUsrID, strDtTime)
                         End If
+                        If StrLclRet(0) <> "-1" Then
+                            objDATxn.FuncRollbackTransaction(strunqid)
+                            TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                            StrLclRet(0) = "0"
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                            Return StrLclRet
+                        End If
 
                     Next i
                     ' FnUpdPDC receives strxml2, built from the whole grid before filtering,
@@ -676,7 +684,7 @@ Public Class OM_PDCBatch
                                 strAcctID = dsobj.Tables("BRS_tBillsReceivDet").Rows(0).Item("BRSAcctId")
                                 XMLStr = dsobj.Tables("TBLCONTROL").Rows(0).Item("DataGrid1")
 
-                                objBillsPostBatch.FnPDC_sPosting(strunqid, strBrID, strBusnsDate, strUsrID, strToChqDt, strMnuID, "", "", XMLStr)
+                                StrLclRet = objBillsPostBatch.FnPDC_sPosting(strunqid, strBrID, strBusnsDate, strUsrID, strToChqDt, strMnuID, "", "", XMLStr)
                                 If StrLclRet(0) <> "-1" Then
                                     StrLclRet(0) = "0"
                                     strerrmsg1 = objthedll.FNReadResource("P037", strLang, "MSG")
@@ -696,6 +704,7 @@ Public Class OM_PDCBatch
                             Else
                                 objDATxn.FuncRollbackTransaction(strunqid)
                                 TxnFlag = False
+                                StrRet(0) = "0"
                             End If
                             If StrLclRet(0) = "-1" Then
                                 StrMsgID = "P003"
@@ -710,6 +719,9 @@ Public Class OM_PDCBatch
                             StrMsgID = "P010"
                         ElseIf strApprover(0) = "5" Then
                             StrMsgID = "P007"
+                        Else
+                            StrMsgID = "E014"
+                            StrRet(0) = "0"
                         End If
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, StrMsgID, "PROCESS", objthedll.FNReadResource(StrMsgID, strLang, "MSG"), "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -789,8 +801,9 @@ Public Class OM_PDCBatch
                     objdal.ScrXmlSchema = _ScrXmlSchema
                     objdal.FnUpdPDC(strMnuID, strunqid, strxml, strDtTime, strUsrID, AllowOverride, strStatus, txnnum, strmode, strLang)
                     ' Only FnReject's code decides the outcome; the reply from FnUpdPDC is not
-                    ' read. When FnReject does not return "-1", nothing is committed, and the
-                    ' Finally block rolls back everything including the status "R" update.
+                    ' read. When FnReject does not return "-1", nothing is committed, the reply
+                    ' code is "0", and the Finally block rolls back everything including the
+                    ' status "R" update.
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -803,7 +816,8 @@ Public Class OM_PDCBatch
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
-
+                    Else
+                        StrRet(0) = "0"
                     End If
 
 
@@ -814,11 +828,10 @@ Public Class OM_PDCBatch
             Return StrRet
 
         Catch ex As Exception
-
+            Throw
         Finally
-            ' Exceptions are caught without being rethrown, so the function then ends with no
-            ' Return and yields Nothing. Here an open transaction is rolled back whenever
-            ' TxnFlag is still True.
+            ' Exceptions are rethrown to the caller after this block runs. Here an open
+            ' transaction is rolled back whenever TxnFlag is still True.
             If TxnFlag = True Then objDATxn.FuncRollbackTransaction(strunqid)
             objDATxn.FuncCloseConnection(strunqid)
         End Try
@@ -863,9 +876,9 @@ Public Class OM_PDCBatch
             StrRet(0) = StrLclRet(0)
             Return StrRet
         Catch ex As Exception
-
+            Throw
         Finally
-            If TxnFlag = False Then objDATxn.FuncRollbackTransaction(strunqid)
+            If TxnFlag = True Then objDATxn.FuncRollbackTransaction(strunqid)
             objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
