@@ -401,6 +401,9 @@ Public Class OM_PDCScreen_NEW
                             RetVal = "0"
                         End If
 
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        StrLclRet(0) = "0"
                     End If
 
                     StrLclRet(1) = (objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg))
@@ -524,6 +527,7 @@ Public Class OM_PDCScreen_NEW
                             Else
                                 objDATxn.FuncRollbackTransaction(strunqid)
                                 TxnFlag = False
+                                StrRet(0) = "0"
                             End If
                             If StrLclRet(0) = "-1" Then
 
@@ -540,7 +544,10 @@ Public Class OM_PDCScreen_NEW
                                 msgcode = "P010"
                             ElseIf StrResult(0) = "5" Then
                                 msgcode = "P007"
+                            Else
+                                msgcode = "E014"
                             End If
+                            StrRet(0) = "0"
                         End If
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, msgcode, "PROCESS", objthedll.FNReadResource(msgcode, strLang, "MSG"))
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -642,6 +649,10 @@ Public Class OM_PDCScreen_NEW
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        objDATxn.FuncRollbackTransaction(strunqid)
+                        TxnFlag = False
+                        StrRet(0) = "0"
                     End If
 
 
@@ -656,6 +667,7 @@ Public Class OM_PDCScreen_NEW
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             ' TxnFlag is still True only when a case began a transaction and did not end it, for
             ' example NC when FnChkApprv does not return "0" or FnInsertPDC fails. Finally rolls
@@ -718,8 +730,9 @@ Public Class OM_PDCScreen_NEW
             FnDeleteFrmDB = lclRet
 
         Catch ex As Exception
+            Throw
         Finally
-            If TxnFlag = False Then
+            If TxnFlag = True Then
 
                 objDATxn.FuncRollbackTransaction(strunqid)
 
