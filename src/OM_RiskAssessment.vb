@@ -162,6 +162,7 @@ Public Class OM_RiskAssessment
     ''' </summary>
     Public Function FnSetToDB(ByVal strXml As String, ByVal allowoverride As String) As String()
         Try
+            EFlag = False
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)
             strScreen = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evScrId")
             strCrtdBy = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrId")
@@ -228,6 +229,7 @@ Public Class OM_RiskAssessment
                 End If
                 Return StrLclRet
             ElseIf (mode = "MC") Then 'Checks the Edit Mode
+                dsadd = New DataSet
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
                 objBL.FuncInitComp()
@@ -287,6 +289,7 @@ Public Class OM_RiskAssessment
                     StrAddRet = objadd.FuncSetToDB(struniqueid, stradd, "Y")
                     If (StrAddRet(0) <> "-1") Then
                         StrCommitFld = "0"
+                        EFlag = True
                     End If
                 Else
                     strscreenxml = objTDll.FnDSToXML(ds)
@@ -332,6 +335,7 @@ Public Class OM_RiskAssessment
                         StrAddRet = objadd.FuncSetToDB(struniqueid, stradd, "Y")
                         If (StrAddRet(0) <> "-1") Then
                             StrCommitFld = "0"
+                            EFlag = True
                         End If
                         ' When the screen is opened from a parent, a parent with no pending entry
                         ' is queued with the parent XML. The child entry is then added only if
@@ -406,9 +410,8 @@ Public Class OM_RiskAssessment
                             If (dsadd.Tables("ITEMDET").Rows.Count > 0) Then
                                 straddxml = objTDll.FnXMLInAttrFrmt(dsadd)
                                 ' These fragments are stamped as a new-create operation and keyed
-                                ' by struniqueid, not by the screen key used in the other
-                                ' branches.
-                                StringXml = FnAssignAddsToDS("BRS", struniqueid, "1", straddxml, strCrtdDtTm, strCrtdBy, "NC")
+                                ' by the screen key, as in the other branches.
+                                StringXml = FnAssignAddsToDS("BRS", strScrMnVal, "1", straddxml, strCrtdDtTm, strCrtdBy, "NC")
                                 stradd = stradd + StringXml
                             End If
                         Next
@@ -418,13 +421,14 @@ Public Class OM_RiskAssessment
                         StrAddRet = objadd.FuncSetToDB(struniqueid, stradd, "N")
                         If (StrAddRet(0) <> "-1") Then
                             StrCommitFld = "0"
+                            EFlag = True
                         End If
                     End If
                 End If
-                ' The message reflects only the last status written to StrLclRet. In the direct
-                ' branch that is the master update; in the queued branches it is the queue insert
-                ' or update.
-                If (StrLclRet(0) = "-1") Then 'Checks if Unauthorized Data is Successfully Inserted
+                ' The message reflects the last status written to StrLclRet and EFlag. In the
+                ' direct branch that status is the master update; in the queued branches it is
+                ' the queue insert or update.
+                If (StrLclRet(0) = "-1") And EFlag = False Then 'Checks if Unauthorized Data is Successfully Inserted
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "PROCESS", objTDll.FNReadResource("P001", "en-US", "MSG"))
                     'Instantiates the Error Message Process
                     StrLclRet(1) = strerrmsg
@@ -436,6 +440,7 @@ Public Class OM_RiskAssessment
                     'Instantiates the Error Message Process
                     StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                    StrLclRet(0) = "0"
                 End If
                 ' A True EFlag set by any step above rolls back the whole unit, covering the
                 ' master update, the address batch and the queue entry.
@@ -560,7 +565,7 @@ Public Class OM_RiskAssessment
                         FnAssignToDS(ds, dssupd.Tables(0).Columns(intCol).ToString(), dssupd.Tables(0).Rows(0)(intCol))
                     Next
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    StrLclRet = objdal.FuncBRS_sUpdAcctCreation(struniqueid, strPKID, strXml, allowoverride)
+                    StrLclRet = objdal.FuncBRS_sUpdAcctCreation(struniqueid, strPKID, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
 
                     If (StrLclRet(0) = "0") Then
                         EFlag = True
@@ -824,7 +829,8 @@ Public Class OM_RiskAssessment
                     If (straddArr(0) = "-1") Then
                         dsadd = New DataSet
                         dsadd = objTDll.FnXMLToDS(straddArr(1))
-                        ds.Tables("TBLCONTROL").Rows(0)("HAddTr") = objTDll.FnXMLInAttrFrmt(dsadd)
+                        dss.Tables.Add(ds.Tables("TBLCONTROL").Copy)
+                        dss.Tables("TBLCONTROL").Rows(0)("HAddTr") = objTDll.FnXMLInAttrFrmt(dsadd)
                     End If
                     'ended for address
 
