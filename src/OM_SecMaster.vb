@@ -521,12 +521,13 @@ Public Class OM_SecMaster
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
                             StrRet(0) = 0
+                            StrLclRet(0) = "0"
                         End If
                     Else
                         StrErrMsg = StrLclRet(1)
                     End If
-                    ' This branch returns StrLclRet itself, so slot 0 holds whatever the last
-                    ' validation, data-layer or queue call left there, not StrRet(0).
+                    ' This branch returns StrLclRet itself, so slot 0 holds the validation result,
+                    ' or whatever the last data-layer or queue call left there, set to "0" on rollback.
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
 
                     Return StrLclRet
@@ -624,8 +625,11 @@ Public Class OM_SecMaster
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"), "")
+                        If strretval = "-1" Then
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"), "")
+                        End If
                         StrLclRet(1) = StrErrMsg
                     Else
                         StrErrMsg = resbol(1)
@@ -667,9 +671,9 @@ Public Class OM_SecMaster
 
                         StrLclRet = objDAL.FnUPDSecMaster(strScrID, strUnqID, strXML, strLogDt, strUsrID, AllowOverride, stredit, inthist, strMnuID, strOPRTN, strlang, strchkapp(0))
                         retvalun = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
-                        ' msgid reflects only the queue delete. The commit below also needs the
-                        ' master update to have returned "-1".
-                        If retvalun(0) = "-1" Then
+                        ' msgid and the commit below both need the master update and the queue
+                        ' delete to have returned "-1".
+                        If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
                             msgid = "P003"
                         Else
                             msgid = "E001"
@@ -682,6 +686,7 @@ Public Class OM_SecMaster
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
 
                     ElseIf strchkapp(0) = "2" Then
@@ -692,6 +697,9 @@ Public Class OM_SecMaster
                         msgid = "V040"
                     ElseIf strchkapp(0) = "5" Then
                         msgid = "P008"
+                    End If
+                    If strchkapp(0) <> "1" Then
+                        StrRet(0) = "0"
                     End If
 
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, msgid, "PROCESS", objthedll.FNReadResource(msgid, strlang, "MSG"), "")
@@ -793,6 +801,7 @@ Public Class OM_SecMaster
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(0) = "0"
+                        StrRet(0) = "0"
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
