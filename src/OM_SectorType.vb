@@ -447,8 +447,9 @@ Public Class OM_SectorType
 
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
 
-                    ' The caller gets StrLclRet, not StrRet. Its first element is the result of
-                    ' the last call made in this branch.
+                    ' The caller gets StrLclRet, not StrRet. Its first element is copied from
+                    ' StrRet(0), the overall result of this branch.
+                    StrLclRet(0) = StrRet(0)
                     Return StrLclRet
 
                 Case "MC"
@@ -540,12 +541,12 @@ Public Class OM_SectorType
                         If strretval = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = True
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"))
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             StrRet(0) = "0"
                             TxnFlag = True
                         End If
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                     Else
                         StrErrMsg = resbol(1)
