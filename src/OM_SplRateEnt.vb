@@ -276,7 +276,7 @@ Public Class OM_SplRateEnt
                         StrMsgParam = clsXMLMessage.FnReadCaption(ScrXmlCaption, strTblName, "SplRateID")
                         StrErrMsg = StrLclRet(1)
                         StrLclRet(0) = "1"
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return (StrLclRet)
                     End If
 
@@ -391,6 +391,8 @@ Public Class OM_SplRateEnt
                             If StrLclRet(0) = "-1" Then
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"), "")
                                 StrRet(0) = "-1"
+                            Else
+                                TxnStatus = "0"
                             End If
                         Else
                             DsMod.Tables(0).Columns.Remove("DHighLevel")
@@ -400,6 +402,8 @@ Public Class OM_SplRateEnt
                             If StrLclRet(0) = "-1" Then
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
                                 StrRet(0) = "-1"
+                            Else
+                                TxnStatus = "0"
                             End If
                             If _ParentMnuId <> "" Then
                                 StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, _ParentMnuId, strScrMVal, stropbrid)
@@ -445,6 +449,7 @@ Public Class OM_SplRateEnt
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
 
                     Else
@@ -509,15 +514,18 @@ Public Class OM_SplRateEnt
                         If TxnStatus = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                            StrRet(0) = "0"
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                     Else
                         StrErrMsg = StrChkUnauth(1)
                         StrLclRet(0) = "1"
+                        StrRet(0) = "1"
                     End If
                 Case "A"
                     Dim Dsauth As New DataSet
@@ -578,6 +586,7 @@ Public Class OM_SplRateEnt
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strerr, "PROCESS", objthedll.FNReadResource(strerr, strLang, "MSG"), "")
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, DsUpdTmp, StrErrMsg)
@@ -658,12 +667,14 @@ Public Class OM_SplRateEnt
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
