@@ -308,6 +308,8 @@ Public Class OM_WARENTNASH
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
+                Else
+                    StrErrMsg = StrLclRet(1)
                 End If
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -317,12 +319,14 @@ Public Class OM_WARENTNASH
             Return StrRes
 
         Catch ex As Exception
+            Throw
         Finally
             ' TxnFlag is still True here only when a transaction was begun and neither committed
             ' nor rolled back, so that transaction is rolled back. The connection is closed in
             ' every case.
-            If Not TxnFlag Then
+            If TxnFlag Then
                 objDATxn.FuncRollbackTransaction(strunqid)
+                TxnFlag = False
             End If
             objDATxn.FuncCloseConnection(strunqid)
         End Try
@@ -573,9 +577,9 @@ Public Class OM_WARENTNASH
             StrRet = objdal.FnExport(UniqueId, strxml, StrCtdBy, StrCtdDt, type)
             Return StrRet
         Catch ex As Exception
-            objDATxn.FuncCloseConnection(UniqueId)
+            Throw
         Finally
-
+            objDB.FuncCloseConnection(UniqueId)
         End Try
     End Function
 
