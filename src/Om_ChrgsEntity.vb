@@ -350,6 +350,7 @@ Public Class Om_ChrgsEntity
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
 
                     Else
@@ -401,15 +402,17 @@ Public Class Om_ChrgsEntity
                         If strRecValFlag = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"))
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                     Else
                         StrLclRet(1) = StrRtnVal(1)
                         StrLclRet(0) = "1"
+                        StrRet(0) = "1"
                     End If
                 Case "A"
                     Dim ds1, dnew As New DataSet
@@ -456,6 +459,7 @@ Public Class Om_ChrgsEntity
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
 
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, StrCde, "PROCESS", objthedll.FNReadResource(StrCde, strLang, "MSG"))
@@ -535,6 +539,7 @@ Public Class Om_ChrgsEntity
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -542,6 +547,7 @@ Public Class Om_ChrgsEntity
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
@@ -587,6 +593,7 @@ Public Class Om_ChrgsEntity
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
