@@ -273,7 +273,7 @@ Public Class Om_DocType
                         strerrmsg2 = clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strerrmsg2, "")
                         StrLclRet(0) = "1"
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrLclRet
                     End If
 
@@ -421,7 +421,7 @@ Public Class Om_DocType
                             strtxnflag = "Y"
                             strtmp = "N"
                             strxmlstr1 = objxmlmsg.FuncSetXMLString(colnEntVar, dsdc, StrErrMsg)
-                            StrLclRet = objdal.FnInsertDocType(strunqid, strMnuID, strscreenxml, strDtTime, strUsrID, strtxnflag, strtmp, 1, AllowOverride, strmode, strLang)
+                            StrLclRet = objdal.FnInsertDocType(strunqid, strMnuID, objthedll.FnDSToXML(dsdc), strDtTime, strUsrID, strtxnflag, strtmp, 1, AllowOverride, strmode, strLang)
                             If StrLclRet(0) = "-1" Then
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"), "")
                                 StrRet(0) = "-1"
@@ -438,6 +438,8 @@ Public Class Om_DocType
                             If StrLclRet(0) = "-1" Then
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
                                 StrRet(0) = "-1"
+                            Else
+                                RefCode = "0"
                             End If
 
                             If Not _ParentMnuId = "" Then
@@ -481,6 +483,7 @@ Public Class Om_DocType
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                             TxnFlag = False
                         End If
 
@@ -565,11 +568,12 @@ Public Class Om_DocType
                         If RefCode = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
 
                         StrLclRet(1) = StrErrMsg
 
@@ -585,6 +589,7 @@ Public Class Om_DocType
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strerrmsg2, "")
                             StrLclRet(0) = "1"
                         End If
+                        StrRet(0) = "1"
 
                     End If
 
@@ -644,6 +649,7 @@ Public Class Om_DocType
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
 
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strVMsgNo, "PROCESS", objthedll.FNReadResource(strVMsgNo, strLang, "MSG"), "")
@@ -738,6 +744,7 @@ Public Class Om_DocType
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
 
                     End If
 
@@ -751,6 +758,7 @@ Public Class Om_DocType
 
 
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag Then
                 objDATxn.FuncRollbackTransaction(strunqid)
