@@ -56,6 +56,24 @@ Public Class DemandChargesTests
     End Sub
 
     <Fact>
+    Public Sub HistoryOfUnknownCopyGivesP019()
+        SeedAccounts()
+        Approved()
+        Dim h = Run("evOprtnTag=H", Demand("1", pk:="99"))
+        Assert.Equal("1", h(0))
+        Assert.Equal("P019", Codes(h(1)))
+    End Sub
+
+    <Fact>
+    Public Sub RefusedCreateFromDraftKeepsTheDraft()
+        SeedAccounts()
+        Run("evOprtnTag=NF", Demand("1", Grid("150"), acct:=""))
+        Dim r = Run("evOprtnTag=GC;evMnuId=M02", Demand("1", Grid("150"), acct:="", pk:="1"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
+    End Sub
+
+    <Fact>
     Public Sub ChargeEventFillsOptionTypeAndCalculatedAmount()
         SeedAccounts()
         Dim r As String() = Screen().FnCallFrmUIEvent(Req("", Demand("1")), "TXTChargeID", "onchange")

@@ -62,6 +62,15 @@ Public Class GuarDetlTests
     End Sub
 
     <Fact>
+    Public Sub NewWithoutAccountNameColumnsShowsAccountNames()
+        Sql("INSERT INTO LON_tPrdMst VALUES ('HL', 'Housing loan')")
+        Dim tables = Guar().Select(Function(t) If(t(0) = "Lon_tguaracctlink", New String() {t(0), "BrID=001", "PrdID=HL", "AcctID=A1"}, t)).ToArray()
+        Dim r = Run("evOprtnTag=N", tables)
+        Assert.Equal("-1", r(0))
+        Assert.Equal("Asha Rao", Field(r(1), "DAcctID"))
+    End Sub
+
+    <Fact>
     Public Sub CreateIsQueuedAndApprovalWritesGuarantorsAndHistory()
         Assert.Equal("P006", Codes(Run("evOprtnTag=NC", Guar())(1)))
         Assert.Equal("N", Sql("SELECT Approved FROM LON_tGuarAcctLink WHERE GuarID = 'C2'"))
@@ -69,6 +78,13 @@ Public Class GuarDetlTests
         Assert.Equal("Y", Sql("SELECT Approved FROM LON_tGuarAcctLink WHERE GuarID = 'C2'"))
         Assert.Equal("500000", Sql("SELECT CurrentWorth FROM LON_tGuarDetl WHERE GuarID = 'C2'"))
         Assert.Equal("1", Sql("SELECT COUNT(*) FROM LON_tGuarAcctLink_H"))
+    End Sub
+
+    <Fact>
+    Public Sub MakerCannotApproveOwnGuarantors()
+        Run("evOprtnTag=NC", Guar())
+        Assert.Equal("0", Run("evOprtnTag=A", Guar())(0))
+        Assert.Equal("N", Sql("SELECT Approved FROM LON_tGuarAcctLink WHERE GuarID = 'C2'"))
     End Sub
 
     <Fact>

@@ -54,6 +54,22 @@ Public Class InterestMasterTests
     End Sub
 
     <Fact>
+    Public Sub MakerCannotApproveOwnCode()
+        Run("evOprtnTag=NC", Int("BR"))
+        Dim r = Run("evOprtnTag=A", Int("BR"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("V040", Codes(r(1)))
+    End Sub
+
+    <Fact>
+    Public Sub RejectWithoutPendingChangeFailsWithE001()
+        Approved("BR")
+        Dim r = Run("evOprtnTag=R;evUsrId=U2", Int("BR"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub CreateWithoutDescriptionIsRefusedWithV017()
         Assert.Equal("V017", Codes(Run("evOprtnTag=NC;evMnuId=M02", Int("BR", ""))(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tInterestMst"))
