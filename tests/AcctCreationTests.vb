@@ -220,6 +220,17 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
+    Public Sub ChangeWritesTheChargesItCarries()
+        Assert.Equal("-1", Create("LSDL", "11", "M02")(0))
+        Sql("INSERT INTO LON_tPrdCharge VALUES ('11', '2', 1, 100)")
+        Dim doc As New XmlDocument
+        doc.LoadXml(SetTag(Fetch("LSDL", "11", "M", "1")(1), "MC"))
+        doc.SelectSingleNode("//LON_tAcctCharges/ChargeID").InnerText = "1|2"
+        Assert.Equal("-1", Screen().FnSetToDB(doc.OuterXml, False)(0))
+        Assert.Equal("1,2", Sql("SELECT GROUP_CONCAT(ChargeID) FROM (SELECT ChargeID FROM LON_tAcctCharges WHERE PrdID = '11' AND AcctID = '1' ORDER BY ChargeID)"))
+    End Sub
+
+    <Fact>
     Public Sub ApprovalOfChangeStampsAccountWithItsMaker()
         Assert.Equal("-1", Change("M01")(0))
         Assert.Equal("-1", Decide("LSDL", "11", "1", "A")(0))
@@ -252,6 +263,16 @@ Public Class AcctCreationTests
         Dim d = Screen().FnDeleteFrmDB(SetTag(u(1), "D"))
         Assert.True(d(0) = "-1", "D: " & Codes(d(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tInstEnt WHERE AcctID = @a", "@a", NewAcct(scr)))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteOfAccountDeletedAlreadyAnswersFailure()
+        Create("LSDL", "11", "M01")
+        Dim u = Fetch("LSDL", "11", "U", "1", Sql("SELECT MAX(PkID) FROM FRW_tUnAuth WHERE MnuID = 'M01'"), "M01")
+        Assert.Equal("-1", Screen().FnDeleteFrmDB(SetTag(u(1), "D"))(0))
+        Dim d = Screen().FnDeleteFrmDB(SetTag(u(1), "D"))
+        Assert.Equal("0", d(0))
+        Assert.Equal("V023", Codes(d(1)))
     End Sub
 
     ''' <summary>A UI event on the opened new account fills or changes its field: setVal ("Table/Col=Value") first gives the input it needs or blanks or alters that field.</summary>
