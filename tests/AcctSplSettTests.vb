@@ -62,6 +62,14 @@ Public Class AcctSplSettTests
     End Sub
 
     <Fact>
+    Public Sub FetchFromAnotherBranchWhileSettlementWaitsGivesP010()
+        Run("evOprtnTag=NC", Sett())
+        Dim r = Run("evOprtnTag=M;evBrId=002", Sett())
+        Assert.Equal("P010", Codes(r(1)))
+        Assert.Equal("Home loan", Field(r(1), "DPrdID"))
+    End Sub
+
+    <Fact>
     Public Sub ApproveWritesWaiversAndHistory()
         Approved()
         Assert.Equal("1500.5", Sql("SELECT WaiverAmt FROM LON_tAcctSplDetl WHERE BalnType = 'INT'"))
@@ -123,6 +131,13 @@ Public Class AcctSplSettTests
         Assert.Equal("P002", Codes(Run("evOprtnTag=D", Sett())(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tAcctSplSett"))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tAcctSplDetl"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteOfAccountWithoutSettlementReportsFailure()
+        Dim r = Run("evOprtnTag=D", Sett())
+        Assert.Equal("0", r(0))
+        Assert.Equal("V023", Codes(r(1)))
     End Sub
 
     <Fact>

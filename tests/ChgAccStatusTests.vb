@@ -78,6 +78,12 @@ Public Class ChgAccStatusTests
     End Sub
 
     <Fact>
+    Public Sub ModifyFetchFromAnotherBranchWhileChangeWaitsGivesP009()
+        Run("evOprtnTag=MC")
+        Assert.Equal("P009", Codes(Run("evOprtnTag=M;evBrId=002")(1)))
+    End Sub
+
+    <Fact>
     Public Sub PendingEntryIsShownByItsKey()
         Run("evOprtnTag=MC")
         Dim r = Run("evOprtnTag=U", Acct(freezed:="", pk:=Sql("SELECT PkID FROM FRW_tUnAuth")))
@@ -100,6 +106,13 @@ Public Class ChgAccStatusTests
         Assert.Equal("P002", Codes(r(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
         Assert.Equal("N", Sql("SELECT SendToEdit FROM LON_tInstEnt"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteOfUnknownAccountReportsFailure()
+        Dim r = Run("evOprtnTag=D", Acct("A9"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("V023", Codes(r(1)))
     End Sub
 
     <Fact>

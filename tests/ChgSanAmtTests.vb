@@ -89,4 +89,18 @@ Public Class ChgSanAmtTests
         Assert.Equal("V023", Codes(r(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tInstEnt_H"))
     End Sub
+
+    <Fact>
+    Public Sub ChangeRefusedByBusinessRuleReportsFailure()
+        Assert.Equal("0", Run("evOprtnTag=MC;evMnuId=M02", Acct("A9"))(0))
+    End Sub
+
+    <Fact>
+    Public Sub ApproveWithNothingPendingAfterViewOnSameScreenIsRefused()
+        Dim s = Screen()
+        Assert.Equal("-1", s.FnFetchFrmDB(Req("evOprtnTag=V;evUsrId=U2", Acct()), False)(0))
+        Dim r = s.FnSetToDB(Req("evOprtnTag=A;evUsrId=U2", Acct()), "False")
+        Assert.Equal("0", r(0))
+        Assert.Equal("P014", Codes(r(1)))
+    End Sub
 End Class

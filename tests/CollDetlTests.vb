@@ -113,6 +113,16 @@ Public Class CollDetlTests
     End Sub
 
     <Fact>
+    Public Sub OneScreenApprovesTwice()
+        Dim checker = Screen()
+        Run("evOprtnTag=NC", Coll())
+        Assert.Equal("P003", Codes(checker.FnSetToDB(Req("evOprtnTag=A;evUsrId=U2", Coll()), "N")(1)))
+        Run("evOprtnTag=MC", Coll(Grid("650000", "1")))
+        Assert.Equal("P003", Codes(checker.FnSetToDB(Req("evOprtnTag=A;evUsrId=U2", Coll()), "N")(1)))
+        Assert.Equal("650000", Sql("SELECT SecWorth FROM LON_tCollatDetl WHERE Coll_ID = '1'"))
+    End Sub
+
+    <Fact>
     Public Sub PendingEntryIsFetchedByItsKey()
         Run("evOprtnTag=NC", Coll(Grid("42")))
         Assert.Contains("42", Field(Run("evOprtnTag=U", Coll(pk:="1"))(1), "ColtDetGrd_GrdXml"))
@@ -160,6 +170,11 @@ Public Class CollDetlTests
         Approved()
         Assert.Equal("P002", Codes(Run("evOprtnTag=D", Coll())(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tCollatAcctLink"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteOfAccountWithoutCollateralsReportsFailure()
+        Assert.Equal("0", Run("evOprtnTag=D", Coll())(0))
     End Sub
 
     <Fact>
