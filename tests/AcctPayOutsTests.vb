@@ -156,6 +156,13 @@ Public Class AcctPayOutsTests
     End Sub
 
     <Fact>
+    Public Sub DeleteWithoutPayoutsIsNotDone()
+        Dim r = Run("evOprtnTag=D", Pay())
+        Assert.Equal("0", r(0))
+        Assert.Equal("V023", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub GridCheckPassesOrRefusesAnUnknownPayoutType()
         Dim ok As String() = Screen().FnCallFrmUIEvent(Req("", Pay()), "BTNGrdValdn", "onclick")
         Assert.Equal("-1", ok(0))

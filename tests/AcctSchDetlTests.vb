@@ -141,6 +141,14 @@ Public Class AcctSchDetlTests
     End Sub
 
     <Fact>
+    Public Sub RepaymentCalculatorGivesInstallmentsOfEmifrProduct()
+        Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC", "IntParam=" & IntParam.Replace(">EFI<", ">EMIFR<")))
+        Assert.Equal("", Codes(r(1)))
+        Assert.Equal("8884.88", Field(r(1), "FirstmonInstAmt"))
+        Assert.Equal("8884.88", Field(r(1), "RestMonInstAmt"))
+    End Sub
+
+    <Fact>
     Public Sub EmiChangeWorksOutRevisedTenure()
         Dim r = UiEvent("BTNRepayCalc", Rq("evOprtnTag=NC", "PurPose=EMIChange", "EMiNew=9000"))
         Assert.Equal("12", Field(r(1), "RevTenure"))
@@ -283,6 +291,14 @@ Public Class AcctSchDetlTests
         Assert.Equal("P005", Codes(SetToDB("evOprtnTag=GF", "HDU_PK_ID=1", "RevLnAmt=90000")(1)))
         Assert.Contains("90000", Sql("SELECT ScrXml FROM FRW_tDraft"))
         Assert.Equal("P006", Codes(SetToDB("evOprtnTag=GC", "HDU_PK_ID=1")(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
+    End Sub
+
+    <Fact>
+    Public Sub DraftCreatedOnDirectMenuIsDeleted()
+        SetToDB("evOprtnTag=NF")
+        Assert.Equal("P020", Codes(SetToDB("evOprtnTag=GC;evMnuId=M02", "HDU_PK_ID=1")(1)))
+        Assert.Equal("Y|N|12|8884.88", Rev())
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tDraft"))
     End Sub
 

@@ -47,6 +47,15 @@ Public Class DocTypeTests
     End Sub
 
     <Fact>
+    Public Sub MakerCannotApproveOwnType()
+        Run("evOprtnTag=NC", Doc("1"))
+        Dim r = Run("evOprtnTag=A", Doc("1"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("V040", Codes(r(1)))
+        Assert.Equal("N", Sql("SELECT Approved FROM LON_tDocumentType WHERE DocCode = '1'"))
+    End Sub
+
+    <Fact>
     Public Sub CreateWithoutNameIsRefusedWithV017()
         Dim r = Run("evOprtnTag=NC;evMnuId=M02", Doc("1", ""))
         Assert.Equal("V017", Codes(r(1)))

@@ -48,6 +48,15 @@ Public Class SecMasterTests
     End Sub
 
     <Fact>
+    Public Sub MakerCannotApproveOwnSecurity()
+        Run("evOprtnTag=NC", Sec("1"))
+        Dim r = Run("evOprtnTag=A", Sec("1", pk:="1"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("V040", Codes(r(1)))
+        Assert.Equal("N", Sql("SELECT Approved FROM LON_tSecMaster WHERE SecCode = '1'"))
+    End Sub
+
+    <Fact>
     Public Sub CreateWithoutNameIsRefusedWithV017()
         Dim r = Run("evOprtnTag=NC;evMnuId=M02", Sec("1", ""))
         Assert.Equal("V017", Codes(r(1)))
