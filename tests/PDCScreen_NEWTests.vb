@@ -78,6 +78,13 @@ Public Class PDCScreen_NEWTests
     End Sub
 
     <Fact>
+    Public Sub CreateOnApprovalMenuIsRefusedWithE001()
+        Dim r = Run("evOprtnTag=NC", Instr())
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ChangeGivesEachAccountAChequeWaitingForApproval()
         Queued()
         Assert.Equal("NY|4000", Cheque("77"))
@@ -109,6 +116,13 @@ Public Class PDCScreen_NEWTests
         Pending()
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Instr())(1)))
         Assert.Equal("NR|4000", Cheque("77"))
+    End Sub
+
+    <Fact>
+    Public Sub RejectWithNothingPendingIsNotReportedAsDone()
+        Queued()
+        Assert.Equal("0", Run("evOprtnTag=R;evUsrId=U2", Instr())(0))
+        Assert.Equal("NY|4000", Cheque("77"))
     End Sub
 
     <Fact>
