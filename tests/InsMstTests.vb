@@ -70,6 +70,13 @@ Public Class InsMstTests
     End Sub
 
     <Fact>
+    Public Sub ModifyOfUnknownHeadIsRefused()
+        Dim r = Run("evOprtnTag=MC;evMnuId=M02", Head("9", "Stock audit", "1"))
+        Assert.Equal("1", r(0))
+        Assert.Equal("V002", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOnApprovalMenuWaitsThenRejectMarksRow()
         TwoHeads()
         Run("evOprtnTag=MC", Head("2", "Stock audit", "1"))

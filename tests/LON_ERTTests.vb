@@ -79,6 +79,13 @@ Public Class LON_ERTTests
     End Sub
 
     <Fact>
+    Public Sub ChangeWithoutRevisionIsRefused()
+        Dim r = Run("evOprtnTag=MC", Ert(emi:="850"))
+        Assert.Equal("1", r(0))
+        Assert.Equal("V002", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ChangeOnApprovalMenuWaitsThenIsWritten()
         Approved()
         Assert.Equal("P001", Codes(Run("evOprtnTag=MC", Ert(emi:="850"))(1)))

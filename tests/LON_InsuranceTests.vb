@@ -120,6 +120,14 @@ Public Class LON_InsuranceTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingPendingFails()
+        Account()
+        Dim r = Run("evOprtnTag=R;evUsrId=U2", Pol())
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedFetchedUpdatedAndCreated()
         Account()
         Assert.Equal("P005", Codes(Run("evOprtnTag=NF", Pol("Polino=D1"))(1)))

@@ -138,6 +138,14 @@ Public Class LON_SecValueTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingPendingFails()
+        Account("A1")
+        Dim r = Run("evOprtnTag=R;evUsrId=U2", Sec())
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedFetchedUpdatedAndCreated()
         Account("A1")
         Dim pk1 = Function(t()() As String) t.Select(Function(x) If(x(0) = "TBLCONTROLDEF", New String() {x(0), "HDU_PK_ID=1"}, x)).ToArray()
