@@ -90,6 +90,15 @@ Public Class LnApplnRegTests
     End Sub
 
     <Fact>
+    Public Sub QueuedCreateWhenNumberWasTakenIsApprovedUnderNextNumber()
+        Created()
+        Assert.Equal("P010,P006", Codes(Run("evOprtnTag=NC", Appln(name:="Meera"))(1)))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Appln("2", name:=""))(1)))
+        Assert.Equal("Meera|Y", Row("MemLName || '|' || Approved", "2"))
+        Assert.Equal("Asha", Row("MemLName"))
+    End Sub
+
+    <Fact>
     Public Sub CreateWithoutCustomerIsRefusedWithV017()
         Dim r = Run("evOprtnTag=NC", Appln(cus:=""))
         Assert.Equal("0", r(0))
@@ -114,6 +123,14 @@ Public Class LnApplnRegTests
         Assert.Equal("P001", Codes(r(1)))
         Assert.Equal("Devi", Row("MemLName"))
         Assert.Equal("2 Hill Rd", Sql("SELECT ADDDETL FROM SAM_tAddDetl WHERE PURPOSE = 'LNAPP'"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifyOnDirectMenuOfApplicationWithoutAddressWritesAtOnce()
+        Run("evOprtnTag=NC;evMnuId=M02", Appln())
+        Dim r = Run("evOprtnTag=MC;evMnuId=M02", Appln(name:="Devi"))
+        Assert.Equal("P001", Codes(r(1)))
+        Assert.Equal("Devi", Row("MemLName"))
     End Sub
 
     <Fact>

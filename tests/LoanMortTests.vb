@@ -68,6 +68,14 @@ Public Class LoanMortTests
     End Sub
 
     <Fact>
+    Public Sub ChangeOfUnknownAccountIsRefusedWithV023()
+        Dim r = Run("evOprtnTag=MC", Mort("A9"))
+        Assert.Equal("1", r(0))
+        Assert.Equal("V023", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub MakerCannotApproveOwnEntry()
         Account("A1")
         Run("evOprtnTag=NC", Mort())

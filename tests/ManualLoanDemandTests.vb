@@ -42,6 +42,24 @@ Public Class ManualLoanDemandTests
     End Sub
 
     <Fact>
+    Public Sub NewFromRequestWithoutNameFieldsShowsNames()
+        SeedAccounts()
+        Dim hdr As String() = {"LON_tDemandHdr", "DemandHdrID=", "BrID=001", "PrdID=P1", "AcctID=A1", "BusnDt=15/12/2026"}
+        Dim r = Run("evOprtnTag=N", {hdr}.Concat(Demand("").Skip(1)).ToArray())
+        Assert.Equal("-1", r(0))
+        Assert.Equal("Asha Rao", Field(r(1), "DAcctID"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteOfUnknownDemandIsNotReportedDone()
+        SeedAccounts()
+        Approved()
+        Dim r = Run("evOprtnTag=D", Demand("9"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM LON_tDemandHdr"))
+    End Sub
+
+    <Fact>
     Public Sub CreateWhenShownNumberWasTakenSavesUnderNextNumberAndSaysSo()
         SeedAccounts()
         Approved()
