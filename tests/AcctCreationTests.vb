@@ -359,6 +359,36 @@ Public Class AcctCreationTests
         Assert.Equal("Y|N", Sql("SELECT GROUP_CONCAT(DISTINCT APPROVE || '|' || SENDTOEDIT) FROM LON_tJLDetl WHERE AcctID = '1'"))
     End Sub
 
+    <Fact>
+    Public Sub RenewalOfAccountWithOverdueDemandIsRefused()
+        Dim n As String = Renewal("LS11", "M02")
+        Sql("INSERT INTO LON_tDemand (BrID, PrdID, AcctID, DemandDt, DemandAmt, PaidAmt, OptnTypeID, Purpose) VALUES ('001', '12', '1', '2026-12-01', 500, 0, '65', 'Collection')")
+        Dim r = Screen().FnSetToDB(SetTag(n, "NC"), False)
+        Assert.Equal("0", r(0))
+        Assert.Contains("V297", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tInstEnt WHERE AcctID = '2'"))
+    End Sub
+
+    <Fact>
+    Public Sub ItemsAddedToGoldLoanWithOneItemAreNumberedAfterIt()
+        Dim doc As New XmlDocument
+        doc.LoadXml(SetTag(Opened("LSJL", "12", "M02"), "NC"))
+        doc.SelectSingleNode("//TBLCONTROL/JLDetlGrid_GrdXml").InnerText = "<NewDataSet><ITEMDET SeqNo=""1"" Coll_ID="""" ItemDesc=""Chain"" NoOfItems=""1"" GrossWt=""12"" NetWt=""11"" ItemValue=""55000"" GrdRecStatus="""" /></NewDataSet>"
+        Assert.Equal("-1", Screen().FnSetToDB(doc.OuterXml, False)(0))
+        doc.LoadXml(SetTag(Fetch("LSJL", "12", "M", "1")(1), "MC"))
+        Dim grid As New XmlDocument
+        grid.LoadXml(doc.SelectSingleNode("//TBLCONTROL/JLDetlGrid_GrdXml").InnerText)
+        For Each desc As String In {"Ring", "Bangle"}
+            Dim item = CType(grid.DocumentElement.AppendChild(grid.DocumentElement.FirstChild.Clone()), XmlElement)
+            item.SetAttribute("SeqNo", " ")
+            item.SetAttribute("ItemDesc", desc)
+        Next
+        doc.SelectSingleNode("//TBLCONTROL/JLDetlGrid_GrdXml").InnerText = grid.OuterXml
+        Dim mc = Screen().FnSetToDB(doc.OuterXml, False)
+        Assert.True(mc(0) = "-1", "MC: " & Codes(mc(1)))
+        Assert.Equal("Chain:1,Ring:2,Bangle:3", Sql("SELECT GROUP_CONCAT(ItemDesc || ':' || SeqNo) FROM (SELECT ItemDesc, SeqNo FROM LON_tJLDetl WHERE AcctID = '1' ORDER BY rowid)"))
+    End Sub
+
     <Theory, MemberData(NameOf(Groups))>
     Public Sub InitPageFillsGroupDefaults(ByVal scr As String, ByVal prd As String)
         Sql("INSERT INTO LON_tMnuPrd VALUES ('M02', @p)", "@p", prd)

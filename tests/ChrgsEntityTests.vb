@@ -62,6 +62,13 @@ Public Class ChrgsEntityTests
     End Sub
 
     <Fact>
+    Public Sub ModifyWithoutNameIsRefused()
+        Approved("1")
+        Assert.Equal("1", Run("evOprtnTag=MC;evMnuId=M02", Charge("1", ""))(0))
+        Assert.Equal("Processing fee", Sql("SELECT ChargeName FROM LON_tCharge WHERE ChargeId = '1'"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOnApprovalMenuWaitsThenRejectMarksRow()
         Approved("1")
         Run("evOprtnTag=MC", Charge("1", "Service fee"))

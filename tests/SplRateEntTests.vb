@@ -60,6 +60,15 @@ Public Class SplRateEntTests
     End Sub
 
     <Fact>
+    Public Sub ModifyWithoutNameIsRefusedWithV017()
+        Approved("1")
+        Dim r = Run("evOprtnTag=MC;evMnuId=M02", Rate("1", ""))
+        Assert.Equal("1", r(0))
+        Assert.Equal("V017", Codes(r(1)))
+        Assert.Equal("Staff rate", Sql("SELECT SplRateName FROM SAM_tSplRateMst WHERE SplRateID = '1'"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOnApprovalMenuWaitsThenRejectMarksRow()
         Approved("1")
         Run("evOprtnTag=MC", Rate("1", "Employee rate"))
