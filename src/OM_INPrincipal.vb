@@ -123,6 +123,7 @@ Public Class OM_InPrincipal
 
         Try
 
+            EFlag = False
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)
             strScreen = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evScrId")
             strCrtdBy = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evUsrId")
@@ -189,6 +190,7 @@ Public Class OM_InPrincipal
                 End If
                 Return StrLclRet
             ElseIf mode = "MC" Then
+                dsadd = New DataSet
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
                 objBL.FuncInitComp()
@@ -248,6 +250,7 @@ Public Class OM_InPrincipal
 
                     If Not StrAddRet(0) = "-1" Then
                         StrCommitFld = "0"
+                        EFlag = True
                     End If
                 Else
                     strscreenxml = objTDll.FnDSToXML(ds)
@@ -294,6 +297,7 @@ Public Class OM_InPrincipal
 
                         If Not StrAddRet(0) = "-1" Then
                             StrCommitFld = "0"
+                            EFlag = True
                         End If
                         ' When a parent menu is set and its lookup returns "0", the entry is filed
                         ' under the parent menu with ParentXML. If that insert returns "-1", a
@@ -378,7 +382,7 @@ Public Class OM_InPrincipal
                             Next
                             If (dsadd.Tables("ITEMDET").Rows.Count > 0) Then
                                 straddxml = objTDll.FnXMLInAttrFrmt(dsadd)
-                                StringXml = FnAssignAddsToDS("BRS", struniqueid, "1", straddxml, strCrtdDtTm, strCrtdBy, "NC")
+                                StringXml = FnAssignAddsToDS("BRS", strScrMnVal, "1", straddxml, strCrtdDtTm, strCrtdBy, "NC")
                                 stradd = stradd & StringXml
                             End If
 
@@ -394,14 +398,15 @@ Public Class OM_InPrincipal
 
                         If Not StrAddRet(0) = "-1" Then
                             StrCommitFld = "0"
+                            EFlag = True
                         End If
                     End If
 
 
                 End If
-                ' The reply message follows the last status. Commit or rollback follows EFlag,
-                ' which any earlier step returning "0" has set.
-                If StrLclRet(0) = "-1" Then
+                ' The reply message follows the last status and EFlag. Commit or rollback follows
+                ' EFlag, which any earlier step that failed has set.
+                If StrLclRet(0) = "-1" And Not EFlag Then
 
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P001", "PROCESS", objTDll.FNReadResource("P001", "en-US", "MSG"), "")
                     StrLclRet(1) = strerrmsg
@@ -411,6 +416,7 @@ Public Class OM_InPrincipal
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", "en-US", "MSG"), "")
                     StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                    StrLclRet(0) = "0"
                 End If
                 If EFlag Then
                     objtxn.FuncRollbackTransaction(struniqueid)
@@ -549,7 +555,7 @@ Public Class OM_InPrincipal
 
                     Next
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    StrLclRet = objdal.FuncBRS_sUpdAcctCreation(struniqueid, strPKID, strXml, allowoverride)
+                    StrLclRet = objdal.FuncBRS_sUpdAcctCreation(struniqueid, strPKID, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
                     If StrLclRet(0) = "0" Then
                         EFlag = True
                     End If
@@ -830,7 +836,8 @@ Public Class OM_InPrincipal
                         dsadd1 = New DataSet
                         dsadd1 = objTDll.FnXMLToDS(StrAddRet(1), "")
 
-                        ds.Tables("TBLCONTROL").Rows(0)("HAddTr") = objTDll.FnXMLInAttrFrmt(dsadd1)
+                        dss.Tables.Add(ds.Tables("TBLCONTROL").Copy)
+                        dss.Tables("TBLCONTROL").Rows(0)("HAddTr") = objTDll.FnXMLInAttrFrmt(dsadd1)
                     End If
 
                     ObjWELNONO.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, StrMainEvent, StrOprBrID, "N", "N")
