@@ -127,27 +127,22 @@ Public Class RiskAssessmentTests
         Assert.Equal("Asha|R", Row("AcctName || '|' || SendToEdit"))
     End Sub
 
-    ''' <summary>A risk assessment screen object, for the tests that call one object twice or give the checker's screen as it stands.</summary>
-    Private Shared Function Assessment() As WELNONO.OM_LOANS.OM_RiskAssessment
-        Return New WELNONO.OM_LOANS.OM_RiskAssessment With {.ScrXmlSchema = "BRS_tInstEnt.xml", .ScrXmlCaption = "BRS_tInstEnt_Caption.xml"}
-    End Function
-
     <Fact>
     Public Sub SecondChangeOnOneScreenObjectIsSaved()
-        Dim om = Assessment()
+        Dim om = Screen()
         om.FnSetToDB(Req("evOprtnTag=NC;evMnuId=M02", Risk()), "N")
         om.FnSetToDB(Req("evOprtnTag=MC;evMnuId=M02", Risk("Ravi", addr:=Addr)), "N")
-        Dim r = om.FnSetToDB(Req("evOprtnTag=MC;evMnuId=M02;evDateTime=2026-12-15 10:05:00", Risk("Meera", addr:=Addr)), "N")
+        Dim r As String() = om.FnSetToDB(Req("evOprtnTag=MC;evMnuId=M02;evDateTime=2026-12-15 10:05:00", Risk("Meera", addr:=Addr)), "N")
         Assert.Equal("-1", r(0))
-        Assert.Equal("Meera", Sql("SELECT AcctName FROM BRS_tInstEnt WHERE AcctID = 'A1'"))
+        Assert.Equal("Meera", Row("AcctName"))
     End Sub
 
     <Fact>
     Public Sub ApprovalWritesTheQueuedChange()
-        Assessment().FnSetToDB(Req("evOprtnTag=NC;evMnuId=M02", Risk()), "N")
-        Assessment().FnSetToDB(Req("evOprtnTag=MC", Risk("Ravi", addr:=Addr)), "N")
-        Assert.Equal("P003", Codes(Assessment().FnSetToDB(Req("evOprtnTag=A;evUsrId=U2", Risk()), "N")(1)))
-        Assert.Equal("Ravi|N", Sql("SELECT AcctName || '|' || SendToEdit FROM BRS_tInstEnt WHERE AcctID = 'A1'"))
+        Run("evOprtnTag=NC;evMnuId=M02", Risk())
+        Run("evOprtnTag=MC", Risk("Ravi", addr:=Addr))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Risk())(1)))
+        Assert.Equal("Ravi|N", Row("AcctName || '|' || SendToEdit"))
     End Sub
 
     <Fact>
