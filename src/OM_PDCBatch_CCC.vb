@@ -375,7 +375,7 @@ Public Class OM_PDCBatch_CCC
     Public Function FnSetToDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
         ' Writes the batch according to strmode. NC and GC submit a new or drafted batch, MC saves
         ' the selected cheques, and A approves and posts. NF and GF save or update a draft, and R
-        ' rejects. Any exception is caught and the caller receives Nothing.
+        ' rejects. Any exception is rethrown to the caller.
         Try
             Dim strChkReqArr() As String
             Dim strFnRetvAry() As String
@@ -613,6 +613,13 @@ Public Class OM_PDCBatch_CCC
                         Else
                             StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, "", strscreenxml, strUsrID, strDtTime)
                         End If
+                        If StrLclRet(0) <> "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                            StrLclRet(0) = "0"
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                            FnSetToDB = StrLclRet
+                            Exit Function
+                        End If
                     Next ints
 
                     ' A "0" from FnUpdPDC rolls back the queued unauthorised writes and reports
@@ -686,8 +693,8 @@ Public Class OM_PDCBatch_CCC
                             StrLclRet = objdal.FnUpdPDC(strMnuID, strunqid, strxml2, strDtTime, strUsrID, AllowOverride, strPayAcctId, intAccept, strmode, strLang)
                             strDelArr = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
                             ' Posting runs only when both the PDC update and the removal of the
-                            ' unauthorised record return "-1". The return of FnPDC_sPosting is not
-                            ' examined.
+                            ' unauthorised record return "-1". A posting that does not return "-1"
+                            ' ends with P037, and the Finally block rolls back.
                             If StrLclRet(0) = "-1" And strDelArr(0) = "-1" Then
                                 Dim objBRSEnty As New WELNONO.BRS_DAL.DAL_BillsEnty
                                 Dim objSamEnty As New WELNONO.BRS_DAL.DAL_BillsEnty
@@ -701,7 +708,7 @@ Public Class OM_PDCBatch_CCC
                                 ' The cheques for posting come from the DataGrid1 XML sent with
                                 ' the approval request.
                                 XMLStr = dsobj.Tables("TBLCONTROL").Rows(0).Item("DataGrid1")
-                                objBRSEnty.FnPDC_sPosting(strunqid, strBrID, strFdate, strUsrID, strtdate, strMnuID, "", "", XMLStr)
+                                StrLclRet = objBRSEnty.FnPDC_sPosting(strunqid, strBrID, strFdate, strUsrID, strtdate, strMnuID, "", "", XMLStr)
                                 If StrLclRet(0) <> "-1" Then
                                     StrLclRet(0) = "0"
                                     strerrmsg1 = objthedll.FNReadResource("P037", strLang, "MSG")
@@ -719,6 +726,7 @@ Public Class OM_PDCBatch_CCC
                             Else
                                 objDATxn.FuncRollbackTransaction(strunqid)
                                 TxnFlag = False
+                                StrRet(0) = "0"
                             End If
                             If StrLclRet(0) = "-1" Then
                                 strMsgCd = "P003"
@@ -733,6 +741,9 @@ Public Class OM_PDCBatch_CCC
                             strMsgCd = "P010"
                         ElseIf strFnRetvAry(0) = "5" Then
                             strMsgCd = "P007"
+                        Else
+                            strMsgCd = "E014"
+                            StrRet(0) = "0"
                         End If
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgCd, "PROCESS", objthedll.FNReadResource(strMsgCd, strLang, "MSG"), "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -820,17 +831,18 @@ Public Class OM_PDCBatch_CCC
                             TxnFlag = False
 
                         End If
+                    Else
+                        StrRet(0) = "0"
                     End If
             End Select
             ' This is the common tail for MC, A, NF, GF and R. StrRet(1) gets the message XML.
-            ' StrRet(0) keeps the "-1" set at the top unless the case reassigned StrRet.
+            ' StrRet(0) keeps the "-1" set at the top unless the case reassigned StrRet, or A or
+            ' R set it to "0" on failure.
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
             FnSetToDB = StrRet
         Catch ex As Exception
-            ' Finally runs before the jump. FnSetToDB stays unassigned on this path, so the caller
-            ' gets Nothing.
-            GoTo LastLine
+            Throw
         Finally
             ' A transaction still open here is rolled back. This covers exceptions and any Exit
             ' Function taken after a transaction began.
@@ -839,8 +851,6 @@ Public Class OM_PDCBatch_CCC
             End If
             objDATxn.FuncCloseConnection(strunqid)
         End Try
-LastLine:
-        Exit Function
     End Function
 
 
@@ -887,15 +897,13 @@ LastLine:
             strFnRetvAry(0) = StrLclRet(0)
             FnDeleteFrmDB = strFnRetvAry
         Catch ex As Exception
-            GoTo LastLine
+            Throw
         Finally
-            If TxnFlag = False Then
+            If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)
         End Try
-LastLine:
-        Exit Function
     End Function
     ''' <summary>
     ''' Adds a string column to the first table and sets it on row 0. The column must not already
