@@ -607,8 +607,15 @@ Public Class OM_PDCScreen_EMP
                         Else
                             StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMVal, sbrid, "", strscreenxml, strUsrID, strDtTime)
                         End If
+                        If StrLclRet(0) <> "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                            StrLclRet(0) = "0"
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                            Return StrLclRet
+                        End If
                     Next
-                    ' This commit does not depend on the insert or update results inside the loop.
+                    ' An insert or update inside the loop that does not return "-1" ends with E001
+                    ' before this commit, and the Finally block rolls the transaction back.
                     objDATxn.FuncCommitTransaction(strunqid)
                     TxnFlag = False
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
@@ -678,6 +685,7 @@ Public Class OM_PDCScreen_EMP
                             Else
                                 objDATxn.FuncRollbackTransaction(strunqid)
                                 TxnFlag = False
+                                StrRet(0) = "0"
                             End If
                             ' The message depends only on the FnUpdPDC result, whatever happened
                             ' with the pending delete.
@@ -695,6 +703,9 @@ Public Class OM_PDCScreen_EMP
                             strsts = "P010"
                         ElseIf arAuth(0) = "5" Then
                             strsts = "P007"
+                        Else
+                            strsts = "E014"
+                            StrRet(0) = "0"
                         End If
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strsts, "PROCESS", objthedll.FNReadResource(strsts, strLang, "MSG"), "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -772,8 +783,8 @@ Public Class OM_PDCScreen_EMP
                     objdal.FnUpdPDC(strMnuID, strunqid, strdsxml, strDtTime, strUsrID, AllowOverride, strRFlag, striVFlag, strmode, strLang)
 
                     ' The transaction is committed only when FnReject returns "-1", and the
-                    ' FnUpdPDC result above does not affect this. On any other result TxnFlag
-                    ' stays True, and the Finally block rolls the reject back.
+                    ' FnUpdPDC result above does not affect this. On any other result the reply code
+                    ' is "0", TxnFlag stays True, and the Finally block rolls the reject back.
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -786,6 +797,8 @@ Public Class OM_PDCScreen_EMP
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -795,7 +808,7 @@ Public Class OM_PDCScreen_EMP
             Return StrRet
 
         Catch ex As Exception
-
+            Throw
         Finally
             ' This runs after every Return and after any exception. A transaction still open is
             ' rolled back before the connection is closed.
@@ -846,9 +859,9 @@ Public Class OM_PDCScreen_EMP
             strRetArr(0) = StrLclRet(0)
             Return strRetArr
         Catch ex As Exception
-
+            Throw
         Finally
-            If TxnFlag = False Then
+            If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)
