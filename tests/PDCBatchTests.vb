@@ -151,6 +151,11 @@ Public MustInherit Class PDCBatchJobs
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingIsNotReportedAsDone()
+        Assert.Equal("0", Run("evOprtnTag=R;evUsrId=U2", Batch())(0))
+    End Sub
+
+    <Fact>
     Public Sub ViewListsPostedBillsAndHistoryThePresentedCheque()
         Cheques()
         Dim g = Grid()
@@ -213,14 +218,4 @@ Public Class PDCBatchTests
     Protected Overrides Function Screen() As Object
         Return New OM_PDCBatch With {.ScrXmlSchema = "SAM_tPDCBatch.xml", .ScrXmlCaption = "SAM_tPDC_Caption.xml"}
     End Function
-
-    <Fact>
-    Public Sub RejectWithNothingWaitingIsNotReportedAsDone()
-        Dim r As String() = Screen().FnSetToDB(Req("evLogTime=10:00;evOprtnTag=R;evUsrId=U2",
-            New String() {"TBLCONTROL", "BrID=001", "FromChqDt=01/01/2027", "ToChqDt=31/01/2027", "ProcessDt=15/12/2026", "Type=", "DataGrid1=", "BankName=",
-                          "AssetCode=", "SecAmtChk=N", "SecPercentLBound=5", "SecPercentUBound=9"},
-            New String() {"BRS_tBillsReceivDet", "BRSPrdId=CL", "BRSAcctId=900", "TotalChequeAmount=10000", "ToChequeNo=2"},
-            New String() {"TBLCONTROLDEF", "HDU_PK_ID="}, New String() {"TBLOMTASK"}))
-        Assert.Equal("0", r(0))
-    End Sub
 End Class

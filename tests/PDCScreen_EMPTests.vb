@@ -134,6 +134,11 @@ Public Class PDCScreen_EMPTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingPendingIsNotReportedAsDone()
+        Assert.Equal("0", Run("evOprtnTag=R;evUsrId=U2", Instr())(0))
+    End Sub
+
+    <Fact>
     Public Sub ViewListsPostedBillsAndHistoryTheApprovedCheque()
         Dim g = Queued()
         Run("evOprtnTag=A;evUsrId=U2", Instr(g))
