@@ -60,7 +60,6 @@ Partial Public Class OM_AcctCreation
             ' Data calls made before this point would have no connection.
             objTxn.FuncCreateConnection(strUnqID, strConn)
 
-            ' BAS-18885 -Start
             Dim strPrdIDLOD As String
             ' When PrdID is not positive, strPrdIDLOD is left unset and the lookup below
             ' receives Nothing.
@@ -73,7 +72,6 @@ Partial Public Class OM_AcctCreation
             ' uses it. The lookup must therefore return a row with LODEligPerc for JL and DL
             ' users as well.
             Dim LODConstitutionPerc As Double = CDbl(dsPrdType.Tables("Table").Rows(0)("LODEligPerc"))
-            ' BAS-18885 -End
 
             ' 'Get the Group id of the current user.It is used to disable the fields based on the Customer Level Previliged Access(MPR)
             strGroupID = objDAL.FnFetchGroupID(strUnqID, strScrID)
@@ -102,7 +100,6 @@ Partial Public Class OM_AcctCreation
                         dtCUS = ds.Tables("CUS_tCusMst").Copy()
 
                         ' Bind the customer details based on Primary Holder's CustomerID
-                        ' BAS-15783-Start
                         strCusID = CStr(ds.Tables("LON_tInstEnt").Rows(0)("CusID"))
                         Dim strCusBrID As String = CStr(ds.Tables("LON_tInstEnt").Rows(0)("CusBrID"))
                         strRightMsg = objDAL.FnFetchCusDetl(strXml, strUnqID, strScrID, strCusID, strCusBrID)
@@ -115,7 +112,6 @@ Partial Public Class OM_AcctCreation
                             Return strRightMsg
                         End If
 
-                        ' BAS-15783-End
 
                         If strRightMsg(1) <> "" Then
                             dsTmp = objTDll.FnXMLToDS(strRightMsg(1), "")
@@ -126,7 +122,6 @@ Partial Public Class OM_AcctCreation
                             dtCUS.Rows(0)("MemId") = dsTmp.Tables(0).Rows(0)("MemId")
                             dtCUS.Rows(0)("WhetherRepatriate") = dsTmp.Tables(0).Rows(0)("WhetherRepatriate")
 
-                            ' BAS-15761
                             strIsJLRepatriate = CStr(dsTmp.Tables(0).Rows(0)("WhetherRepatriate"))
 
                             ' On success, the address XML is stored twice: as the single row
@@ -350,7 +345,7 @@ Partial Public Class OM_AcctCreation
 
                     End If
                 End With
-            ElseIf dsSecId.Tables(0).Rows(0)(0) = "DL" Or dsSecId.Tables(0).Rows(0)(0) = "CCR" Then ' BAS-18885
+            ElseIf dsSecId.Tables(0).Rows(0)(0) = "DL" Or dsSecId.Tables(0).Rows(0)(0) = "CCR" Then
 
                 '=======DL PROCESSING==================================================================================================================
                 Dim dtDLDetls As New DataTable("LON_tInstEnt")
@@ -368,7 +363,6 @@ Partial Public Class OM_AcctCreation
                         dtCUS = ds.Tables("CUS_tCusMst").Copy()
 
                         ' Bind the customer details based on Primary Holder's CustomerID
-                        ' BAS-15783-Start
                         strCusID = CStr(ds.Tables("LON_tInstEnt").Rows(0)("CusID"))
                         Dim sCusBrID As String = CStr(ds.Tables("LON_tInstEnt").Rows(0)("CusBrID"))
                         strRightMsg = objDAL.FnFetchCusDetl(strXml, strUnqID, strScrID, strCusID, sCusBrID)
@@ -381,7 +375,6 @@ Partial Public Class OM_AcctCreation
                             dtCUS.Rows(0)("SurType") = dsTmp.Tables(0).Rows(0)("SurType")
                             dtCUS.Rows(0)("MemId") = dsTmp.Tables(0).Rows(0)("MemId")
                             dtCUS.Rows(0)("MemFatHusLName") = dsTmp.Tables(0).Rows(0)("MemFatHusLName")
-                            ' BAS-15783
                             dtCUS.Rows(0)("DOB") = dsTmp.Tables(0).Rows(0)("DOB")
                             dtCUS.Rows(0)("WhetherRepatriate") = dsTmp.Tables(0).Rows(0)("WhetherRepatriate")
                             ' Kept up to date so the value written back to CUS_tCusMst at the
@@ -497,13 +490,11 @@ Partial Public Class OM_AcctCreation
                     ElseIf strCtrl = "BTNInterestParameter" And strEventName = "ServerClick" Then
 
                         If strOPRTN = "V" Or strOPRTN = "H" Or strOPRTN = "U" Then
-                            ' BAS-18868 BAS-15760-Start
                             strREF = CStr(ds.Tables("TBLCONTROL").Rows(0)("AcctCharge"))
                             If strREF <> "" Then
                                 'assign the value 
                                 ds.Tables("LON_tAcctCharges").Rows(0)("ChargeId") = strREF
                             End If
-                            ' BAS-18868 BAS-15760-End
                         End If
                         strAllowClsApp = "<script language='javascript'>var objAdd=new Object(); var argobject=new Object();argobject.stroprtntag='" & strOPRTN & "'; argobject.str=" & _
                         "document.getElementById('HDNIntParam').value; argobject.param='A'; objAdd=window.showModalDialog('/Includes/IntParam.aspx',argobject, 'dialogHeight:500px; " & _
@@ -651,13 +642,11 @@ Partial Public Class OM_AcctCreation
                         ' If interest param exists,calc int repayment freq and type for passing params to Repay calc-End
 
                         If strOPRTN = "V" Or strOPRTN = "H" Or strOPRTN = "U" Then
-                            ' BAS-18868 BAS-15760-Start
                             strREF = CStr(ds.Tables("TBLCONTROL").Rows(0)("AcctCharge"))
                             If strREF <> "" Then
                                 'assign the value 
                                 ds.Tables("LON_tAcctCharges").Rows(0)("ChargeId") = strREF
                             End If
-                            ' BAS-18868 BAS-15760-End
                         End If
 
                         ' The repayment type comes only from the IntParam XML. When IntParam
@@ -766,7 +755,6 @@ Partial Public Class OM_AcctCreation
                 ' is checked.
                 With objDAL
 
-                    'BAS-20881-Issues found during P4 browser testing for LOD module.
                     FnDepPrdIDFetch(ds, ds.Tables("SAM_tLienRefDet").Rows(0)("PrdID_SAM_tLienRefDet"), ds.Tables("SAM_tLienRefDet").Rows(0)("DPrdID_SAM_tLienRefDet"))
 
                     If strCtrl = "CHKAcctLevelAdd" And strEventName = "CheckedChanged" Then
@@ -865,7 +853,7 @@ Partial Public Class OM_AcctCreation
                                         ds.Tables("DEP_tDepAcctMst").Rows(0)("DepDt") = dsDep.Tables(0).Rows(0)("DepDt")
                                         ds.Tables("DEP_tDepAcctMst").Rows(0)("MatDt") = dsDep.Tables(0).Rows(0)("MatDt")
                                         ds.Tables("DEP_tDepAcctMst").Rows(0)("AccType") = dsDep.Tables(0).Rows(0)("AccType")
-                                        'BAS-16788-To disable the mat date from user when ever grid is having a value-Start
+                                        'To disable the mat date from user when ever grid is having a value
                                         If ds.Tables("TBLCONTROL").Rows(0)("LODGrid_GridRecCnt") = 0 Then
                                             If ds.Tables("LON_tInstEnt").Rows(0)("ExpiryDt") = "" Then
                                                 ds.Tables("LON_tInstEnt").Rows(0)("ExpiryDt") = dsDep.Tables(0).Rows(0)("MatDt")
@@ -877,19 +865,15 @@ Partial Public Class OM_AcctCreation
                                                 ds.Tables("LON_tInstEnt").Rows(0)("ExpiryDt") = FnDateCheck(strPresentDate, strNewDate)
                                             End If
                                         End If
-                                        'BAS-16788-End
-                                        'BAS-21090-FD-IDF-ACCTS-CREATION: Peformance improvement for screen UL_AcctCreationFD(partial postback)
                                         ds.Tables("LON_tInstEnt").Rows(0)("CusID") = dsDep.Tables(0).Rows(0)("CusID")
                                         dtLODDtls = ds.Tables("LON_tInstEnt").Copy()
                                         dtAdds = ds.Tables("SAM_tAddDetl").Copy()
                                         dtCUS = ds.Tables("CUS_tCusMst").Copy()
 
                                         ' Bind the customer details based on Primary Holder's CustomerID
-                                        ' BAS-15783-Start
                                         strCusID = CStr(ds.Tables("LON_tInstEnt").Rows(0)("CusID"))
                                         Dim strCusBrID As String = CStr(ds.Tables("LON_tInstEnt").Rows(0)("CusBrID"))
                                         strRightMsg = objDAL.FnFetchCusDetl(strXml, strUnqID, strScrID, strCusID, strCusBrID)
-                                        ' BAS-15783-End
 
                                         If strRightMsg(1) <> "" Then
                                             dsTmp = objTDll.FnXMLToDS(strRightMsg(1), "")
@@ -898,7 +882,6 @@ Partial Public Class OM_AcctCreation
                                             ds.Tables("CUS_tCusMst").Rows(0)("SurType") = dsTmp.Tables(0).Rows(0)("SurType")
                                             ds.Tables("CUS_tCusMst").Rows(0)("MemFatHusLName") = dsTmp.Tables(0).Rows(0)("MemFatHusLName")
 
-                                            ' BAS-15783 & BAS-15761
                                             ds.Tables("CUS_tCusMst").Rows(0)("DOB") = dsTmp.Tables(0).Rows(0)("DOB")
                                             ds.Tables("CUS_tCusMst").Rows(0)("MemId") = dsTmp.Tables(0).Rows(0)("MemId")
                                             ds.Tables("CUS_tCusMst").Rows(0)("WhetherRepatriate") = dsTmp.Tables(0).Rows(0)("WhetherRepatriate")
@@ -907,7 +890,6 @@ Partial Public Class OM_AcctCreation
                                             ' including one swapped in below.
                                             strIsJLRepatriate = CStr(dsTmp.Tables(0).Rows(0)("WhetherRepatriate"))
 
-                                            ' BAS-15783-Start
                                             dtCUS = New DataTable
                                             ' This replaces the edited copy with the fetched
                                             ' customer table. It reaches ds only if the address
@@ -915,9 +897,7 @@ Partial Public Class OM_AcctCreation
                                             ' stay in ds.
                                             dtCUS = dsTmp.Tables(0).Copy()
                                             dtCUS.TableName = "CUS_tCusMst" ' This is to set the datatable name appropriately
-                                            ' BAS-15783-End
 
-                                            ' BAS-17241
                                             strRightMsg = objAdds.FuncFetchAddDetail(strUnqID, strCusID, "CUS", "")
 
                                             ' The SAM_tAddDetl and CUS_tCusMst swaps both happen
@@ -932,10 +912,8 @@ Partial Public Class OM_AcctCreation
                                                 dtAdds.Rows(0)("ADDRESS") = objTDll.FnXMLInAttrFrmt(dsNewTbl)
                                                 dtAdds.TableName = "SAM_tAddDetl"
                                                 ds.Tables("TBLCONTROL").Rows(0)("AddressHdn") = objTDll.FnXMLInAttrFrmt(dsNewTbl)
-                                                ' BAS-15783 & BAS-15761-Start
                                                 ds.Tables.Remove("SAM_tAddDetl")
                                                 ds.Tables.Add(dtAdds)
-                                                ' BAS-15783 & BAS-15761-End
                                                 ds.Tables.Remove("CUS_tCusMst")
                                                 ds.Tables.Add(dtCUS)
                                                 ds.DataSetName = "DETAIL"
@@ -965,7 +943,6 @@ Partial Public Class OM_AcctCreation
                                         If dsInt.Tables(0).Columns.Contains("INTEREST") Then
                                             ds.Tables("SAM_tLienRefDet").Rows(0)("DepAccruInt") = dsInt.Tables(0).Rows(0)("INTEREST")
 
-                                            ' BAS-15789-Start
                                             Dim dblAccruint, dblSancDt As Double
                                             Dim dblAccruIntRound As Double
                                             Dim dblDepamt As Double
@@ -982,7 +959,7 @@ Partial Public Class OM_AcctCreation
                                             ' read at entry. For example, DepAmt 100000, accrued
                                             ' 2500.5 (rounded to 2500) and 75 percent give
                                             ' (102500 * 75) / 100 = 76875.
-                                            dblEligAmt = ((dblDepamt + (dblAccruIntRound)) * LODConstitutionPerc) / 100 ' BAS-18885
+                                            dblEligAmt = ((dblDepamt + (dblAccruIntRound)) * LODConstitutionPerc) / 100
                                             ds.Tables("SAM_tLienRefDet").Rows(0)("EligibleAmt") = Math.Round(dblEligAmt, 0)
                                             ds.Tables("LON_tInstEnt").Rows(0)("SanctionAmt") = Math.Round(dblEligAmt, 0)
                                             ' Eligible, sanction and total eligible amounts all
