@@ -771,11 +771,11 @@ Partial Public Class OM_AcctSchDetl
                                             If dsirf.Tables(0).Rows.Count > 0 Then
                                                 strtlroirt = CStr(dsirf.Tables(0).Rows(0)("NETROI"))
                                             Else
-                                                strtlroirt = CStr("0.00")
+                                                strtlroirt = "0.00"
                                             End If
 
                                         Else
-                                            strtlroirt = CStr("0.00")
+                                            strtlroirt = "0.00"
 
                                         End If
 
@@ -1164,11 +1164,11 @@ Partial Public Class OM_AcctSchDetl
                                     If dsir.Tables(0).Rows.Count > 0 Then
                                         strtnr = CStr(dsir.Tables(0).Rows(0)("NETROI"))
                                     Else
-                                        strtnr = CStr("0.00")
+                                        strtnr = "0.00"
                                     End If
 
                                 Else
-                                    strtnr = CStr("0.00")
+                                    strtnr = "0.00"
 
                                 End If
 
@@ -1334,7 +1334,7 @@ Partial Public Class OM_AcctSchDetl
                         If dstemp3.Tables(0).Rows.Count > 0 Then
                             strirf = CStr(dstemp3.Tables(0).Rows(0)("NETROI"))
                         Else
-                            strirf = CStr("0.00")
+                            strirf = "0.00"
                         End If
                     Else
                         strirf = "0.00"
