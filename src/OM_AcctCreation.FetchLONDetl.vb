@@ -48,7 +48,7 @@ Partial Public Class OM_AcctCreation
 
         Dim dblSanctionedAmt As Double
 
-        Dim intTenureMonths, intTenureYears, i As Integer
+        Dim intTenureMonths, i As Integer
         
 
         Try
@@ -161,7 +161,6 @@ Partial Public Class OM_AcctCreation
                             ' These columns must not be null, because converting DBNull to Integer
                             ' or Double throws.
                             intTenureMonths = dsDtl.Tables(0).Rows(0).Item("TenureMonths")
-                            intTenureYears = dsDtl.Tables(0).Rows(0).Item("TenureYears")
                             dblSanctionedAmt = dsDtl.Tables(0).Rows(0).Item("SanctionAmt")
 
                             ' When the result uses the generic name Table1, its tables are read by
@@ -402,7 +401,6 @@ Partial Public Class OM_AcctCreation
                             ' AcctID is kept in stracctId and goes out as NewAccountID.
                             dt_Risk.Rows(0).Item("AcctID") = dt_Risk.Rows(0).Item("OldAcctID")
                             intTenureMonths = dsDtl.Tables(0).Rows(0).Item("TenureMonths")
-                            intTenureYears = dsDtl.Tables(0).Rows(0).Item("TenureYears")
                             dblSanctionedAmt = dsDtl.Tables(0).Rows(0).Item("SanctionAmt")
 
                             If dsDtl.Tables.Contains("Table1") Then
@@ -562,7 +560,6 @@ Partial Public Class OM_AcctCreation
                         dt_Risk.TableName = "LON_tInstEnt"
 
                         intTenureMonths = dsDtl.Tables(0).Rows(0).Item("TenureMonths")
-                        intTenureYears = dsDtl.Tables(0).Rows(0).Item("TenureYears")
                         dblSanctionedAmt = dsDtl.Tables(0).Rows(0).Item("SanctionAmt")
 
                         If dsDtl.Tables.Contains("Table1") Then
@@ -746,7 +743,6 @@ Partial Public Class OM_AcctCreation
                         dt_Risk.TableName = "LON_tInstEnt"
 
                         intTenureMonths = dsDtl.Tables(0).Rows(0).Item("TenureMonths")
-                        intTenureYears = dsDtl.Tables(0).Rows(0).Item("TenureYears")
                         dblSanctionedAmt = dsDtl.Tables(0).Rows(0).Item("SanctionAmt")
 
                         If dsDtl.Tables.Contains("Table1") Then
@@ -906,7 +902,6 @@ Partial Public Class OM_AcctCreation
                     dt_Risk.TableName = "LON_tInstEnt"
 
                     intTenureMonths = dsDtl.Tables(0).Rows(0).Item("TenureMonths")
-                    intTenureYears = dsDtl.Tables(0).Rows(0).Item("TenureYears")
                     dblSanctionedAmt = dsDtl.Tables(0).Rows(0).Item("SanctionAmt")
 
                     If dsDtl.Tables.Contains("Table1") Then

@@ -89,7 +89,6 @@ Partial Public Class OM_AcctCreation
             Dim dtLoan As New DataTable("LON_tInstEnt")
             Dim Tnure As Integer
             Dim snction As Double
-            Dim cc As Integer
             Const dtTable1 As String = "Table1"
             Dim dtControlDetl As New DataTable("TBLCONTROL")
             Dim dtHDUCntrlDetl As New DataTable("TBLCONTROLDEF")
@@ -159,7 +158,6 @@ Partial Public Class OM_AcctCreation
                         dtLoan.Rows(0)("DBrID") = ""
                         dtLoan.TableName = "LON_tInstEnt"
                         Tnure = dsSelAcct.Tables(0).Rows(0)("TenureMonths")
-                        cc = dsSelAcct.Tables(0).Rows(0)("TenureYears")
                         snction = dsSelAcct.Tables(0).Rows(0)("SanctionAmt")
 
                         ' Table1 exists only when the account has charges, and every later table
