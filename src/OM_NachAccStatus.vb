@@ -545,8 +545,8 @@ Public Class OM_NachAccStatus
                             StrErrMsg = StrLclRet(1)
                         End If
                     Else
-                        ' strEventFlg is still "-1" on this path.
                         StrErrMsg = VeriArray(1)
+                        strEventFlg = "0"
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     StrLclRet(0) = strEventFlg

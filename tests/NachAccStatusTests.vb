@@ -87,6 +87,11 @@ Public MustInherit Class MandateStatusTests
         Assert.Equal("V023", Codes(r(1)))
         Assert.Equal("N", Sql("SELECT Freezed FROM LON_tInstEnt"))
     End Sub
+
+    <Fact>
+    Public Sub RefusedChangeAnswersFailureStatus()
+        Assert.Equal("0", Run("evOprtnTag=MC;evMnuId=M02", Mandate("A9"))(0))
+    End Sub
 End Class
 
 Public Class NachAccStatusTests
