@@ -598,8 +598,9 @@ Public Class OM_LON_Provision
             Return strReturnCode
         Catch ex As Exception
         Finally
-            If TxnFlag = False Then
+            If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
+                TxnFlag = False
             End If
             objDATxn.FuncCloseConnection(strunqid)
         End Try
