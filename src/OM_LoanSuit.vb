@@ -769,7 +769,7 @@ Public Class OM_LoanSuit
         Catch ex As Exception
 
         Finally
-            If Not TxnFlag Then objDATxn.FuncRollbackTransaction(strunqid)
+            If TxnFlag Then objDATxn.FuncRollbackTransaction(strunqid)
             objDATxn.FuncCloseConnection(strunqid)
 
         End Try
