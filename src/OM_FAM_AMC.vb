@@ -524,7 +524,7 @@ Public Class OM_FAM_AMC
                     objDATxn.FuncBeginTransaction(strunqid, 4096)
                     TxnFlag = True
                     ' Only "1" goes on to post the record. Codes "2" to "5" map to a process
-                    ' message without touching the data.
+                    ' message without touching the data, and "3" to "5" to the status "0".
                     arrApprove = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
                     If arrApprove(0) = "1" Then
                         dsuna = objthedll.FnXMLToDS(arrApprove(1))
@@ -550,6 +550,7 @@ Public Class OM_FAM_AMC
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
                         ' The message follows the posting result alone, even when the pending row
                         ' could not be removed.
@@ -563,10 +564,13 @@ Public Class OM_FAM_AMC
                         strMsg = "P003"
                     ElseIf arrApprove(0) = "3" Then
                         strMsg = "P009"
+                        StrRet(0) = "0"
                     ElseIf arrApprove(0) = "4" Then
                         strMsg = "P010"
+                        StrRet(0) = "0"
                     ElseIf arrApprove(0) = "5" Then
                         strMsg = "P007"
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsg, "PROCESS", objthedll.FNReadResource(strMsg, strLang, "MSG"))
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

@@ -522,8 +522,8 @@ Public Class OM_LON_ERT
                     TxnFlag = True
                     StrRetUI = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
                     ' Only status 1 carries a pending record to apply. Statuses 2 to 5 just select
-                    ' P003, P009, P010 or P007. For those, TxnFlag stays True and Finally rolls
-                    ' back the open transaction.
+                    ' P003, P009, P010 or P007, and 3 to 5 the status 0. For those, TxnFlag stays
+                    ' True and Finally rolls back the open transaction.
                     If StrRetUI(0) = "1" Then
 
                         dsc2 = objthedll.FnXMLToDS(StrRetUI(1), "")
@@ -568,12 +568,15 @@ Public Class OM_LON_ERT
 
                         ElseIf StrRetUI(0) = "3" Then
                             strAppStatus = "P009"
+                            StrRet(0) = "0"
 
                         ElseIf StrRetUI(0) = "4" Then
                             strAppStatus = "P010"
+                            StrRet(0) = "0"
 
                         ElseIf StrRetUI(0) = "5" Then
                             strAppStatus = "P007"
+                            StrRet(0) = "0"
 
                         End If
                     End If
@@ -667,8 +670,8 @@ Public Class OM_LON_ERT
             ' Every mode except NC and GC, which return earlier, ends here. The reply is rebuilt
             ' from dsobj and StrErrMsg, replacing whatever XML the branch stored. The status is
             ' StrRet(0): NF and GF set it from the draft call, while A, R and the MC paths that
-            ' reach this line keep the -1 set on entry unless they failed validation, rolled back or
-            ' FnReject failed.
+            ' reach this line keep the -1 set on entry unless they failed validation, rolled back,
+            ' were refused by FnApprove or FnReject failed.
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
             Return StrRet

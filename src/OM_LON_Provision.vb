@@ -462,6 +462,7 @@ Public Class OM_LON_Provision
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
                         If StrLclRet(0) = "-1" Then
                             strcode = "P003"
@@ -472,10 +473,13 @@ Public Class OM_LON_Provision
                         strcode = "P003"
                     ElseIf strapprv(0) = "3" Then
                         strcode = "P009"
+                        StrRet(0) = "0"
                     ElseIf strapprv(0) = "4" Then
                         strcode = "P010"
+                        StrRet(0) = "0"
                     ElseIf strapprv(0) = "5" Then
                         strcode = "P007"
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strcode, "PROCESS", objthedll.FNReadResource(strcode, strLang))
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

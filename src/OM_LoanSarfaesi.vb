@@ -537,9 +537,9 @@ Public  Class OM_LoanSarfaesi
                     TxnFlag = True
                     strapprret = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
                     ' Only status "1" posts the record. For "2" to "5" just a message code is
-                    ' chosen. The transaction is neither committed nor rolled back here, so
-                    ' TxnFlag stays True and the Finally block rolls back whatever FnApprove
-                    ' wrote.
+                    ' chosen, and for "3" to "5" the status "0". The transaction is neither
+                    ' committed nor rolled back here, so TxnFlag stays True and the Finally block
+                    ' rolls back whatever FnApprove wrote.
                     If strapprret(0) = "1" Then
                         dsaApp = objthedll.FnXMLToDS(strapprret(1))
                         dsval = objthedll.FnXMLToDS(dsaApp.Tables(0).Rows(0).Item(0))
@@ -568,6 +568,7 @@ Public  Class OM_LoanSarfaesi
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
                         ' The message reflects the posting result only: P003 on success, E014
                         ' otherwise, even when only the queue delete failed.
@@ -584,12 +585,15 @@ Public  Class OM_LoanSarfaesi
                         ElseIf strapprret(0) = "3" Then
 
                             strmsgcode = "P009"
+                            StrRet(0) = "0"
                         ElseIf strapprret(0) = "4" Then
 
                             strmsgcode = "P010"
+                            StrRet(0) = "0"
                         ElseIf strapprret(0) = "5" Then
 
                             strmsgcode = "P007"
+                            StrRet(0) = "0"
                         End If
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strmsgcode, "PROCESS", objthedll.FNReadResource(strmsgcode, strLang, "MSG"))

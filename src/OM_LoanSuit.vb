@@ -545,8 +545,8 @@ Public Class OM_LoanSuit
                     TxnFlag = True
 
                     ' FnApprove status "1" means a queued record is available to apply. Statuses
-                    ' "2" to "5" only choose the message (P003, P009, P010, P007) and leave the
-                    ' transaction open for the Finally rollback.
+                    ' "2" to "5" choose the message (P003, P009, P010, P007), "3" to "5" also the
+                    ' status "0", and leave the transaction open for the Finally rollback.
                     strResponse = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
                     If strResponse(0) = "1" Then
                         dsunauth = objthedll.FnXMLToDS(strResponse(1))
@@ -575,6 +575,7 @@ Public Class OM_LoanSuit
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
                         ' The message reflects the update result only, even when the queue delete
                         ' caused the rollback.
@@ -587,10 +588,13 @@ Public Class OM_LoanSuit
                         strMsgID = "P003"
                     ElseIf strResponse(0) = "3" Then
                         strMsgID = "P009"
+                        StrRet(0) = "0"
                     ElseIf strResponse(0) = "4" Then
                         strMsgID = "P010"
+                        StrRet(0) = "0"
                     ElseIf strResponse(0) = "5" Then
                         strMsgID = "P007"
+                        StrRet(0) = "0"
                     End If
 
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, strLang, "MSG"))
@@ -695,8 +699,7 @@ Public Class OM_LoanSuit
 
             ' Common tail for every mode. StrRet(1) is rebuilt from dsobj with all messages
             ' gathered in StrErrMsg, replacing any response built in a branch. StrRet(0) keeps the
-            ' branch status, and the A branch never sets it, so it stays "-1" from the start of
-            ' the function.
+            ' branch status, or the "-1" set at the start of the function.
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
             Return StrRet

@@ -47,6 +47,15 @@ Public MustInherit Class AcctEntryTest
     End Sub
 
     <Fact>
+    Public Sub MakerApprovalAnswersFailure()
+        Run("evOprtnTag=NC", Entry("A1", ""))
+        Dim r = Run("evOprtnTag=A", Entry("A1", ""))
+        Assert.Equal("0", r(0))
+        Assert.Equal("P010", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM " & EntryTable))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksEntryRejected()
         Run("evOprtnTag=NC", Entry("A1", ""))
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Entry("A1", ""))(1)))
