@@ -751,8 +751,7 @@ Public Class OM_NachAccStatus
             Dim dsdeltxt As DataSet
             Dim oprid, prdid, accid As Object
 
-            ' Element 0 of the reply stays "-1" whatever the outcome. Success or failure is told
-            ' only by the message in element 1.
+            ' Element 0 of the reply is "-1" unless the delete fails, when it takes the failure's code.
             StrRet(0) = "-1"
             'Assign the xml string to collection variables
             FnAssgnEvToStr(XMLStr, ColnEntVar, dsobj)
@@ -806,6 +805,7 @@ Public Class OM_NachAccStatus
                         'Rollback trasaction if failure flow
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
+                        StrRet(0) = StrLclRet(0)
                     End If
 
             End Select

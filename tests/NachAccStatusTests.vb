@@ -92,6 +92,11 @@ Public MustInherit Class MandateStatusTests
     Public Sub RefusedChangeAnswersFailureStatus()
         Assert.Equal("0", Run("evOprtnTag=MC;evMnuId=M02", Mandate("A9"))(0))
     End Sub
+
+    <Fact>
+    Public Sub DeleteOfUnknownAccountAnswersFailureStatus()
+        Assert.Equal("0", Run("evOprtnTag=D", Mandate("A9"))(0))
+    End Sub
 End Class
 
 Public Class NachAccStatusTests
