@@ -524,8 +524,9 @@ Public Class OM_LoanChqH2H
 
 
         Finally
-            If Not TxnFlag Then
+            If TxnFlag Then
                 objDATxn.FuncRollbackTransaction(strunqid)
+                TxnFlag = False
 
             End If
             objDATxn.FuncCloseConnection(strunqid)
