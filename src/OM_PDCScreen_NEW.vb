@@ -378,11 +378,8 @@ Public Class OM_PDCScreen_NEW
                         dsnew.Tables.Remove("TBLCONTROLDEF")
                         dsnew.Tables.Remove("TBLOMTASK")
                         strxml = objthedll.FnDSToXML(dsnew)
-                        ' Grid XML held as text in a cell is entity-escaped when the data set is
-                        ' serialized. Turning "&gt;" and "&lt;" back into brackets lets that grid
-                        ' reach the DAL as markup.
-                        strxml2 = Replace(strxml2, "&gt;", ">")
-                        strxml2 = Replace(strxml2, "&lt;", "<")
+                        ' strxml2 keeps DataGrid1, as every field, as escaped text; the DAL reads
+                        ' that text as the grid.
                         Me.FnAssignToDS(ds, "LSTAPPRVDBY", "Auto")
                         Me.FnAssignToDS(ds, "LSTAPPRVDDT", strDtTime)
                         strxml3 = objthedll.FnDSToXML(ds)
@@ -423,8 +420,6 @@ Public Class OM_PDCScreen_NEW
                     ' FnUpdPDC therefore receives the screen data without CrtdDt, CRTDBY,
                     ' LSTAPPRVDBY or LSTAPPRVDDT.
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     Me.FnAssignToDS(ds, "CrtdDt", strDtTime)
                     Me.FnAssignToDS(ds, "CRTDBY", strUsrID)
                     Me.FnAssignToDS(ds, "LSTAPPRVDBY", "Auto")
@@ -476,8 +471,6 @@ Public Class OM_PDCScreen_NEW
                     dsnew.Tables.Remove("TBLCONTROLDEF")
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
 
                     ' Business-rule validation runs before any transaction is opened, so a failure
                     ' returns with nothing to roll back.
@@ -507,8 +500,6 @@ Public Class OM_PDCScreen_NEW
                     If StrResult(0) = "1" Then
                         objdal.ScrXmlSchema = Me._ScrXmlSchema
                         strxml3 = objthedll.FnDSToXML(ds)
-                        strxml3 = Replace(strxml3, "&gt;", ">")
-                        strxml3 = Replace(strxml3, "&lt;", "<")
                         StrLclRet = objdal.FnUpdate(strunqid, strbrid, strxml3, strLang)
                         If StrLclRet(0) = "-1" Then
                             StrLclRet = objdal.FnUpdPDC(strMnuID, strunqid, strxml2, strDtTime, strUsrID, AllowOverride, strflag, intChq, strmode, strLang)
@@ -632,8 +623,6 @@ Public Class OM_PDCScreen_NEW
                     ds = objthedll.FnXMLToDS(strscreenxml)
 
                     strxml3 = objthedll.FnDSToXML(ds)
-                    strxml3 = Replace(strxml3, "&gt;", ">")
-                    strxml3 = Replace(strxml3, "&lt;", "<")
                     objdal.ScrXmlSchema = Me._ScrXmlSchema
                     objdal.FnUpdPDC(strMnuID, strunqid, strxml3, strDtTime, strUsrID, AllowOverride, streventflag, iChq, strmode, strLang)
                     ' Commit or rollback depends only on the FnReject outcome held in StrLclRet.

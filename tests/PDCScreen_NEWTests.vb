@@ -72,6 +72,14 @@ Public Class PDCScreen_NEWTests
     End Sub
 
     <Fact>
+    Public Sub CreateKeepsBracketsOfDraweeBankAsText()
+        Dim t = Instr()
+        t(0)(5) = "DraweeBank=A<b>"
+        Assert.Equal("P020", Codes(Run("evOprtnTag=NC;evMnuId=M02", t)(1)))
+        Assert.Equal("A<b>", Sql("SELECT DraweeBank FROM SAM_tPDCInstr"))
+    End Sub
+
+    <Fact>
     Public Sub CreateOnApprovalMenuWritesNothing()
         Run("evOprtnTag=NC", Instr())
         Assert.Equal("0|0", Sql("SELECT (SELECT COUNT(*) FROM SAM_tPDCInstr) || '|' || (SELECT COUNT(*) FROM FRW_tUnAuth)"))
