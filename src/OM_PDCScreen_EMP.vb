@@ -548,11 +548,8 @@ Public Class OM_PDCScreen_EMP
                     dsnew.Tables.Remove("TBLCONTROLDEF")
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    ' DataGrid1 carries grid XML as escaped text. Turning &gt; and &lt; back into
-                    ' markup lets the receiver read the grid as nested elements instead of one
-                    ' string.
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
+                    ' strxml2 keeps DataGrid1, as every field, as escaped text; the DAL reads
+                    ' that text as the grid.
 
                     strupstring = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                     objbl.ScrXmlSchema = _ScrXmlSchema
@@ -643,8 +640,6 @@ Public Class OM_PDCScreen_EMP
                     dsnew.Tables.Remove("TBLCONTROLDEF")
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     ' Approval checks the same business rule as a new entry, so a cheque date that
                     ' fails it cannot be approved either.
                     StrLclBR = objbr.FnBrValidation(strMnuID, strxml2, strmode, strunqid, strLang, False, "", "", "", "", "")
@@ -664,8 +659,6 @@ Public Class OM_PDCScreen_EMP
                     If arAuth(0) = "1" Then
                         objdal.ScrXmlSchema = _ScrXmlSchema
                         strdsxml = objthedll.FnDSToXML(ds)
-                        strdsxml = Replace(strdsxml, "&gt;", ">")
-                        strdsxml = Replace(strdsxml, "&lt;", "<")
                         ' Approval writes in three steps: the full screen XML through FnUpdate,
                         ' then the entity-only XML through FnUpdPDC, then deletion of the pending
                         ' record. The commit needs both of the last two to return "-1".
@@ -777,8 +770,6 @@ Public Class OM_PDCScreen_EMP
                     strdsxml = objthedll.FnDSToXML(ds)
 
 
-                    strdsxml = Replace(strdsxml, "&gt;", ">")
-                    strdsxml = Replace(strdsxml, "&lt;", "<")
                     objdal.ScrXmlSchema = _ScrXmlSchema
                     objdal.FnUpdPDC(strMnuID, strunqid, strdsxml, strDtTime, strUsrID, AllowOverride, strRFlag, striVFlag, strmode, strLang)
 

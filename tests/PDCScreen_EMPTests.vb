@@ -127,6 +127,17 @@ Public Class PDCScreen_EMPTests
     End Sub
 
     <Fact>
+    Public Sub ChangeKeepsBracketsOfDraweeBankAsText()
+        Staff()
+        Dim t = Instr()
+        t(0)(6) = "DraweeBank=A<b>"
+        Dim g = Field(Run("evOprtnTag=M", t)(1), "DataGrid1")
+        t(0)(14) = "DataGrid1=" & g
+        Assert.Equal("P001", Codes(Run("evOprtnTag=MC", t)(1)))
+        Assert.Equal("A<b>, Main", Sql("SELECT BankName FROM SAM_tPDC WHERE AcctID = '77'"))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksWaitingChequesRejected()
         Dim g = Queued()
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Instr(g))(1)))
