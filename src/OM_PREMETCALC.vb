@@ -470,12 +470,6 @@ Public Class OM_PREMETCALC
 
             Dim XmlStrChg As String
             XmlStrChg = objthedll.FnDSToXML(ds)
-            ' Escaped markup is restored before the data layer reads it. "&lt;A&gt;" becomes
-            ' "<A>", and double-escaped "&amp;lt;B&amp;gt;" becomes "<B>".
-            XmlStrChg = XmlStrChg.Replace("&lt;", "<")
-            XmlStrChg = XmlStrChg.Replace("&gt;", ">")
-            XmlStrChg = XmlStrChg.Replace("&amp;gt;", ">")
-            XmlStrChg = XmlStrChg.Replace("&amp;lt;", "<")
 
             ' This runs after the parse above and sets strunqid, so the connection opens under
             ' the new key.

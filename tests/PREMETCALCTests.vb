@@ -1,4 +1,5 @@
 Imports WELNONO.OM_LOANS
+Imports Xunit
 
 ''' <summary>The jobs of OM_PREMETCALC, as ClaimScreenTest and ClaimExportTest run them.</summary>
 Public Class PREMETCALCTests
@@ -11,4 +12,12 @@ Public Class PREMETCALCTests
     Protected Overrides Function Export() As String()
         Return Screen().FnExport(Filter())
     End Function
+
+    <Fact>
+    Public Sub ClaimButtonFiltersOnTransactionTypeWithAngleBrackets()
+        Sql("INSERT INTO LON_tClaim VALUES ('C4', '001', 'P1', 'A4', 'A<b>', '2026-12-02', 'Asha', '100')")
+        Dim r As String() = Screen().FnCallFrmUIEvent(Filter().Replace("<Txntype>CLM</Txntype>", "<Txntype>A&lt;b&gt;</Txntype>"), "BTNClaimProcess", "ServerClick")
+        Assert.Equal("-1", r(0))
+        Assert.Equal("C4", Field(r(2), "ClaimID"))
+    End Sub
 End Class
