@@ -266,8 +266,9 @@ Public Class OM_PREMETCALC
             Str(0) = StrLclRet(0)
             Return Str
         Catch ex As Exception
+            Throw
         Finally
-            If Not TxnFlag Then objDATxn.FuncRollbackTransaction(strunqid)
+            If TxnFlag Then objDATxn.FuncRollbackTransaction(strunqid) : TxnFlag = False
             objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
