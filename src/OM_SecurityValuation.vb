@@ -301,6 +301,7 @@ Public Class OM_SecurityValuation
                             StrRet(0) = "0"
                         End If
                     Else
+                        StrLclRet(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", objthedll.FNReadResource("V002", "", "MSG") & " CODE", "")
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, CurrDS, StrErrMsg)
@@ -359,6 +360,7 @@ Public Class OM_SecurityValuation
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "Prc001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                     Else
+                        StrRet(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", objthedll.FNReadResource("V002", "en-US", "MSG") & " SECID", "")
                     End If
                 Case "A"
@@ -665,6 +667,7 @@ Public Class OM_SecurityValuation
                         RetStr(1) = StrErrMsg
 
                     Else
+                        StrRet(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V099", "VALIDATION", objthedll.FNReadResource("V099", "en-US", "MSG") & " ValuationID", "")
                     End If
 

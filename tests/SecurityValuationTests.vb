@@ -68,6 +68,15 @@ Public Class SecurityValuationTests
     End Sub
 
     <Fact>
+    Public Sub RefusedCreateChangeAndDeleteAnswerFailure()
+        Approved()
+        Assert.Equal("0", Run("evOprtnTag=NC", Val())(0))
+        Assert.Equal("0", Run("evOprtnTag=MC;evMnuId=M02", Val("ValuationID=9"))(0))
+        Run("evOprtnTag=D;evMnuId=M02", Val())
+        Assert.Equal("0", Run("evOprtnTag=D;evMnuId=M02", Val())(0))
+    End Sub
+
+    <Fact>
     Public Sub ChangeOnDirectMenuIsWrittenAtOnce()
         Approved()
         Dim r = Run("evOprtnTag=MC;evMnuId=M02", Val("Market_Value=650000"))
