@@ -356,6 +356,7 @@ Public Class OM_SecurityValuation
                             objDATxn.FuncCommitTransaction(strUnqID)
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
+                            StrRet(0) = "0"
                         End If
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "Prc001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -405,6 +406,7 @@ Public Class OM_SecurityValuation
                         Else
 
                             objDATxn.FuncRollbackTransaction(strUnqID)
+                            StrRet(0) = "0"
 
                         End If
                     ElseIf RetChk(0) = "2" Then
@@ -413,10 +415,13 @@ Public Class OM_SecurityValuation
 
                     ElseIf RetChk(0) = "3" Then
                         Msg = "P009"
+                        StrRet(0) = "0"
                     ElseIf RetChk(0) = "4" Then
                         Msg = "P010"
+                        StrRet(0) = "0"
                     ElseIf RetChk(0) = "5" Then
                         Msg = "P007"
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, Msg, "PROCESS", objthedll.FNReadResource(Msg, "en-US", "MSG"), "")
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, inds, StrErrMsg)
@@ -468,6 +473,7 @@ Public Class OM_SecurityValuation
                         objDATxn.FuncCommitTransaction(strUnqID)
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID)
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
@@ -662,6 +668,7 @@ Public Class OM_SecurityValuation
                             objDATxn.FuncCommitTransaction(strUnqID)
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
+                            StrRet(0) = "0"
                         End If
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P002", "PROCESS", objthedll.FNReadResource("P002", "en-US", "MSG"), "")
                         RetStr(1) = StrErrMsg

@@ -151,6 +151,14 @@ Public Class SecurityValuationTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalByMakerAndRejectOfNothingWaitingAnswerFailure()
+        Run("evOprtnTag=NC", Val())
+        Assert.Equal("0", Run("evOprtnTag=A", Val())(0))
+        Run("evOprtnTag=A;evUsrId=U2", Val())
+        Assert.Equal("0", Run("evOprtnTag=R;evUsrId=U2", Val())(0))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedAndFetched()
         Assert.Equal("P005", Codes(Run("evOprtnTag=NF", Val("Market_Value=77"))(1)))
         Dim g = Run("evOprtnTag=G", Val("Market_Value=", "pk=1"))
