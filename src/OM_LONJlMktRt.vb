@@ -355,10 +355,10 @@ Public Class OM_LONJlMktRt
 
                 strtxnflag = "Y"
                 strmode = "R"
-                ' Rejection then updates the rate with mode "R". The commit decision uses only the
-                ' result of that update.
+                ' A rejection that found a pending entry then updates the rate with mode "R". The
+                ' commit decision uses the result of that update, or of the rejection.
                 StrLclRet = objuna.FnReject(struniqueid, strmnuid, strScrMnVal, stropbrid)
-                StrLclRet = objdal.FuncLON_sUpdJwlMktRtVal(struniqueid, strmode, strXml, allowoverride)
+                If StrLclRet(0) = "-1" Then StrLclRet = objdal.FuncLON_sUpdJwlMktRtVal(struniqueid, strmode, strXml, allowoverride)
 
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"), "")

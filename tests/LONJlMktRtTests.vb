@@ -71,6 +71,13 @@ Public Class LONJlMktRtTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingLeavesRateAndAnswersFailure()
+        Approved()
+        Assert.Equal("0", Run("evOprtnTag=R;evUsrId=U2", Rate())(0))
+        Assert.Equal("N", Sql("SELECT SendToEdit FROM LON_tJLRate"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOfDateWithoutRateIsRefusedWithV035()
         Assert.Equal("V035", Codes(Run("evOprtnTag=M", Rate(""))(1)))
     End Sub
