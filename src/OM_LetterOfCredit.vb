@@ -461,12 +461,6 @@ Public Class OM_LetterOfCredit
                     End If
 
                     strretval = objthedll.FnDSToXML(ds)
-                    ' Markup held inside text fields, such as the hidden address XML, comes
-                    ' out of serialisation escaped. Turning &lt; and &gt; back hands
-                    ' FnInsLCDetl literal markup. Any other text containing those entities is
-                    ' changed the same way.
-                    strretval = Replace(strretval, "&lt;", "<")
-                    strretval = Replace(strretval, "&gt;", ">")
 
                     ' The product ID is passed as the sequence purpose, as FnGenID gets it
                     ' when a new key is issued.

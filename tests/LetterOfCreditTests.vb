@@ -82,6 +82,14 @@ Public Class LetterOfCreditTests
     End Sub
 
     <Fact>
+    Public Sub CreateKeepsAngleBracketsOfTheBeneficiaryAsText()
+        Dim tables = LC(benAddr:=BenAddr)
+        tables(0)(7) = "BenName=A<b>"
+        Assert.Equal("P006", Codes(Run("evOprtnTag=NC", tables)(1)))
+        Assert.Equal("A<b>", Row("BenName"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyFetchShowsLetterCustomerAndAddresses()
         Sql("INSERT INTO SAM_tAddDetl (PURPOSE, ID, SUBID, ADDTYPE, ADDDETL) VALUES ('CUS', 'C1', '', 'HOME', '5 Lake Rd')")
         Run("evOprtnTag=NC", LC(benAddr:=BenAddr))
