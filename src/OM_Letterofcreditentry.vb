@@ -219,6 +219,9 @@ Public Class OM_Letterofcreditentry
                         FnAssignToDS(ds, "Reject", "N")
                         FnAssignToDS(ds, "SendToEdit", "N")
                         StrXMLDraft = objTheDll.FnDSToXML(ds)
+                        StrBrID = CType(ds.Tables("LON_tLCCreation").Rows(0)("brid"), String)
+                        strPrdID = CType(ds.Tables("LON_tLCCreation").Rows(0)("prdid"), String)
+                        StrAcID = CType(ds.Tables("LON_tLCCreation").Rows(0)("acctid"), String)
                         StrLclRet = objdal.FuncUpdLCDet(CType(strtime, String), StrBrID, strPrdID, StrAcID, StrXMLDraft)
                         If StrLclRet(0) = "-1" Then
                             objtxn.FuncCommitTransaction(CType(strtime, String))
