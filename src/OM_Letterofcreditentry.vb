@@ -232,6 +232,8 @@ Public Class OM_Letterofcreditentry
                         Else
                             objtxn.FuncRollbackTransaction(CType(strtime, String))
                             TxnFlag = False
+                            StrRet = "0"
+                            StrErrMsg = StrLclRet(1)
                         End If
                     Else
                         FnAssignToDS(ds, "LstModDt", CType(strConDate, String))

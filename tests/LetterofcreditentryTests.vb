@@ -68,6 +68,13 @@ Public Class LetterofcreditentryTests
     End Sub
 
     <Fact>
+    Public Sub ModifyOnDirectMenuOfUnknownLetterGivesV023()
+        Dim r = Run("evOprtnTag=MC;evMnuId=M02", Entry(acct:="7"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("V023", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOnApprovalMenuIsQueuedAndApproved()
         Assert.Equal("P001", Codes(Run("evOprtnTag=MC", Entry())(1)))
         Assert.Equal("OPEN", Status())
