@@ -816,10 +816,10 @@ Public Class OM_DefaultersLst
             Return StrRet
 
         Catch ex As Exception
+            Throw
         Finally
-            ' Exceptions are not rethrown from this method, so on failure the caller receives
-            ' Nothing. This block still rolls back any transaction left flagged, including the one
-            ' left open by the early returns after FnChkDefaulterlst.
+            ' Rolls back any transaction left flagged, including the one left open by the early
+            ' returns after FnChkDefaulterlst.
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If

@@ -146,4 +146,11 @@ Public Class DefaultersLstTests
         Assert.Equal("V017", Codes(r(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tDefaultersList"))
     End Sub
+
+    <Fact>
+    Public Sub CreateWhoseDataLayerFailsIsNotSwallowed()
+        Sql("DROP TABLE LON_tDefaultersDetl")
+        Assert.ThrowsAny(Of Exception)(Function() Run("evOprtnTag=NC"))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tDefaultersList"))
+    End Sub
 End Class
