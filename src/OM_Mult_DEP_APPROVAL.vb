@@ -463,6 +463,7 @@ Public Class OM_Mult_DEP_Approval
             strTempRetArr(0) = StrLclRet(0)
             Return strTempRetArr
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = False Then
                 objDATxn.FuncRollbackTransaction(strunqid)
