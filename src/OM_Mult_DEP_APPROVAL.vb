@@ -651,14 +651,6 @@ Public Class OM_Mult_DEP_Approval
             objdal.ScrXmlSchema = _ScrXmlSchema
             strXMl = objthedll.FnDSToXML(ds)
 
-            ' Removes one level of escaping for < and >, both singly and doubly escaped, so the
-            ' data layer gets raw markup. For example, "&amp;lt;A&amp;gt;" becomes "<A>". A bare
-            ' "&amp;" is left as it is.
-            strXMl = strXMl.Replace("&lt;", "<")
-            strXMl = strXMl.Replace("&gt;", ">")
-            strXMl = strXMl.Replace("&amp;gt;", ">")
-            strXMl = strXMl.Replace("&amp;lt;", "<")
-
             ' Sets strunqid for the connection below, and replaces dsobj.
             FnAssgnEvToStr(xmlstr, colnEntVar, dsobj)
 
