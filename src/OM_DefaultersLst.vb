@@ -489,6 +489,7 @@ Public Class OM_DefaultersLst
                         End If
                         If strmode = "GC" AndAlso objdraft.FnDeleteDraft(strunqid, strPKID)(0) <> "-1" Then
                             StrChkReq = "0"
+                            StrLclRet(0) = "0"
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P027", "validation", objthedll.FNReadResource("P027", strLang, "MSG"), "")
                         End If
                         If StrChkReq = "-1" Then

@@ -125,6 +125,14 @@ Public Class DefaultersLstTests
     End Sub
 
     <Fact>
+    Public Sub CreateFromDraftThatIsGoneIsRefused()
+        Dim r = Run("evOprtnTag=GC", Lst(pk:="9"))
+        Assert.Equal("0", r(0))
+        Assert.Contains("P027", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tDefaultersList"))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesUnapprovedEntryButNotOneWithChangePending()
         Run("evOprtnTag=NC")
         Assert.Equal("P002", Codes(Run("evOprtnTag=D")(1)))
