@@ -322,10 +322,8 @@ Public Class OM_PDCCancel
                     StrArr = {emp_cod, "|", acct_nbr, "|", securitytype}
                     strid = String.Concat(StrArr)
 
-                    ' Nested XML held in string fields comes in entity-encoded, and these lines
-                    ' turn it back into markup before the update. They act on the whole document.
-                    strscreenxml = Replace(strscreenxml, "&gt;", ">")
-                    strscreenxml = Replace(strscreenxml, "&lt;", "<")
+                    ' The grid's XML stays entity-encoded in its string field, as does any user
+                    ' text; the DAL reads the field's text as XML.
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     TxnFlag = True
                     StrLclRet = objdal.FnUpdate(strunqid, emp_cod, acct_nbr, securitytype, strscreenxml, strLang)
@@ -408,8 +406,6 @@ Public Class OM_PDCCancel
                         Next
                         objdal.ScrXmlSchema = _ScrXmlSchema                                             'Set Screen Schema Path To DAL
                         strUpdXml = objthedll.FnDSToXML(ds)
-                        strUpdXml = Replace(strUpdXml, "&gt;", ">")
-                        strUpdXml = Replace(strUpdXml, "&lt;", "<")
                         StrLclRet = objdal.FnUpdPDC(strMnuID, strunqid, strUpdXml, strDtTime, strUsrID, AllowOverride, strAuth, Narra_tag, strmode, strLang)
                         StrArr = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, Branch)
                         ' Commit needs both the update and the pending-row delete to return "-1".
@@ -503,8 +499,6 @@ Public Class OM_PDCCancel
                     StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, stropbrid)
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
                     strUpdXml = objthedll.FnDSToXML(ds)
-                    strUpdXml = Replace(strUpdXml, "&gt;", ">")
-                    strUpdXml = Replace(strUpdXml, "&lt;", "<")
                     objdal.ScrXmlSchema = _ScrXmlSchema                                             'Set Screen Schema Path To DAL
                     ' Called with status "R" and tag 1 after the reject, inside the same
                     ' transaction.

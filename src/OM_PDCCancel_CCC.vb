@@ -325,10 +325,8 @@ Public Class OM_PDCCancel_CCC
                     ' strScrMVal.
                     strLclScrMVal = String.Concat(New String() {strBrID, "|", strPrdID, "|", strAcctID})
 
-                    ' Turns escaped markup back into markup before saving, so "&lt;Row/&gt;"
-                    ' becomes "<Row/>". "&amp;" is left as it is.
-                    strscreenxml = Microsoft.VisualBasic.Strings.Replace(strscreenxml, "&gt;", ">")
-                    strscreenxml = Microsoft.VisualBasic.Strings.Replace(strscreenxml, "&lt;", "<")
+                    ' The grid's XML stays entity-encoded in its string field, as does any user
+                    ' text; the DAL reads the field's text as XML.
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadUnCommitted)
                     TxnFlag = True
 
@@ -417,10 +415,6 @@ Public Class OM_PDCCancel_CCC
                         Next
                         objdal.ScrXmlSchema = ScrXmlSchema
                         strPDCXml = objthedll.FnDSToXML(ds)
-                        ' Same unescaping as in the MC branch, applied to the rebuilt record
-                        ' before FnUpdPDC.
-                        strPDCXml = Microsoft.VisualBasic.Strings.Replace(strPDCXml, "&gt;", ">")
-                        strPDCXml = Microsoft.VisualBasic.Strings.Replace(strPDCXml, "&lt;", "<")
                         StrLclRet = objdal.FnUpdPDC(strMnuID, strunqid, strPDCXml, strDtTime, strUsrID, AllowOverride, strApprove, strSplPrev, strmode, strLang)
                         strarrDel = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, strScrVal)
 
@@ -506,8 +500,6 @@ Public Class OM_PDCCancel_CCC
 
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
                     strPDCXml = objthedll.FnDSToXML(ds)
-                    strPDCXml = Microsoft.VisualBasic.Strings.Replace(strPDCXml, "&gt;", ">")
-                    strPDCXml = Microsoft.VisualBasic.Strings.Replace(strPDCXml, "&lt;", "<")
                     objdal.ScrXmlSchema = ScrXmlSchema
                     objdal.FnUpdPDC(strMnuID, strunqid, strPDCXml, strDtTime, strUsrID, AllowOverride, strAprov, strSplPrev, strmode, strLang)
 

@@ -86,6 +86,17 @@ Public MustInherit Class PDCCancelJobs
     End Sub
 
     <Fact>
+    Public Sub CancellationForNameWithAngleBracketsWaitsForApprovalThenCancels()
+        Cheques()
+        Dim t = Cancel(Choose("100001"))
+        t(0)(7) = "DAcctID=A<b>"
+        Assert.Equal("P001", Codes(Run("evOprtnTag=MC", t)(1)))
+        Assert.Equal("OY", StatusOf("100001"))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", t)(1)))
+        Assert.Equal("CN", StatusOf("100001"))
+    End Sub
+
+    <Fact>
     Public Sub CancellationChoosingNoOpenChequeIsRefusedWithV007()
         Cheques()
         Dim r = Run("evOprtnTag=MC", Cancel(Choose("999999")))
