@@ -415,11 +415,11 @@ Public Class OM_PDC
                         If strtxnstatus = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
-                            StrRet(0) = "-1"
+                            StrLclRet(0) = "-1"
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
-                            StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "1" Then
                         StrMsgParam = "Record"
