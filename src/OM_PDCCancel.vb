@@ -525,6 +525,7 @@ Public Class OM_PDCCancel
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch objException As Exception
+            Throw
         Finally
             ' Undoes any transaction left open by an exception or by a path that neither committed
             ' nor rolled back.
@@ -575,6 +576,7 @@ Public Class OM_PDCCancel
             StrOutArr(0) = StrLclRet(0)
             Return StrOutArr
         Catch objException As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
