@@ -525,7 +525,7 @@ Public Class OM_PDCCancel_CCC
             Return StrRet
 
         Catch ex As Exception
-
+            Throw
         Finally
             ' TxnFlag is True only between a begin and its commit or rollback, so an exception
             ' raised in that span ends in a rollback here.
@@ -579,7 +579,7 @@ Public Class OM_PDCCancel_CCC
             strarr(0) = StrLclRet(0)
             Return strarr
         Catch ex As Exception
-
+            Throw
         Finally
             If TxnFlag Then objDATxn.FuncRollbackTransaction(strunqid)
             objDATxn.FuncCloseConnection(strunqid)

@@ -97,6 +97,15 @@ Public MustInherit Class PDCCancelJobs
     End Sub
 
     <Fact>
+    Public Sub ApprovalThatFailsReachesTheCallerAndRollsBack()
+        Cheques()
+        Run("evOprtnTag=MC", Cancel(Choose("100001")))
+        Sql("DROP TABLE SAM_tPDC_H")
+        Assert.ThrowsAny(Of Exception)(Function() Run("evOprtnTag=A;evUsrId=U2", Cancel()))
+        Assert.Equal("OY", StatusOf("100001"))
+    End Sub
+
+    <Fact>
     Public Sub CancellationChoosingNoOpenChequeIsRefusedWithV007()
         Cheques()
         Dim r = Run("evOprtnTag=MC", Cancel(Choose("999999")))
