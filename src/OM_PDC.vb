@@ -279,8 +279,8 @@ Public Class OM_PDC
     End Function
     'Added for Transaction Processing
     Public Function FnSetToDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
-        ' Exceptions are caught here and not rethrown, so on an error the caller gets Nothing
-        ' back. The Finally block still rolls back and closes the connection.
+        ' Exceptions are rethrown to the caller. The Finally block still rolls back and closes
+        ' the connection.
         Try
             Dim mDS As New DataSet
             Dim strtxnstatus As String = "-1"
@@ -746,7 +746,7 @@ Public Class OM_PDC
             Return StrRet
 
         Catch ex As Exception
-
+            Throw
         Finally
             ' TxnFlag is still True here only when a case returned or threw after BeginTransaction
             ' and before its own commit or rollback. This rollback is what undoes the open
@@ -761,7 +761,7 @@ Public Class OM_PDC
     'Added for Transaction Processing
     Public Function FnDeleteFrmDB(ByVal strXML As String, Optional ByVal blnAllowOverride As Boolean = False)
         ' Only mode "D" opens a connection and deletes. AssetCode is read before the mode check,
-        ' so a missing column ends the call through the caught exception and Nothing is returned.
+        ' so a missing column ends the call with an exception to the caller.
         Dim strRetStat As String()
         Dim AssetCode As String
         ReDim strRetStat(2)
@@ -803,7 +803,7 @@ Public Class OM_PDC
             Return strRetStat
 
         Catch ex As Exception
-
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)

@@ -67,6 +67,14 @@ Public Class PDCTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalThatFailsReachesTheCallerAndRollsBack()
+        Run("evOprtnTag=NC", Pdc())
+        Sql("DROP TABLE SAM_tPDC_H")
+        Assert.ThrowsAny(Of Exception)(Function() Run("evOprtnTag=A;evUsrId=U2", Pdc()))
+        Assert.Equal("N", Sql("SELECT Approved FROM SAM_tPDC"))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksChequesRejected()
         Run("evOprtnTag=NC", Pdc())
         Dim r = Run("evOprtnTag=R;evUsrId=U2", Pdc())
