@@ -416,6 +416,7 @@ Public Class OM_PDCCancel
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
                         ' The message follows only the update result: P003 on success, E014
                         ' otherwise.
@@ -488,7 +489,8 @@ Public Class OM_PDCCancel
                     End If
 
                 ' Commit depends only on FnReject's result. When that is not "-1", no commit or
-                ' rollback runs here, TxnFlag stays True and Finally rolls back.
+                ' rollback runs here, the reply answers "0", TxnFlag stays True and Finally rolls
+                ' back.
                 Case "R"                                               'REJECT CONFIRMATION CASE
                     Dim strAuth As String
                     Dim Tag As Integer
@@ -515,6 +517,8 @@ Public Class OM_PDCCancel
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        StrRet(0) = "0"
                     End If
 
             End Select

@@ -280,8 +280,8 @@ Public Class OM_PDCCancel_CCC
             Dim strarr(2), strrec(2), strImpPrd, strStartDt As String
             Dim strApplChrgs As String = "-1"
             Dim strPDCXml As String
-            ' Slot 0 starts as "-1", and only the draft modes change it. MC and A return their own
-            ' status early only when validation fails.
+            ' Slot 0 starts as "-1", and only the draft modes, a rolled-back approval and a refused
+            ' reject change it. MC and A return their own status early only when validation fails.
             StrRet(0) = "-1"
             FnAssgnEvToStr(XMLStr, colnEntVar, dsobj)
             objDATxn.FuncCreateConnection(strunqid, strconn)
@@ -424,7 +424,7 @@ Public Class OM_PDCCancel_CCC
                         If StrLclRet(0) = "-1" And strarrDel(0) = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid) : TxnFlag = False
                         Else
-                            objDATxn.FuncRollbackTransaction(strunqid) : TxnFlag = False
+                            objDATxn.FuncRollbackTransaction(strunqid) : TxnFlag = False : StrRet(0) = "0"
                         End If
 
                         If StrLclRet(0) = "-1" Then
@@ -504,8 +504,8 @@ Public Class OM_PDCCancel_CCC
                     objdal.FnUpdPDC(strMnuID, strunqid, strPDCXml, strDtTime, strUsrID, AllowOverride, strAprov, strSplPrev, strmode, strLang)
 
                     ' Only the FnReject status decides the outcome. When it is not "-1", neither
-                    ' commit nor rollback runs here, and the Finally block rolls back because
-                    ' TxnFlag is still True.
+                    ' commit nor rollback runs here, the reply answers "0", and the Finally block
+                    ' rolls back because TxnFlag is still True.
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -515,6 +515,8 @@ Public Class OM_PDCCancel_CCC
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid) : TxnFlag = False
                         End If
+                    Else
+                        StrRet(0) = "0"
                     End If
             End Select
 

@@ -125,6 +125,11 @@ Public MustInherit Class PDCCancelJobs
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingIsNotReportedAsDone()
+        Assert.Equal("0", Run("evOprtnTag=R;evUsrId=U2", Cancel())(0))
+    End Sub
+
+    <Fact>
     Public Sub ViewListsAllChequesAndHistoryTheCancelledOne()
         Cheques()
         Run("evOprtnTag=MC", Cancel(Choose("100001")))
