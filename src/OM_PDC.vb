@@ -552,12 +552,14 @@ Public Class OM_PDC
                         If strtxnstatus = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", _
+                                        objthedll.FNReadResource("P001", strLang, "MSG"))
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"))
+                            StrRet(0) = "0"
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", _
-                                    objthedll.FNReadResource("P001", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
 
                     ElseIf StrValRet(0) = "-1" Then
@@ -627,6 +629,7 @@ Public Class OM_PDC
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
 
                         ' A failed update is replied as E014 even though FnApprove accepted the
@@ -722,8 +725,8 @@ Public Class OM_PDC
                         strUsrID, AllowOverride, strRejFlag, strOvrCnt, strmode, strLang)
 
                     ' Only the FnReject result decides the outcome; the FnUpdPDC result above is
-                    ' not read. When FnReject does not return "-1", nothing is committed here and
-                    ' the Finally block rolls back.
+                    ' not read. When FnReject does not return "-1", nothing is committed here, the
+                    ' reply answers "0" and the Finally block rolls back.
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", _
                             objthedll.FNReadResource("P004", strLang, "MSG"))
@@ -738,7 +741,8 @@ Public Class OM_PDC
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
-
+                    Else
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

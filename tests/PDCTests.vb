@@ -84,6 +84,12 @@ Public Class PDCTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingIsNotReportedAsDone()
+        Run("evOprtnTag=NC;evMnuId=M02", Pdc())
+        Assert.Equal("0", Run("evOprtnTag=R;evUsrId=U2", Pdc())(0))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOnDirectMenuWritesAtOnce()
         Run("evOprtnTag=NC;evMnuId=M02", Pdc())
         Dim m = Run("evOprtnTag=M;evMnuId=M02", Pdc(""))
@@ -102,6 +108,15 @@ Public Class PDCTests
         Assert.Equal("6000", Field(Run("evOprtnTag=M", Pdc(""))(1), "ChequeAmt"))
         Run("evOprtnTag=A;evUsrId=U2", Pdc("6000"))
         Assert.Equal("6000", Amount())
+    End Sub
+
+    <Fact>
+    Public Sub ModifyFromAnotherBranchOfAChangeWaitingIsNotReportedAsDone()
+        Run("evOprtnTag=NC;evMnuId=M02", Pdc())
+        Run("evOprtnTag=MC", Pdc("6000"))
+        Dim r = Run("evOprtnTag=MC;evBrId=002", Pdc("7000"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
     End Sub
 
     <Fact>
