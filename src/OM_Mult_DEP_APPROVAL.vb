@@ -465,7 +465,7 @@ Public Class OM_Mult_DEP_Approval
         Catch ex As Exception
             Throw
         Finally
-            If TxnFlag = False Then
+            If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)
