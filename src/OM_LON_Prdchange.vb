@@ -473,8 +473,9 @@ Public Class OM_LON_Prdchange
                         Dim strPKID As String
                         strPKID = funcgencode(strunqid, "PRDCHANGE", strBrID)
                         StrLclRet = objUnAuth.FnInsertprdcha(strunqid, strscreenxml, strUsrID, strDtTime, strPKID)
+                        If StrLclRet(0) <> "-1" Then OM_DISP_MAST_Rec = "0"
 
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG") & "Txn id:" & strPKID, "")
+                        If OM_DISP_MAST_Rec = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG") & "Txn id:" & strPKID, "")
                         StrLclRet(1) = StrErrMsg
 
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -500,11 +501,12 @@ Public Class OM_LON_Prdchange
 
                     End If
 
-                    ' For GC, a failed draft deletion rolls back the product-change row and the
-                    ' unauthorised entry as well.
+                    ' A failed product-change or unauthorised insert, or for GC a failed draft
+                    ' deletion, rolls back the product-change row and the unauthorised entry.
                     If StrLclRet(0) = "-1" Then
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
+                        If StrLclRet(0) <> "-1" Then OM_DISP_MAST_Rec = "0"
                         If strmode = "GC" Then
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
                             If StrLclRet(0) <> "-1" Then
@@ -520,6 +522,7 @@ Public Class OM_LON_Prdchange
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
 
                     ElseIf StrLclRet(0) = "1" Then
@@ -533,8 +536,9 @@ Public Class OM_LON_Prdchange
                         StrErrMsg = StrLclRet(1)
                     End If
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
-                    ' These modes return StrLclRet, whose status is that of the last DAL call
-                    ' made, and they skip the common exit at the end of the method.
+                    ' These modes return StrLclRet, whose status is "0" after a rollback and
+                    ' otherwise that of the last DAL call made, and they skip the common exit at
+                    ' the end of the method.
                     Return StrLclRet
                 Case "MC"
 
@@ -569,7 +573,8 @@ Public Class OM_LON_Prdchange
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
+                        If StrLclRet(0) <> "-1" Then OM_DISP_MAST_Rec = "0"
+                        If OM_DISP_MAST_Rec = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
 
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
