@@ -330,10 +330,11 @@ Public Class OM_Effectivedate_UPD
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid _
                                                  , strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "", "PROCESS", "Updated Successfully ")
+                        If StrLclRet(0) <> "-1" Then strSeqcd = "0"
+                        If strSeqcd = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "", "PROCESS", "Updated Successfully ")
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = strSeqcd
                         ' GC deletes the draft under strPKID in the same transaction as the queue
                         ' insert, so both commit or both roll back.
                         If (strmode = "GC") Then
@@ -343,9 +344,9 @@ Public Class OM_Effectivedate_UPD
                             End If
                         End If
 
-                        ' StrLclRet(0) was set to "-1" above. NC therefore commits here, and GC
-                        ' commits only when the draft delete returned "-1".
-                        If StrLclRet(0) = "-1" Then
+                        ' NC commits only when the queue insert returned "-1", and GC only when the
+                        ' draft delete did too.
+                        If strSeqcd = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "-1"
@@ -353,6 +354,7 @@ Public Class OM_Effectivedate_UPD
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "1" Then
                         StrMsgParam = "Check Maturity Date"
@@ -392,7 +394,8 @@ Public Class OM_Effectivedate_UPD
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid _
                             , strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If StrLclRet(0) <> "-1" Then strSeqcd = "0"
+                        If strSeqcd = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
