@@ -371,11 +371,12 @@ Public Class OM_FAM_AMC
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
 
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
+                        If StrLclRet(0) <> "-1" Then Flag1 = "0"
 
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If Flag1 = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = Flag1
 
 
                         ' A submit from a draft deletes the draft inside the same transaction. If
@@ -387,9 +388,9 @@ Public Class OM_FAM_AMC
                                 Flag1 = "0"
                             End If
                         End If
-                        ' The commit depends on the result of the last step run, which is the
-                        ' draft delete when the mode is GC.
-                        If StrLclRet(0) = "-1" Then
+                        ' The commit needs the pending insert and, when the mode is GC, the draft
+                        ' delete to have returned "-1".
+                        If Flag1 = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "-1"
@@ -397,6 +398,7 @@ Public Class OM_FAM_AMC
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     Else
                         ' A "1" from validation gets the generic record message. Any other code
@@ -477,8 +479,9 @@ Public Class OM_FAM_AMC
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
 
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
+                        If StrLclRet(0) <> "-1" Then Flag1 = "0"
 
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If Flag1 = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
