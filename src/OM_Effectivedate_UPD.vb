@@ -399,6 +399,9 @@ Public Class OM_Effectivedate_UPD
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
+                    Else
+                        StrErrMsg = StrLclRet(1)
+                        strSeqcd = StrLclRet(0)
                     End If
                     If (strmode = "GC") Then
                         StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)

@@ -579,6 +579,9 @@ Public Class OM_LON_Prdchange
 
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
+                    Else
+                        StrErrMsg = StrLclRet(1)
+                        OM_DISP_MAST_Rec = StrLclRet(0)
                     End If
                     If strmode = "GC" Then
                         StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)

@@ -77,6 +77,14 @@ Public Class Effectivedate_UPDTests
     End Sub
 
     <Fact>
+    Public Sub ModifyOfUnknownAccountIsRefusedWithV023()
+        Dim t = Upd()
+        t(0)(3) = "AcctID=A9"
+        Dim r = Run("evOprtnTag=MC", t)
+        Assert.Equal("0|V023", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesStoredUpdate()
         Approved()
         Assert.Equal("P004", Codes(Run("evOprtnTag=D")(1)))

@@ -65,6 +65,14 @@ Public Class LON_PrdchangeTests
     End Sub
 
     <Fact>
+    Public Sub ModifyOfUnknownAccountIsRefusedWithV023()
+        Dim t = Chg()
+        t(0)(3) = "AcctID=A9"
+        Dim r = Run("evOprtnTag=MC", t)
+        Assert.Equal("0|V023", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesRequest()
         Run("evOprtnTag=NC")
         Assert.Equal("P004", Codes(Run("evOprtnTag=D")(1)))
