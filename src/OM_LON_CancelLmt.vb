@@ -407,10 +407,11 @@ Public Class OM_LON_CancelLmt
                         'Check Authorization
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If StrLclRet(0) <> "-1" Then strRetDraft = "0"
+                        If strRetDraft = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = strRetDraft
                         'draft
                         If strmode = "GC" Then
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
@@ -428,6 +429,7 @@ Public Class OM_LON_CancelLmt
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "1" Then
 
@@ -441,7 +443,7 @@ Public Class OM_LON_CancelLmt
                         StrErrMsg = StrLclRet(1)
                     End If
                     ' This branch returns StrLclRet, not StrRet, with its XML rebuilt from dsobj.
-                    ' In GC its status is the FnDeleteDraft result.
+                    ' In GC its status is the FnDeleteDraft result, and "0" after a rollback.
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
 
@@ -476,7 +478,8 @@ Public Class OM_LON_CancelLmt
                         'Check Autharization
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If StrLclRet(0) <> "-1" Then strRetDraft = "0"
+                        If strRetDraft = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
