@@ -178,11 +178,12 @@ Public Class OM_LONJlMktRt
                     StrLclRet = objdal.FuncLON_sInsJwlMktRtVal(struniqueid, strXml, strapprove, strmode, allowoverride)
                     strerrmsg = StrLclRet(1)
                     strscreenxml = objTDll.FnDSToXML(ds)
-                    ' When a parent menu is set and the parent has no pending entry yet (status
-                    ' "0"), the parent XML is queued first. This screen's entry is queued only if
-                    ' that insert returns "-1". In every other case only this screen's entry is
-                    ' queued.
-                    If Not _ParentMnuId = "" Then
+                    ' Only a rate that was inserted is queued. When a parent menu is set and the
+                    ' parent has no pending entry yet (status "0"), the parent XML is queued
+                    ' first. This screen's entry is queued only if that insert returns "-1". In
+                    ' every other case only this screen's entry is queued.
+                    If StrLclRet(0) <> "-1" Then
+                    ElseIf Not _ParentMnuId = "" Then
 
                         StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid)
                         If StrLclRet(0) = "0" Then
@@ -218,9 +219,7 @@ Public Class OM_LONJlMktRt
 
                 ds.Tables("TBLCONTROL").Rows(0).Item("OprBrID") = stropbrid
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                ' The caller always receives "-1" from this mode, even after a rollback. The
-                ' outcome shows only in the message text returned by the DAL.
-                StrLclRet(0) = "-1"
+                ' The caller receives the status of the last call, as the commit above reads it.
                 Return StrLclRet
 
             ElseIf mode = "MC" Then

@@ -53,6 +53,15 @@ Public Class LONJlMktRtTests
     End Sub
 
     <Fact>
+    Public Sub SecondCreateOfDateIsRefusedAndNotQueued()
+        Run("evOprtnTag=NC", Rate())
+        Dim r = Run("evOprtnTag=NC", Rate("5300"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("E002", Codes(r(1)))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOnDirectMenuWritesAtOnce()
         Approved()
         Assert.Equal("5200", Field(Run("evOprtnTag=M;evMnuId=M02", Rate(""))(1), "JLMrktRate"))
