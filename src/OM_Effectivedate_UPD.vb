@@ -284,8 +284,8 @@ Public Class OM_Effectivedate_UPD
 
     ''' <summary>
     ''' Saves according to the operation tag: NC/GC and MC insert into the pending queue, A calls
-    ''' FnApprove, R calls FnReject, NF inserts a draft and GF updates one. Exceptions are caught
-    ''' without rethrow, so the caller then receives Nothing. Finally rolls back any transaction
+    ''' FnApprove, R calls FnReject, NF inserts a draft and GF updates one. Exceptions are passed
+    ''' on to the caller. Finally rolls back any transaction
     ''' still marked open and always closes the connection.
     ''' </summary>
     Public Function FnSetToDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
@@ -569,6 +569,7 @@ Public Class OM_Effectivedate_UPD
 
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             ' Every explicit commit or rollback clears TxnFlag. This therefore only rolls back a
             ' transaction left open by an exception or by a branch that never committed.
@@ -582,8 +583,8 @@ Public Class OM_Effectivedate_UPD
 
     ''' <summary>
     ''' Only mode "D" opens a connection and deletes; element 0 is the delete's own result.
-    ''' The screen table must have an AssetCode column. Exceptions are caught without rethrow, so
-    ''' the caller then receives Nothing, and Finally rolls back an open transaction.
+    ''' The screen table must have an AssetCode column. Exceptions are passed on to
+    ''' the caller, and Finally rolls back an open transaction.
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal strXML As String, Optional ByVal blnAllowOverride As Boolean = False)
         Try
@@ -624,6 +625,7 @@ Public Class OM_Effectivedate_UPD
             strDelRet(0) = StrLclRet(0)
             Return strDelRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)

@@ -658,6 +658,7 @@ Public Class OM_FAM_AMC
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
 
 
         Finally
@@ -713,6 +714,7 @@ Public Class OM_FAM_AMC
             arr(0) = StrLclRet(0)
             Return arr
         Catch ex As Exception
+            Throw
 
         Finally
             If TxnFlag Then

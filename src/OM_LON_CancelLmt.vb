@@ -698,6 +698,7 @@ Public Class OM_LON_CancelLmt
 
 
         Catch ex As Exception
+            Throw
 
         Finally
 
@@ -762,6 +763,7 @@ Public Class OM_LON_CancelLmt
             Return StrRet
 
         Catch ex As Exception
+            Throw
 
         Finally
             If TxnFlag = True Then

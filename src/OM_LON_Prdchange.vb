@@ -788,8 +788,9 @@ Public Class OM_LON_Prdchange
             Return StrRet
 
         Catch ex As Exception
+            Throw
         Finally
-            ' Exceptions are caught above without rethrow, so the caller receives Nothing. TxnFlag
+            ' Exceptions are passed on to the caller. TxnFlag
             ' tells whether a transaction is still open and must be rolled back here.
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
@@ -853,6 +854,7 @@ Public Class OM_LON_Prdchange
             arrRet(0) = StrLclRet(0)
             Return arrRet
         Catch ex As Exception
+            Throw
         Finally
 
             If TxnFlag = True Then

@@ -558,6 +558,7 @@ Public Class OM_LON_Provision
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
@@ -601,6 +602,7 @@ Public Class OM_LON_Provision
             strReturnCode(0) = StrLclRet(0)
             Return strReturnCode
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)

@@ -541,6 +541,7 @@ Public Class OM_LON_SecTDS
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             ' TxnFlag is set True after every BeginTransaction and False after each commit or
             ' rollback. Any branch that leaves a transaction open is rolled back here, whether it
@@ -610,6 +611,7 @@ Public Class OM_LON_SecTDS
             strRecSts(1) = StrLclRet(1)
             Return strRecSts
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)

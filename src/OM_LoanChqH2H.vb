@@ -297,6 +297,7 @@ Public Class OM_LoanChqH2H
             Return StrRet
         Catch ex As Exception
             objDATxn.FuncCloseConnection(UniqueId)
+            Throw
         End Try
 
 
@@ -326,6 +327,7 @@ Public Class OM_LoanChqH2H
             Return StrRet
         Catch ex As Exception
             objDATxn.FuncCloseConnection(UniqueId)
+            Throw
         End Try
 
 
@@ -356,6 +358,7 @@ Public Class OM_LoanChqH2H
             Return StrRet
         Catch ex As Exception
             objDATxn.FuncCloseConnection(UniqueId)
+            Throw
         End Try
 
 
@@ -521,6 +524,7 @@ Public Class OM_LoanChqH2H
             StrRet(0) = StrLclRet(0)
             Return StrRet
         Catch ex As Exception
+            Throw
 
 
         Finally

@@ -397,8 +397,8 @@ Public  Class OM_LoanSarfaesi
     ''' Dispatches on evOprtnTag. NC and GC queue a new record for approval, and GC also deletes its
     ''' draft. MC queues a modification, A approves and posts, NF saves a new draft, GF updates a
     ''' draft and R rejects. Each writing mode opens its own ReadCommitted transaction on the
-    ''' strunqid connection. An exception is caught and dropped: the Finally rolls back any open
-    ''' transaction and the caller receives Nothing.
+    ''' strunqid connection. An exception is passed on to the caller after the Finally rolls back any
+    ''' open transaction.
     ''' </summary>
     Public Function FnSetToDB(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As String()
 
@@ -685,6 +685,7 @@ Public  Class OM_LoanSarfaesi
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
 
 
         Finally
@@ -703,8 +704,8 @@ Public  Class OM_LoanSarfaesi
 #Region "Delete"
 
     ''' <summary>
-    ''' Only mode D deletes; (0) carries the delete's status and (1) the reply. Exceptions are caught and dropped: the Finally rolls
-    ''' back and closes, and the caller gets Nothing.
+    ''' Only mode D deletes; (0) carries the delete's status and (1) the reply. Exceptions are passed on to the caller: the Finally rolls
+    ''' back and closes first.
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal strXML As String, Optional ByVal blnAllowOverride As Boolean = False)
 
@@ -759,6 +760,7 @@ Public  Class OM_LoanSarfaesi
             strdelret(0) = StrLclRet(0)
             Return strdelret
         Catch ex As Exception
+            Throw
 
         Finally
             If TxnFlag = True Then

@@ -704,6 +704,7 @@ Public Class OM_LoanSuit
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             ' Any branch that returns or throws with TxnFlag still True has its transaction rolled
             ' back here. This covers the A statuses other than "1" and an R reject that does not
@@ -770,6 +771,7 @@ Public Class OM_LoanSuit
             Return StrRet
 
         Catch ex As Exception
+            Throw
 
         Finally
             If TxnFlag Then objDATxn.FuncRollbackTransaction(strunqid)

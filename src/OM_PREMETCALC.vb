@@ -541,6 +541,7 @@ Public Class OM_PREMETCALC
             Return StrRet
         Catch ex As Exception
             objDATxn.FuncCloseConnection(UniqueId)
+            Throw
         End Try
 
     End Function

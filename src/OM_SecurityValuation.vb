@@ -215,6 +215,7 @@ Public Class OM_SecurityValuation
             End Select
             FnFetchFrmDB = RetStr
         Catch ex As Exception
+            Throw
 
         End Try
     End Function
@@ -484,6 +485,7 @@ Public Class OM_SecurityValuation
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strUnqID)
             End If
+            Throw
         End Try
 
     End Function
@@ -687,6 +689,7 @@ Public Class OM_SecurityValuation
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strUnqID)
             End If
+            Throw
         End Try
 
     End Function

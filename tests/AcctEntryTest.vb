@@ -56,6 +56,14 @@ Public MustInherit Class AcctEntryTest
     End Sub
 
     <Fact>
+    Public Sub ApprovalWhoseDataLayerFailsIsNotSwallowed()
+        Run("evOprtnTag=NC", Entry("A1", ""))
+        Sql("DROP TABLE " & EntryTable)
+        Assert.ThrowsAny(Of Exception)(Function() Run("evOprtnTag=A;evUsrId=U2", Entry("A1", "")))
+        Assert.Equal("P", Sql("SELECT Status FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksEntryRejected()
         Run("evOprtnTag=NC", Entry("A1", ""))
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Entry("A1", ""))(1)))
