@@ -652,6 +652,9 @@ Public Class OM_FAM_AMC
                             TxnFlag = False
                         End If
 
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

@@ -551,6 +551,9 @@ Public Class OM_LON_Provision
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        StrRet(0) = "0"
                     End If
 
             End Select

@@ -676,6 +676,9 @@ Public  Class OM_LoanSarfaesi
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        StrRet(0) = "0"
                     End If
             End Select
             ' Every mode that gets here replies with the incoming screen (dsobj) plus the

@@ -71,6 +71,13 @@ Public MustInherit Class AcctEntryTest
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingAnswersFailure()
+        Dim r = Run("evOprtnTag=R;evUsrId=U2", Entry("A1", ""))
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ViewWithoutEntryGivesV002()
         Assert.Equal("V002", Codes(Run("evOprtnTag=V", Entry("A1", ""))(1)))
     End Sub
