@@ -740,13 +740,6 @@ Public Class OM_LoanChqH2H
             objdal.ScrXmlSchema = _ScrXmlSchema
             Dim evalxmlstring As String
             evalxmlstring = objthedll.FnDSToXML(ds)
-            ' Escaped angle brackets are turned back into markup, including double-escaped ones.
-            ' For example, "&amp;lt;Row&amp;gt;" becomes "<Row>" before the claim-detail call
-            ' reads it.
-            evalxmlstring = evalxmlstring.Replace("&lt;", "<")
-            evalxmlstring = evalxmlstring.Replace("&gt;", ">")
-            evalxmlstring = evalxmlstring.Replace("&amp;gt;", ">")
-            evalxmlstring = evalxmlstring.Replace("&amp;lt;", "<")
 
             ' Runs after the parse above to set strunqid, strconn and dsobj. The reply is still
             ' built from ds.

@@ -30,6 +30,14 @@ Public Class LoanChqH2HTests
     End Sub
 
     <Fact>
+    Public Sub ClaimButtonTakesAReprintReasonWithAngleBrackets()
+        SeedClaims()
+        Dim r As String() = Screen().FnCallFrmUIEvent(Filter().Replace("<RPReason></RPReason>", "<RPReason>A&lt;b&gt;</RPReason>"), "BTNClaimProcess", "ServerClick")
+        Assert.Equal("-1", r(0))
+        Assert.Equal("A<b>", Field(r(1), "RPReason"))
+    End Sub
+
+    <Fact>
     Public Sub ReprintFetchListsTheClaimsExportedAlready()
         SeedClaims()
         SeedExported()
