@@ -502,14 +502,8 @@ Public Class OM_WARENTNASH
             Dim ds1 As New DataSet
             Dim dsrul As New DataSet()
             objdal.ScrXmlSchema = _ScrXmlSchema
+            ' This local value hides the field of the same name.
             Dim strscreenxml As String = objthedll.FnDSToXML(ds)
-            ' The entity replacements turn both single- and double-escaped angle brackets into
-            ' markup. For example "&amp;lt;A&amp;gt;" becomes "<A>". A bare "&amp;" is left
-            ' unchanged. This local value hides the field of the same name.
-            strscreenxml = strscreenxml.Replace("&lt;", "<")
-            strscreenxml = strscreenxml.Replace("&gt;", ">")
-            strscreenxml = strscreenxml.Replace("&amp;gt;", ">")
-            strscreenxml = strscreenxml.Replace("&amp;lt;", "<")
             FnAssgnEvToStr(xmlstr, colnEntVar, dsobj)
             strconn = objconfig.GetCnStr
 
