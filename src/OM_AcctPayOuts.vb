@@ -475,11 +475,9 @@ Public Class OM_AcctPayOuts
                                 dspayout.Tables("ITEMDET").Rows(i).Item("PayOutID") = FnSetPayOutID(strUnqID, "APO")
                             End If
                         Next
-                        ' The attribute-format XML comes back with escaped angle brackets. They
-                        ' are unescaped so the grid is stored as markup, not as text.
+                        ' The grid goes back into its field in attribute format; the DAL reads
+                        ' the field's text as the grid.
                         strpayout = objthedll.FnXMLInAttrFrmt(dspayout)
-                        strpayout = Replace(strpayout, "&lt;", "<")
-                        strpayout = Replace(strpayout, "&gt;", ">")
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAcctPayOut_GrdXml") = ""
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAcctPayOut_GrdXml") = strpayout
                         Dim dsdel As New DataSet
@@ -608,8 +606,6 @@ Public Class OM_AcctPayOuts
                                     End If
                                 End If
                                 strXML = ds.Tables("TBLCONTROL").Rows(0).Item("GrdAcctPayOut_GrdXml")
-                                strXML = Replace(strXML, "&lt;", "<")
-                                strXML = Replace(strXML, "&gt;", ">")
                                 dsun = New DataSet
                                 dsun = objthedll.FnXMLToDS(strXML, "")
                                 ' The key and Remove columns are dropped before the grid goes into
@@ -678,8 +674,6 @@ Public Class OM_AcctPayOuts
                                     End If
                                 Next
                                 strpayout = objthedll.FnXMLInAttrFrmt(dspayout)
-                                strpayout = Replace(strpayout, "&lt;", "<")
-                                strpayout = Replace(strpayout, "&gt;", ">")
                                 ds.Tables("TBLCONTROL").Rows(0).Item("GrdAcctPayOut_GrdXml") = ""
                                 ds.Tables("TBLCONTROL").Rows(0).Item("GrdAcctPayOut_GrdXml") = strpayout
                             End If
@@ -1262,8 +1256,6 @@ Public Class OM_AcctPayOuts
         ' (unauthorised) copy written.
         If strretval <> "0" Then
             strxml = dsnew.Tables("TBLCONTROL").Rows(0).Item("GrdAcctPayOut_GrdXml")
-            strxml = Replace(strxml, "&lt;", "<")
-            strxml = Replace(strxml, "&gt;", ">")
 
 
             dsun = New DataSet

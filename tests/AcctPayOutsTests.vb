@@ -82,6 +82,14 @@ Public Class AcctPayOutsTests
     End Sub
 
     <Fact>
+    Public Sub CreateKeepsAngleBracketsOfThePayoutAccountAsText()
+        Dim t = Pay()
+        t(1)(6) = t(1)(6).Replace("PayOutAcctID=""A2""", "PayOutAcctID=""A&lt;b&gt;""")
+        Assert.Equal("P020", Codes(Run("evOprtnTag=NC;evMnuId=M02", t)(1)))
+        Assert.Equal("A<b>", Sql("SELECT PayOutAcctID FROM SAM_tAcctPayOuts"))
+    End Sub
+
+    <Fact>
     Public Sub MakerCannotApproveOwnPayout()
         Run("evOprtnTag=NC", Pay())
         Assert.Equal("V040", Codes(Run("evOprtnTag=A", Pay())(1)))
