@@ -109,10 +109,8 @@ Partial Public Class OM_AcctCreation
                 dsXMLUnAuth = ds.Copy()
                 dsXMLUnAuth.Tables("TBLCONTROL").Rows(0)("ScrMVal") = strScrMVal
                 dsXMLUnAuth.Tables("TBLCONTROL").Rows(0)("MnuID") = strMnuID
-                ' Escaped angle brackets are turned back into markup so that nested XML reaches
-                ' validation as elements, not as text.
-                strXml = Replace(objTDll.FnDSToXML(dsXMLUnAuth), "&lt;", "<")
-                strXml = Replace(strXml, "&gt;", ">")
+                ' Nested XML, as any user text, reaches validation as the text of its field.
+                strXml = objTDll.FnDSToXML(dsXMLUnAuth)
                 arrAIS = objbr.FnBrValidation(strMnuID, strXml, strOPRTN, strUnqID, strlang, False, "", "", "", "", "")
 
                 ' "-1" means the business rules passed. Otherwise strTmp stays Nothing, and the

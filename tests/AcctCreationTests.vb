@@ -149,6 +149,17 @@ Public Class AcctCreationTests
         Assert.Equal("Y", Sql("SELECT Approved FROM LON_tInstEnt WHERE PrdID = @p AND AcctID = @a", "@p", prd, "@a", NewAcct(scr)))
     End Sub
 
+    <Fact>
+    Public Sub ApprovalOfAccountForNameWithAngleBracketsWritesIt()
+        Sql("UPDATE CUS_tCusMst SET AccountName = 'A<b>' WHERE CusID = 'C1'")
+        Sql("UPDATE CUS_tCusDetl SET MemLName = 'A<b>' WHERE CusID = 'C1'")
+        Assert.Equal("-1", Create("LSDL", "11", "M01")(0))
+        Dim u = Fetch("LSDL", "11", "U", "1", Sql("SELECT MAX(PkID) FROM FRW_tUnAuth WHERE MnuID = 'M01'"), "M01")
+        Dim a = Screen().FnSetToDB(SetTag(u(1), "A"), False)
+        Assert.True(a(0) = "-1", "A: " & Codes(a(1)))
+        Assert.Equal("A<b>|Y", Sql("SELECT MemLName || '|' || Approved FROM LON_tInstEnt WHERE PrdID = '11' AND AcctID = '1'"))
+    End Sub
+
     <Theory, MemberData(NameOf(Groups))>
     Public Sub RejectKeepsAccountUnapproved(ByVal scr As String, ByVal prd As String)
         Create(scr, prd, "M01")
