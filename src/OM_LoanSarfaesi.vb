@@ -440,10 +440,11 @@ Public  Class OM_LoanSarfaesi
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID) 'Only for Changing the STATUS(Checker,Maker)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If StrLclRet(0) <> "-1" Then strlocal = "0"
+                        If strlocal = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = strlocal
 
                         ' For GC the draft is deleted inside the same transaction as the queue
                         ' insert, so a failed delete rolls the insert back too.
@@ -453,7 +454,7 @@ Public  Class OM_LoanSarfaesi
                                 strlocal = "0"
                             End If
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If strlocal = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "-1"
@@ -461,6 +462,7 @@ Public  Class OM_LoanSarfaesi
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "1" Then
                         StrMsgParam = "Record"
@@ -497,7 +499,8 @@ Public  Class OM_LoanSarfaesi
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID) 'Only for Changing the STATUS(Checker,Maker)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If StrLclRet(0) <> "-1" Then strlocal = "0"
+                        If strlocal = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
