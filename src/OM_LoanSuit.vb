@@ -428,21 +428,22 @@ Public Class OM_LoanSuit
                         ' The full screen XML is stored in the queue; U fetch and A approve read
                         ' it back from the first column.
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
+                        If StrLclRet(0) <> "-1" Then strDelResp = "0"
 
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If strDelResp = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = strDelResp
 
-                        ' For NC, StrLclRet(0) was set to "-1" just above, so NC always commits.
-                        ' For GC, the commit depends on the draft delete.
+                        ' The commit needs the queue insert and, for GC, the draft delete to have
+                        ' returned "-1".
                         If strmode = "GC" Then
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
                             If Not StrLclRet(0) = "-1" Then
                                 strDelResp = "0"
                             End If
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If strDelResp = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "-1"
@@ -451,6 +452,7 @@ Public Class OM_LoanSuit
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     Else
                         ' A validator status of "1" is reported as V023. Any other failure returns
@@ -469,7 +471,7 @@ Public Class OM_LoanSuit
 
                     End If
                     ' Both outcomes return through StrLclRet, whose element 0 holds the validation
-                    ' or draft-delete status.
+                    ' status, or "-1" committed and "0" rolled back.
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
 
@@ -500,8 +502,9 @@ Public Class OM_LoanSuit
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
+                        If StrLclRet(0) <> "-1" Then strDelResp = "0"
 
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If strDelResp = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg ' Response XML passed to Base Class
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
