@@ -365,15 +365,16 @@ Public Class OM_LON_Provision
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang))
+                        If StrLclRet(0) <> "-1" Then res = "0"
+                        If res = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = res
                         If strmode = "GC" Then
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
                             If StrLclRet(0) <> "-1" Then res = "0"
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If res = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "-1"
@@ -381,6 +382,7 @@ Public Class OM_LON_Provision
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "1" Then
                         StrMsgParam = "Record"
@@ -409,7 +411,8 @@ Public Class OM_LON_Provision
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang))
+                        If StrLclRet(0) <> "-1" Then res = "0"
+                        If res = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
