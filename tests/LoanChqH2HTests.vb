@@ -76,4 +76,10 @@ Public Class LoanChqH2HTests
         Next
         Assert.Equal("2", Sql("SELECT LastValue FROM FRW_tSequence WHERE Purpose = 'CHQ' AND BrID = '205'"))
     End Sub
+
+    <Fact>
+    Public Sub DeleteWhoseDataLayerFailsIsNotSwallowed()
+        Sql("DROP TABLE LON_tClaimExport")
+        Assert.ThrowsAny(Of Exception)(Function() Screen().FnDeleteFrmDB(Filter("evOprtnTag=D")))
+    End Sub
 End Class
