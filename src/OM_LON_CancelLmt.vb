@@ -561,6 +561,7 @@ Public Class OM_LON_CancelLmt
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
 
                         If StrLclRet(0) = "-1" Then

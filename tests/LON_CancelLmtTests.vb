@@ -71,6 +71,14 @@ Public Class LON_CancelLmtTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfAccountThatIsGoneAnswersFailure()
+        Run("evOprtnTag=NC")
+        Sql("DELETE FROM LON_tInstEnt")
+        Dim r = Run("evOprtnTag=A;evUsrId=U2")
+        Assert.Equal("0|E014", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ModifyIsQueuedShownAndRejected()
         Assert.Equal("P006", Codes(Run("evOprtnTag=MC", Ert("30000"))(1)))
         Assert.Equal("30000", Field(Run("evOprtnTag=U", Ert("", pk:="1"))(1), "LnCancelAmt"))
