@@ -718,6 +718,7 @@ Public Class OM_DefaultersLst
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strAppMsgCode, "PROCESS", objthedll.FNReadResource(strAppMsgCode, "en-US", "MSG"), "")
 
@@ -812,8 +813,9 @@ Public Class OM_DefaultersLst
             ' what the caller receives.
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
-            ' For A, NF, GF and R, element 0 is StrRet(0). A and R never change it from the "-1"
-            ' set at the top, so their outcome reaches the caller only through the message codes.
+            ' For A, NF, GF and R, element 0 is StrRet(0). A rolled-back approval answers "0";
+            ' R never changes the "-1" set at the top, so its outcome reaches the caller only
+            ' through the message codes.
             Return StrRet
 
         Catch ex As Exception

@@ -436,9 +436,8 @@ Public Class OM_Effectivedate_UPD
                     strs = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
 
                     ' Only "1" carries a pending record. For "2" to "5" nothing is committed, so
-                    ' the Finally block rolls back the open transaction. The caller learns the
-                    ' outcome only from the message code, because StrRet(0) stays "-1" in this
-                    ' mode.
+                    ' the Finally block rolls back the open transaction. A rolled-back approval
+                    ' and "3" to "5" answer "0"; "2" keeps the "-1".
                     If strs(0) = "1" Then
                         dsuna = objthedll.FnXMLToDS(strs(1))
                         ds1 = objthedll.FnXMLToDS(dsuna.Tables(0).Rows(0)(0))
@@ -461,6 +460,7 @@ Public Class OM_Effectivedate_UPD
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
                         If StrLclRet(0) = "-1" Then
                             statusitem = "P003"
@@ -471,10 +471,13 @@ Public Class OM_Effectivedate_UPD
                         statusitem = "P003"
                     ElseIf strs(0) = "3" Then
                         statusitem = "P009"
+                        StrRet(0) = "0"
                     ElseIf strs(0) = "4" Then
                         statusitem = "P010"
+                        StrRet(0) = "0"
                     ElseIf strs(0) = "5" Then
                         statusitem = "P007"
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, statusitem, "PROCESS", objthedll.FNReadResource(statusitem, strLang, "MSG"))
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

@@ -576,12 +576,15 @@ Public Class OM_LON_CancelLmt
 
                     ElseIf myGroup(0) = "3" Then
                         strMsgID = "P009"
+                        StrRet(0) = "0"
 
                     ElseIf myGroup(0) = "4" Then
                         strMsgID = "P010"
+                        StrRet(0) = "0"
 
                     ElseIf myGroup(0) = "5" Then
                         strMsgID = "P007"
+                        StrRet(0) = "0"
 
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, strLang, "MSG"))

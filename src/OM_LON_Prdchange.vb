@@ -629,8 +629,8 @@ Public Class OM_LON_Prdchange
                     TxnFlag = True
 
                     ' FnApprove's status decides the path. Only "1" writes anything; "2" to "5"
-                    ' only pick a message, and the transaction opened above is left for the
-                    ' Finally block to roll back.
+                    ' only pick a message ("3" to "5" with the status "0"), and the transaction
+                    ' opened above is left for the Finally block to roll back.
                     strscreenxmlApp = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
 
                     If strscreenxmlApp(0) = "1" Then
@@ -661,6 +661,7 @@ Public Class OM_LON_Prdchange
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
 
                         If StrLclRet(0) = "-1" Then
@@ -676,13 +677,16 @@ Public Class OM_LON_Prdchange
                     ElseIf strscreenxmlApp(0) = "3" Then
 
                         strErrCode = "P009"
+                        StrRet(0) = "0"
 
                     ElseIf strscreenxmlApp(0) = "4" Then
 
                         strErrCode = "P010"
+                        StrRet(0) = "0"
 
                     ElseIf strscreenxmlApp(0) = "5" Then
                         strErrCode = "P007"
+                        StrRet(0) = "0"
 
                     End If
 

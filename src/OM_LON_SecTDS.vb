@@ -270,8 +270,8 @@ Public Class OM_LON_SecTDS
         Dim lclFlag As String = "-1"
         Try
             dsDCRes = New DataSet
-            ' This is the default result code. The A and R branches never change it, so their
-            ' outcome is reported only through the message XML.
+            ' This is the default result code. A refused or rolled-back approval sets "0"; the
+            ' R branch never changes it, so its outcome is reported only through the message XML.
             StrRet(0) = "-1"
             'To Assign the XMLstring and to the collections and ds
             FnAssgnEvToStr(XMLStr, colnEntVar, dsobj)
@@ -429,6 +429,7 @@ Public Class OM_LON_SecTDS
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
 
                         ' The message depends only on the live update: P003 when it succeeded,
@@ -439,19 +440,22 @@ Public Class OM_LON_SecTDS
                             strMsgTag = "E014"
                         End If
                     ElseIf dsAuth(0) = "2" Then
-                        ' Codes 2 to 5 from FnApprove only choose a message. The transaction
-                        ' opened above is neither committed nor rolled back here, so the Finally
-                        ' block rolls it back.
+                        ' Codes 2 to 5 from FnApprove choose a message, and 3 to 5 the status
+                        ' "0". The transaction opened above is neither committed nor rolled back
+                        ' here, so the Finally block rolls it back.
                         strMsgTag = "P003"
 
                     ElseIf dsAuth(0) = "3" Then
                         strMsgTag = "P009"
+                        StrRet(0) = "0"
 
                     ElseIf dsAuth(0) = "4" Then
                         strMsgTag = "P010"
+                        StrRet(0) = "0"
 
                     ElseIf dsAuth(0) = "5" Then
                         strMsgTag = "P007"
+                        StrRet(0) = "0"
 
                     End If
 

@@ -61,6 +61,16 @@ Public Class DefaultersLstTests
     End Sub
 
     <Fact>
+    Public Sub RefusedOrFailedApprovalAnswersFailure()
+        Run("evOprtnTag=NC")
+        Dim r = Run("evOprtnTag=A")
+        Assert.Equal("0|V040", r(0) & "|" & Codes(r(1)))
+        Sql("DELETE FROM LON_tDefaultersList")
+        r = Run("evOprtnTag=A;evUsrId=U2")
+        Assert.Equal("0|E014", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ModifyFetchShowsListWithAddress()
         Listed()
         Dim r = Run("evOprtnTag=M", Lst(remarks:=""))

@@ -62,6 +62,16 @@ Public Class Effectivedate_UPDTests
     End Sub
 
     <Fact>
+    Public Sub RefusedOrFailedApprovalAnswersFailure()
+        Run("evOprtnTag=NC")
+        Dim r = Run("evOprtnTag=A")
+        Assert.Equal("0|P010", r(0) & "|" & Codes(r(1)))
+        Sql("DELETE FROM LON_tSecDetl")
+        r = Run("evOprtnTag=A;evUsrId=U2")
+        Assert.Equal("0|E014", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ViewShowsStoredUpdateOrV002()
         Assert.Equal("V002", Codes(Run("evOprtnTag=V")(1)))
         Approved()

@@ -79,6 +79,13 @@ Public Class LON_CancelLmtTests
     End Sub
 
     <Fact>
+    Public Sub MakerApprovalAnswersFailure()
+        Run("evOprtnTag=NC")
+        Dim r = Run("evOprtnTag=A")
+        Assert.Equal("0|P010", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ModifyIsQueuedShownAndRejected()
         Assert.Equal("P006", Codes(Run("evOprtnTag=MC", Ert("30000"))(1)))
         Assert.Equal("30000", Field(Run("evOprtnTag=U", Ert("", pk:="1"))(1), "LnCancelAmt"))

@@ -49,6 +49,16 @@ Public Class LON_PrdchangeTests
     End Sub
 
     <Fact>
+    Public Sub RefusedOrFailedApprovalAnswersFailure()
+        Run("evOprtnTag=NC")
+        Dim r = Run("evOprtnTag=A")
+        Assert.Equal("0|P010", r(0) & "|" & Codes(r(1)))
+        Sql("DELETE FROM LON_tInstEnt")
+        r = Run("evOprtnTag=A;evUsrId=U2")
+        Assert.Equal("0|E014", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub SecondRequestForAccountIsRefusedAndViewShowsFirst()
         Assert.Equal("V002", Codes(Run("evOprtnTag=V")(1)))
         Run("evOprtnTag=NC")

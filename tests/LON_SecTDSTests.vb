@@ -54,6 +54,13 @@ Public Class LON_SecTDSTests
     End Sub
 
     <Fact>
+    Public Sub MakerApprovalAnswersFailure()
+        Run("evOprtnTag=NC", Tds())
+        Dim r = Run("evOprtnTag=A", Tds())
+        Assert.Equal("0|P010", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ModifyShowsStoredDetails()
         Approved()
         Assert.Equal("S1", Field(Run("evOprtnTag=M", Tds("SecId="))(1), "SecId"))
