@@ -444,6 +444,8 @@ Public Class OM_DefaultersLst
 
                         If StrLclRet(0) = "-1" Then
                             StrRet(0) = "-1"
+                        Else
+                            StrChkReq = "0"
                         End If
                         strxml = dsnew.Tables("TBLCONTROL").Rows(0)("GDefaulterLst_GrdXml")
 
@@ -499,6 +501,7 @@ Public Class OM_DefaultersLst
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                             TxnFlag = False
                         End If
                     ElseIf StrLclRet(0) = "1" Then
@@ -647,13 +650,14 @@ Public Class OM_DefaultersLst
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                             TxnFlag = False
                         End If
                     End If
 
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
-                    ' The status returned is StrLclRet(0), the result of the last data call made
-                    ' in this branch, not StrRet(0).
+                    ' The status returned is StrLclRet(0), "0" after a rollback and otherwise the
+                    ' result of the last data call made in this branch, not StrRet(0).
                     Return StrLclRet
                 Case "A"
                     Dim dsAppXml, dsapp, dsVal As New DataSet
