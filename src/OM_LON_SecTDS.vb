@@ -309,12 +309,12 @@ Public Class OM_LON_SecTDS
                         ' the unauthorised queue. This lets mode U reload it unchanged for the
                         ' authoriser.
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")   '"P006 - Record Inserted successfully and waiting for authorization"
+                        If StrLclRet(0) <> "-1" Then lclFlag = "0"
+                        If lclFlag = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")   '"P006 - Record Inserted successfully and waiting for authorization"
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
 
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = lclFlag
                         ' In GC the draft is deleted inside the same transaction. If the delete
                         ' fails, the queue insert above is rolled back as well.
                         If (strmode = "GC") Then
@@ -324,7 +324,7 @@ Public Class OM_LON_SecTDS
                             End If
                         End If
 
-                        If StrLclRet(0) = "-1" Then
+                        If lclFlag = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "-1"
@@ -332,6 +332,7 @@ Public Class OM_LON_SecTDS
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "1" Then
                         StrMsgParam = "Record"
@@ -364,8 +365,8 @@ Public Class OM_LON_SecTDS
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")   '"P006 - Record Inserted successfully and waiting for authorization"
+                        If StrLclRet(0) <> "-1" Then lclFlag = "0"
+                        If lclFlag = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")   '"P006 - Record Inserted successfully and waiting for authorization"
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
 
