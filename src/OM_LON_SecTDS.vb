@@ -371,6 +371,9 @@ Public Class OM_LON_SecTDS
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
 
                         StrLclRet(0) = "-1"
+                    Else
+                        StrErrMsg = StrLclRet(1)
+                        lclFlag = StrLclRet(0)
                     End If
                     If (strmode = "GC") Then
                         StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)

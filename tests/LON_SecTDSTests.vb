@@ -82,6 +82,12 @@ Public Class LON_SecTDSTests
     End Sub
 
     <Fact>
+    Public Sub ChangeOfUnknownAccountIsRefusedWithV023()
+        Dim r = Run("evOprtnTag=MC", Tds("AcctID=9"))
+        Assert.Equal("0|V023", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub PendingEntryIsFetchedByItsKey()
         Run("evOprtnTag=NC", Tds("RezVal=42"))
         Assert.Equal("42", Field(Run("evOprtnTag=U", Tds("pk=1"))(1), "RezVal"))
