@@ -653,6 +653,8 @@ Public Class OM_DefaultersLst
                             StrLclRet(0) = "0"
                             TxnFlag = False
                         End If
+                    Else
+                        StrErrMsg = StrLclRet(1)
                     End If
 
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

@@ -166,6 +166,12 @@ Public Class DefaultersLstTests
     End Sub
 
     <Fact>
+    Public Sub CreateOfUnknownCustomerIsRefusedWithV023()
+        Dim r = Run("evOprtnTag=NC", Lst("C9"))
+        Assert.Equal("0|V023", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub CreateWhoseDataLayerFailsIsNotSwallowed()
         Sql("DROP TABLE LON_tDefaultersDetl")
         Assert.ThrowsAny(Of Exception)(Function() Run("evOprtnTag=NC"))
