@@ -810,6 +810,7 @@ Public Class OM_DefaultersLst
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
 
 
@@ -819,9 +820,8 @@ Public Class OM_DefaultersLst
             ' what the caller receives.
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
-            ' For A, NF, GF and R, element 0 is StrRet(0). A rolled-back approval answers "0";
-            ' R never changes the "-1" set at the top, so its outcome reaches the caller only
-            ' through the message codes.
+            ' For A, NF, GF and R, element 0 is StrRet(0). A rolled-back approval or reject
+            ' answers "0".
             Return StrRet
 
         Catch ex As Exception

@@ -546,8 +546,8 @@ Public Class OM_Effectivedate_UPD
                     ds = objthedll.FnXMLToDS(strscreenxml)
                     str = objthedll.FnDSToXML(ds)
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    ' A "-1" from FnReject leads to the commit. Any other code leaves the
-                    ' transaction open for the rollback in Finally.
+                    ' A "-1" from FnReject leads to the commit. Any other code answers "0" with
+                    ' E001 and leaves the transaction open for the rollback in Finally.
                     If (StrLclRet(0) = "-1") Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"))
 
@@ -563,6 +563,9 @@ Public Class OM_Effectivedate_UPD
                             TxnFlag = False
                         End If
 
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        StrRet(0) = "0"
                     End If
             End Select
             ' Every mode that reaches this point replies with the request DataSet and the

@@ -671,8 +671,8 @@ Public Class OM_LON_CancelLmt
                     strScrChangXML = objthedll.FnDSToXML(ds)
                     objdal.ScrXmlSchema = Me.ScrXmlSchema
 
-                    ' When FnReject does not return -1, TxnFlag stays True and the Finally block
-                    ' rolls back.
+                    ' When FnReject does not return -1, the answer is "0" with E001, TxnFlag stays
+                    ' True and the Finally block rolls back.
                     If StrLclRet(0) = "-1" Then
 
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"))
@@ -690,6 +690,9 @@ Public Class OM_LON_CancelLmt
                             TxnFlag = False
                         End If
 
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        StrRet(0) = "0"
                     End If
             End Select
 

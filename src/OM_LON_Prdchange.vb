@@ -758,15 +758,15 @@ Public Class OM_LON_Prdchange
                     objDATxn.FuncBeginTransaction(strunqid, 4096)
                     TxnFlag = True
 
-                    ' FnReject's result is replaced by the insert result below, so only the insert
-                    ' with action "R" decides the commit. When it fails, TxnFlag stays True and
-                    ' the Finally block rolls back.
+                    ' The insert with action "R" runs only when FnReject found the pending entry,
+                    ' and its result decides the commit. When either fails, the answer is "0" with
+                    ' E001, TxnFlag stays True and the Finally block rolls back.
                     StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, stropbrid)
 
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
                     rejretxml = objthedll.FnDSToXML(ds)
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    StrLclRet = objdal.FnInsertprdapprove(strunqid, rejretxml, strUsrID, strDtTime, s1)
+                    If StrLclRet(0) = "-1" Then StrLclRet = objdal.FnInsertprdapprove(strunqid, rejretxml, strUsrID, strDtTime, s1)
 
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
@@ -783,6 +783,9 @@ Public Class OM_LON_Prdchange
                         End If
 
 
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                        StrRet(0) = "0"
                     End If
             End Select
             ' Modes that reach here return StrRet. Its status is what the mode set, or the "-1"

@@ -270,8 +270,8 @@ Public Class OM_LON_SecTDS
         Dim lclFlag As String = "-1"
         Try
             dsDCRes = New DataSet
-            ' This is the default result code. A refused or rolled-back approval sets "0"; the
-            ' R branch never changes it, so its outcome is reported only through the message XML.
+            ' This is the default result code. A refused or rolled-back approval and a refused
+            ' reject set "0".
             StrRet(0) = "-1"
             'To Assign the XMLstring and to the collections and ds
             FnAssgnEvToStr(XMLStr, colnEntVar, dsobj)
@@ -524,8 +524,8 @@ Public Class OM_LON_SecTDS
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
                     strxml = objthedll.FnDSToXML(ds)
                     objDAL.ScrXmlSchema = _ScrXmlSchema
-                    ' If FnReject does not return "-1", nothing is committed here, and the Finally
-                    ' block rolls the transaction back.
+                    ' If FnReject does not return "-1", nothing is committed here, the answer is
+                    ' "0" with E001, and the Finally block rolls the transaction back.
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -539,6 +539,9 @@ Public Class OM_LON_SecTDS
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                        StrRet(0) = "0"
                     End If
 
             End Select

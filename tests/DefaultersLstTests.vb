@@ -112,6 +112,12 @@ Public Class DefaultersLstTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingAnswersFailure()
+        Dim r = Run("evOprtnTag=R;evUsrId=U2")
+        Assert.Equal("0|E001", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ViewOfCustomerNotOnListGivesV083()
         Dim r = Run("evOprtnTag=V")
         Assert.Equal("V083", Codes(r(1)))

@@ -87,6 +87,12 @@ Public Class Effectivedate_UPDTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingAnswersFailure()
+        Dim r = Run("evOprtnTag=R;evUsrId=U2")
+        Assert.Equal("0|E001", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOfUnknownAccountIsRefusedWithV023()
         Dim t = Upd()
         t(0)(3) = "AcctID=A9"

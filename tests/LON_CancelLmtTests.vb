@@ -94,6 +94,12 @@ Public Class LON_CancelLmtTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingAnswersFailure()
+        Dim r = Run("evOprtnTag=R;evUsrId=U2")
+        Assert.Equal("0|E001", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub ViewOfAccountWithoutCancellationGivesV002()
         Assert.Equal("V002", Codes(Run("evOprtnTag=V")(1)))
     End Sub

@@ -75,6 +75,13 @@ Public Class LON_PrdchangeTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingAnswersFailure()
+        Dim r = Run("evOprtnTag=R;evUsrId=U2")
+        Assert.Equal("0|E001", r(0) & "|" & Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tPrdChange"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOfUnknownAccountIsRefusedWithV023()
         Dim t = Chg()
         t(0)(3) = "AcctID=A9"

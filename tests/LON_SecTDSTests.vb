@@ -118,6 +118,12 @@ Public Class LON_SecTDSTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingAnswersFailure()
+        Dim r = Run("evOprtnTag=R;evUsrId=U2", Tds())
+        Assert.Equal("0|E001", r(0) & "|" & Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedFetchedUpdatedAndCreated()
         Assert.Equal("P005", Codes(Run("evOprtnTag=NF", Tds("RezVal=1"))(1)))
         Assert.Equal("1", Field(Run("evOprtnTag=G", Tds("RezVal=", "pk=1"))(1), "RezVal"))
