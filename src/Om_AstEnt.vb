@@ -752,7 +752,7 @@ Public Class Om_AstEnt
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
-
+            Throw
 
         Finally
             ' TxnFlag is still True when an exception left a transaction open. Every branch clears
@@ -809,7 +809,7 @@ Public Class Om_AstEnt
             Return StrRet
 
         Catch ex As Exception
-
+            Throw
         Finally
             ' When FndeleteAst does not return "-1", the branch neither commits nor rolls back, so
             ' the open transaction is rolled back here.

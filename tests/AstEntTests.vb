@@ -114,6 +114,13 @@ Public Class AstEntTests
     End Sub
 
     <Fact>
+    Public Sub CreateWithoutTaskTableIsNotSwallowed()
+        Dim t = Asset("1")
+        Assert.ThrowsAny(Of Exception)(Function() Run("evOprtnTag=NC;evMnuId=M02", {t(0), t(1), t(2)}))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tAssetClass"))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesRow()
         Approved("1")
         Run("evOprtnTag=D", Asset("1"))
@@ -125,6 +132,14 @@ Public Class AstEntTests
         Approved("1")
         Assert.Equal("-1", Run("evOprtnTag=D", Asset("1"))(0))
         Assert.Equal("0", Run("evOprtnTag=D", Asset("1"))(0))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteWithoutControlTableIsNotSwallowed()
+        Approved("1")
+        Dim t = Asset("1")
+        Assert.ThrowsAny(Of Exception)(Function() Run("evOprtnTag=D", {t(0), t(1), t(3)}))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM LON_tAssetClass"))
     End Sub
 
     <Fact>
