@@ -583,6 +583,7 @@ Public Class Om_AstEnt
                             StrErrMsg = ChkRec(1)
                             StrLclRet(1) = StrErrMsg
                         End If
+                        StrRet(0) = "1"
                     End If
 
 
@@ -650,6 +651,7 @@ Public Class Om_AstEnt
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, MessageDescription, "PROCESS", objthedll.FNReadResource(MessageDescription, strLang, "MSG"), "")
 
@@ -743,11 +745,13 @@ Public Class Om_AstEnt
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             ' For every mode except NC and GC, the second element is replaced here by the screen
             ' XML carrying all messages collected so far. The first element is whatever StrRet
-            ' holds: set by the draft branches, otherwise the "-1" set at the start.
+            ' holds: set by the draft branches and by a refused or rolled-back change, approval or
+            ' reject, otherwise the "-1" set at the start.
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
             Return StrRet

@@ -91,6 +91,15 @@ Public Class AstEntTests
     End Sub
 
     <Fact>
+    Public Sub RefusedChangeApprovalAndRejectDoNotAnswerSuccess()
+        Approved("1")
+        Assert.Equal("1", Run("evOprtnTag=MC;evMnuId=M02", Asset("1", ""))(0))
+        Run("evOprtnTag=MC", Asset("1", "Sub-standard"))
+        Assert.Equal("0", Run("evOprtnTag=A", Asset("1"))(0))
+        Assert.Equal("0", Run("evOprtnTag=R;evUsrId=U2", Asset("2"))(0))
+    End Sub
+
+    <Fact>
     Public Sub ModifyOfUnknownCodeIsRefusedWithV002()
         Assert.Equal("V002", Codes(Run("evOprtnTag=M", Asset("9", ""))(1)))
     End Sub
