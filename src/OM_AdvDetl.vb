@@ -610,7 +610,7 @@ Public Class OM_AdvDetl
                                             dsadd.Tables("ITEMDET").Rows(0)(j) = dsAddRef.Tables(0).Rows(intRow)(j)
                                         End If
                                     Next
-                                    If dsadd.Tables("ITEMDET").Rows.Count > 0 Then
+                                    If dsAddRef.Tables("ITEMDET").Rows(intRow)("STATUS") = "I" Then
                                         StrAddXml = objthedll.FnXMLInAttrFrmt(dsadd)
                                         StringXml = FnAssignAddsToDS("AdvId", AdvId, "1", StrAddXml, strLogDate, strUsrID, "NC")
                                         stradd = stradd + StringXml
@@ -654,7 +654,7 @@ Public Class OM_AdvDetl
                                                 dsadd.Tables("ITEMDET").Rows(0)(j) = dsAddRef.Tables(0).Rows(intRow)(j)
                                             End If
                                         Next
-                                        If dsadd.Tables("ITEMDET").Rows.Count > 0 Then
+                                        If dsAddRef.Tables("ITEMDET").Rows(intRow)("STATUS") = "I" Then
                                             StrAddXml = objthedll.FnXMLInAttrFrmt(dsadd)
                                             StringXml = FnAssignAddsToDS("AdvId", AdvId, "1", StrAddXml, strLogDate, strUsrID, "NC")
                                             stradd = stradd + StringXml

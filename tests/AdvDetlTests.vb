@@ -112,6 +112,13 @@ Public Class AdvDetlTests
     End Sub
 
     <Fact>
+    Public Sub QueuedChangeWritesNoAddressForStoredRows()
+        Approved()
+        Assert.Equal("P001", Codes(Run("evOprtnTag=MC", Adv(name:="Rao and Co", addr:=Stored))(1)))
+        Assert.Equal("1", Sql("SELECT COUNT(*) FROM SAM_tAddDetl"))
+    End Sub
+
+    <Fact>
     Public Sub PendingEntryIsFetchedByItsKey()
         Run("evOprtnTag=NC", Adv(name:="Iyer"))
         Assert.Equal("Iyer", Field(Run("evOprtnTag=U", Adv(pk:="1"))(1), "AdvLName"))
