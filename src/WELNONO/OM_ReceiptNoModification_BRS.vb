@@ -524,7 +524,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
         Catch ex As Exception
 
             ObjDB.FuncRollbackTransaction(UniqueId)
-
+            Throw
         Finally
 
             'Closing the Connection 
