@@ -71,6 +71,13 @@ Public Class ReceiptNoModificationTests
     End Sub
 
     <Fact>
+    Public Sub CreateWhoseDataLayerFailsIsNotSwallowed()
+        Sql("DROP TABLE DEP_tDupCertDetl")
+        Assert.ThrowsAny(Of Exception)(Function() Run("evOprtnTag=NC", Rcpt()))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub PendingEntryIsFetchedAndApproved()
         Run("evOprtnTag=NC", Rcpt())
         Dim u = Run("evOprtnTag=U", Rcpt("", pk:="2"))
