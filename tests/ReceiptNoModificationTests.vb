@@ -152,6 +152,13 @@ Public Class ReceiptNoModificationTests
     End Sub
 
     <Fact>
+    Public Sub ViewOfBranchWithoutDepositAccountsGivesV023()
+        Dim r = Run("evOprtnTag=V", {New String() {"DEP_tDupCertDetl", "AcctID=A1", "BrID=009", "PrdID=FD", "ReceiptNo=R100"}, New String() {"TBLCONTROLDEF", "HDU_PK_ID="}})
+        Assert.Equal("0", r(0))
+        Assert.Equal("V023", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub HistoryShowsEarlierVersion()
         Approved()
         Run("evOprtnTag=MC;evMnuId=M02", Rcpt("R950"))

@@ -172,6 +172,11 @@ Partial Public Class OM_ReceiptNoModification
                     Return FnGetARCAmtchkk
                 Case "V"
                     FnGetARCAmtchkk = ObjBL.FnChk_BrdPrdAcct_View(UniqueId, BranchID, ProductID, BranchID, StrErrMsg, StrLang, 1)
+                    If FnGetARCAmtchkk(0) = "0" Then
+                        StrErrMsg = FnGetARCAmtchkk(1)
+                        FnGetARCAmtchkk(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
+                        Return FnGetARCAmtchkk
+                    End If
                     FnGetARCAmtchkk = objDAL.FnGetARCAmt(strUnqID, BranchID, ProductID, AcctID, ReceiptNO)
                     If FnGetARCAmtchkk(0) = "-1" Then
                         Dim dstemp1 As DataSet = objthedll.FnXMLToDS(FnGetARCAmtchkk(1), "")

@@ -222,6 +222,11 @@ Partial Public Class OM_ReceiptNoModification_BRS
                 Case "V" 'Verify
 
                     retval11 = ObjBL.FnChk_BrdPrdAcct_View(UniqueId, strBrId, strPrdId, strBrId, StrErrMsg, StrLang, 1)
+                    If retval11(0) = "0" Then
+                        StrErrMsg = retval11(1)
+                        retval11(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
+                        Return retval11
+                    End If
 
                     retval11 = objDAL.FnGetARCAmt(strUnqID, strBrId, strPrdId, strAcctId, strReceiptNo)
                     If retval11(0) = "-1" Then
