@@ -78,6 +78,17 @@ Public Class ReceiptNoModificationTests
     End Sub
 
     <Fact>
+    Public Sub SecondCreateForTheAccountIsRefusedWithE002()
+        Approved()
+        Dim r = Run("evOprtnTag=NC", Rcpt("R901", rcptNo:="R900"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("E002", Codes(r(1)))
+        Run("evOprtnTag=NF", Rcpt("R901", rcptNo:="R900"))
+        Assert.Equal("0", Run("evOprtnTag=GC", Rcpt("R901", rcptNo:="R900", pk:="1"))(0))
+        Assert.Equal("R900", Sql("SELECT NewReceiptNo FROM DEP_tDupCertDetl WHERE AcctID = 'A1'"))
+    End Sub
+
+    <Fact>
     Public Sub PendingEntryIsFetchedAndApproved()
         Run("evOprtnTag=NC", Rcpt())
         Dim u = Run("evOprtnTag=U", Rcpt("", pk:="2"))

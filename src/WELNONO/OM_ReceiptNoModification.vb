@@ -343,8 +343,12 @@ Partial Public Class OM_ReceiptNoModification
                         End If
 
                         FnInsert()
-                        ReturnString(0) = "-1"
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                        If ErrorFlag = 0 Then
+                            ReturnString(0) = "-1"
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                        Else
+                            ReturnString(0) = "0"
+                        End If
                     End If
                 Case "MC"
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, BranchID, ProductID, BranchID, StrErrMsg, StrLang, 1)
@@ -384,8 +388,12 @@ Partial Public Class OM_ReceiptNoModification
                     End If
 
                     FnDraftConfirm()
-                    ReturnString(0) = "-1"
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                    If ErrorFlag = 0 Then
+                        ReturnString(0) = "-1"
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                    Else
+                        ReturnString(0) = "0"
+                    End If
 
 
                 Case "NF"
@@ -693,6 +701,7 @@ Partial Public Class OM_ReceiptNoModification
             ArrStr1 = objDAL.FnInsert(UniqueId, BranchID, ProductID, AcctID, strDtlsXml, StrScrId, strAuthStatus, StrCtdBy, StrCtdDt)
             If ArrStr1(0) = "0" Then
                 ErrorFlag = 1
+                StrErrMsg = ArrStr1(1)
             Else
 
                 objAuth.FnInsertUnAuth(UniqueId, StrScrId, Pkval, StrBrId, "", StrCtdBy, StrCtdDt, strDtlsXml)

@@ -450,8 +450,12 @@ Partial Public Class OM_ReceiptNoModification_BRS
                         End If
 
                         FnInsert()
-                        ReturnString(0) = "-1"
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                        If ErrorFlag = 0 Then
+                            ReturnString(0) = "-1"
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                        Else
+                            ReturnString(0) = "0"
+                        End If
                     End If
                 Case "MC"
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, strBrcode, strTDAcno, strBrcode, StrErrMsg, StrLang, 1)
@@ -494,8 +498,12 @@ Partial Public Class OM_ReceiptNoModification_BRS
                     ' confirm from draft
                     FnDraftConfirm()
 
-                    ReturnString(0) = "-1"
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                    If ErrorFlag = 0 Then
+                        ReturnString(0) = "-1"
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang, "MSG"), "")
+                    Else
+                        ReturnString(0) = "0"
+                    End If
 
                 Case "NF"
                     ' New Save as Draft
@@ -865,6 +873,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
             arrInsert = objDAL.FnInsert(UniqueId, strDetlBrId, strPrdId, strAcctId, strXmlData, StrScrId, strHistory, StrCtdBy, StrCtdDt)
             If arrInsert(0) = "0" Then
                 ErrorFlag = 1
+                StrErrMsg = arrInsert(1)
             Else
                 objAuth.FnInsertUnAuth(UniqueId, StrScrId, strDraftCode, StrBrId, "", StrCtdBy, StrCtdDt, strXmlData)
                 arrUnAuth = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, strDraftCode, StrBrId, "", StrCtdBy, StrCtdDt, strXmlData)
