@@ -113,6 +113,17 @@ Public Class ReceiptNoModificationTests
     End Sub
 
     <Fact>
+    Public Sub RefusedApprovalAndRejectWithNothingWaitingAnswerZero()
+        Run("evOprtnTag=NC", Rcpt())
+        Assert.Equal("0", Run("evOprtnTag=A", Rcpt())(0))
+        Assert.Equal("-1", Run("evOprtnTag=A;evUsrId=U2", Rcpt())(0))
+        Dim r = Run("evOprtnTag=R;evUsrId=U2", Rcpt())
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
+        Assert.Equal("Y|N", Sql("SELECT Approved || '|' || SendToEdit FROM DEP_tDupCertDetl WHERE AcctID = 'A1'"))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksRowRejected()
         Run("evOprtnTag=NC", Rcpt())
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", Rcpt())(1)))

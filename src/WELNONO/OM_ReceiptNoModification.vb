@@ -796,13 +796,16 @@ Partial Public Class OM_ReceiptNoModification
         BranchID = Detailds.Tables("DEP_tDupCertDetl").Rows(0).Item("BrID")
         ProductID = Detailds.Tables("DEP_tDupCertDetl").Rows(0).Item("PrdID")
         AcctID = Detailds.Tables("DEP_tDupCertDetl").Rows(0).Item("AcctID")
-        RejArr = objDAL.FnUpdate(UniqueId, BranchID, ProductID, AcctID, objthedll.FnDSToXML(Detailds), StrScrId, strStatus, StrCtdBy, StrCtdDt, Operation, "R")
+        If RejArr(0) = "-1" Then
+            RejArr = objDAL.FnUpdate(UniqueId, BranchID, ProductID, AcctID, objthedll.FnDSToXML(Detailds), StrScrId, strStatus, StrCtdBy, StrCtdDt, Operation, "R")
+        End If
 
 
         If RejArr(0) = "-1" Then
             StrMsgId = "P004" 'Updation in Unauth Table before Approval / After Reject
         Else
             StrMsgId = "E001" 'Error In Rejecting A Record
+            ReturnString(0) = "0"
         End If
         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
 
@@ -840,6 +843,9 @@ Partial Public Class OM_ReceiptNoModification
                 StrMsgId = "P008" 'First Approve
             ElseIf appArr(0) = "5" Then
                 StrMsgId = "P007" 'Already Approved
+            End If
+            If appArr(0) <> "-1" Then
+                ReturnString(0) = "0"
             End If
             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
 

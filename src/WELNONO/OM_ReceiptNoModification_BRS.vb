@@ -959,11 +959,14 @@ Partial Public Class OM_ReceiptNoModification_BRS
         strPrdId = Detailds.Tables("DEP_tDupCertDetl").Rows(0)("PrdID")
         strAcctId = Detailds.Tables("DEP_tDupCertDetl").Rows(0)("AcctID")
 
-        arrReject = objDAL.FnUpdate(UniqueId, strDetlBrId, strPrdId, strAcctId, objthedll.FnDSToXML(Detailds), StrScrId, strHistory, StrCtdBy, StrCtdDt, Operation, "R")
+        If arrReject(0) = "-1" Then
+            arrReject = objDAL.FnUpdate(UniqueId, strDetlBrId, strPrdId, strAcctId, objthedll.FnDSToXML(Detailds), StrScrId, strHistory, StrCtdBy, StrCtdDt, Operation, "R")
+        End If
         If arrReject(0) = "-1" Then
             StrMsgId = "P004"
         Else
             StrMsgId = "E001"
+            ReturnString(0) = "0"
         End If
         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
     End Function
@@ -1001,6 +1004,9 @@ Partial Public Class OM_ReceiptNoModification_BRS
                 StrMsgId = "P008"
             ElseIf arrApprove(0) = "5" Then
                 StrMsgId = "P007"
+            End If
+            If arrApprove(0) <> "-1" Then
+                ReturnString(0) = "0"
             End If
 
             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US", "MSG"), "")
