@@ -220,6 +220,13 @@ Public Class ReceiptNoModificationTests
     End Sub
 
     <Fact>
+    Public Sub DeleteOfReceiptWithoutChangeAnswersZero()
+        Dim d = Run("evOprtnTag=D", Rcpt())
+        Assert.Equal("0", d(0))
+        Assert.Equal("V023", Codes(d(1)))
+    End Sub
+
+    <Fact>
     Public Sub GLHeadEventLooksUpTheHead()
         Dim xml As String = Req("", Rcpt())
         Dim r As String() = Screen().FnCallFrmUIEvent(xml, "TXTGLHeadId", "TextChanged", "GL01")

@@ -277,7 +277,9 @@ Partial Public Class OM_ReceiptNoModification
             objDAL.ScrXmlSchema = ScrXmlSchema
             DelRetString = objAuth.FnDelUnAuthRecs(strUnqID, strMenu, strPkVal, StrBrId)
             If DelRetString(0) = "-1" Then
-                objDAL.FnDelete(strUnqID, BranchId, ProductID, strAcctId)
+                DelRetString = objDAL.FnDelete(strUnqID, BranchId, ProductID, strAcctId)
+            End If
+            If DelRetString(0) = "-1" Then
                 DelRetString(0) = "-1"
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P002", "Process", objthedll.FNReadResource("P002", StrLang, "MSG"), "")
                 DelRetString(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)

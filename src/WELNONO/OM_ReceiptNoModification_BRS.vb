@@ -359,7 +359,9 @@ Partial Public Class OM_ReceiptNoModification_BRS
             OpValues = objAuth.FnDelUnAuthRecs(UnqID, StrMnuId, strDraftCode, strHdrBrId)
             If OpValues(0) = "-1" Then
 
-                objDAL.FnDelete(UnqID, strBrcode, strTDAcno, strProductId)
+                OpValues = objDAL.FnDelete(UnqID, strBrcode, strTDAcno, strProductId)
+            End If
+            If OpValues(0) = "-1" Then
 
                 OpValues(0) = "-1"
 
