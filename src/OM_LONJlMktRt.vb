@@ -403,7 +403,7 @@ Public Class OM_LONJlMktRt
                     objdal.ScrXmlSchema = _ScrXmlSchema
                     ' The approved values are written with mode "N", and then the pending entry
                     ' for this key is removed inside the same transaction.
-                    StrLclRet = objdal.FuncLON_sUpdJwlMktRtVal(struniqueid, Modmode, strXml, allowoverride)
+                    StrLclRet = objdal.FuncLON_sUpdJwlMktRtVal(struniqueid, Modmode, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
                     objuna.FnDeleteUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid)
                     If StrLclRet(0) = "-1" Then
                         strMsgID = "P003"

@@ -80,6 +80,14 @@ Public Class LONJlMktRtTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalWritesTheQueuedRateNotTheCheckersRequest()
+        Approved()
+        Run("evOprtnTag=MC", Rate("5300"))
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Rate())(1)))
+        Assert.Equal("5300", Sql("SELECT JLMrktRate FROM LON_tJLRate"))
+    End Sub
+
+    <Fact>
     Public Sub RejectWithNothingWaitingLeavesRateAndAnswersFailure()
         Approved()
         Assert.Equal("0", Run("evOprtnTag=R;evUsrId=U2", Rate())(0))
