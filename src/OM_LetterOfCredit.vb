@@ -466,6 +466,7 @@ Public Class OM_LetterOfCredit
                     ' when a new key is issued.
                     strAcctID = FuncGenCodeChk(strUnqID, ds.Tables("LON_tLCCreation").Rows(0)("AcctID"), strPrdID, strBrID)
                     StrLclRet = objDAL.FnInsLCDetl(strUnqID, strBrID, strPrdID, strAcctID, strretval, strlang)
+                    strRetLcl = StrLclRet
                     If StrLclRet(0) = "-1" Then
                         ' Account-level addresses are written only after the LC insert returns
                         ' -1. When AcctLevelAdd is not "Y", no LCR address is stored for the
@@ -522,11 +523,11 @@ Public Class OM_LetterOfCredit
                     strretval = objthedll.FnDSToXML(ds)
 
                     ' Every created record goes into the pending queue under strScrMVal,
-                    ' auto-approved ones included.
-                    StrLclRet = objuna.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strBrID, strAcctID, strUsrID, strLogDt, strretval)
+                    ' auto-approved ones included. A letter the insert refused is not queued.
+                    If strRetLcl(0) = "-1" Then StrLclRet = objuna.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strBrID, strAcctID, strUsrID, strLogDt, strretval)
 
-                    ' Commit or rollback here follows FnInsertUnAuth alone. An address save
-                    ' returning "0" only appends V017 to the message.
+                    ' Commit or rollback here follows the LC insert and FnInsertUnAuth. An
+                    ' address save returning "0" only appends V017 to the message.
                     If StrLclRet(0) = "-1" Then
                         StrRet(0) = "-1"
 
@@ -534,14 +535,16 @@ Public Class OM_LetterOfCredit
                         TxnFlag = False
                     Else
                         StrRet(0) = "0"
+                        StrErrMsg = StrLclRet(1)
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
 
                     End If
 
-                    ' P020 reports an auto-approved create and P006 one left for approval. The
-                    ' message is appended whether or not the transaction committed.
-                    If strchkapp(0) = "0" Then
+                    ' P020 reports an auto-approved create and P006 one left for approval. A
+                    ' rolled-back create answers the failure's message instead.
+                    If StrRet(0) = "0" Then
+                    ElseIf strchkapp(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"), "")
                     Else
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", strlang, "MSG"), "")

@@ -82,6 +82,15 @@ Public Class LetterOfCreditTests
     End Sub
 
     <Fact>
+    Public Sub CreateOfALetterAlreadyStoredIsRefusedAndNotQueued()
+        Sql("INSERT INTO LON_tLCCreation (BrID, PrdID, AcctID, Amount, Approve) VALUES ('001', 'LC', '1', '50000', 'Y')")
+        Dim r = Run("evOprtnTag=NC", LC())
+        Assert.Equal("0", r(0))
+        Assert.Equal("E002", Codes(r(1)))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub CreateKeepsAngleBracketsOfTheBeneficiaryAsText()
         Dim tables = LC(benAddr:=BenAddr)
         tables(0)(7) = "BenName=A<b>"
