@@ -463,8 +463,11 @@ Public Class OM_LetterOfCredit
                     strretval = objthedll.FnDSToXML(ds)
 
                     ' The product ID is passed as the sequence purpose, as FnGenID gets it
-                    ' when a new key is issued.
+                    ' when a new key is issued. The letter, its addresses and its queue entry
+                    ' take the number issued.
                     strAcctID = FuncGenCodeChk(strUnqID, ds.Tables("LON_tLCCreation").Rows(0)("AcctID"), strPrdID, strBrID)
+                    ds.Tables("LON_tLCCreation").Rows(0)("AcctID") = strAcctID
+                    strScrMVal = strBrID & "|" & strPrdID & "|" & strAcctID
                     StrLclRet = objDAL.FnInsLCDetl(strUnqID, strBrID, strPrdID, strAcctID, strretval, strlang)
                     strRetLcl = StrLclRet
                     If StrLclRet(0) = "-1" Then

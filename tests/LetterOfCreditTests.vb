@@ -91,6 +91,13 @@ Public Class LetterOfCreditTests
     End Sub
 
     <Fact>
+    Public Sub CreateOfANumberTakenMeanwhileIsQueuedUnderTheNextNumber()
+        Run("evOprtnTag=NC", LC())
+        Assert.Equal("2", Field(Run("evOprtnTag=NC;evUsrId=U3", LC("7777"))(1), "AcctID"))
+        Assert.Equal("001|LC|2", Sql("SELECT ScrMVal FROM FRW_tUnAuth WHERE CrtdBy = 'U3'"))
+    End Sub
+
+    <Fact>
     Public Sub CreateKeepsAngleBracketsOfTheBeneficiaryAsText()
         Dim tables = LC(benAddr:=BenAddr)
         tables(0)(7) = "BenName=A<b>"
