@@ -244,7 +244,9 @@ Public Class OM_Letterofcreditentry
                             StrRet = "0"
                         End If
                     End If
-                    If StrRet = "-1" Then
+                    If Not TxnFlag Then
+                        ' The change written at once has committed or rolled back above.
+                    ElseIf StrRet = "-1" Then
                         objtxn.FuncCommitTransaction(CType(strtime, String))
                         TxnFlag = False
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", strLang, "MSG"), "")

@@ -62,7 +62,7 @@ Public Class LetterofcreditentryTests
     Public Sub ModifyOnDirectMenuWritesTheEntry()
         Dim r = Run("evOprtnTag=MC;evMnuId=M02", Entry())
         Assert.Equal("-1", r(0))
-        Assert.StartsWith("P001", Codes(r(1)))
+        Assert.Equal("P001", Codes(r(1)))
         Assert.Equal("CLOSED", Status())
         Assert.Equal("T9", Sql("SELECT TxnID FROM LON_tLCCreation WHERE AcctID = '1'"))
     End Sub
