@@ -904,6 +904,9 @@ Public Class OM_LonDocDetl
                 End If
                 Call FnAssignToDS(dsDetlVal, "CRTDBY", strUsrID)
                 Call FnAssignToDS(dsDetlVal, "CRTDDT", strLogDt)
+                objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
+                strTxnFlg = "Y"
+                strRetval1 = objDAL.FnChngAcctStatus_UPD(objXMLMsg.FuncSetXMLString(ColnEntVar, dsDetlVal, StrErrMsg), AllowOverride)
                 StrErrMsg = strRetval1(1)
                 If strOPRTN = "GC" And strRetval1(0) = "-1" Then
                     strRetval1 = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
