@@ -278,6 +278,12 @@ Public Class OM_Letterofcreditentry
                     StrAcID = CType(ds.Tables("LON_tLCCreation").Rows(0)("acctid"), String)
                     strchkapp = objuna.FnApprove(CType(strtime, String), CType(strMnu, String), CType(strchks, String), StrBrID, CType(struserid, String), CType(strConDate, String))
                     If strchkapp(0) = "1" Then
+                        ' The entry written is the one queued (FnApprove's first cell), with the approval's stamps.
+                        ds1 = objTheDll.FnXMLToDS(objTheDll.FnXMLToDS(strchkapp(1), "").Tables(0).Rows(0)(0), "")
+                        ds.Tables("LON_tLCCreation").Rows(0)("Status") = ds1.Tables("LON_tLCCreation").Rows(0)("Status")
+                        ds.Tables("LON_tLCCreation").Rows(0)("TxnID") = ds1.Tables("LON_tLCCreation").Rows(0)("TxnID")
+                        ds.Tables("LON_tLCCreation").Rows(0)("Remarks") = ds1.Tables("LON_tLCCreation").Rows(0)("Remarks")
+                        strXmlDraft = objTheDll.FnDSToXML(ds)
                         StrLclRet = objdal.FuncUpdLCDet(CType(strtime, String), StrBrID, strPrdID, StrAcID, strXmlDraft)
                         strLclRet1 = objuna.FnDeleteUnAuth(CType(strtime, String), CType(strMnu, String), CType(strchks, String), CType(strBrID1, String))
                         If strLclRet1(0) = "-1" Then

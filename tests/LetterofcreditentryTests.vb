@@ -86,6 +86,13 @@ Public Class LetterofcreditentryTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalWritesTheQueuedEntryNotTheCheckersRequest()
+        Run("evOprtnTag=MC", Entry())
+        Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Entry("OPEN"))(1)))
+        Assert.Equal("CLOSED", Status())
+    End Sub
+
+    <Fact>
     Public Sub MakerCannotApproveOwnEntry()
         Run("evOprtnTag=MC", Entry())
         Assert.Equal("V040", Codes(Run("evOprtnTag=A", Entry())(1)))
