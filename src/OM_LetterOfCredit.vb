@@ -722,6 +722,7 @@ Public Class OM_LetterOfCredit
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
 
 
@@ -734,6 +735,8 @@ Public Class OM_LetterOfCredit
                     ElseIf strchkapp(0) = "5" Then
                         strscrerr = "P008"
                     End If
+                    ' Codes "2" to "5" approve nothing.
+                    If strchkapp(0) <> "1" Then StrRet(0) = "0"
 
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strscrerr, "PROCESS", objthedll.FNReadResource(strscrerr, strlang, "MSG"), "")
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
@@ -778,6 +781,9 @@ Public Class OM_LetterOfCredit
                             TxnFlag = False
                         End If
 
+                    Else
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objthedll.FNReadResource("E001", strlang, "MSG"), "")
+                        StrRet(0) = "0"
                     End If
 
             End Select

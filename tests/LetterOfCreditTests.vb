@@ -143,6 +143,15 @@ Public Class LetterOfCreditTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOrRejectThatWritesNothingAnswers0()
+        Run("evOprtnTag=NC", LC())
+        Assert.Equal("0", Run("evOprtnTag=A", LC())(0))
+        Dim r = Run("evOprtnTag=R;evUsrId=U2", LC(acct:="5"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksTheEntryRejected()
         Run("evOprtnTag=NC", LC())
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", LC())(1)))
