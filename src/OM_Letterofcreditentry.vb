@@ -297,6 +297,7 @@ Public Class OM_Letterofcreditentry
                         Else
                             objtxn.FuncRollbackTransaction(CType(strtime, String))
                             TxnFlag = False
+                            StrRet = "0"
                         End If
                     ElseIf strchkapp(0) = "2" Then
                         StrEventName = "P014"
@@ -307,6 +308,8 @@ Public Class OM_Letterofcreditentry
                     ElseIf strchkapp(0) = "5" Then
                         StrEventName = "P008"
                     End If
+                    ' Codes "2" to "5" approve nothing.
+                    If strchkapp(0) <> "1" Then StrRet = "0"
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrEventName, "PROCESS", objTheDll.FNReadResource(StrEventName, strLang, "MSG"), "")
                     strResult(0) = StrRet
                     strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
@@ -338,6 +341,11 @@ Public Class OM_Letterofcreditentry
                             objtxn.FuncRollbackTransaction(CType(strtime, String))
                             TxnFlag = False
                         End If
+                    Else
+                        objtxn.FuncRollbackTransaction(CType(strtime, String))
+                        TxnFlag = False
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "PROCESS", objTheDll.FNReadResource("E001", strLang, "MSG"), "")
+                        StrRet = "0"
                     End If
             End Select
             strResult(0) = StrRet

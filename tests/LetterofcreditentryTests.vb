@@ -107,6 +107,16 @@ Public Class LetterofcreditentryTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOrRejectThatWritesNothingAnswers0AndReleasesTheDatabase()
+        Run("evOprtnTag=MC", Entry())
+        Assert.Equal("0", Run("evOprtnTag=A", Entry())(0))
+        Dim r = Run("evOprtnTag=R;evUsrId=U2", Entry(acct:="2"))
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
+        Assert.Equal("-1", Run("evOprtnTag=MC;evMnuId=M02", Entry())(0))
+    End Sub
+
+    <Fact>
     Public Sub DeleteAndUIEventGiveTheScreenBack()
         Dim d = Run("evOprtnTag=D", Entry())
         Assert.Equal("-1", d(0))
