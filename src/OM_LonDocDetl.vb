@@ -496,8 +496,8 @@ Public Class OM_LonDocDetl
                     strDetXML = objTDll.FnDSToXML(dsOM)
                     strLclRet = objDAL.FnRejectAOD(strUnqID, strBrId, strPrdID, strAcctID)
                     If strLclRet(0) = "-1" Then
-                        strFrmDBRetVal(0) = "-1"
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objTDll.FNReadResource("P001", strLang, "MSG"))
+                        strFrmDBRetVal(0) = "0"
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "Error", objTDll.FNReadResource("E001", strLang, "MSG"))
                         objTxn.FuncCommitTransaction(strUnqID)
                     Else
                         strLclRet = objuna.FnDelUnAuthRecs(strUnqID, strMnuID, strKeyVal, strLang)

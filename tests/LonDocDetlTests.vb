@@ -129,6 +129,14 @@ Public Class LonDocDetlTests
     End Sub
 
     <Fact>
+    Public Sub RejectWithNothingWaitingAnswersFailure()
+        Approved()
+        Dim r = Run("evOprtnTag=R;evUsrId=U2", Docs())
+        Assert.Equal("0", r(0))
+        Assert.Equal("E001", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesDocuments()
         Approved()
         Assert.Equal("P002", Codes(Run("evOprtnTag=D", Docs())(1)))
