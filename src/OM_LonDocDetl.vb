@@ -415,6 +415,7 @@ Public Class OM_LonDocDetl
                             objTxn.FuncCommitTransaction(strUnqID)
                         End If
                     Else
+                        strFrmDBRetVal(0) = "0"
                         If strApprvRet(0) = "2" Then
                             strHDUCurVer = "P014"
                         ElseIf strApprvRet(0) = "3" Then

@@ -71,6 +71,11 @@ Public Class LonDocDetlTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalWithNothingWaitingAnswers0()
+        Assert.Equal("0", Run("evOprtnTag=A;evUsrId=U2", Docs())(0))
+    End Sub
+
+    <Fact>
     Public Sub NewAndModifyShowTheDocumentsAsGrid()
         Approved()
         Assert.Contains("DocRecDt=""2026-12-01""", Field(Run("evOprtnTag=N", Docs())(1), "DocDetl_GrdXml"))
