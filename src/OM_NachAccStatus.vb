@@ -574,6 +574,8 @@ Public Class OM_NachAccStatus
                     objDATxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     TxnFlag = True
                     'Call method of Common Class To Check Whether user is not Authorising his own Record
+                    StrLclRet(0) = "0"
+                    StrLclRet(1) = ""
                     AuthArray = objuna.FnApprove(strUnqID, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
                     If AuthArray(0) = "1" Then
                         'Code to insert a record in Authorized_MainTable

@@ -56,6 +56,14 @@ Public MustInherit Class MandateStatusTests
     End Sub
 
     <Fact>
+    Public Sub MakerApprovingOwnChangeAnswersFailureStatus()
+        Run("evOprtnTag=MC")
+        Dim r = Run("evOprtnTag=A")
+        Assert.Equal("0", r(0))
+        Assert.Equal("V040", Codes(r(1)))
+    End Sub
+
+    <Fact>
     Public Sub RejectAndDeleteEndTheQueuedChange()
         Run("evOprtnTag=MC")
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2")(1)))
