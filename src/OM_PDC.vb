@@ -567,10 +567,11 @@ Public Class OM_PDC
                         strerrmsg1 = objthedll.FNReadResource("V002", strLang, "MSG")
                         Dim strNewMsgParam As String = clsXMLMessage.FnAssgnMsgParam(StrMsgParam, strerrmsg1)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strNewMsgParam)
-                        StrLclRet(0) = "1"
+                        StrRet(0) = "1"
                     Else
                         StrErrMsg = StrValRet(1)
                         StrLclRet(1) = StrErrMsg
+                        StrRet(0) = "0"
                     End If
 
                 Case "A"

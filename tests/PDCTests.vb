@@ -126,6 +126,14 @@ Public Class PDCTests
     End Sub
 
     <Fact>
+    Public Sub ModifyRefusedByTheRecordCheckIsNotReportedAsDone()
+        Assert.Equal("1", Run("evOprtnTag=MC", Pdc())(0))
+        Run("evOprtnTag=NC;evMnuId=M02", Pdc())
+        Assert.Equal("0", Run("evOprtnTag=MC", Pdc(""))(0))
+        Assert.Equal("5000", Amount())
+    End Sub
+
+    <Fact>
     Public Sub ViewShowsChequesAndHistoryShowsEarlierVersion()
         Run("evOprtnTag=NC;evMnuId=M02", Pdc())
         Run("evOprtnTag=A;evUsrId=U2", Pdc())
