@@ -646,8 +646,10 @@ Public Class OM_PDC
                         strMsgCode = "P009"
                     ElseIf strRetVal(0) = "4" Then 'Conflict 
                         strMsgCode = "P010"
+                        StrRet(0) = "0"
                     ElseIf strRetVal(0) = "5" Then 'Deleted by Other User
                         strMsgCode = "P007"
+                        StrRet(0) = "0"
                     End If
 
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgCode, "PROCESS", _

@@ -75,6 +75,13 @@ Public Class PDCTests
     End Sub
 
     <Fact>
+    Public Sub MakerApprovingOwnChequesIsNotReportedAsDone()
+        Run("evOprtnTag=NC", Pdc())
+        Assert.Equal("0", Run("evOprtnTag=A", Pdc())(0))
+        Assert.Equal("N", Sql("SELECT Approved FROM SAM_tPDC"))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksChequesRejected()
         Run("evOprtnTag=NC", Pdc())
         Dim r = Run("evOprtnTag=R;evUsrId=U2", Pdc())
