@@ -429,10 +429,13 @@ Public Class OM_PDCCancel
                         strstatus = "P003"
                     ElseIf StrArr(0) = "3" Then
                         strstatus = "P009"
+                        StrRet(0) = "0"
                     ElseIf StrArr(0) = "4" Then
                         strstatus = "P010"
+                        StrRet(0) = "0"
                     ElseIf StrArr(0) = "5" Then
                         strstatus = "P007"
+                        StrRet(0) = "0"
                     End If
 
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strstatus, "PROCESS", objthedll.FNReadResource(strstatus, strLang, "MSG"), "")

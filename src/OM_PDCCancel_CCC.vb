@@ -401,7 +401,7 @@ Public Class OM_PDCCancel_CCC
                     strarrr = objuna.FnApprove(strunqid, strMnuID, strScrMVal, strScrVal, strUsrID, strDtTime)
 
                     ' "1" means the pending entry was found and approved. "2" to "5" map to the
-                    ' messages P003, P009, P010 and P007.
+                    ' messages P003, P009, P010 and P007, and "3" to "5" answer "0".
                     If strarrr(0) = "1" Then
                         dsAprv = objthedll.FnXMLToDS(strarrr(1), "")
                         dsold = objthedll.FnXMLToDS(CType(dsAprv.Tables(0).Rows(0)(0), String), "")
@@ -439,12 +439,15 @@ Public Class OM_PDCCancel_CCC
                         Else
                             If strarrr(0) = "3" Then
                                 strtmsg = "P009"
+                                StrRet(0) = "0"
                             Else
                                 If strarrr(0) = "4" Then
                                     strtmsg = "P010"
+                                    StrRet(0) = "0"
                                 Else
                                     If strarrr(0) = "5" Then
                                         strtmsg = "P007"
+                                        StrRet(0) = "0"
                                     End If
                                 End If
                             End If

@@ -106,6 +106,15 @@ Public MustInherit Class PDCCancelJobs
     End Sub
 
     <Fact>
+    Public Sub MakerApprovingOwnCancellationAnswersFailure()
+        Cheques()
+        Run("evOprtnTag=MC", Cancel(Choose("100001")))
+        Dim r = Run("evOprtnTag=A", Cancel())
+        Assert.Equal("0", r(0))
+        Assert.Equal("OY", StatusOf("100001"))
+    End Sub
+
+    <Fact>
     Public Sub CancellationChoosingNoOpenChequeIsRefusedWithV007()
         Cheques()
         Dim r = Run("evOprtnTag=MC", Cancel(Choose("999999")))
