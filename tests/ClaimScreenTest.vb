@@ -84,4 +84,26 @@ Public MustInherit Class ClaimScreenTest
         SeedClaims()
         Assert.Equal("CLM", Field(Screen().FnRtnListItem("ClaimTxnType", Filter()), "ItemCode"))
     End Sub
+
+    <Fact>
+    Public Sub ClaimButtonTakesAReasonWithAngleBrackets()
+        SeedClaims()
+        Dim r As String() = Screen().FnCallFrmUIEvent(Filter().Replace("<RPReason></RPReason>", "<RPReason>A&lt;b&gt;</RPReason>"), "BTNClaimProcess", "ServerClick")
+        Assert.Equal("-1", r(0))
+        Assert.Equal("A<b>", Field(r(1), "RPReason"))
+    End Sub
+
+    <Fact>
+    Public Sub ClaimButtonFiltersOnTransactionTypeWithAngleBrackets()
+        Sql("INSERT INTO LON_tClaim VALUES ('C4', '001', 'P1', 'A4', 'A<b>', '2026-12-02', 'Asha', '100')")
+        Dim r As String() = Screen().FnCallFrmUIEvent(Filter().Replace("<Txntype>CLM</Txntype>", "<Txntype>A&lt;b&gt;</Txntype>"), "BTNClaimProcess", "ServerClick")
+        Assert.Equal("-1", r(0))
+        Assert.Equal("C4", Field(r(2), "ClaimID"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteWhoseDataLayerFailsIsNotSwallowed()
+        Sql("DROP TABLE LON_tClaimExport")
+        Assert.ThrowsAny(Of Exception)(Function() Screen().FnDeleteFrmDB(Filter("evOprtnTag=D")))
+    End Sub
 End Class

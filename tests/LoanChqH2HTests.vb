@@ -30,14 +30,6 @@ Public Class LoanChqH2HTests
     End Sub
 
     <Fact>
-    Public Sub ClaimButtonTakesAReprintReasonWithAngleBrackets()
-        SeedClaims()
-        Dim r As String() = Screen().FnCallFrmUIEvent(Filter().Replace("<RPReason></RPReason>", "<RPReason>A&lt;b&gt;</RPReason>"), "BTNClaimProcess", "ServerClick")
-        Assert.Equal("-1", r(0))
-        Assert.Equal("A<b>", Field(r(1), "RPReason"))
-    End Sub
-
-    <Fact>
     Public Sub ReprintFetchListsTheClaimsExportedAlready()
         SeedClaims()
         SeedExported()
@@ -75,11 +67,5 @@ Public Class LoanChqH2HTests
             Call New DAComCon().FuncCloseConnection(Nothing)
         Next
         Assert.Equal("2", Sql("SELECT LastValue FROM FRW_tSequence WHERE Purpose = 'CHQ' AND BrID = '205'"))
-    End Sub
-
-    <Fact>
-    Public Sub DeleteWhoseDataLayerFailsIsNotSwallowed()
-        Sql("DROP TABLE LON_tClaimExport")
-        Assert.ThrowsAny(Of Exception)(Function() Screen().FnDeleteFrmDB(Filter("evOprtnTag=D")))
     End Sub
 End Class

@@ -43,18 +43,4 @@ Public Class Mult_DEP_APPROVALTests
         Assert.Equal("2", Sql("SELECT COUNT(*) FROM LON_tClaimApprv WHERE Status = 'R_1'"))
         Assert.Equal("-1", SetStep("C")(0))
     End Sub
-
-    <Fact>
-    Public Sub ClaimButtonTakesAReasonWithAngleBrackets()
-        SeedClaims()
-        Dim r As String() = Screen().FnCallFrmUIEvent(Filter().Replace("<RPReason></RPReason>", "<RPReason>A&lt;b&gt;</RPReason>"), "BTNClaimProcess", "ServerClick")
-        Assert.Equal("-1", r(0))
-        Assert.Equal("A<b>", Field(r(1), "RPReason"))
-    End Sub
-
-    <Fact>
-    Public Sub DeleteWhoseDataLayerFailsIsNotSwallowed()
-        Sql("DROP TABLE LON_tClaimExport")
-        Assert.ThrowsAny(Of Exception)(Function() Screen().FnDeleteFrmDB(Filter("evOprtnTag=D")))
-    End Sub
 End Class
