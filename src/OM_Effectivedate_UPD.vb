@@ -334,7 +334,7 @@ Public Class OM_Effectivedate_UPD
                         If strSeqcd = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "", "PROCESS", "Updated Successfully ")
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = strSeqcd
+                        StrLclRet(0) = "-1"
                         ' GC deletes the draft under strPKID in the same transaction as the queue
                         ' insert, so both commit or both roll back.
                         If (strmode = "GC") Then

@@ -376,7 +376,7 @@ Public Class OM_FAM_AMC
                         If Flag1 = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = Flag1
+                        StrLclRet(0) = "-1"
 
 
                         ' A submit from a draft deletes the draft inside the same transaction. If

@@ -411,7 +411,7 @@ Public Class OM_LON_CancelLmt
                         If strRetDraft = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = strRetDraft
+                        StrLclRet(0) = "-1"
                         'draft
                         If strmode = "GC" Then
                             StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)

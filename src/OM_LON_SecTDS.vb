@@ -314,7 +314,7 @@ Public Class OM_LON_SecTDS
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
 
-                        StrLclRet(0) = lclFlag
+                        StrLclRet(0) = "-1"
                         ' In GC the draft is deleted inside the same transaction. If the delete
                         ' fails, the queue insert above is rolled back as well.
                         If (strmode = "GC") Then

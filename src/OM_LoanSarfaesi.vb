@@ -444,7 +444,7 @@ Public  Class OM_LoanSarfaesi
                         If strlocal = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = strlocal
+                        StrLclRet(0) = "-1"
 
                         ' For GC the draft is deleted inside the same transaction as the queue
                         ' insert, so a failed delete rolls the insert back too.

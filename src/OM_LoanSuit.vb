@@ -433,7 +433,7 @@ Public Class OM_LoanSuit
                         If strDelResp = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                        StrLclRet(0) = strDelResp
+                        StrLclRet(0) = "-1"
 
                         ' The commit needs the queue insert and, for GC, the draft delete to have
                         ' returned "-1".
