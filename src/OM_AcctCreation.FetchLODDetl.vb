@@ -150,11 +150,11 @@ Partial Public Class OM_AcctCreation
                             LONtInstEnt.Rows(0).Item("DBrID") = ""
                             LONtInstEnt.TableName = "LON_tInstEnt"
                             dblLODIntDev = objTDSAct.Tables(0).Rows(0).Item("SanctionAmt")
-                            strBrIDDA = objTDSAct.Tables(3).Rows(0)("BrID_SAM_tLienRefDet")
-                            strPrdIDDA = objTDSAct.Tables(3).Rows(0)("PrdID_SAM_tLienRefDet")
-                            strAcctIDDA = objTDSAct.Tables(3).Rows(0)("AcctID_SAM_tLienRefDet")
-                            DblLienAmt = objTDSAct.Tables(3).Rows(0)("DepAmt")
-                            strDepDt = objTDSAct.Tables(3).Rows(0)("DepDt")
+                            strBrIDDA = objTDSAct.Tables("Table3").Rows(0)("BrID_SAM_tLienRefDet")
+                            strPrdIDDA = objTDSAct.Tables("Table3").Rows(0)("PrdID_SAM_tLienRefDet")
+                            strAcctIDDA = objTDSAct.Tables("Table3").Rows(0)("AcctID_SAM_tLienRefDet")
+                            DblLienAmt = objTDSAct.Tables("Table3").Rows(0)("DepAmt")
+                            strDepDt = objTDSAct.Tables("Table3").Rows(0)("DepDt")
                             'For Fetching DepInterest Rates and DepCurrencyID
                             strMthdLcl = .FnFetchROI(strUnqID, strBrIDDA, strPrdIDDA, strAcctIDDA)
                             ' The code is compared with a number here, not with the string "-1"

@@ -442,6 +442,15 @@ Public Class AcctCreationTests
     End Sub
 
     <Fact>
+    Public Sub ChangeOfLoanAgainstDepositWithoutChargesLoadsItsDeposit()
+        Assert.Equal("-1", Create("LSLOD", "13", "M02")(0))
+        Sql("DELETE FROM LON_tAcctCharges")
+        Dim m = Fetch("LSLOD", "13", "M", "1")
+        Assert.True(m(0) = "-1", "M: " & Codes(m(1)))
+        Assert.Contains("AcctID_SAM_tLienRefDet=""D1""", Field(m(1), "LODGrid_GrdXml"))
+    End Sub
+
+    <Fact>
     Public Sub LienIDsAreIssuedInTurn()
         Assert.Equal("1", Screen().FuncGenLienID(Nothing, "LienID"))
         Assert.Equal("2", Screen().FuncGenLienID(Nothing, "LienID"))
