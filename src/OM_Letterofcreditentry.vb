@@ -239,7 +239,7 @@ Public Class OM_Letterofcreditentry
                         FnAssignToDS(ds, "LstModDt", CType(strConDate, String))
                         FnAssignToDS(ds, "LstModBy", CType(struserid, String))
                         StrXMLDraft = objTheDll.FnDSToXML(ds)
-                        StrLclRet = objuna.FnInsertUnAuth(CType(strtime, String), CType(strMnu, String), CType(strchks, String), CType(strBrID1, String), CType(strAcctID, String), CType(struserid, String), CType(strConDate, String), StrOut)
+                        StrLclRet = objuna.FnInsertUnAuth(CType(strtime, String), CType(strMnu, String), CType(strchks, String), CType(strBrID1, String), CType(strAcctID, String), CType(struserid, String), CType(strConDate, String), StrXMLDraft)
                         If StrLclRet(0) <> "-1" Then
                             StrRet = "0"
                         End If

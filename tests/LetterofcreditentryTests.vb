@@ -86,6 +86,12 @@ Public Class LetterofcreditentryTests
     End Sub
 
     <Fact>
+    Public Sub ModifyOnApprovalMenuQueuesTheMakersStamp()
+        Run("evOprtnTag=MC", Entry())
+        Assert.Equal("U1", Field(Run("evOprtnTag=U", Entry("", pk:="1"))(1), "LstModBy"))
+    End Sub
+
+    <Fact>
     Public Sub ApprovalWritesTheQueuedEntryNotTheCheckersRequest()
         Run("evOprtnTag=MC", Entry())
         Assert.Equal("P003", Codes(Run("evOprtnTag=A;evUsrId=U2", Entry("OPEN"))(1)))
