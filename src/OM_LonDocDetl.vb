@@ -937,7 +937,7 @@ Public Class OM_LonDocDetl
                 'if record exist in UnAuthorized table FnSetUnAuthorize will call
                 If strRetval1(0) = "-1" Then
                     'It will check the record is Updating or Inserting in UnAuthoized table
-                    strRetval1 = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strLogDt, strUsrID)
+                    strRetval1 = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strOprBrID, strLogDt, strUsrID)
                     If strRetval1(0) = "0" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E002", "Error", objTTDepr.FNReadResource("E002", strLang, "MSG"))
 
