@@ -121,7 +121,7 @@ Partial Public Class OM_ReceiptNoModification
             ObjBL.ScrXmlSchema = _ScrXmlSchema
             Select Case strOPRTN
                 Case "M"
-                    FnGetARCAmtchkk = objDAL.FnGetARCAmt(strUnqID, BranchID, ProductID, AcctID, ReceiptNO)
+                    FnGetARCAmtchkk = objDAL.FnGetARCAmt(UniqueId, BranchID, ProductID, AcctID, ReceiptNO)
                     If FnGetARCAmtchkk(0) = "-1" Then
                         Dim dstemp1 As DataSet = objthedll.FnXMLToDS(FnGetARCAmtchkk(1), "")
                         FnGetARCAmtchkk(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
@@ -135,7 +135,7 @@ Partial Public Class OM_ReceiptNoModification
                         Return FnGetARCAmtchkk
                     End If
 
-                    FnGetARCAmtchkk = objDAL.FnGetARCAmtchkk(strUnqID, BranchID, ProductID, AcctID, ReceiptNO)
+                    FnGetARCAmtchkk = objDAL.FnGetARCAmtchkk(UniqueId, BranchID, ProductID, AcctID, ReceiptNO)
                     If FnGetARCAmtchkk(0) = "-1" Then
                         Dim dstemp1 As DataSet = objthedll.FnXMLToDS(FnGetARCAmtchkk(1), "")
                         ds.Tables("TblControl").Rows(0).Item("NewReceiptNo") = dstemp1.Tables(0).Rows(0).Item("NoOfChk")
@@ -177,7 +177,7 @@ Partial Public Class OM_ReceiptNoModification
                         FnGetARCAmtchkk(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
                         Return FnGetARCAmtchkk
                     End If
-                    FnGetARCAmtchkk = objDAL.FnGetARCAmt(strUnqID, BranchID, ProductID, AcctID, ReceiptNO)
+                    FnGetARCAmtchkk = objDAL.FnGetARCAmt(UniqueId, BranchID, ProductID, AcctID, ReceiptNO)
                     If FnGetARCAmtchkk(0) = "-1" Then
                         Dim dstemp1 As DataSet = objthedll.FnXMLToDS(FnGetARCAmtchkk(1), "")
                         FnGetARCAmtchkk(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
@@ -190,7 +190,7 @@ Partial Public Class OM_ReceiptNoModification
                         ObjDB.FuncCloseConnection(UniqueId)
                         Return FnGetARCAmtchkk
                     End If
-                    FnGetARCAmtchkk = objDAL.FnGetARCAmtchk(strUnqID, BranchID, ProductID, AcctID, ReceiptNO)
+                    FnGetARCAmtchkk = objDAL.FnGetARCAmtchk(UniqueId, BranchID, ProductID, AcctID, ReceiptNO)
                     If FnGetARCAmtchkk(0) = "-1" Then
                         Dim dstemp1 As DataSet = objthedll.FnXMLToDS(FnGetARCAmtchkk(1), "")
                         ds.Tables("TblControl").Rows(0).Item("NewReceiptNo") = dstemp1.Tables(0).Rows(0).Item("NoOfChk")

@@ -155,7 +155,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
             Select Case strOPRTN
 
                 Case "M" 'Modify
-                    retval11 = objDAL.FnGetARCAmt(strUnqID, strBrId, strPrdId, strAcctId, strReceiptNo)
+                    retval11 = objDAL.FnGetARCAmt(UniqueId, strBrId, strPrdId, strAcctId, strReceiptNo)
                     If retval11(0) = "-1" Then
                         dsARCMain11 = objthedll.FnXMLToDS(retval11(1), "")
 
@@ -175,7 +175,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
                         Return retval11
                     End If
 
-                    retval11 = objDAL.FnGetARCAmtchkk(strUnqID, strBrId, strPrdId, strAcctId, strReceiptNo)
+                    retval11 = objDAL.FnGetARCAmtchkk(UniqueId, strBrId, strPrdId, strAcctId, strReceiptNo)
                     If retval11(0) = "-1" Then
                         dsARCMain11 = objthedll.FnXMLToDS(retval11(1), "")
 
@@ -228,7 +228,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
                         Return retval11
                     End If
 
-                    retval11 = objDAL.FnGetARCAmt(strUnqID, strBrId, strPrdId, strAcctId, strReceiptNo)
+                    retval11 = objDAL.FnGetARCAmt(UniqueId, strBrId, strPrdId, strAcctId, strReceiptNo)
                     If retval11(0) = "-1" Then
                         dsHis1 = objthedll.FnXMLToDS(retval11(1), "")
 
@@ -248,7 +248,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
                         Return retval11
                     End If
 
-                    retval11 = objDAL.FnGetARCAmtchk(strUnqID, strBrId, strPrdId, strAcctId, strReceiptNo)
+                    retval11 = objDAL.FnGetARCAmtchk(UniqueId, strBrId, strPrdId, strAcctId, strReceiptNo)
                     If retval11(0) = "-1" Then
                         dsHis1 = objthedll.FnXMLToDS(retval11(1), "")
 
