@@ -189,7 +189,7 @@ Public Class OM_Mult_DEP_Approval
                             XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                             strRetarr(1) = XMLStr
                         Else
-                            strRetarr = objdal.FnFetchChqprint(strunqid, strUsrID, strfrmdt, strtodt, strtxntyp, strchqprnt, strprdid, stracctid, tcbobank, strmode)
+                            strRetarr = objdal.FnFetchChqprint(strunqid, strbrid, strfrmdt, strtodt, strtxntyp, strchqprnt, strprdid, stracctid, tcbobank, strmode)
                             strRetarr(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrLclRet(1))
                             strRetarr(0) = "-1"
                             ds.Tables("SAM_tClaim").Rows(0)("Validate") = "N"

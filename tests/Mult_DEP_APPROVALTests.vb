@@ -26,6 +26,14 @@ Public Class Mult_DEP_APPROVALTests
     End Sub
 
     <Fact>
+    Public Sub CheckerSeesTheBranchsSentClaimsInModify()
+        SeedClaims()
+        SetStep("C")
+        Dim m = CType(Screen().FnFetchFrmDB(Filter("evOprtnTag=M;evUsrId=U2")), String())
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(m(2), "<ClaimID>").Count)
+    End Sub
+
+    <Fact>
     Public Sub MakerCannotApproveOwnClaims()
         SeedClaims()
         SetStep("C")

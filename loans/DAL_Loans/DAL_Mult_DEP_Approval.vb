@@ -18,22 +18,22 @@ Namespace DAL_Loans
         End Function
 
         ''' <summary>
-        ''' {"-1", "", rows}. In mode "M" the claims of the period that the user strBrOrUsr sent for
-        ''' approval and that wait for it; else the claims of the branch strBrOrUsr still to export
-        ''' that were not sent. At most strTot of them.
+        ''' {"-1", "", rows}. In mode "M" the claims of the period of the branch strBrID that were sent
+        ''' for approval and wait for it; else the claims of the branch still to export that were not
+        ''' sent. At most strTot of them.
         ''' </summary>
-        Public Function FnFetchChqprint(ByVal strUnqID As String, ByVal strBrOrUsr As String, ByVal strFromDate As String, ByVal strToDate As String, ByVal strTxnType As String,
+        Public Function FnFetchChqprint(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFromDate As String, ByVal strToDate As String, ByVal strTxnType As String,
                                         ByVal strTot As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strCBObank As String, ByVal strMode As String) As String()
             Dim ds As DataSet
             If strMode = "M" Then
                 Dim intTot As Integer
                 If Not Integer.TryParse(strTot, intTot) OrElse intTot <= 0 Then intTot = -1
                 ds = DataAccess.FnGetDataSet(strUnqID, "SAM_tClaim", "SELECT c.ClaimID, c.BrID, c.PrdID, c.AcctID, c.TxnType, c.TxnDt, c.Payee, c.Amount FROM LON_tClaim c " &
-                    "JOIN LON_tClaimApprv a ON a.ClaimID = c.ClaimID WHERE a.Status = 'C' AND a.MkrBy = @u AND c.TxnDt BETWEEN @f AND @t AND (@x = '' OR c.TxnType = @x) " &
+                    "JOIN LON_tClaimApprv a ON a.ClaimID = c.ClaimID WHERE a.Status = 'C' AND a.BrID = @b AND c.TxnDt BETWEEN @f AND @t AND (@x = '' OR c.TxnType = @x) " &
                     "AND (@p = '' OR c.PrdID = @p) AND (@a = '' OR c.AcctID = @a) ORDER BY c.TxnDt, c.ClaimID LIMIT @n",
-                    "@u", strBrOrUsr, "@f", FnDateIso(strFromDate), "@t", FnDateIso(strToDate), "@x", If(strTxnType, ""), "@p", If(strPrdID, ""), "@a", If(strAcctID, ""), "@n", intTot)
+                    "@b", strBrID, "@f", FnDateIso(strFromDate), "@t", FnDateIso(strToDate), "@x", If(strTxnType, ""), "@p", If(strPrdID, ""), "@a", If(strAcctID, ""), "@n", intTot)
             Else
-                ds = FnClaims(strUnqID, strBrOrUsr, strFromDate, strToDate, strTxnType, strPrdID, strAcctID, "", "P")
+                ds = FnClaims(strUnqID, strBrID, strFromDate, strToDate, strTxnType, strPrdID, strAcctID, "", "P")
                 For Each r As DataRow In ds.Tables(0).Select()
                     If FnSent(strUnqID, FnVal(r, "ClaimID")) Then ds.Tables(0).Rows.Remove(r)
                 Next
