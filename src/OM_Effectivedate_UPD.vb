@@ -462,7 +462,7 @@ Public Class OM_Effectivedate_UPD
                             TxnFlag = False
                             StrRet(0) = "0"
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And strsuna(0) = "-1" Then
                             statusitem = "P003"
                         Else
                             statusitem = "E014"

@@ -555,9 +555,9 @@ Public Class OM_FAM_AMC
                             TxnFlag = False
                             StrRet(0) = "0"
                         End If
-                        ' The message follows the posting result alone, even when the pending row
-                        ' could not be removed.
-                        If StrLclRet(0) = "-1" Then
+                        ' The message follows the posting and the removal of the pending row
+                        ' together: P003 only when both succeeded.
+                        If StrLclRet(0) = "-1" And arrDel(0) = "-1" Then
                             strMsg = "P003"
                         Else
                             strMsg = "E014"

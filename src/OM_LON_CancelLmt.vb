@@ -564,7 +564,7 @@ Public Class OM_LON_CancelLmt
                             StrRet(0) = "0"
                         End If
 
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And myGroup1(0) = "-1" Then
                             strMsgID = "P003"
 
                         Else

@@ -664,7 +664,7 @@ Public Class OM_LON_Prdchange
                             StrRet(0) = "0"
                         End If
 
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And arrRetSUAval(0) = "-1" Then
 
                             strErrCode = "P003"
                         Else

@@ -467,7 +467,7 @@ Public Class OM_LON_Provision
                             TxnFlag = False
                             StrRet(0) = "0"
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And strdelunauth(0) = "-1" Then
                             strcode = "P003"
                         Else
                             strcode = "E014"

@@ -436,9 +436,9 @@ Public Class OM_LON_SecTDS
                             StrRet(0) = "0"
                         End If
 
-                        ' The message depends only on the live update: P003 when it succeeded,
-                        ' E014 otherwise.
-                        If StrLclRet(0) = "-1" Then
+                        ' The message follows the commit: P003 when the live update and the queue
+                        ' delete both succeeded, E014 otherwise.
+                        If StrLclRet(0) = "-1" And dsAuth(0) = "-1" Then
                             strMsgTag = "P003"
                         Else
                             strMsgTag = "E014"

@@ -573,9 +573,9 @@ Public  Class OM_LoanSarfaesi
                             TxnFlag = False
                             StrRet(0) = "0"
                         End If
-                        ' The message reflects the posting result only: P003 on success, E014
-                        ' otherwise, even when only the queue delete failed.
-                        If StrLclRet(0) = "-1" Then
+                        ' The message follows the commit: P003 when posting and the queue delete
+                        ' both succeeded, E014 otherwise.
+                        If StrLclRet(0) = "-1" And strOprRetVal(0) = "-1" Then
                             strmsgcode = "P003"
                         Else
                             strmsgcode = "E014"

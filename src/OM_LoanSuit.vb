@@ -580,9 +580,9 @@ Public Class OM_LoanSuit
                             TxnFlag = False
                             StrRet(0) = "0"
                         End If
-                        ' The message reflects the update result only, even when the queue delete
-                        ' caused the rollback.
-                        If StrLclRet(0) = "-1" Then
+                        ' The message follows the commit: E014 also when the queue delete caused
+                        ' the rollback.
+                        If StrLclRet(0) = "-1" And strUnAuthresult(0) = "-1" Then
                             strMsgID = "P003"
                         Else
                             strMsgID = "E014"

@@ -635,7 +635,7 @@ Public Class OM_PDC
 
                         ' A failed update is replied as E014 even though FnApprove accepted the
                         ' entry.
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And strDelRet(0) = "-1" Then
                             strMsgCode = "P003"
                         Else
                             strMsgCode = "E014"

@@ -706,7 +706,7 @@ Public Class OM_PDCBatch
                                 TxnFlag = False
                                 StrRet(0) = "0"
                             End If
-                            If StrLclRet(0) = "-1" Then
+                            If StrLclRet(0) = "-1" And strResult(0) = "-1" Then
                                 StrMsgID = "P003"
                             Else
                                 StrMsgID = "E014"

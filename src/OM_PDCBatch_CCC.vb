@@ -728,7 +728,7 @@ Public Class OM_PDCBatch_CCC
                                 TxnFlag = False
                                 StrRet(0) = "0"
                             End If
-                            If StrLclRet(0) = "-1" Then
+                            If StrLclRet(0) = "-1" And strDelArr(0) = "-1" Then
                                 strMsgCd = "P003"
                             Else
                                 strMsgCd = "E014"

@@ -418,9 +418,9 @@ Public Class OM_PDCCancel
                             TxnFlag = False
                             StrRet(0) = "0"
                         End If
-                        ' The message follows only the update result: P003 on success, E014
+                        ' The message follows the commit: P003 when both succeeded, E014
                         ' otherwise.
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And StrArr(0) = "-1" Then
                             strstatus = "P003"
                         Else
                             strstatus = "E014"

@@ -427,7 +427,7 @@ Public Class OM_PDCCancel_CCC
                             objDATxn.FuncRollbackTransaction(strunqid) : TxnFlag = False : StrRet(0) = "0"
                         End If
 
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And strarrDel(0) = "-1" Then
                             strtmsg = "P003"
                         Else
                             strtmsg = "E014"

@@ -680,9 +680,9 @@ Public Class OM_PDCScreen_EMP
                                 TxnFlag = False
                                 StrRet(0) = "0"
                             End If
-                            ' The message depends only on the FnUpdPDC result, whatever happened
-                            ' with the pending delete.
-                            If StrLclRet(0) = "-1" Then
+                            ' The message follows the commit: P003 only when FnUpdPDC and the
+                            ' pending delete both succeeded.
+                            If StrLclRet(0) = "-1" And arUnAuth(0) = "-1" Then
                                 strsts = "P003"
                             Else
                                 strsts = "E014"

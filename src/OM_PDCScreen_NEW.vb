@@ -520,7 +520,7 @@ Public Class OM_PDCScreen_NEW
                                 TxnFlag = False
                                 StrRet(0) = "0"
                             End If
-                            If StrLclRet(0) = "-1" Then
+                            If StrLclRet(0) = "-1" And Strunauth(0) = "-1" Then
 
                                 msgcode = "P003"
                             Else
