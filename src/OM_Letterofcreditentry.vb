@@ -286,7 +286,7 @@ Public Class OM_Letterofcreditentry
                         strXmlDraft = objTheDll.FnDSToXML(ds)
                         StrLclRet = objdal.FuncUpdLCDet(CType(strtime, String), StrBrID, strPrdID, StrAcID, strXmlDraft)
                         strLclRet1 = objuna.FnDeleteUnAuth(CType(strtime, String), CType(strMnu, String), CType(strchks, String), CType(strBrID1, String))
-                        If strLclRet1(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And strLclRet1(0) = "-1" Then
                             StrEventName = "P003"
                         Else
                             StrEventName = "E001"

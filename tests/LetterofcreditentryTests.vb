@@ -123,6 +123,15 @@ Public Class LetterofcreditentryTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfALetterThatIsGoneIsNotReportedApproved()
+        Run("evOprtnTag=MC", Entry())
+        Sql("DELETE FROM LON_tLCCreation WHERE AcctID = '1'")
+        Dim a = Run("evOprtnTag=A;evUsrId=U2", Entry())
+        Assert.Equal("0", a(0))
+        Assert.Equal("E001", Codes(a(1)))
+    End Sub
+
+    <Fact>
     Public Sub DeleteAndUIEventGiveTheScreenBack()
         Dim d = Run("evOprtnTag=D", Entry())
         Assert.Equal("-1", d(0))
