@@ -704,7 +704,7 @@ Public Class OM_LetterOfCredit
                         ' back together.
                         retvalun = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, strBrID)
 
-                        If retvalun(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
                             strscrerr = "P003"
                         Else
                             strscrerr = "E001"

@@ -588,7 +588,7 @@ Public Class OM_SectorType
 
                         retvalun = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
 
-                        If retvalun(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And retvalun(0) = "-1" Then
                             msgid = "P003"
                         Else
                             msgid = "E001"

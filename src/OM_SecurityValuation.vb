@@ -394,7 +394,7 @@ Public Class OM_SecurityValuation
                         StringXml = objthedll.FnDSToXML(inds)
                         StrLclRet = objDAL.FnUPDSecDetl(strScrID, strUnqID, StringXml, strLogDt, strUsrID, AllowOverride, Auth, ChkAuth)
                         RetString = objuna.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, StrOprBrID)
-                        If RetString(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And RetString(0) = "-1" Then
                             Msg = "P003"
                         Else
                             Msg = "E014"

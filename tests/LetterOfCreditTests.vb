@@ -152,6 +152,15 @@ Public Class LetterOfCreditTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfALetterThatIsGoneIsNotReportedApproved()
+        Run("evOprtnTag=NC", LC())
+        Sql("DELETE FROM LON_tLCCreation")
+        Dim a = Run("evOprtnTag=A;evUsrId=U2", LC())
+        Assert.Equal("0", a(0))
+        Assert.Equal("E001", Codes(a(1)))
+    End Sub
+
+    <Fact>
     Public Sub RejectMarksTheEntryRejected()
         Run("evOprtnTag=NC", LC())
         Assert.Equal("P004", Codes(Run("evOprtnTag=R;evUsrId=U2", LC())(1)))

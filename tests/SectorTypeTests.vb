@@ -94,6 +94,15 @@ Public Class SectorTypeTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfASectorThatIsGoneIsNotReportedApproved()
+        Run("evOprtnTag=NC", Sector("1"))
+        Sql("DELETE FROM LON_tSectorType")
+        Dim a = Run("evOprtnTag=A;evUsrId=U2", Sector("1", pk:="1"))
+        Assert.Equal("0", a(0))
+        Assert.Equal("E001", Codes(a(1)))
+    End Sub
+
+    <Fact>
     Public Sub MakerCannotApproveOwnEntry()
         Run("evOprtnTag=NC", Sector("1"))
         Dim a = Run("evOprtnTag=A", Sector("1", pk:="1"))

@@ -62,6 +62,15 @@ Public Class SecurityValuationTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfAValuationThatIsGoneIsNotReportedApproved()
+        Run("evOprtnTag=NC", Val())
+        Sql("DELETE FROM LON_tSecValuation")
+        Dim a = Run("evOprtnTag=A;evUsrId=U2", Val())
+        Assert.Equal("0", a(0))
+        Assert.Equal("E014", Codes(a(1)))
+    End Sub
+
+    <Fact>
     Public Sub CreateWithoutSecurityIsRefusedWithV002()
         Assert.Equal("V002", Codes(Run("evOprtnTag=NC", Val("SecID="))(1)))
         Assert.Equal("0", Sql("SELECT COUNT(*) FROM LON_tSecValuation"))
