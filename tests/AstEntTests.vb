@@ -144,6 +144,13 @@ Public Class AstEntTests
     End Sub
 
     <Fact>
+    Public Sub DeleteOfAssetNoLongerOnFileTellsV023()
+        Approved("1")
+        Run("evOprtnTag=D", Asset("1"))
+        Assert.Equal("V023", Codes(Run("evOprtnTag=D", Asset("1"))(1)))
+    End Sub
+
+    <Fact>
     Public Sub DeleteWithoutControlTableIsNotSwallowed()
         Approved("1")
         Dim t = Asset("1")
