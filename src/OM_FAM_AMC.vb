@@ -710,6 +710,8 @@ Public Class OM_FAM_AMC
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
+                Else
+                    StrErrMsg = StrLclRet(1)
                 End If
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

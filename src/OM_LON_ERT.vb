@@ -732,6 +732,8 @@ Public Class OM_LON_ERT
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
+                    Else
+                        StrErrMsg = StrLclRet(1)
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

@@ -600,6 +600,8 @@ Public Class OM_LON_Provision
                         TxnFlag = False
                     End If
 
+                Else
+                    StrErrMsg = StrLclRet(1)
                 End If
 
             End If

@@ -758,6 +758,8 @@ Public  Class OM_LoanSarfaesi
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
+                Else
+                    StrErrMsg = StrLclRet(1)
                 End If
             End If
 

@@ -92,6 +92,11 @@ Public MustInherit Class AcctEntryTest
     End Sub
 
     <Fact>
+    Public Sub DeleteOfEntryNotOnFileTellsV023()
+        Assert.Equal("V023", Codes(Run("evOprtnTag=D", Entry("A1", ""))(1)))
+    End Sub
+
+    <Fact>
     Public Sub SecurityCheckEventTogglesTask()
         Dim r = Screen().FnCallFrmUIEvent(Req("", Entry("A1", "")), "SecAmtChk", "onchange")
         Assert.Equal("TSK_DSB", Field(r(1), "evTASKNAME"))
