@@ -515,6 +515,8 @@ Public Class OM_LoanChqH2H
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
+                Else
+                    StrErrMsg = StrLclRet(1)
                 End If
 
 

@@ -259,6 +259,8 @@ Public Class OM_PREMETCALC
                     StrLclRet(1) = StrErrMsg
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     If StrLclRet(0) = "-1" Then objDATxn.FuncCommitTransaction(strunqid) : TxnFlag = False : StrLclRet(0) = "-1" Else : objDATxn.FuncRollbackTransaction(strunqid) : TxnFlag = False
+                Else
+                    StrErrMsg = StrLclRet(1)
                 End If
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

@@ -69,6 +69,11 @@ Public MustInherit Class ClaimScreenTest
     End Sub
 
     <Fact>
+    Public Sub DeleteWithNothingExportedTellsV023()
+        Assert.Equal("V023", Codes(Screen().FnDeleteFrmDB(Filter("evOprtnTag=D"))(1)))
+    End Sub
+
+    <Fact>
     Public Sub ClaimButtonsListEveryClaimWithExportState()
         SeedClaims()
         SeedExported()
