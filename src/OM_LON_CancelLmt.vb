@@ -762,6 +762,8 @@ Public Class OM_LON_CancelLmt
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
+                Else
+                    StrErrMsg = StrLclRet(1)
                 End If
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

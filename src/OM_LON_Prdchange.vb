@@ -853,6 +853,8 @@ Public Class OM_LON_Prdchange
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
+                Else
+                    StrErrMsg = StrLclRet(1)
                 End If
 
             End If

@@ -115,6 +115,11 @@ Public Class Effectivedate_UPDTests
     End Sub
 
     <Fact>
+    Public Sub DeleteOfUpdateNotOnFileTellsV023()
+        Assert.Equal("V023", Codes(Run("evOprtnTag=D")(1)))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedChangedFetchedAndCreated()
         Assert.Equal("P005", Codes(Run("evOprtnTag=NF")(1)))
         Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Upd("02/03/2026", pk:="1"))(1)))

@@ -119,6 +119,11 @@ Public Class LON_CancelLmtTests
     End Sub
 
     <Fact>
+    Public Sub DeleteOfCancellationNotOnFileTellsV023()
+        Assert.Equal("V023", Codes(Run("evOprtnTag=D")(1)))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedChangedFetchedAndCreated()
         Assert.Equal("P005", Codes(Run("evOprtnTag=NF")(1)))
         Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Ert("35000", pk:="1"))(1)))

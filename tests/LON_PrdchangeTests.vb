@@ -104,6 +104,11 @@ Public Class LON_PrdchangeTests
     End Sub
 
     <Fact>
+    Public Sub DeleteOfRequestNotOnFileTellsV023()
+        Assert.Equal("V023", Codes(Run("evOprtnTag=D")(1)))
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedChangedFetchedAndCreated()
         Assert.Equal("P005", Codes(Run("evOprtnTag=NF")(1)))
         Assert.Equal("P005", Codes(Run("evOprtnTag=GF", Chg("Better rate", "1"))(1)))
