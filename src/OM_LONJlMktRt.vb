@@ -244,8 +244,10 @@ Public Class OM_LONJlMktRt
                         dsby = ds.Copy
                         FnAssignToDS(dsby, "LSTMODDT", strCrtdDt)
                         FnAssignToDS(dsby, "LSTMODBY", strCrtdBy)
-                        objdal.FuncLON_sUpdJwlMktRtVal(struniqueid, strmode, strXml, allowoverride)
-                        If Not _ParentMnuId = "" Then
+                        StrLclRet = objdal.FuncLON_sUpdJwlMktRtVal(struniqueid, strmode, strXml, allowoverride)
+                        If StrLclRet(0) <> "-1" Then
+                            ' The rate was not marked, so nothing is queued.
+                        ElseIf Not _ParentMnuId = "" Then
                             StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid)
                             If StrLclRet(0) = "0" Then
                                 StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, _ParentXML)

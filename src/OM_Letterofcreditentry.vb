@@ -265,6 +265,8 @@ Public Class OM_Letterofcreditentry
                     strtime = struserid + strscr + strtime
                     StrCnStr = objBbkConfig.GetCnStr
                     objtxn.FuncCreateConnection(CType(strtime, String), StrCnStr)
+                    objtxn.FuncBeginTransaction(CType(strtime, String), DAComCon.UdtTransactionLevel.ReadCommitted)
+                    TxnFlag = True
                     FnAssignToDS(ds, "LstApprvdBy", CType(struserid, String))
                     FnAssignToDS(ds, "LstApprvdDt", CType(strConDate, String))
                     FnAssignToDS(ds, "ApprvdBy", CType(struserid, String))
@@ -309,7 +311,7 @@ Public Class OM_Letterofcreditentry
                         StrEventName = "P008"
                     End If
                     ' Codes "2" to "5" approve nothing.
-                    If strchkapp(0) <> "1" Then StrRet = "0"
+                    If strchkapp(0) <> "1" Then StrRet = "0" : objtxn.FuncRollbackTransaction(CType(strtime, String)) : TxnFlag = False
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrEventName, "PROCESS", objTheDll.FNReadResource(StrEventName, strLang, "MSG"), "")
                     strResult(0) = StrRet
                     strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)

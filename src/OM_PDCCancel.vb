@@ -352,9 +352,14 @@ Public Class OM_PDCCancel
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, stropbrid, strid, emp_cod, "", strCrtdBy, LogDt, objtheysdll.FnDSToXML(ds))    ' Inserting Unauthorize Table
                     End If
 
-                    objDATxn.FuncCommitTransaction(strunqid)
-                    TxnFlag = False
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
+                    If StrLclRet(0) = "-1" Then
+                        objDATxn.FuncCommitTransaction(strunqid)
+                        TxnFlag = False
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
+                    Else
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                        StrRet(0) = "0"
+                    End If
                     StrLclRet(1) = StrErrMsg
 
                 ' Business rules run before the transaction opens, so a rule failure needs no

@@ -358,8 +358,13 @@ Public Class OM_PDCCancel_CCC
                             'Insert Unauth table
                             StrLclRet = objuna.FnInsertUnAuth(strunqid, strLclMnuID, strLclScrMVal, strEvBrID, "", strCrtdBy, strLogDt, objtheysdll.FnDSToXML(ds))
                         End If
-                        objDATxn.FuncCommitTransaction(strunqid) : TxnFlag = False
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
+                        If StrLclRet(0) = "-1" Then
+                            objDATxn.FuncCommitTransaction(strunqid) : TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
+                        Else
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
+                            StrRet(0) = "0"
+                        End If
                         StrLclRet(1) = StrErrMsg
                     End If
                 Case "A"

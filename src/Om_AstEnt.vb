@@ -483,6 +483,7 @@ Public Class Om_AstEnt
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
 
                     Else

@@ -100,6 +100,12 @@ Public Class LONJlMktRtTests
     End Sub
 
     <Fact>
+    Public Sub ModifyConfirmOfDateWithoutRateIsNotQueued()
+        Assert.Equal("0", Run("evOprtnTag=MC", Rate("5300"))(0))
+        Assert.Equal("0", Sql("SELECT COUNT(*) FROM FRW_tUnAuth"))
+    End Sub
+
+    <Fact>
     Public Sub ViewAndHistoryShowStoredVersions()
         Approved()
         Run("evOprtnTag=MC;evMnuId=M02", Rate("5300"))

@@ -129,6 +129,7 @@ Public Class LetterofcreditentryTests
         Dim a = Run("evOprtnTag=A;evUsrId=U2", Entry())
         Assert.Equal("0", a(0))
         Assert.Equal("E001", Codes(a(1)))
+        Assert.Equal("P", Sql("SELECT Status FROM FRW_tUnAuth"))
     End Sub
 
     <Fact>
