@@ -128,7 +128,7 @@ Partial Public Class OM_AcctCreation
                         strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, _
                             "P009", "Process", _
                              objTDll.FNReadResource("P009", strlang, "MSG"), "")
-                        strArray(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
+                        strMehod(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strErrMsg)
                     Else
 
                         ' Any code other than "-1" or "6" from the unauthorised lookup falls back

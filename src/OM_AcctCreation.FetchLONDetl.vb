@@ -200,10 +200,13 @@ Partial Public Class OM_AcctCreation
                                 dt_Control = New DataTable
 
                                 dt_Control.Columns.Add("JLDetlGrid_GrdXml", Type.GetType("System.String"))
+                                dt_Control.Columns.Add("NewAccountID", Type.GetType("System.String"))
                                 drNew = dt_Control.NewRow()
                                 dt_Control.Rows.Add(drNew)
+                                dt_Control.Rows(0)("NewAccountID") = FuncGenCode(strUnqID, objTDll.FnXMLToDS(strPurpose(1), "").Tables(0).Rows(0)("AutoGenPurp"), strBrID)
 
                                 Dim dt As New DataTable
+                                dsDtl.Tables(3).Rows(0)("Coll_ID") = FuncGenCode(strUnqID, "COLT", strBrID)
                                 dt = dsDtl.Tables(3).Copy()
                                 ' dsret1 starts empty, and only one path runs per call. That makes
                                 ' Tables(0) the table just added, which is renamed ITEMDET.

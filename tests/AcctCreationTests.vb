@@ -342,6 +342,17 @@ Public Class AcctCreationTests
         Assert.Equal("1", Sql("SELECT OldAcctID FROM LON_tInstEnt WHERE AcctID = '2'"))
     End Sub
 
+    <Fact>
+    Public Sub RenewalOfStoredGoldLoanWithChargesIssuesIdsOfItsOwn()
+        Assert.Equal("-1", Create("LSJL", "12", "M02")(0))
+        Sql("DELETE FROM FRW_tUnAuth")
+        Sql("INSERT INTO LON_tAcctCharges (BrID, PrdID, AcctID, ChargeID) VALUES ('001', '12', '1', '1')")
+        Dim n = Screen().FnFetchFrmDB(Acct("evOprtnTag=N;evScrId=LS11;evMnuId=M02", "LON_tInstEnt.PrdID=12", "LON_tInstEnt.AcctID=1"))
+        Assert.True(n(0) = "-1", Codes(n(1)))
+        Assert.Equal("-1", Screen().FnSetToDB(SetTag(n(1), "NC"), False)(0))
+        Assert.Equal("2", Sql("SELECT GROUP_CONCAT(DISTINCT Coll_ID) FROM LON_tJLDetl WHERE AcctID = '2'"))
+    End Sub
+
     <Theory, MemberData(NameOf(Renewals))>
     Public Sub RenewalOnApprovalMenuIsApproved(ByVal scr As String)
         Dim r = Screen().FnSetToDB(SetTag(Renewal(scr, "M01"), "NC"), False)
@@ -448,6 +459,15 @@ Public Class AcctCreationTests
         Dim m = Fetch("LSLOD", "13", "M", "1")
         Assert.True(m(0) = "-1", "M: " & Codes(m(1)))
         Assert.Contains("AcctID_SAM_tLienRefDet=""D1""", Field(m(1), "LODGrid_GrdXml"))
+    End Sub
+
+    <Fact>
+    Public Sub ChangeOfLoanAgainstDepositWaitingInAnotherBranchTellsP009()
+        Assert.Equal("-1", Create("LSLOD", "13", "M02")(0))
+        Sql("INSERT INTO FRW_tUnAuth (MnuID, ScrMVal, BrID, ScrXml, CrtdBy, CrtdDt, Status) VALUES ('M02', '001|13|1', '002', '<x/>', 'U3', '2026-12-15 09:00:00', 'P')")
+        Dim m = Fetch("LSLOD", "13", "M", "1")
+        Assert.Equal("0", m(0))
+        Assert.Equal("P009", Codes(m(1)))
     End Sub
 
     <Fact>
