@@ -296,8 +296,9 @@ Public Class OM_LoanChqH2H
             StrRet = objdal.FnExport(UniqueId, strxml, StrCtdBy, StrCtdDt, sptype)
             Return StrRet
         Catch ex As Exception
-            objDATxn.FuncCloseConnection(UniqueId)
             Throw
+        Finally
+            objDB.FuncCloseConnection(UniqueId)
         End Try
 
 
@@ -326,8 +327,9 @@ Public Class OM_LoanChqH2H
             StrRet = objdal.FnExport(UniqueId, strxml, StrCtdBy, StrCtdDt, sptype)
             Return StrRet
         Catch ex As Exception
-            objDATxn.FuncCloseConnection(UniqueId)
             Throw
+        Finally
+            objDB.FuncCloseConnection(UniqueId)
         End Try
 
 
@@ -357,8 +359,9 @@ Public Class OM_LoanChqH2H
             StrRet = objdal.FnExport(UniqueId, strxml, StrCtdBy, StrCtdDt, sptype)
             Return StrRet
         Catch ex As Exception
-            objDATxn.FuncCloseConnection(UniqueId)
             Throw
+        Finally
+            objDB.FuncCloseConnection(UniqueId)
         End Try
 
 

@@ -542,8 +542,9 @@ Public Class OM_PREMETCALC
             StrRet = objdal.FnExport(UniqueId, strxml, StrCtdBy, StrCtdDt)
             Return StrRet
         Catch ex As Exception
-            objDATxn.FuncCloseConnection(UniqueId)
             Throw
+        Finally
+            objDB.FuncCloseConnection(UniqueId)
         End Try
 
     End Function

@@ -216,7 +216,8 @@ Public Class OM_SecurityValuation
             FnFetchFrmDB = RetStr
         Catch ex As Exception
             Throw
-
+        Finally
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
 

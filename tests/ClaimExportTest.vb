@@ -7,16 +7,16 @@ Public MustInherit Class ClaimExportTest
 
     Protected MustOverride Function Export() As String()
 
-    ''' <summary>Closes the connection that an export leaves open under its key (screen, user, time).</summary>
-    Protected Shared Sub CloseExport()
-        Call New DAComCon().FuncCloseConnection("LS01U12026-12-15 10:00:00")
+    ''' <summary>The export has closed its connection (key: screen, user, time).</summary>
+    Protected Shared Sub NoConnectionLeft()
+        Assert.False(New DAComCon().FuncCloseConnection("LS01U12026-12-15 10:00:00"))
     End Sub
 
     <Fact>
     Public Sub ExportWritesFileAndMarksClaimsExported()
         SeedClaims()
         Dim r = Export()
-        CloseExport()
+        NoConnectionLeft()
         Assert.Equal("-1", r(0))
         Assert.Equal(3, File.ReadAllLines(r(1)).Length)
         Assert.Equal("2", Sql("SELECT COUNT(*) FROM LON_tClaimExport WHERE ExportedBy = 'U1' AND FileName = @f", "@f", r(1)))

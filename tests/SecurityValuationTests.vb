@@ -52,6 +52,12 @@ Public Class SecurityValuationTests
     End Sub
 
     <Fact>
+    Public Sub NewLeavesNoTransactionThatBlocksAnotherUsersSave()
+        Assert.Equal("-1", Screen().FnFetchFrmDB(Req("evOprtnTag=N", Val("ValuationID=")), False)(0))
+        Assert.Equal("P006", Codes(Run("evOprtnTag=NC;evUsrId=U2", Val())(1)))
+    End Sub
+
+    <Fact>
     Public Sub CreateIsQueuedAndApprovalMarksApprovedWithHistory()
         Assert.Equal("P006", Codes(Run("evOprtnTag=NC", Val())(1)))
         Assert.Equal("N", Sql("SELECT Approved FROM LON_tSecValuation WHERE ValuationID = '1'"))
