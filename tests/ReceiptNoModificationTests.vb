@@ -106,6 +106,16 @@ Public Class ReceiptNoModificationTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfAChangeThatIsGoneKeepsItsEntryWaiting()
+        Run("evOprtnTag=NC", Rcpt())
+        Sql("DELETE FROM DEP_tDupCertDetl")
+        Dim a = Run("evOprtnTag=A;evUsrId=U2", Rcpt())
+        Assert.Equal("0", a(0))
+        Assert.Equal("E014", Codes(a(1)))
+        Assert.Equal("P", Sql("SELECT Status FROM FRW_tUnAuth WHERE MnuID = 'M01'"))
+    End Sub
+
+    <Fact>
     Public Sub MakerCannotApproveOwnEntry()
         Run("evOprtnTag=NC", Rcpt())
         Assert.Equal("P008", Codes(Run("evOprtnTag=A", Rcpt())(1)))

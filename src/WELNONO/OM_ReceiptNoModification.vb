@@ -835,6 +835,7 @@ Partial Public Class OM_ReceiptNoModification
                     StrMsgId = "P003" 'successful updation after Approve
                 Else
                     StrMsgId = "E014" 'Error in update after 2 Approve
+                    ErrorFlag = 1
                 End If
             ElseIf appArr(0) = "2" Then
                 StrMsgId = "P003"

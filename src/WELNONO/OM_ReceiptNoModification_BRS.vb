@@ -996,6 +996,7 @@ Partial Public Class OM_ReceiptNoModification_BRS
                     StrMsgId = "P003"
                 Else
                     StrMsgId = "E014"
+                    ErrorFlag = 1
                 End If
             ElseIf arrApprove(0) = "2" Then
                 StrMsgId = "P003"
